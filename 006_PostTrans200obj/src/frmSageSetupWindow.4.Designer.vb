@@ -1,0 +1,50 @@
+Partial Class frmSageSetupWindow
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents CheckedListStaticOptions As System.Windows.Forms.CheckedListBox
+    Friend WithEvents A51 As System.Windows.Forms.TextBox
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents Label38 As System.Windows.Forms.Label
+    Friend WithEvents A46 As System.Windows.Forms.TextBox
+    Friend WithEvents Label34 As System.Windows.Forms.Label
+    Friend WithEvents A43 As System.Windows.Forms.TextBox
+    Friend WithEvents Label39 As System.Windows.Forms.Label
+    Friend WithEvents Label32 As System.Windows.Forms.Label
+    Friend WithEvents A45 As System.Windows.Forms.TextBox
+    Friend WithEvents Label43 As System.Windows.Forms.Label
+    Friend WithEvents Label44 As System.Windows.Forms.Label
+    Friend WithEvents A47 As System.Windows.Forms.TextBox
+    Friend WithEvents A52 As System.Windows.Forms.TextBox
+    Friend WithEvents Label45 As System.Windows.Forms.Label
+    Friend WithEvents A53 As System.Windows.Forms.TextBox
+    Friend WithEvents labelA53 As System.Windows.Forms.Label
+    Friend WithEvents Label46 As System.Windows.Forms.Label
+    Friend WithEvents A49 As System.Windows.Forms.TextBox
+    Friend WithEvents Label47 As System.Windows.Forms.Label
+    Friend WithEvents Label48 As System.Windows.Forms.Label
+    Friend WithEvents UpdateAllTagCommentsInWorkbookToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TabBins As System.Windows.Forms.TabPage
+    Friend WithEvents GroupBox30 As System.Windows.Forms.GroupBox
+    Friend WithEvents Button27 As System.Windows.Forms.Button
+    Friend WithEvents Label52 As System.Windows.Forms.Label
+    Friend WithEvents InpWOcategory As System.Windows.Forms.TextBox
+    Friend WithEvents Label53 As System.Windows.Forms.Label
+    Friend WithEvents GroupBox32 As System.Windows.Forms.GroupBox
+    Friend WithEvents CheckedListBoxBins As System.Windows.Forms.CheckedListBox
+    Friend WithEvents CheckedListBoxProjects As System.Windows.Forms.CheckedListBox
+    Friend WithEvents Button26 As System.Windows.Forms.Button
+    Friend WithEvents GroupBox28 As System.Windows.Forms.GroupBox
+    Friend WithEvents GroupBox34 As System.Windows.Forms.GroupBox
+    Friend WithEvents Button90 As System.Windows.Forms.Button
+    Friend WithEvents Label21 As System.Windows.Forms.Label
+    Friend WithEvents txtModeNoCombo As System.Windows.Forms.ComboBox
+    Friend WithEvents Label49 As System.Windows.Forms.Label
+    Friend WithEvents PushUpgradeToOtherUsersToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents Button29 As System.Windows.Forms.Button
+    Friend WithEvents Button28 As System.Windows.Forms.Button
+    Friend WithEvents ClearCachedDataToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ResetLicenseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents AnalysisCodesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CheckForUpdatesToolStripMenuItem As ToolStripMenuItem
+End Class
