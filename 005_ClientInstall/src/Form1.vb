@@ -24,11 +24,11 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Under UAC the token owner is the Administrators group only in an elevated process, so this
+    ''' Under UAC the Administrators role is in the token only in an elevated process, so this
     ''' reflects elevation rather than group membership.
     ''' </summary>
     Public Function isElevated() As Boolean
-        Return WindowsIdentity.GetCurrent().Owner.IsWellKnown(WellKnownSidType.BuiltinAdministratorsSid)
+        Return New WindowsPrincipal(WindowsIdentity.GetCurrent()).IsInRole(WindowsBuiltInRole.Administrator)
     End Function
 
     Public Function isElevatedTxt() As String
