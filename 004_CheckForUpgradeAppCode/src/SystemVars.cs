@@ -53,7 +53,8 @@ namespace CheckForUpgrade.AppCode
         }
         public bool Initialise()
         {
-            string url = "https://downloads.example/download/A_ZalteNo/";
+            // HKCU Software\ZalteNo\Settings DownloadURL replaces the download host (e.g. a local server)
+            string url = (string)Registry.GetValue(@"HKEY_CURRENT_USER\Software\ZalteNo\Settings", "DownloadURL", null) ?? "https://downloads.example/download/A_ZalteNo/";
 
             //get from exe name
             string appGivenCode = GetApplicationCode();

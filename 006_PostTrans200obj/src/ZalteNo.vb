@@ -9,9 +9,9 @@ Public Class ZalteNo
 
 
         For Each filename As String In System.IO.Directory.GetFiles(folder, "*.lck")
-            ' Strips the four-character ".lck" extension and adds ".exe", so
-            ' "C:\Tools\Manager.lck" becomes "C:\Tools\Manager.exe".
-            Dim newFilename As String = filename.Substring(0, filename.Length - 4) + ".exe"
+            ' Strips the four-character ".lck" extension that the upgrade program adds to a locked
+            ' file, so "C:\Tools\ZalteNo.exe.lck" becomes "C:\Tools\ZalteNo.exe".
+            Dim newFilename As String = filename.Substring(0, filename.Length - 4)
             Try
                 ' File.Move throws if the target already exists, so any older .exe is deleted
                 ' first.
