@@ -233,7 +233,7 @@ Partial Public Class SageLine200AssemerblyPaths
     End Sub
 
     Public Sub LogToDocs_AddinExpress(ByVal Mess1 As String)
-        LogToActualFile(My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\Add-in Express\" & logName, Mess1, "", "", "", "", "", "", "", "", "", "", 1024000L)
+        Call New zzStuff().logs.LogToActualFile(My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\Add-in Express\" & logName, Mess1, "", "", "", "", "", "", "", "", "", "", 1024000L)
     End Sub
 
 End Class

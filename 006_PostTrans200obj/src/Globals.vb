@@ -57,6 +57,10 @@ Friend Module Globals
     Public runningOnDevMachine As Boolean = False
     Public noDemoFlag As Boolean = False
     Public excelRunSlow As Boolean = False
+    ''' <summary>
+    ''' The value passed for an optional argument of the Excel object model that is left out.
+    ''' </summary>
+    Public ExcelMissingInterop As Object = System.Reflection.Missing.Value
 
     Public regUseLocalServer As Boolean = False
     Public regByPass As Boolean = False

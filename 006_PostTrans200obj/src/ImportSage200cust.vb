@@ -176,7 +176,7 @@ Public Class ImportSage200cust : Inherits ImportCommon
                                     Count_Delete += 1
                                 Else
                                     Count_Error += 1
-                                    Me.templateStructure.RowExtractTagSet(1, "DELETE_NOTALLOWED:" & msg)
+                                    templateStructure.RowExtractTagSet(1, "DELETE_NOTALLOWED:" & msg)
                                 End If
                             End If
                         Catch ex As Exception
@@ -184,7 +184,7 @@ Public Class ImportSage200cust : Inherits ImportCommon
                         End Try
                     Else
                         Count_Error += 1
-                        Me.templateStructure.RowExtractTagSet(1, "DELETE_CANNOT_FIND")
+                        templateStructure.RowExtractTagSet(1, "DELETE_CANNOT_FIND")
                     End If
                     ImportRow = True
                 End If

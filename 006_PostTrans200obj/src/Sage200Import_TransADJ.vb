@@ -88,10 +88,10 @@ Public Class Sage200Import_TransADJ
         End If
 
         'Only if these are mapped do we actually enter bins in the sage imports.
-        If templateStructure.tagDefinitions.GetTagByID(TagID:=31).ExcelColumnNo > 0 Then
+        If templateStructure.tagDefinitions.GetTagByID(31).ExcelColumnNo > 0 Then
             isMapped_TLBin = True
         End If
-        If templateStructure.tagDefinitions.GetTagByID(TagID:=40).ExcelColumnNo > 0 Then
+        If templateStructure.tagDefinitions.GetTagByID(40).ExcelColumnNo > 0 Then
             isMapped_TLContraBin = True
         End If
 

@@ -468,7 +468,7 @@ Public Class Sage200Import_TransReceipts
                     .AppendLineWithTitle("Matched by:", Sage200receiptsMatcher.outStandingTrans.matchByValueStr)
                     .AppendLineWithTitle("Bank List:", Sage200receiptsMatcher.outStandingTrans.bankAccountCode_List)
                     .AppendLineWithTitle("Match Tolerance:'", Sage200receiptsMatcher.outStandingTrans.matchByToleranceStr & "'")
-                    .AppendLineWithTitle("Date:", Format(transactionDateTime, "dd MMM yyyy") & " - " & acc.curDB.periods.getPeriodFromDateTxtDesc(transactionDateTime, SageLine200.sage200CompaniesClass.SYSModuleIDtype.SOR, "dd MMM yyyy"))
+                    .AppendLineWithTitle("Date:", Format(transactionDateTime, "dd MMM yyyy") & " - " & acc.curDB.periods.getPeriodFromDateTxtDesc(transactionDateTime, SageLine200.sage200CompaniesClass.SYSModuleIDtype.SOR, "dd MMM yyyy", False, False))
                     .AppendLine("")
                     .AppendLineWithTitle("Account: ", AcCode_FOR_TYPE_CheckingAndHeader & " " & acc.curDB.customer.GetName(AcCode_FOR_TYPE_CheckingAndHeader))
                     .AppendLineWithTitle("Pay Amount:", currencySymbol & " " & TotalPaid_inForeignCurrency)

@@ -524,7 +524,7 @@ Public Class Sage200Import_TransReciptsMatcher
                             ' was not found in the filter list, so the customer's lines are
                             ' skipped. If the filter list is empty, InStr returns 0 for every
                             ' customer and nothing is loaded.
-                            If InStr(outStandingTrans.CurrencyIDFilter_List, currencyID, CompareMethod.Text) = 0 Then
+                            If InStr(outStandingTrans.CurrencyIDFilter_List, CStr(currencyID), CompareMethod.Text) = 0 Then
                                 loaded = True
 
 

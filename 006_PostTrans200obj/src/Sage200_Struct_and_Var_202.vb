@@ -50,6 +50,11 @@ Public Enum zSage200importType
     Sage200projExp
     Sage200projExpItem
     Sage200ProjAdj
+    Sage200ProCostItem
+    ' The names ImportCommon gives the manufacturing resource group imports.
+    Sage200labResGroup = Sage200manLabourGrp
+    Sage200macResGroup = Sage200manMachineGrp
+    Sage200tooResGroup = Sage200manToolGrp
 
 End Enum
 

@@ -283,7 +283,7 @@ Partial Public Class Sage200postADJ
 
                     Dim focAct As New StockFOCGoodsOutMovementActivity
                     ' An unknown customer stops the line before anything is posted.
-                    Dim acc As SalesLedger.Customer = Globals.acc.curDB.customer.getObjByCode(header.THaccCode)
+                    Dim acc As Sage.Accounting.SalesLedger.Customer = Globals.acc.curDB.customer.getObjByCode(header.THaccCode)
                     If IsNothing(acc) Then
                         DataErrorText = "Invalid Customer Code " & header.THaccCode
                         Return False
@@ -308,7 +308,7 @@ Partial Public Class Sage200postADJ
 
                     Dim goodsRetAct As New StockReturnGoodsOutMovement
                     ' An unknown supplier stops the line before anything is posted.
-                    Dim suppr As PurchaseLedger.Supplier = Globals.acc.curDB.supplier.getObjByCode(header.THaccCode)
+                    Dim suppr As Sage.Accounting.PurchaseLedger.Supplier = Globals.acc.curDB.supplier.getObjByCode(header.THaccCode)
                     If IsNothing(suppr) Then
                         DataErrorText = "Invalid Supplier Code " & header.THaccCode
 

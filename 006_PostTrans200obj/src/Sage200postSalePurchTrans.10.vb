@@ -55,7 +55,7 @@ Partial Public Class Sage200postSalePurchTrans
 
         LastErrorPosition2 = "SI_2017_SelectCustomerAndHeader stage 3 user defined " & header.THAccCode
         If Not IsNothing(header.THuserDefinableHeader) Then
-            For Each val In header.THuserDefinableHeader.list
+            For Each val As KeyValuePair(Of String, zUserDefinables.userdefinedField) In header.THuserDefinableHeader.list
                 Dim udVal = val.Value
 
                 LastErrorPosition2 = "SISelectCustomerAndHeader Setting PostTrans tag '" & val.Key & "' which is defined as Sage 200 fieldname '" & udVal.SQLName & "' = " & udVal.fieldValue
@@ -342,7 +342,7 @@ Partial Public Class Sage200postSalePurchTrans
 
                 LastErrorPosition2 = "SI_2017_AddStandardItemLine Stage 16 user defines " & prefixError
                 If Not IsNothing(line.TLuserDefinableLinesBand1) Then
-                    For Each val In line.TLuserDefinableLinesBand1.list
+                    For Each val As KeyValuePair(Of String, zUserDefinables.userdefinedField) In line.TLuserDefinableLinesBand1.list
                         Dim udVal = val.Value
                         LastErrorPosition2 = "SIAddStandardItemLine Setting PostTrans tag '" & val.Key & "' which is defined as Sage 200 fieldname '" & udVal.SQLName & "' = " & udVal.fieldValue
                         siLine.Fields(udVal.SQLName).Value = udVal.fieldValue

@@ -425,7 +425,7 @@ Partial Public Class Sage200postSalePurchTrans
         Public TLPhaseFilter As String = ""
         Public TLDesc As String = ""
         Public TLTaxCode As String = ""
-        Public TLNetAmount As Decimal
+        Public v As Decimal   'net amount
         Public TLTaxAmount As Decimal
         Public TLNom As String = ""
         Public TLCC As String = ""

@@ -307,6 +307,11 @@ Partial Public Class Sage200postSalePurchTrans
         SIA
         PIA 'purchase invoice with Adjust stock
         SPOA 'payment on account
+        GRN 'goods received
+        RRO 'returns
+        ' The purchase names the sales line code tests.
+        PurchINV = PI
+        PurchCRN = PC
     End Enum
 
 

@@ -28,6 +28,11 @@ Public Class Sage200transPrint
         PO
         PI
         PC
+        ' The names the transaction import prints under.
+        SalesQuote = SQ
+        SalesOrder = SO
+        PurchaseOrder = PO
+        SalesInvoice = SI
     End Enum
     Class Sage50PrintParams
         Public transactionType As Sage200PrintTransType = Sage200PrintTransType.none

@@ -6,6 +6,36 @@ Public Class SageLine200ProjectTreeLine
     ''' the Set methods raise them.
     ''' </summary>
     Public fieldSetFlg(200) As Boolean
+    ''' <summary>
+    ''' The fieldSetFlg index each Set routine raises.
+    ''' </summary>
+    Public Enum cplVariable
+        PjTitle = 24
+        PjCostQty = 27
+        PjCostVal = 28
+        PjCostOvr = 29
+        PjRevQty = 31
+        PjRevVal = 32
+        PjRevOvr = 33
+        PjStatus = 35
+        PjPercent = 36
+        PjUsePeriod = 38
+        Owner = 40
+        PjUnitCost = 42
+        PjUOM = 43
+        PjUplift = 44
+        PjTimeSheet = 46
+        PjStockIssues = 47
+        PjOtherCost = 48
+        PjExpRef = 50
+        PjQQty = 62
+        PjQUnit = 63
+        PjQUOM = 64
+        PjQPrice = 65
+        PjQSalesOrdNo = 66
+        PjRevRef = 71
+        PjNomRef = 74
+    End Enum
     Public InpLineTitle As String = ""
     ''' <summary>
     ''' Zero for the root; SetPjL and getLevelName set it to the level index they last used.

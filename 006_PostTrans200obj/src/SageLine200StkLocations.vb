@@ -475,7 +475,7 @@ Public Class SageLine200StkLocations
 		Next
 		'If adding new record  set the default warehouse for the BOM - if required
 		If AddingNewRecord Then
-			If StockItem.BOMItemType <> Stock.enumBOMTYPE.BOMTYPE_NONE Then
+			If StockItem.BOMItemType <> Sage.Accounting.Stock.BOMItemTypeEnum.None Then
 				' The BOM default warehouse is whichever location was mapped in slot 1.
 				If LocationsID(1) > 0 Then
 					acc.curDB.manufacturing.bom.warehouse.setDefaulManufacturingWarehouse(StockItem, LocationsID(1))

@@ -491,7 +491,7 @@ Extractkip:     extractFilter = Nothing
                 If acc.curDB.manufacturing.labourGroup.GetRecord(codeToProcess) = True Then
 
 
-                    oSage200extract.ExtractLine(acc.curDB.manufacturing.labourGroup.rec)
+                    oSage200extract.ExtractLine(acc.curDB.manufacturing.labourGroup.rec, True)
 
                 End If
                 ' Runs whether or not GetRecord found the group.
@@ -544,7 +544,7 @@ Extractkip:     extractFilter = Nothing
                 End With
                 'get a machine code group
                 If acc.curDB.manufacturing.machinesGroup.GetRecord(codeToProcess) = True Then
-                    oSage200extract.ExtractLine(acc.curDB.manufacturing.machinesGroup.rec)
+                    oSage200extract.ExtractLine(acc.curDB.manufacturing.machinesGroup.rec, True)
                 End If
                 acc.curDB.manufacturing.machinesGroup.ResetCacheSoft()
                 oSage200extract = Nothing
@@ -595,7 +595,7 @@ Extractkip:     extractFilter = Nothing
                 If acc.curDB.manufacturing.toolsGroup.GetRecord(codeToProcess) = True Then
 
 
-                    oSage200extract.ExtractLine(acc.curDB.manufacturing.toolsGroup.rec)
+                    oSage200extract.ExtractLine(acc.curDB.manufacturing.toolsGroup.rec, True)
 
                 End If
                 acc.curDB.manufacturing.toolsGroup.ResetCacheSoft()

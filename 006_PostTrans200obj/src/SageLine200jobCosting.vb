@@ -445,7 +445,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Title", -1)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTyedSoFar = dispList.ret_Code()
+                        SearchForTyedSoFar = dispList.ret_Code
                     End If
                 Else
                     'no records found
@@ -649,7 +649,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Title", -1)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTyedSoFar = dispList.ret_Code()
+                        SearchForTyedSoFar = dispList.ret_Code
 
                         If andReturnCommaName Then
                             SearchForTyedSoFar = SearchForTyedSoFar & ", " & GetDescription(SearchForTyedSoFar)
@@ -1011,7 +1011,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Description", -1)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTypedSoFarProjectItem = dispList.ret_Code()
+                        SearchForTypedSoFarProjectItem = dispList.ret_Code
 
                         If andReturnCommaName Then
                             SearchForTypedSoFarProjectItem = SearchForTypedSoFarProjectItem & ", " & GetDescription(optionalProjectCodePrepop, SearchForTypedSoFarProjectItem)
@@ -1104,7 +1104,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Description", -1)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTypedSoFarPhaseItem = dispList.ret_Code()
+                        SearchForTypedSoFarPhaseItem = dispList.ret_Code
 
                         If andReturnCommaName Then
                             SearchForTypedSoFarPhaseItem = SearchForTypedSoFarPhaseItem & ", " & GetDescription(optionalProjectCodePrepop, SearchForTypedSoFarPhaseItem)
@@ -1271,6 +1271,7 @@ Public Class SageLine200jobCosting
             LiveJobCostOnly
             Group
             Both
+            none
         End Enum
 
         Public Function SearchForTyedSoFar(ByVal LookupInFilterRow As Boolean, ByVal TyedSoFar As String, ByVal WindowTitle As String, Optional ByVal andReturnCommaName As Boolean = False, Optional ByVal FilterCustomerRef As String = "", Optional ByVal JobGroupType As JobGroupTypeEnum = JobGroupTypeEnum.LiveJobOnly) As String
@@ -1386,7 +1387,7 @@ Public Class SageLine200jobCosting
                         dispList.SetColWidth(1, "Description", -1)
                         Dim res As DialogResult = dispList.ShowDialog()
                         If dispList.retOk Then
-                            SearchForTyedSoFar = dispList.ret_Code()
+                            SearchForTyedSoFar = dispList.ret_Code
 
                             If andReturnCommaName Then
                                 SearchForTyedSoFar = SearchForTyedSoFar & ", " & GetDescription(SearchForTyedSoFar)
@@ -1622,7 +1623,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Description", 0)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTyedSoFar = dispList.ret_Code()
+                        SearchForTyedSoFar = dispList.ret_Code
                     End If
                 Else
                     'no records found
@@ -1758,7 +1759,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Name", 1000)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTyedSoFarBySurnameForename = dispList.ret_Code()
+                        SearchForTyedSoFarBySurnameForename = dispList.ret_Code
                     End If
                 Else
                     'no records found
@@ -1845,7 +1846,7 @@ Public Class SageLine200jobCosting
                     dispList.SetColWidth(1, "Name", 10000)
                     Dim res As DialogResult = dispList.ShowDialog()
                     If dispList.retOk Then
-                        SearchForTyedSoFarByWorksNumber = dispList.ret_Code()
+                        SearchForTyedSoFarByWorksNumber = dispList.ret_Code
                         If andReturnCommaName Then
                             SearchForTyedSoFarByWorksNumber = SearchForTyedSoFarByWorksNumber & ", " & GetSurnameForenameByWorksNumber(SearchForTyedSoFarByWorksNumber)
                         End If

@@ -15,6 +15,7 @@ Imports Sage.Accounting.Common
 Imports Sage.Manufacturing.BusinessObjects.Finance
 Public Class Sages200ExtractManBOMitem
   Inherits PostTrans200obj.ExtractCommon
+  Private rowCount As Long = 0   'lines written (not filtered out)
 
   ''' <summary>
   ''' FUNCTION: Sage200bomItem

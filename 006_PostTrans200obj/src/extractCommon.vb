@@ -287,7 +287,7 @@ Public Class ExtractCommon
                 ' In a line lookup, the location columns are read back from the sheet instead
                 ' of being set from the criteria.
                 If calledWhileLookingupLine = True Then
-                    If acc.curDB.stock.defaults.UseMultipleLocations Then StkLocations.readAndSetLocationsColumns()
+                    If acc.curDB.stock.defaults.UseMultipleLocations Then StkLocations.readAndSetLocationsColumns(False)
                 End If
 
             Case zSage200importType.Sage200manBOM

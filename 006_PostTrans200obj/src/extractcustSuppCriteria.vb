@@ -270,8 +270,8 @@ Ask:
                         Me.InpHeadOfficeDbKey = acc.curDB.customer.getIDByCode(Me.InpHeadOffice)
                     End If
 
-                    Me.InpTermsNotAgreed = .InpTermsAgreed.Checked
-                    Me.InpTermsAgreed = .InpTermsNotAgreed.Checked
+                    Me.InpTermsAgreed = .InpTermsAgreed.Checked
+                    Me.InpTermsNotAgreed = .InpTermsNotAgreed.Checked
 
                 End With
                 frm = Nothing

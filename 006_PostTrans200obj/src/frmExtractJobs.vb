@@ -66,7 +66,7 @@ Public Class frmExtractJobs
     Private Sub frmExtractJobs_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' A failure while loading saved values must not stop the dialog from opening.
         On Error Resume Next
-        Call LoadOrSaveFormText(POST)
+        Call LoadOrSaveFormText(0)
     End Sub
 
     Private Sub InpStatus_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles InpStatus.Leave

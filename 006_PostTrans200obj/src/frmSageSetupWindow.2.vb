@@ -59,7 +59,7 @@ Partial Class frmSageSetupWindow
             Dim HasBOM As Boolean = False
             ' "SAGE200MANBOM" is 13 characters, so any name starting with it counts as BOM, while
             ' SAGE200STK must match exactly.
-            If Left(UCase(templateStructControl.GetCurrentAlCell()), 13) = "SAGE200MANBOM" Then HasBOM = True
+            If Strings.Left(UCase(templateStructControl.GetCurrentAlCell()), 13) = "SAGE200MANBOM" Then HasBOM = True
             If UCase(templateStructControl.GetCurrentAlCell()) = "SAGE200STK" Then HasBOM = True
             If HasBOM = False Then
                 TabControl1.TabPages.Remove(TabStock)
@@ -72,7 +72,7 @@ Partial Class frmSageSetupWindow
             End If
             ' "SAGE200PROJ" is 11 characters, so every project template name beginning with it
             ' keeps the project tab.
-            If Left(UCase(templateStructControl.GetCurrentAlCell()), 11) <> "SAGE200PROJ" Then
+            If Strings.Left(UCase(templateStructControl.GetCurrentAlCell()), 11) <> "SAGE200PROJ" Then
                 TabControl1.TabPages.Remove(TabProject)
             End If
             TabControl1.TabPages.Remove(TabSwitches)

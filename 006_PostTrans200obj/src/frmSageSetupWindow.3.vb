@@ -1,4 +1,3 @@
-Imports Excel = Microsoft.Office.Interop.Excel
 Partial Public Class frmSageSetupWindow
     Inherits System.Windows.Forms.Form
 

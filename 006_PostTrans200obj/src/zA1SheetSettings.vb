@@ -19,6 +19,17 @@ Public Class zA1SheetSettings
         a1Long
     End Enum
 
+    ' Setting ids some importers name rather than number (the same ids the other importers use).
+    Public Const SummaryDisplay_confirm As Long = 14
+    Public Enum SettingAction
+        DisplayHelpBeforePosting = 14
+        EnableCreateValidNomCostCentreDepartmentCombinations = 60
+    End Enum
+    Public Enum a1Cell
+        ignoreInsufficientFreeStockException = 56
+        ignoreStockLevelBelowZeroException = 57
+    End Enum
+
     ''' <summary>
     ''' This holds 131 slots, 0 to 130. None of the presets sets slot 0, so unless something else
     ''' writes it, Save stores it as an empty field.

@@ -1,4 +1,3 @@
-Imports Excel = Microsoft.Office.Interop.Excel
 Public Class zClearData
     Public Enum clearDataOtion
         All

@@ -1368,6 +1368,10 @@ Partial Public Class zExcel
 
     End Function
 
+    Public Sub ActiveSheetSelectCellRef(ByVal r As Long, Optional ByVal c As Long = 1)
+        ActiveSheetSelectCellRefDoWork(r, c)
+    End Sub
+
     Private Sub ActiveSheetSelectCellRefDoWork(ByVal r As Long, ByVal c As Long)
         Dim sheet As Excel._Worksheet
 

@@ -797,9 +797,9 @@ TryAgain:
         Catch ae As Sage.Accounting.Exceptions.SageAccountingException
 
             Dim cancel As Boolean = False
-            Dim ans As Exceptions.handleExceptionResponds
+            Dim ans As zsage200exceptionHandler.handleExceptionResponds
             ans = Globals.acc.exceptionHandler.HandleException(localBom, TypeName, msgName, ae, TagValueError, cancel, "")
-            If ans = Exceptions.handleExceptionResponds.TryAgain Then
+            If ans = zsage200exceptionHandler.handleExceptionResponds.TryAgain Then
                 GoTo TryAgain
             ElseIf cancel Then
                 Return False

@@ -115,20 +115,20 @@ Public Class zServerSettings
                 ' and the type
 
                 Select Case Left(UCase(dataTypeText), 2)
-                    ' Only the first two letters count, so "Date" and "DAT" both give dtDate and
-                    ' "DO" gives dtMemo.
+                    ' Only the first two letters count, so "Date" and "DAT" both give tDate and
+                    ' "DO" gives tDouble.
                     Case "DA"
-                        dataTypeID = dataType.dtDate
+                        dataTypeID = dataType.tDate
                     Case "DO"
-                        dataTypeID = dataType.dtMemo
+                        dataTypeID = dataType.tDouble
                     Case "IN"
-                        dataTypeID = dataType.dtInteger
+                        dataTypeID = dataType.tInteger
                     Case "TE"
-                        dataTypeID = dataType.dtText
+                        dataTypeID = dataType.tText
                     Case "YE"
-                        dataTypeID = dataType.dtYesNo
+                        dataTypeID = dataType.tYesNo10
                     Case "ME"
-                        dataTypeID = dataType.dtMeta
+                        dataTypeID = dataType.tMemo
                     Case Else
                         ' The tag is still updated below, with a DataTypeID of 0.
                         LogAddError("ERROR: DataType not recognised " & dataTypeText)

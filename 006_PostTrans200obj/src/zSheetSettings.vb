@@ -24,6 +24,24 @@ Partial Public Class zSheetSettings
         SettingsSheetContentsTopRow = 0
     End Sub
 
+    ''' <summary>
+    ''' Reads the settings sheet from A1 (two columns and rows past its used range, so a setting's
+    ''' type and name beside it are always in the array) into the cache, indexed (row, column) as
+    ''' FuncGetColRowFromRange gives them, and notes the workbook it came from.
+    ''' </summary>
+    Sub CacheLoad()
+        ClearCache()
+        If excelHelper.ActiveWindow Is Nothing Then Exit Sub
+        If Not excelHelper.DoesSheetExist(settings.settingsSheetName) Then Exit Sub
+        Dim sheet As Excel._Worksheet = CType(excelHelper.ActiveWindow, Excel.Window).Application.Sheets(settings.settingsSheetName)
+        Dim used As Excel.Range = sheet.UsedRange
+        Dim lastRow As Long = used.Row + used.Rows.Count + 1
+        Dim lastCol As Long = used.Column + used.Columns.Count + 1
+        SettingsSheetContents = sheet.Range("A1:" & excelHelper.FuncGetColumnLetterFromNumber(lastCol) & lastRow).Value2
+        SettingsSheetContentsTopRow = 1
+        Last_GetSettingByRef = excelHelper.WorkbookGetFullPath
+    End Sub
+
 
     Function CheckIfWorkbookHasChanged() As Boolean
         'if the opened workbook changes the cache should be reloaded.

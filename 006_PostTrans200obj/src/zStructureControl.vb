@@ -1,4 +1,5 @@
 Option Explicit On
+Imports System.Runtime.InteropServices.Marshal
 Imports Sage.Accounting.Common
 
 

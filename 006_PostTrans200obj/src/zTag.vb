@@ -16,6 +16,7 @@ End Class
         Lookup = 1
         StringPairList = 2
         LookupBlank = 3
+        CharMap = 4
         Calc = 5
         StringPairListBlank = 6
         StrParListBLANKnoDesc = 8
@@ -24,6 +25,25 @@ End Class
         SimpleListBLANK = 11
         SimpleListBLANKboolean = 12
 
+    End Enum
+
+    ''' <summary>
+    ''' Header tag ids the lookups write back to (the delivery address).
+    ''' </summary>
+    Public Enum tagNumber
+        THDelContact = 57
+        THDelAdd1 = 58
+        THDelAdd2 = 59
+        THDelCity = 60
+        THDelCounty = 61
+        THDelPostcode = 62
+        THDelAdd3 = 66
+        THDelAdd4 = 67
+        THDelCountry = 118
+        THDelName = 119
+        THDelFax = 120
+        THDelTelephone = 121
+        THDelEmail = 1035
     End Enum
 
     Public TagID As Long = 0

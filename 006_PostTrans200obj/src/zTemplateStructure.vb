@@ -6,7 +6,6 @@ Imports Sage.Accounting.TimesheetAndExpenses
 Imports System.Xml
 Imports System.Text
 Imports System.Runtime.InteropServices
-Imports Excel = Microsoft.Office.Interop.Excel
 ''' <summary>
 ''' Holds the layout of the active template sheet, meaning the tag row, data rows and mapped
 ''' columns, along with the cached sheet contents and the current row. It reads, writes and
@@ -385,7 +384,7 @@ Public Class zTemplateStructure
     End Sub
 
     Public Sub RowExtractStartProcess()
-        If SuperFast Then Globals.excelHelper.ExcelSpeedScreenUpdating()
+        If SuperFast Then Globals.excelHelper.ExcelSpeedScreenUpdating(0)
 
     End Sub
 

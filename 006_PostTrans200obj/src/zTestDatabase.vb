@@ -75,16 +75,16 @@ Public Class zTestDatabase
     Public Sub Import_THPosted()
 
         'OK to just add a new record
-        setLastPos("Import_THPosted Test DB : Initialisation " & templateStructure.TemplateType_TypeName(), "x")
+        setLastPos("Import_THPosted Test DB : Initialisation " & templateStructure.TemplateType_TypeName, "x")
 
         Dim Count_Add As Long = 0
         Dim Count_Update As Long = 0
         Dim Count_Error As Long = 0
         Dim Current_Counter As Long = 0    'Used for the status update only
-        windowManager.frmStatusShow("Import Data " & templateStructure.TemplateType_TypeName())
+        windowManager.frmStatusShow("Import Data " & templateStructure.TemplateType_TypeName)
         windowManager.frmStatusUpdate("Opening Data Connection", "")
         Dim db As New zzDatabaseStuff(zzDatabaseStuff.zzzzServerType.MSSQL)
-        db.ConnectionString = settings.DefinitionsConnectionStr()
+        db.ConnectionString = settings.DefinitionsConnectionStr
         ' The server type is set to OLEDB after construction, so statements run against the Access
         ' file named in the connection string.
         db.Server_type = zzDatabaseStuff.zzzzServerType.OLEDB
@@ -126,7 +126,7 @@ Public Class zTestDatabase
                 'This row has not changed since last post - i.e. no need to import.
             End If
 
-            If Current_Counter = windowManager.frmStatusUpdateEvery() Then
+            If Current_Counter = windowManager.frmStatusUpdateEvery Then
                 If windowManager.frmStatusIsStop = True Then
                     ' Leaving here skips RowImportEndRowProcess and RowImportNext for the current
                     ' row.
@@ -147,7 +147,7 @@ Public Class zTestDatabase
         templateStructure.RowImportEndProcess()
 
         Dim sMsg As String = "Imported " & Count_Add & " new, " & Count_Update & " updated records, with " & templateStructure.WarningCount & " warnings, " & Count_Error & " errors."
-        MsgBox(sMsg, MsgBoxStyle.Information, ApplicationName & " : Import " & templateStructure.TemplateType_TypeName())
+        MsgBox(sMsg, MsgBoxStyle.Information, ApplicationName & " : Import " & templateStructure.TemplateType_TypeName)
         db = Nothing
 
     End Sub
@@ -177,18 +177,18 @@ Public Class zTestDatabase
 
         For Each pair As KeyValuePair(Of Long, zTag) In templateStructure.tagDefinitions.tagList
             With pair.Value
-                If .ProcessManuallyImport() = False Then
+                If .ProcessManuallyImport = False Then
 
-                    If .ExcelColumnNo() > 0 Then
+                    If .ExcelColumnNo > 0 Then
 
                         LastErrorPosition2 = "Reading " & .SQLName
 
                         Dim strField As Object = templateStructure.TagRowImportGet(pair.Value, False, False, True, False, True)
 
                         If loop1 > 0 Then
-                            sql.Append("," & .SQLName())
+                            sql.Append("," & .SQLName)
                         Else
-                            sql.Append(.SQLName())
+                            sql.Append(.SQLName)
                         End If
                         sqlS.Append(sundry.AddSQLfield(strField, pair.Value, loop1) & " as expr" & CStr(loop1))
                         loop1 = loop1 + 1
@@ -281,9 +281,9 @@ Public Class zTestDatabase
 
         Dim SQL As String = ""
         If tag.DataTypeID = dataType.tText Then
-            SQL = "select [" & TableName & "].* from [" & TableName & "] WHERE [" & templateStructure.tagDefinitions.PrimaryKeyName() & "]=?"
+            SQL = "select [" & TableName & "].* from [" & TableName & "] WHERE [" & templateStructure.tagDefinitions.PrimaryKeyName & "]=?"
         Else
-            SQL = "select [" & TableName & "].* from [" & TableName & "] WHERE [" & templateStructure.tagDefinitions.PrimaryKeyName() & "]=?"
+            SQL = "select [" & TableName & "].* from [" & TableName & "] WHERE [" & templateStructure.tagDefinitions.PrimaryKeyName & "]=?"
         End If
 
         Dim connection As OleDbConnection = New OleDbConnection(settings.DefinitionsConnectionStr)
@@ -324,9 +324,9 @@ Public Class zTestDatabase
 
         For Each pair As KeyValuePair(Of Long, zTag) In templateStructure.tagDefinitions.tagList
             With pair.Value
-                If .ProcessManuallyImport() = False Then
+                If .ProcessManuallyImport = False Then
 
-                    If .ExcelColumnNo() > 0 Then
+                    If .ExcelColumnNo > 0 Then
 
                         LastErrorPosition2 = "Reading " & .SQLName
 
@@ -408,12 +408,12 @@ Public Class zTestDatabase
         setLastPos("ExtractData : Initialisation 1 ", "")
 
         Dim loopCount As Long = 0
-        windowManager.frmStatusShow("Extract Data " & templateStructure.TemplateType_TypeName())
+        windowManager.frmStatusShow("Extract Data " & templateStructure.TemplateType_TypeName)
         windowManager.frmStatusUpdate("Opening Data Connection", "")
 
         templateStructure.RowClearAllBeforeExtract(True, -1)
 
-        setLastPos("ExtractData Test DB : Initialisation " & templateStructure.TemplateType_TypeName(), "x")
+        setLastPos("ExtractData Test DB : Initialisation " & templateStructure.TemplateType_TypeName, "x")
 
 
         ' At most 2000 headers are read.
@@ -439,9 +439,9 @@ Public Class zTestDatabase
 
             For Each pair As KeyValuePair(Of Long, zTag) In templateStructure.tagDefinitions.tagList
                 With pair.Value
-                    If .ProcessManuallyImport() = False Then
-                        If .ExcelColumnNo() > 0 Then
-                            LastErrorPosition2 = "Reading " & .PostransName() & " " & .SQLName()
+                    If .ProcessManuallyImport = False Then
+                        If .ExcelColumnNo > 0 Then
+                            LastErrorPosition2 = "Reading " & .PostransName & " " & .SQLName
 
                             Dim fred As String = ""
                             ' A DBNull value is written to the sheet as an empty string.
@@ -513,7 +513,7 @@ Public Class zTestDatabase
         setLastPos("Extract_PTTags : Initialisation 1 ", "X")
 
         Dim loopCount As Long = 0
-        windowManager.frmStatusShow("Extract Data " & templateStructure.TemplateType_TypeName())
+        windowManager.frmStatusShow("Extract Data " & templateStructure.TemplateType_TypeName)
         windowManager.frmStatusUpdate("Opening Data Connection", "")
 
         templateStructure.filterDefinitions.WriteFilterLine(False, False)
@@ -521,7 +521,7 @@ Public Class zTestDatabase
 
         templateStructure.RowClearAllBeforeExtract(True, -1)
 
-        setLastPos("ExtractData Test DB : Initialisation " & templateStructure.TemplateType_TypeName(), "x")
+        setLastPos("ExtractData Test DB : Initialisation " & templateStructure.TemplateType_TypeName, "x")
 
 
         ' The ordering keeps rows grouped by PKID and then TypeCode in the sheet.
@@ -557,9 +557,9 @@ Public Class zTestDatabase
             If dataOK = True Then
                 For Each pair As KeyValuePair(Of Long, zTag) In templateStructure.tagDefinitions.tagList
                     With pair.Value
-                        If .ProcessManuallyExtract() = False Then
-                            If .ExcelColumnNo() > 0 Then
-                                LastErrorPosition2 = "Reading " & .PostransName() & " " & .SQLName()
+                        If .ProcessManuallyExtract = False Then
+                            If .ExcelColumnNo > 0 Then
+                                LastErrorPosition2 = "Reading " & .PostransName & " " & .SQLName
 
                                 Dim fred As String = ""
                                 If Information.IsDBNull(reader(.SQLName)) = False Then fred = reader(.SQLName)
@@ -637,7 +637,7 @@ Public Class zTestDatabase
 
 
         'OK to just add a new record
-        setLastPos("Import_THPosted Test DB : Initialisation " & templateStructure.TemplateType_TypeName(), "x")
+        setLastPos("Import_THPosted Test DB : Initialisation " & templateStructure.TemplateType_TypeName, "x")
 
         Dim Count_Add As Long = 0
         Dim Count_Update As Long = 0
@@ -649,10 +649,10 @@ Public Class zTestDatabase
             Exit Sub
         End If
 
-        windowManager.frmStatusShow("Import Data " & templateStructure.TemplateType_TypeName())
+        windowManager.frmStatusShow("Import Data " & templateStructure.TemplateType_TypeName)
         windowManager.frmStatusUpdate("Opening Data Connection", "")
         Dim db As New zzDatabaseStuff(zzDatabaseStuff.zzzzServerType.MSSQL)
-        db.ConnectionString = settings.DefinitionsConnectionStr()
+        db.ConnectionString = settings.DefinitionsConnectionStr
         db.Server_type = zzDatabaseStuff.zzzzServerType.OLEDB
 
 
@@ -690,7 +690,7 @@ Public Class zTestDatabase
                 'This row has not changed since last post - i.e. no need to import.
             End If
 
-            If Current_Counter = windowManager.frmStatusUpdateEvery() Then
+            If Current_Counter = windowManager.frmStatusUpdateEvery Then
                 If windowManager.frmStatusIsStop = True Then
                     Exit Do
                 End If
@@ -709,7 +709,7 @@ Public Class zTestDatabase
         templateStructure.RowImportEndProcess()
 
         Dim sMsg As String = "Imported " & Count_Add & " new, " & Count_Update & " updated records, with " & templateStructure.WarningCount & " warnings, " & Count_Error & " errors."
-        MsgBox(sMsg, MsgBoxStyle.Information, ApplicationName & " : Import " & templateStructure.TemplateType_TypeName())
+        MsgBox(sMsg, MsgBoxStyle.Information, ApplicationName & " : Import " & templateStructure.TemplateType_TypeName)
         ' IDs for inserted rows come from the TypeCode and PostransName lookup, so the sheet
         ' should be re-extracted to get the stored values.
         If firstTime Then MsgBox("Please extract data to reread ID", MsgBoxStyle.Information, ApplicationName)

@@ -225,6 +225,13 @@ Public Class zWindowManager
 
     End Function
 
+    ''' <summary>
+    ''' The same window, its answer given as T.
+    ''' </summary>
+    Public Function frmSummaryDisplay(Of T)(ImportType As String, DisplayOKButton As Boolean, Title As String, SummaryText As String, options As SummaryDisplayOptionsClass) As T
+        Return CType(CObj(frmSummaryDisplay(ImportType, DisplayOKButton, Title, SummaryText, options)), T)
+    End Function
+
     Public Function frmSummaryDisplay(ImportType As String, DisplayOKButton As Boolean, Title As String, SummaryText As String, options As SummaryDisplayOptionsClass) As String
 
 

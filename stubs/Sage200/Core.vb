@@ -366,8 +366,10 @@ Namespace Sage.ObjectStore
 
         Public Sub SetField(name As String, value As Object)
             Dim p = Store.Prop(Me.GetType(), name)
-            If p IsNot Nothing AndAlso p.CanWrite AndAlso p.GetIndexParameters().Length = 0 Then
-                p.SetValue(Me, Store.ConvertTo(value, p.PropertyType), Nothing)
+            Dim v As Object = Nothing
+            If p IsNot Nothing AndAlso p.CanWrite AndAlso p.GetIndexParameters().Length = 0 Then v = Store.ConvertTo(value, p.PropertyType)
+            If p IsNot Nothing AndAlso p.CanWrite AndAlso p.GetIndexParameters().Length = 0 AndAlso (v Is Nothing OrElse p.PropertyType.IsInstanceOfType(v)) Then
+                p.SetValue(Me, v, Nothing)
             Else
                 Bag(name) = value
             End If
@@ -414,6 +416,20 @@ Namespace Sage.ObjectStore
                     result = Nothing
                 Case "clear"
                     Items.Clear()
+                    result = Nothing
+                Case "copy"
+                    ' Copy(source) takes over the source's values (a nominal specification, a rate set).
+                    If args.Length > 0 AndAlso TypeOf args(0) Is PersistentObject Then
+                        Dim src = CType(args(0), PersistentObject)
+                        For Each n In src.FieldNames()
+                            Dim v = src.GetField(n)
+                            If v IsNot Nothing AndAlso Not TypeOf v Is DetailObject Then Bag(n) = v
+                        Next
+                    ElseIf args.Length > 0 AndAlso TypeOf args(0) Is DetailObject Then
+                        For Each kv In CType(args(0), DetailObject).Bag
+                            Bag(kv.Key) = kv.Value
+                        Next
+                    End If
                     result = Nothing
                 Case Else
                     Dim v As Object = Nothing
@@ -760,8 +776,14 @@ Namespace Sage.ObjectStore
             If file IsNot Nothing AndAlso System.IO.File.Exists(file) Then Load()
         End Sub
 
+        ''' <summary>Views computed from stored records (kind → rows), instead of stored themselves.</summary>
+        Public Shared ReadOnly Derived As New Dictionary(Of Type, Func(Of List(Of PersistentObject)))
+
         ''' <summary>Records of a kind and of the kinds derived from it.</summary>
         Public Function Rows(t As Type) As List(Of PersistentObject)
+            Dim derive As Func(Of List(Of PersistentObject)) = Nothing
+            If Derived.Count = 0 Then Posting.RegisterViews()
+            If Derived.TryGetValue(t, derive) Then Return derive()
             Refresh()
             Dim l As New List(Of PersistentObject)
             For Each kv In tables
@@ -913,6 +935,9 @@ Namespace Sage.ObjectStore
                 f.SetAttribute("k", Type.GetTypeCode(v.GetType()).ToString())
                 f.InnerText = If(TypeOf v Is Date, CDate(v).ToString("o", CultureInfo.InvariantCulture), Convert.ToString(v, CultureInfo.InvariantCulture))
             ElseIf TypeOf v Is IEnumerable AndAlso top Then
+                ' a list read from the company (not held by the record) is not part of it
+                Dim childFlag = v.GetType().GetProperty("IsChildList")
+                If childFlag IsNot Nothing AndAlso Not CBool(childFlag.GetValue(v, Nothing)) Then Return
                 f.SetAttribute("k", "list")
                 For Each c In CType(v, IEnumerable)
                     If TypeOf c Is PersistentObject OrElse TypeOf c Is DetailObject Then f.AppendChild(WriteObject(doc, c, False))
@@ -978,7 +1003,7 @@ Namespace Sage.ObjectStore
                 Dim n = f.GetAttribute("n")
                 If TypeOf o Is PersistentObject Then
                     Dim p = Prop(o.GetType(), n)
-                    If p IsNot Nothing AndAlso Not p.CanWrite AndAlso IsListType(p.PropertyType) Then
+                    If p IsNot Nothing AndAlso IsListType(p.PropertyType) AndAlso TypeOf v Is List(Of Object) AndAlso p.GetValue(o, Nothing) IsNot Nothing AndAlso p.GetValue(o, Nothing).GetType().GetMethod("Add") IsNot Nothing Then
                         Dim target = p.GetValue(o, Nothing)
                         For Each c In CType(v, IEnumerable)
                             target.GetType().GetMethod("Add").Invoke(target, {c})
@@ -1029,7 +1054,7 @@ Namespace Sage.ObjectStore
 
         ' ---- reflection helpers ----
         Private Shared ReadOnly propCache As New Dictionary(Of Type, List(Of PropertyInfo))
-        Private Shared ReadOnly baseNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"Fields", "PrimaryKey", "IsNew", "Query", "Joins", "First", "Count", "IsEmpty", "Item", "IsChildList"}
+        Private Shared ReadOnly baseNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"Fields", "PrimaryKey", "IsNew", "Query", "Joins", "First", "Count", "IsEmpty", "IsChildList"}
 
         ''' <summary>The declared value properties of a kind (what the data file holds).</summary>
         Public Shared Function Props(t As Type) As List(Of PropertyInfo)

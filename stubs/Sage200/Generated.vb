@@ -13,7 +13,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property CustomerDiscountGroup As Object
     Public Property Description As String = ""
 End Class
-Public Class PersistentStockItem
+Public Partial Class PersistentStockItem
 Inherits Sage.ObjectStore.PersistentObject
     Public Property BOMItemType As Object
     Public Property Code As String = ""
@@ -36,15 +36,8 @@ Inherits Sage.ObjectStore.PersistentObject
     Set(v As Object)
     End Set
     End Property
-    Public Function AddWarehouse(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function AddLocation(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
     Public Property TaxCodeDbKey As Object
     Public Property ItemType As Object
-    Public Property Warehouses As Sage.Accounting.Stock.WarehouseItems = New Sage.Accounting.Stock.WarehouseItems With {.IsChildList = True}
     Public ReadOnly Property Item As Sage.Common.Data.DbKey
     Get
     Return New Sage.Common.Data.DbKey(Id)
@@ -75,6 +68,26 @@ End Class
 Public Class PersistentPOPOrderReturnLine
 Inherits Sage.ObjectStore.PersistentObject
     Public Property PrintSequenceNumber As Object
+    Public Property AnalysisCode1 As String = ""
+    Public Property AnalysisCode2 As String = ""
+    Public Property AnalysisCode3 As String = ""
+    Public Property AnalysisCode4 As String = ""
+    Public Property AnalysisCode5 As String = ""
+    Public Property AnalysisCode6 As String = ""
+    Public Property AnalysisCode7 As String = ""
+    Public Property AnalysisCode8 As String = ""
+    Public Property AnalysisCode9 As String = ""
+    Public Property AnalysisCode10 As String = ""
+    Public Property AnalysisCode11 As String = ""
+    Public Property AnalysisCode12 As String = ""
+    Public Property AnalysisCode13 As String = ""
+    Public Property AnalysisCode14 As String = ""
+    Public Property AnalysisCode15 As String = ""
+    Public Property AnalysisCode16 As String = ""
+    Public Property AnalysisCode17 As String = ""
+    Public Property AnalysisCode18 As String = ""
+    Public Property AnalysisCode19 As String = ""
+    Public Property AnalysisCode20 As String = ""
     Public Property POPOrderReturn As Object
     Public Property POPOrderReturnLine As Object
     Public Property Item As Object
@@ -113,7 +126,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property LineTaxValue As Object
     Public Property LineDescription As Object
     Public Property TraceableType As Object
-    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode
+    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode = New Sage.Accounting.TaxModule.TaxCode
     Public Property ConfirmationIntentType As Object
     Public Property RequestedDeliveryDates As Object = New Sage.ObjectStore.DetailObject
     Public Property StoredCharge As Object = New Sage.ObjectStore.DetailObject
@@ -217,6 +230,8 @@ Public Enum ControlNominalCodeTypeEnum
     SalesPurchasesCostOfSalesNominalCode = 2
     InputTaxAccount = 3
     OutputTaxAccount = 4
+    DebtorsControl = 5
+    CreditorsControl = 6
 End Enum
 End Namespace
 
@@ -227,7 +242,7 @@ End Class
 End Namespace
 
 Namespace Sage.Accounting.CashBook
-Public Class BankReceiptJournalInstrument
+Public Partial Class BankReceiptJournalInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Bank As Object
     Public Property InstrumentDate As Object
@@ -236,13 +251,12 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SecondReferenceNo As String = ""
     Public Property ChequeCurrency As Object
     Public Property ChequeValue As Object
-    Public Property NominalSettlementJournalInstrumentItems As Object = New Sage.ObjectStore.DetailObject
     Public Property PostingReference As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class BankReceiptJournalInstrumentFactory
 Inherits Sage.ObjectStore.FactoryBase(Of BankReceiptJournalInstrumentFactory, Sage.Accounting.CashBook.BankReceiptJournalInstrument)
 End Class
-Public Class BankTaxReceiptJournalInstrument
+Public Partial Class BankTaxReceiptJournalInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Bank As Object
     Public Property InstrumentDate As Object
@@ -251,13 +265,12 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SecondReferenceNo As String = ""
     Public Property ChequeCurrency As Object
     Public Property ChequeValue As Object
-    Public Property NominalSettlementJournalInstrumentItems As Object = New Sage.ObjectStore.DetailObject
     Public Property PostingReference As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class BankTaxReceiptJournalInstrumentFactory
 Inherits Sage.ObjectStore.FactoryBase(Of BankTaxReceiptJournalInstrumentFactory, Sage.Accounting.CashBook.BankTaxReceiptJournalInstrument)
 End Class
-Public Class BankPaymentJournalInstrument
+Public Partial Class BankPaymentJournalInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Bank As Object
     Public Property InstrumentDate As Object
@@ -266,13 +279,12 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SecondReferenceNo As String = ""
     Public Property ChequeCurrency As Object
     Public Property ChequeValue As Object
-    Public Property NominalSettlementJournalInstrumentItems As Object = New Sage.ObjectStore.DetailObject
     Public Property PostingReference As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class BankPaymentJournalInstrumentFactory
 Inherits Sage.ObjectStore.FactoryBase(Of BankPaymentJournalInstrumentFactory, Sage.Accounting.CashBook.BankPaymentJournalInstrument)
 End Class
-Public Class BankTaxPaymentJournalInstrument
+Public Partial Class BankTaxPaymentJournalInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Bank As Object
     Public Property InstrumentDate As Object
@@ -281,7 +293,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SecondReferenceNo As String = ""
     Public Property ChequeCurrency As Object
     Public Property ChequeValue As Object
-    Public Property NominalSettlementJournalInstrumentItems As Object = New Sage.ObjectStore.DetailObject
     Public Property PostingReference As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class BankTaxPaymentJournalInstrumentFactory
@@ -329,7 +340,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property CostCentre As Object
     Public Property Department As Object
 End Class
-Public Class NominalSpecificationFactory
+Public Partial Class NominalSpecificationFactory
 Inherits Sage.ObjectStore.FactoryBase(Of NominalSpecificationFactory, Sage.Accounting.Common.NominalSpecification)
 End Class
 Public Enum TaxTypeEnum
@@ -845,7 +856,7 @@ End Class
 End Namespace
 
 Namespace Sage.Accounting.NominalLedger
-Public Class NominalCode
+Public Partial Class NominalCode
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Reference As String = ""
     Public Property CostCentre As Object
@@ -863,7 +874,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
-    Public Property NominalSpecification As Object
     Public Property Name As String = ""
     Public Property JournalsAllowed As Object
     Public Property ShowNominalCodeBalance As Object
@@ -900,13 +910,12 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Narrative As String = ""
     Public Property TaxCode As Object
 End Class
-Public Class PendingNominalBatchEntry
+Public Partial Class PendingNominalBatchEntry
 Inherits Sage.ObjectStore.PersistentObject
     Public Property BatchTitle As Object
     Public Property BatchDate As Object
     Public Property JournalType As Object
     Public Property BatchReferenceNo As Object
-    Public Property PendingNominalBatchItems As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class PendingNominalBatchEntryFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PendingNominalBatchEntryFactory, Sage.Accounting.NominalLedger.PendingNominalBatchEntry)
@@ -922,12 +931,11 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property TaxType As Object
     Public Property InstrumentDate As Object
 End Class
-Public Class NominalManualJournalInstrument
+Public Partial Class NominalManualJournalInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property BatchReference As String = ""
     Public Property InstrumentItemNarrative As String = ""
     Public Property InstrumentDate As Object
-    Public Property CreateNewInstrumentItem As Object
     Public Property PostingReference As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class NominalManualJournalInstrumentFactory
@@ -1053,9 +1061,8 @@ End Class
 Public Class POPOrderItem
 Inherits Sage.ObjectStore.PersistentObject
 End Class
-Public Class POPOrderReturn
+Public Partial Class POPOrderReturn
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property Lines As Object = New Sage.ObjectStore.DetailObject
     Public Property DocumentDate As Object
     Public Property RequestedDeliveryDate As Object
     Public Property DocumentNo As String = ""
@@ -1066,9 +1073,9 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ExchangeRate As Object
     Public Property SupplierDocumentNo As String = ""
     Public Property Warehouse As Object
+    Public Property DeliveryDirectFromSupplier As Object
+    Public Property DirectDeliveryAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property SupplierDbKey As Object
-    Public Property TotalGrossValue As Object
-    Public Property TotalNetValue As Object
     Public ReadOnly Property POPOrderReturn As Sage.Common.Data.DbKey
     Get
     Return New Sage.Common.Data.DbKey(Id)
@@ -1126,13 +1133,13 @@ End Class
 Public Class POPOrderReturnLines
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.POP.POPOrderReturnLine)
 End Class
-Public Class POPOrderReturnLine
+Public Partial Class POPOrderReturnLine
 Inherits Sage.Accounting.PersistentPOPOrderReturnLine
 End Class
 Public Class POPAdditionalCharge
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Name As String = ""
-    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode
+    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode = New Sage.Accounting.TaxModule.TaxCode
     Public Property NominalCodeDbKey As Object
     Public ReadOnly Property POPAdditionalCharge As Sage.Common.Data.DbKey
     Get
@@ -1154,10 +1161,9 @@ Public Enum POPAuthorisationStatusEnum
     EnumPOPAuthorisationStatusQueried = 3
     EnumPOPAuthorisationStatusCancelled = 4
 End Enum
-Public Class POPLedger
+Public Partial Class POPLedger
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Setting As Object = New Sage.ObjectStore.DetailObject
-    Public Shared Property CreateNew As Object
 End Class
 Public Class POPOrdReturnLineDelAddress
 Inherits Sage.ObjectStore.PersistentObject
@@ -1496,7 +1502,7 @@ End Class
 Public Class PCProjectItemInfoView
 Inherits Sage.ObjectStore.PersistentObject
     Public Property PCProjectItemType As Object
-    Public Property PCProjectItem As Sage.Accounting.ProjectCosting.PCProjectItem
+    Public Property PCProjectItem As Sage.Accounting.ProjectCosting.PCProjectItem = New Sage.Accounting.ProjectCosting.PCProjectItem
     Public Property UniqueIdentity As Object
     Public Property Title As String = ""
     Public Property InstanceID As Object
@@ -1567,11 +1573,13 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property OverrideSubItemCostBudgets As Object
     Public Property OverrideSubItemRevenueBudgets As Object
     Public Property AnalyseBudgetsByTradingPeriod As Object
-    Public Property PCProjectStatus As Sage.Accounting.ProjectCosting.PCProjectStatus
+    Public Property PCProjectStatus As Sage.Accounting.ProjectCosting.PCProjectStatus = New Sage.Accounting.ProjectCosting.PCProjectStatus
     Public Property PCProjectItemTypeID As Object
     Public Property ShowPercentageComplete As Object
     Public Property StatusNarrative As Object
     Public Property Attachments As Object = New Sage.ObjectStore.DetailObject
+    Public Property PCProjectItemType As Object
+    Public Property UniqueIdentity As Object
 End Class
 Public Class PCCostItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -2068,7 +2076,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Set(v As Object)
     End Set
     End Property
-    Public Property PCProjectItem As Sage.Accounting.ProjectCosting.PCProjectItem
+    Public Property PCProjectItem As Sage.Accounting.ProjectCosting.PCProjectItem = New Sage.Accounting.ProjectCosting.PCProjectItem
     Public Property CopyFromExistingProject(ParamArray a() As Object) As Object
     Get
     Return Nothing
@@ -2315,7 +2323,7 @@ End Enum
 Public Class SOPOrderItem
 Inherits Sage.Accounting.SOP.Views.SOPOrderItemView
 End Class
-Public Class SOPManageOrdersCoordinator
+Public Partial Class SOPManageOrdersCoordinator
 Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowCompleted As Object
     Public Property DoArchived As Object
@@ -2324,13 +2332,8 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SingleCustomer As Object
     Public Property OrderReturnNoFrom As Object
     Public Property SingleCustomerOrderNo As Object
-    Public Function Populate(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property OrderItems As Object
-    Public Property ArchivedOrderItems As Object
 End Class
-Public Class SOPManageInvoiceCreditCoordinator
+Public Partial Class SOPManageInvoiceCreditCoordinator
 Inherits Sage.ObjectStore.PersistentObject
     Public Property DocumentStatusFilter As Object = New Sage.ObjectStore.DetailObject
     Public Property DocumentDateFrom As Object
@@ -2339,21 +2342,12 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DocumentNoFrom As Object
     Public Property DocumentNoTo As Object
     Public Property CustomerDocumentNo As String = ""
-    Public Function Populate(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property InvoiceCreditItems As Object
 End Class
-Public Class SOPInvoiceCredit
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property DocumentStatus As Object
-    Public Property DocumentNo As Object
-    Public Property DocumentDate As Object
+Public Partial Class SOPInvoiceCredit
+Inherits Sage.Accounting.SOP.SOPDocument
     Public Property InvoiceCreditType As Object
-    Public Property Customer As Object = New Sage.ObjectStore.DetailObject
     Public Property CustomerDocumentNo As String = ""
     Public Property InvoicedNetValue As Object
-    Public Property Lines As Object
     Public Property ExchangeRate As Object
     Public Property PaymentValue As Object
     Public Property PaymentReference As Object
@@ -2363,12 +2357,67 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DocumentDiscountValue As Object
     Public Property DocumentDiscountPercent As Object
     Public Property SOPInvCredAddress As Object = New Sage.ObjectStore.DetailObject
+    Public Property AnalysisCode1 As String = ""
+    Public Property AnalysisCode2 As String = ""
+    Public Property AnalysisCode3 As String = ""
+    Public Property AnalysisCode4 As String = ""
+    Public Property AnalysisCode5 As String = ""
+    Public Property AnalysisCode6 As String = ""
+    Public Property AnalysisCode7 As String = ""
+    Public Property AnalysisCode8 As String = ""
+    Public Property AnalysisCode9 As String = ""
+    Public Property AnalysisCode10 As String = ""
+    Public Property AnalysisCode11 As String = ""
+    Public Property AnalysisCode12 As String = ""
+    Public Property AnalysisCode13 As String = ""
+    Public Property AnalysisCode14 As String = ""
+    Public Property AnalysisCode15 As String = ""
+    Public Property AnalysisCode16 As String = ""
+    Public Property AnalysisCode17 As String = ""
+    Public Property AnalysisCode18 As String = ""
+    Public Property AnalysisCode19 As String = ""
+    Public Property AnalysisCode20 As String = ""
+    Public Property Currency As Object
+    Public Property CustomerType As Object
+    Public Property DiscountOrSurchargeType As Object
+    Public Property DocumentDiscountPercentValue As Object
+    Public Property ExternalReference As String = ""
+    Public Property Priority As Object
+    Public Property PromisedDeliveryDate As Object
+    Public Property RequestedDeliveryDate As Object
+    Public Property SettlementDiscountDays As Object
+    Public Property SettlementDiscPercent As Object
+    Public Property SpareBit1 As Object
+    Public Property SpareBit2 As Object
+    Public Property SpareBit3 As Object
+    Public Property SpareDate1 As Object
+    Public Property SpareDate2 As Object
+    Public Property SpareDate3 As Object
+    Public Property SpareNumber1 As Object
+    Public Property SpareNumber2 As Object
+    Public Property SpareNumber3 As Object
+    Public Property SpareText1 As String = ""
+    Public Property SpareText2 As String = ""
+    Public Property SpareText3 As String = ""
+    Public Property UseInvoiceAddress As Object
+    Public Property Warehouse As Object
+    Public Property DocumentDueDate As Object
+    Public Property DueDate As Object
+    Public Property InstrumentDate As Object
+    Public Property InstrumentNo As String = ""
+    Public Property SecondReferenceNo As String = ""
+    Public Property Supplier As Object
+    Public Property CurrencyDbKey As Object
+    Public Property PaymentMethodDbKey As Object
+    Public Property WarehouseDbKey As Object
+    Public Property SOPDocDelAddress As Object = New Sage.ObjectStore.DetailObject
+    Public Property CashAcctInvoiceAddress As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Enum SOPInvoiceCreditTypeEnum
     Credit = 0
     Invoice = 1
 End Enum
-Public Class SOPManageProformasCoordinator
+Public Partial Class SOPManageProformasCoordinator
 Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowLive As Object
     Public Property ShowComplete As Object
@@ -2378,10 +2427,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ProformaNoFrom As Object
     Public Property ProformaNoTo As Object
     Public Property SingleCustomerOrderNo As Object
-    Public Function Populate(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property ProformaItems As Object
 End Class
 Public Class SOPProformaItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -2393,6 +2438,8 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property AccountName As String = ""
     Public Property TraderRefNo As String = ""
     Public Property DocumentValue As Object
+    Public Property CurrencySymbol As Object
+    Public Property ReadyForInvoicePrint As Object
 End Class
 Public Class SOPQuoteItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -2405,8 +2452,9 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property TraderRefNo As String = ""
     Public Property CurrencySymbol As Object
     Public Property DocumentValue As Object
+    Public Property ReadyForInvoicePrint As Object
 End Class
-Public Class SOPManageQuotesCoordinator
+Public Partial Class SOPManageQuotesCoordinator
 Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowLive As Object
     Public Property ShowComplete As Object
@@ -2416,26 +2464,21 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property QuotationNoFrom As Object
     Public Property QuotationNoTo As Object
     Public Property SingleCustomerOrderNo As Object
-    Public Function Populate(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property QuoteItems As Object
 End Class
 Public Class SOPOrderReturn
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property Lines As Object = New Sage.ObjectStore.DetailObject
+Inherits Sage.Accounting.SOP.SOPDocument
 End Class
 Public Class SOPStandardItemLine
-Inherits Sage.Accounting.SOP.SOPOrderReturnLine
+Inherits Sage.Accounting.SOP.SOPInvoiceCreditLine
 End Class
 Public Class SOPFreeTextLine
-Inherits Sage.Accounting.SOP.SOPOrderReturnLine
+Inherits Sage.Accounting.SOP.SOPInvoiceCreditLine
 End Class
 Public Class SOPCommentLine
-Inherits Sage.Accounting.SOP.SOPOrderReturnLine
+Inherits Sage.Accounting.SOP.SOPInvoiceCreditLine
 End Class
 Public Class SOPAdditionalChargeLine
-Inherits Sage.Accounting.SOP.SOPOrderReturnLine
+Inherits Sage.Accounting.SOP.SOPInvoiceCreditLine
 End Class
 Public Class SOPInvoiceCredits
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPInvoiceCredit)
@@ -2443,7 +2486,7 @@ End Class
 Public Class SOPOrderReturnLines
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPOrderReturnLine)
 End Class
-Public Class SOPOrderReturnLine
+Public Partial Class SOPOrderReturnLine
 Inherits Sage.ObjectStore.PersistentObject
     Public Property IsLineDeletable As Object
     Public Function CancelLine(ParamArray a() As Object) As Object
@@ -2457,6 +2500,26 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property LineTaxValue As Object
     Public Property LineTotalValue As Object
     Public Property AllocatedQuantity As Object
+    Public Property AnalysisCode1 As String = ""
+    Public Property AnalysisCode2 As String = ""
+    Public Property AnalysisCode3 As String = ""
+    Public Property AnalysisCode4 As String = ""
+    Public Property AnalysisCode5 As String = ""
+    Public Property AnalysisCode6 As String = ""
+    Public Property AnalysisCode7 As String = ""
+    Public Property AnalysisCode8 As String = ""
+    Public Property AnalysisCode9 As String = ""
+    Public Property AnalysisCode10 As String = ""
+    Public Property AnalysisCode11 As String = ""
+    Public Property AnalysisCode12 As String = ""
+    Public Property AnalysisCode13 As String = ""
+    Public Property AnalysisCode14 As String = ""
+    Public Property AnalysisCode15 As String = ""
+    Public Property AnalysisCode16 As String = ""
+    Public Property AnalysisCode17 As String = ""
+    Public Property AnalysisCode18 As String = ""
+    Public Property AnalysisCode19 As String = ""
+    Public Property AnalysisCode20 As String = ""
     Public Property SOPOrderReturn As Object
     Public ReadOnly Property SOPOrderReturnLine As Sage.Common.Data.DbKey
     Get
@@ -2506,11 +2569,17 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowOnPickingListType As Object
     Public Property StoredCharge As Object = New Sage.ObjectStore.DetailObject
     Public Property ChargeValue As Object
+    Public Property ItemPrice As Object
+    Public Property InvoiceCreditQuantity As Object
+    Public Property ItemName As Object
+    Public Property NominalAccountNumber As Object
+    Public Property LineDiscountPercent As Object
+    Public Property SOPInvoiceCreditLine As Object
 End Class
 Public Class SOPAdditionalCharge
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Name As String = ""
-    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode
+    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode = New Sage.Accounting.TaxModule.TaxCode
     Public Property NominalCodeDbKey As Object
     Public Property Code As String = ""
     Public ReadOnly Property SOPAdditionalCharge As Sage.Common.Data.DbKey
@@ -2538,10 +2607,9 @@ Inherits Sage.ObjectStore.PersistentObject
     End Property
     Public Property PaymentBankAccountDbKey As Object
 End Class
-Public Class SOPLedger
+Public Partial Class SOPLedger
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Setting As Object = New Sage.ObjectStore.DetailObject
-    Public Shared Property CreateNew As Object
 End Class
 Public Enum SOPAllocationTypeEnum
     SOPAT_QuantityToAllocate = 0
@@ -2558,28 +2626,17 @@ Public Enum SOPShowOnPickingListEnum
     EnumShowOnPickingListTypeYes = 0
     enumShowOnPickingListTypeShowOnPickingListOnly = 1
 End Enum
-Public Class SOPPostInvCredCoordinator
+Public Partial Class SOPPostInvCredCoordinator
 Inherits Sage.ObjectStore.PersistentObject
     Public Property SelectorType As Object
     Public Property SingleDocumentNo As Object
-    Public Function PopulateInvoiceCreditItems(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function PostInvoiceCredits(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property InvoiceCreditItems As Object
 End Class
 Public Class SOPOrders
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPOrder)
 End Class
-Public Class SOPOrder
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property DocumentNo As String = ""
-    Public Property Customer As Object = New Sage.ObjectStore.DetailObject
-    Public Property DocumentDate As Object
+Public Partial Class SOPOrder
+Inherits Sage.Accounting.SOP.SOPDocument
     Public Property DocumentDueDate As Object
-    Public Property Lines As Object
     Public Property PromisedDeliveryDate As Object
     Public Property CustomerDocumentNo As String = ""
     Public Property ExternalReference As String = ""
@@ -2620,6 +2677,22 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SpareDate1 As Object
     Public Property SpareDate2 As Object
     Public Property SpareDate3 As Object
+    Public Property Currency As Object
+    Public Property CustomerType As Object
+    Public Property DiscountOrSurchargeType As Object
+    Public Property DocumentDiscountPercentValue As Object
+    Public Property RequestedDeliveryDate As Object
+    Public Property SettlementDiscountDays As Object
+    Public Property SettlementDiscPercent As Object
+    Public Property Warehouse As Object
+    Public Property DueDate As Object
+    Public Property InstrumentDate As Object
+    Public Property InstrumentNo As String = ""
+    Public Property SecondReferenceNo As String = ""
+    Public Property Supplier As Object
+    Public Property CurrencyDbKey As Object
+    Public Property PaymentMethodDbKey As Object
+    Public Property WarehouseDbKey As Object
 End Class
 Public Enum SOPPostInvCredSelectorTypeEnum
     SingleDocument = 0
@@ -2651,12 +2724,65 @@ End Class
 Public Class SOPQuotes
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPQuote)
 End Class
-Public Class SOPQuote
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property Customer As Object = New Sage.ObjectStore.DetailObject
-    Public Property DocumentDate As Object
+Public Partial Class SOPQuote
+Inherits Sage.Accounting.SOP.SOPDocument
     Public Property DocumentDueDate As Object
-    Public Property Lines As Object
+    Public Property AnalysisCode1 As String = ""
+    Public Property AnalysisCode2 As String = ""
+    Public Property AnalysisCode3 As String = ""
+    Public Property AnalysisCode4 As String = ""
+    Public Property AnalysisCode5 As String = ""
+    Public Property AnalysisCode6 As String = ""
+    Public Property AnalysisCode7 As String = ""
+    Public Property AnalysisCode8 As String = ""
+    Public Property AnalysisCode9 As String = ""
+    Public Property AnalysisCode10 As String = ""
+    Public Property AnalysisCode11 As String = ""
+    Public Property AnalysisCode12 As String = ""
+    Public Property AnalysisCode13 As String = ""
+    Public Property AnalysisCode14 As String = ""
+    Public Property AnalysisCode15 As String = ""
+    Public Property AnalysisCode16 As String = ""
+    Public Property AnalysisCode17 As String = ""
+    Public Property AnalysisCode18 As String = ""
+    Public Property AnalysisCode19 As String = ""
+    Public Property AnalysisCode20 As String = ""
+    Public Property Currency As Object
+    Public Property CustomerDocumentNo As String = ""
+    Public Property CustomerType As Object
+    Public Property DiscountOrSurchargeType As Object
+    Public Property DocumentDiscountPercentValue As Object
+    Public Property ExchangeRate As Object
+    Public Property ExternalReference As String = ""
+    Public Property Priority As Object
+    Public Property PromisedDeliveryDate As Object
+    Public Property RequestedDeliveryDate As Object
+    Public Property SettlementDiscountDays As Object
+    Public Property SettlementDiscPercent As Object
+    Public Property SpareBit1 As Object
+    Public Property SpareBit2 As Object
+    Public Property SpareBit3 As Object
+    Public Property SpareDate1 As Object
+    Public Property SpareDate2 As Object
+    Public Property SpareDate3 As Object
+    Public Property SpareNumber1 As Object
+    Public Property SpareNumber2 As Object
+    Public Property SpareNumber3 As Object
+    Public Property SpareText1 As String = ""
+    Public Property SpareText2 As String = ""
+    Public Property SpareText3 As String = ""
+    Public Property UseInvoiceAddress As Object
+    Public Property Warehouse As Object
+    Public Property DueDate As Object
+    Public Property InstrumentDate As Object
+    Public Property InstrumentNo As String = ""
+    Public Property SecondReferenceNo As String = ""
+    Public Property Supplier As Object
+    Public Property CurrencyDbKey As Object
+    Public Property PaymentMethodDbKey As Object
+    Public Property WarehouseDbKey As Object
+    Public Property SOPDocDelAddress As Object = New Sage.ObjectStore.DetailObject
+    Public Property CashAcctInvoiceAddress As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class SOPInvCredPreparedItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -2728,40 +2854,77 @@ Public Class SOPOrderItems
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPOrderItem)
 End Class
 Public Class SOPInvoiceCreditLine
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property ItemCode As String = ""
-    Public Property ItemPrice As Object
-    Public Property InvoiceCreditQuantity As Object
-    Public Property ItemName As Object
-    Public Property NominalAccountNumber As Object
-    Public Property NominalDepartment As Object
-    Public Property NominalCostCentre As Object
-    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode
-    Public Property LineDiscountPercent As Object
-    Public Property LineTotalValue As Object
-    Public ReadOnly Property SOPInvoiceCreditLine As Sage.Common.Data.DbKey
-    Get
-    Return New Sage.Common.Data.DbKey(Id)
-    End Get
-    End Property
-    Public Property LineTaxValue As Object
+Inherits Sage.Accounting.SOP.SOPOrderReturnLine
 End Class
 Public Class SOPProformas
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPProforma)
 End Class
-Public Class SOPProforma
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property Customer As Object = New Sage.ObjectStore.DetailObject
-    Public Property DocumentDate As Object
+Public Partial Class SOPProforma
+Inherits Sage.Accounting.SOP.SOPDocument
     Public Property DocumentDueDate As Object
-    Public Property Lines As Object
+    Public Property AnalysisCode1 As String = ""
+    Public Property AnalysisCode2 As String = ""
+    Public Property AnalysisCode3 As String = ""
+    Public Property AnalysisCode4 As String = ""
+    Public Property AnalysisCode5 As String = ""
+    Public Property AnalysisCode6 As String = ""
+    Public Property AnalysisCode7 As String = ""
+    Public Property AnalysisCode8 As String = ""
+    Public Property AnalysisCode9 As String = ""
+    Public Property AnalysisCode10 As String = ""
+    Public Property AnalysisCode11 As String = ""
+    Public Property AnalysisCode12 As String = ""
+    Public Property AnalysisCode13 As String = ""
+    Public Property AnalysisCode14 As String = ""
+    Public Property AnalysisCode15 As String = ""
+    Public Property AnalysisCode16 As String = ""
+    Public Property AnalysisCode17 As String = ""
+    Public Property AnalysisCode18 As String = ""
+    Public Property AnalysisCode19 As String = ""
+    Public Property AnalysisCode20 As String = ""
+    Public Property Currency As Object
+    Public Property CustomerDocumentNo As String = ""
+    Public Property CustomerType As Object
+    Public Property DiscountOrSurchargeType As Object
+    Public Property DocumentDiscountPercentValue As Object
+    Public Property ExchangeRate As Object
+    Public Property ExternalReference As String = ""
+    Public Property Priority As Object
+    Public Property PromisedDeliveryDate As Object
+    Public Property RequestedDeliveryDate As Object
+    Public Property SettlementDiscountDays As Object
+    Public Property SettlementDiscPercent As Object
+    Public Property SpareBit1 As Object
+    Public Property SpareBit2 As Object
+    Public Property SpareBit3 As Object
+    Public Property SpareDate1 As Object
+    Public Property SpareDate2 As Object
+    Public Property SpareDate3 As Object
+    Public Property SpareNumber1 As Object
+    Public Property SpareNumber2 As Object
+    Public Property SpareNumber3 As Object
+    Public Property SpareText1 As String = ""
+    Public Property SpareText2 As String = ""
+    Public Property SpareText3 As String = ""
+    Public Property UseInvoiceAddress As Object
+    Public Property Warehouse As Object
+    Public Property DueDate As Object
+    Public Property InstrumentDate As Object
+    Public Property InstrumentNo As String = ""
+    Public Property SecondReferenceNo As String = ""
+    Public Property Supplier As Object
+    Public Property CurrencyDbKey As Object
+    Public Property PaymentMethodDbKey As Object
+    Public Property WarehouseDbKey As Object
+    Public Property SOPDocDelAddress As Object = New Sage.ObjectStore.DetailObject
+    Public Property CashAcctInvoiceAddress As Object = New Sage.ObjectStore.DetailObject
 End Class
 End Namespace
 
 Namespace Sage.Accounting.SOP.Views
 Public Class SOPOrderItemView
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property SOPOrderReturn As Sage.Accounting.SOP.SOPOrderReturn
+    Public Property SOPOrderReturn As Sage.Accounting.SOP.SOPOrderReturn = New Sage.Accounting.SOP.SOPOrderReturn
     Public Property DocumentType As Object
     Public Property DocumentStatus As Object
     Public Property DocumentNo As Object
@@ -2771,16 +2934,16 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DocumentValue As Object
     Public Property TraderRefNo As String = ""
     Public Property Order As Object = New Sage.ObjectStore.DetailObject
+    Public Property CurrencySymbol As Object
+    Public Property ReadyForInvoicePrint As Object
 End Class
 End Namespace
 
 Namespace Sage.Accounting.SalesLedger
-Public Class Customer
+Public Partial Class Customer
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Reference As String = ""
     Public Property Name As String = ""
-    Public Property CustomerAccount As Object = New Sage.ObjectStore.DetailObject
-    Public Property TradingAccount As Object = New Sage.ObjectStore.DetailObject
     Public Property OnHold As Object
     Public Property MainAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property DefaultTaxCode As Object = New Sage.ObjectStore.DetailObject
@@ -2818,7 +2981,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Contacts As Object = New Sage.ObjectStore.DetailObject
     Public Property IsDirty As Object
     Public Property ShortName As String = ""
-    Public Property AccountBalance As Object
     Public Property TaxRegistrationCode As Object
     Public Property InvoiceDiscountPercent As Object
     Public Property LineDiscountPercent As Object
@@ -2843,7 +3005,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property AnalysisCode18 As String = ""
     Public Property AnalysisCode19 As String = ""
     Public Property AnalysisCode20 As String = ""
-    Public Property FinanceCharge As Sage.Accounting.SalesLedger.FinanceCharge
+    Public Property FinanceCharge As Sage.Accounting.SalesLedger.FinanceCharge = New Sage.Accounting.SalesLedger.FinanceCharge
     Public Property SourceAreaType As Object
 End Class
 Public Class CustomerFactory
@@ -2874,7 +3036,7 @@ End Class
 Public Class SalesCreditNoteInvoiceNumberFactory
 Inherits Sage.ObjectStore.FactoryBase(Of SalesCreditNoteInvoiceNumberFactory, Sage.Accounting.SalesLedger.SalesCreditNoteInvoiceNumber)
 End Class
-Public Class SalesBankPaymentInstrument
+Public Partial Class SalesBankPaymentInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property SuppressExceedsCreditLimitException As Object
     Public Property NoTransactionsWarningProcessed As Object
@@ -2884,12 +3046,12 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property NetValue As Object
     Public Property PostingReference As Object = New Sage.ObjectStore.DetailObject
     Public Property ActualPostedAccountEntryID As Object
-    Public Property CurrencyCoordinator As Sage.Accounting.SystemManager.CurrencyCoordinator
+    Public Property CurrencyCoordinator As Sage.Accounting.SystemManager.CurrencyCoordinator = New Sage.Accounting.SystemManager.CurrencyCoordinator
     Public Property ChequeToAccountCurrencyRate As Object = New Sage.ObjectStore.DetailObject
     Public Property Bank As Sage.Accounting.CashBook.Bank
     Public Property Customer As Object
 End Class
-Public Class SalesBankReceiptInstrument
+Public Partial Class SalesBankReceiptInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property SuppressExceedsCreditLimitException As Object
     Public Property NoTransactionsWarningProcessed As Object
@@ -2901,10 +3063,10 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ActualPostedAccountEntryID As Object
     Public Property Bank As Sage.Accounting.CashBook.Bank
     Public Property Customer As Object
-    Public Property CurrencyCoordinator As Sage.Accounting.SystemManager.CurrencyCoordinator
+    Public Property CurrencyCoordinator As Sage.Accounting.SystemManager.CurrencyCoordinator = New Sage.Accounting.SystemManager.CurrencyCoordinator
     Public Property ChequeToAccountCurrencyRate As Object = New Sage.ObjectStore.DetailObject
 End Class
-Public Class SalesNominalBankPaymentInstrument
+Public Partial Class SalesNominalBankPaymentInstrument
 Inherits Sage.ObjectStore.PersistentObject
     Public Property SuppressExceedsCreditLimitException As Object
     Public Property NoTransactionsWarningProcessed As Object
@@ -2916,23 +3078,18 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ActualPostedAccountEntryID As Object
     Public Property Customer As Object
     Public Property BankNominalSpecification As Object = New Sage.ObjectStore.DetailObject
-    Public Property CurrencyCoordinator As Sage.Accounting.SystemManager.CurrencyCoordinator
+    Public Property CurrencyCoordinator As Sage.Accounting.SystemManager.CurrencyCoordinator = New Sage.Accounting.SystemManager.CurrencyCoordinator
     Public Property ChequeToAccountCurrencyRate As Object = New Sage.ObjectStore.DetailObject
 End Class
-Public Class SalesAllocationAdjustment
+Public Partial Class SalesAllocationAdjustment
 Inherits Sage.ObjectStore.PersistentObject
     Public Event Warnings(sender As Object, e As Object)
     Public Property Customer As Object
     Public Property AllocationDate As Object
-    Public Property DebitEntries As Object = New Sage.ObjectStore.DetailObject
     Public Function ResetDebitAllocationHandler(ParamArray a() As Object) As Object
     Return Nothing
     End Function
-    Public Property CreditEntries As Object = New Sage.ObjectStore.DetailObject
     Public Function ResetCreditAllocationHandler(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function Allocate(ParamArray a() As Object) As Object
     Return Nothing
     End Function
     Public Property TradingAllocationAdjustmentHelper As Object = New Sage.ObjectStore.DetailObject
@@ -3047,9 +3204,8 @@ End Class
 Public Class FinanceChargesFactory
 Inherits Sage.ObjectStore.FactoryBase(Of FinanceChargesFactory, Sage.Accounting.SalesLedger.FinanceCharges)
 End Class
-Public Class PostedSalesAccountEntry
+Public Partial Class PostedSalesAccountEntry
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property TradingTransactionDrillDown As Object
 End Class
 Public Class PostedSalesAccountEntries
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SalesLedger.PostedSalesAccountEntry)
@@ -3190,7 +3346,7 @@ End Class
 Public Class Warehouses
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.Stock.Warehouse)
 End Class
-Public Class BinItem
+Public Partial Class BinItem
 Inherits Sage.ObjectStore.PersistentObject
     Public Property BinName As Object
     Public ReadOnly Property BinItem As Sage.Common.Data.DbKey
@@ -3199,39 +3355,20 @@ Inherits Sage.ObjectStore.PersistentObject
     End Get
     End Property
     Public Property AllocationPriorityText As Object
-    Public Property WarehouseItem As Sage.Accounting.Stock.WarehouseItem
+    Public Property WarehouseItem As Sage.Accounting.Stock.WarehouseItem = New Sage.Accounting.Stock.WarehouseItem
     Public Property AllocationPriority As Object
-    Public Property LastCostPrice As Object
-    Public Property Warehouse As Sage.Accounting.Stock.Warehouse
+    Public Property Warehouse As Sage.Accounting.Stock.Warehouse = New Sage.Accounting.Stock.Warehouse
     Public Property ItemDbKey As Object
-    Public Property ConfirmedQtyInStock As Object
-    Public Property UnconfirmedQtyInStock As Object
-    Public Property QuantityAllocatedStock As Object
-    Public Property QuantityAllocatedBOM As Object
-    Public Property QuantityAllocatedSOP As Object
-    Public Property QuantityReserved As Object
 End Class
-Public Class PersistentWarehouseItem
+Public Partial Class PersistentWarehouseItem
 Inherits Sage.ObjectStore.PersistentObject
     Public Property ReorderLevel As Object
     Public Property MinimumLevel As Object
     Public Property MaximumLevel As Object
-    Public Property Bins As Object
     Public Property Warehouse As Sage.Accounting.Stock.Warehouse
     Public Property WarehouseDbKey As Object
-    Public Property WarehouseItem As Object
     Public Property Item As Object = New Sage.ObjectStore.DetailObject
-    Public Function AddBin(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
     Public Property Holding As Object = New Sage.ObjectStore.DetailObject
-    Public Property ConfirmedQtyInStock As Object
-    Public Property UnconfirmedQtyInStock As Object
-    Public Property QuantityAllocatedStock As Object
-    Public Property QuantityAllocatedBOM As Object
-    Public Property QuantityAllocatedSOP As Object
-    Public Property QuantityReserved As Object
-    Public Property QuantityOnPOPOrder As Object
 End Class
 Public Partial Class WarehouseFactory
 Inherits Sage.ObjectStore.FactoryBase(Of WarehouseFactory, Sage.Accounting.Stock.Warehouse)
@@ -3278,7 +3415,7 @@ End Enum
 Public Class ProductGroupNominalCode
 Inherits Sage.Accounting.PersistentProductGroupNominalCode
 End Class
-Public Class TraceableAdjustmentItem
+Public Partial Class TraceableAdjustmentItem
 Inherits Sage.ObjectStore.PersistentObject
     Public Property IdentificationNo As Object
     Public Property IsSelected As Object
@@ -3286,21 +3423,14 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property AdditionalReference As Object
     Public Property SellByDate As Object
     Public Property UseByDate As Object
-    Public Function AddGoodsInItem(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
     Public Property TraceableItemObject As Object
 End Class
 Public Class TraceableSOPAllocationAdjustment
 Inherits Sage.ObjectStore.PersistentObject
     Public Property AdjustmentItems As Object
 End Class
-Public Class TraceableAdjustmentItems
-Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.Stock.TraceableAdjustmentItem)
-End Class
-Public Class TraceableGoodsInAdjustment
+Public Partial Class TraceableGoodsInAdjustment
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property AdjustmentItems As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class TraceableItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -3326,7 +3456,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Bag("Args") = args
     End Sub
     Public Property STKTraceItemBatchAttributes As Object
-    Public Property ProductGroup As Sage.Accounting.Stock.ProductGroup
+    Public Property ProductGroup As Sage.Accounting.Stock.ProductGroup = New Sage.Accounting.Stock.ProductGroup
 End Class
 Public Class STKTraceItemBatchAttribute
 Inherits Sage.ObjectStore.PersistentObject
@@ -3339,39 +3469,28 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property IsCompulsory As Object
 End Class
 Public Class StockDiscoveryGoodsInMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockGoodsOutMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockInternalReturnGoodsInMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockInternalGoodsOutMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockFOCGoodsOutMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockRecipientGoodsOutMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property ActivityDate As Object
-    Public Property Reference As String = ""
-    Public Property SecondReference As Object
-    Public Property StockItem As Object
-    Public Property WarehouseItem As Object
-    Public Property Location As Object
-    Public Property Quantity As Object
-    Public Property Recipient As Object
-    Public Property StockNominalCode As Object
-    Public Property PLNominalCode As Object
-    Public Property DefaultNarrative As Object
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockReturnGoodsOutMovement
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class StockWriteOffMovementActivity
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.Stock.StockMovementActivity
 End Class
 Public Class WriteOffCategory
 Inherits Sage.ObjectStore.PersistentObject
@@ -3382,7 +3501,7 @@ Inherits Sage.ObjectStore.PersistentObject
     End Get
     End Property
 End Class
-Public Class LocationMovementTransfer
+Public Partial Class LocationMovementTransfer
 Inherits Sage.ObjectStore.PersistentObject
     Public Property StockItem As Object
     Public Property LocationTo As Object
@@ -3411,6 +3530,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property AnalysisCode18 As String = ""
     Public Property AnalysisCode19 As String = ""
     Public Property AnalysisCode20 As String = ""
+    Public Property CostPrice As Object
 End Class
 Public Class StockItemSupplier
 Inherits Sage.ObjectStore.PersistentObject
@@ -3570,8 +3690,8 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property FreeStockAvailable As Object
     Public Property WarehouseName As Object
     Public Property BinName As Object
-    Public Property TraceableItem As Sage.Accounting.Stock.TraceableItem
-    Public Property BinItem As Sage.Accounting.Stock.BinItem
+    Public Property TraceableItem As Sage.Accounting.Stock.TraceableItem = New Sage.Accounting.Stock.TraceableItem
+    Public Property BinItem As Sage.Accounting.Stock.BinItem = New Sage.Accounting.Stock.BinItem
     Public Property QuantityReserved As Object
     Public Property AllocatedQuantity As Object
 End Class
@@ -3587,18 +3707,18 @@ Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.Stock.Vi
 End Class
 Public Class BinItemWarehouseView
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property BinItem As Sage.Accounting.Stock.BinItem
+    Public Property BinItem As Sage.Accounting.Stock.BinItem = New Sage.Accounting.Stock.BinItem
 End Class
 Public Class StockItemWarehouseViews
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.Stock.Views.StockItemWarehouseView)
 End Class
 Public Class StockItemWarehouseView
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property WarehouseItem As Sage.Accounting.Stock.WarehouseItem
+    Public Property WarehouseItem As Sage.Accounting.Stock.WarehouseItem = New Sage.Accounting.Stock.WarehouseItem
 End Class
 Public Class StockItemUnitViews
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property Query As Sage.ObjectStore.Query
+    Public Property Query As Sage.ObjectStore.Query = New Sage.ObjectStore.Query
     Public Function Find(ParamArray a() As Object) As Object
     Return Nothing
     End Function
@@ -3870,7 +3990,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Code As String = ""
     Public Property Description As String = ""
     Public Property ParentCategoryID As Object
-    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode
+    Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode = New Sage.Accounting.TaxModule.TaxCode
     Public Property CategoryID As Object
     Public Property IsUnitBased As Object
     Public Property UnitRate As Object
@@ -3936,7 +4056,7 @@ Inherits Sage.ObjectStore.FactoryBase(Of ActivityGroupFactory, Sage.Accounting.T
 End Class
 Public Class ActivityItem
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property PCProjectCostItem As Sage.Accounting.ProjectCosting.PCProjectCostItem
+    Public Property PCProjectCostItem As Sage.Accounting.ProjectCosting.PCProjectCostItem = New Sage.Accounting.ProjectCosting.PCProjectCostItem
     Public Property ID As Object
     Public Property Code As String = ""
     Public Property Description As String = ""
@@ -4087,12 +4207,10 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Balance As Object
     Public Property AgeInMonths As Object
 End Class
-Public Class Trader
+Public Partial Class Trader
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Reference As String = ""
     Public Property Name As String = ""
-    Public Property SupplierAccount As Object = New Sage.ObjectStore.DetailObject
-    Public Property TradingAccount As Object = New Sage.ObjectStore.DetailObject
     Public Property MainAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property DefaultTaxCode As Object = New Sage.ObjectStore.DetailObject
     Public Property OrderPriority As Object
@@ -4150,7 +4268,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property AnalysisCode19 As String = ""
     Public Property AnalysisCode20 As String = ""
     Public Property ShortName As String = ""
-    Public Property FactorHouse As Sage.Accounting.SalesLedger.FactorHouse
+    Public Property FactorHouse As Sage.Accounting.SalesLedger.FactorHouse = New Sage.Accounting.SalesLedger.FactorHouse
 End Class
 Public Class TradingAccountEntryDrillDown
 Inherits Sage.ObjectStore.PersistentObject
@@ -4435,9 +4553,9 @@ Inherits Sage.ObjectStore.PersistentObject
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
-    Public Property NominalAccount As Sage.Manufacturing.AccountsBusinessObjects.NominalAccount
+    Public Property NominalAccount As Sage.Manufacturing.AccountsBusinessObjects.NominalAccount = New Sage.Manufacturing.AccountsBusinessObjects.NominalAccount
     Public Property OverheadNominalAccount As Object = New Sage.ObjectStore.DetailObject
-    Public Property CostHeading As Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading
+    Public Property CostHeading As Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading = New Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading
 End Class
 Public Class LabourResourceGroupCollection
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Manufacturing.BusinessObjects.Labour.LabourResourceGroup)
@@ -4489,9 +4607,9 @@ Inherits Sage.ObjectStore.PersistentObject
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
-    Public Property NominalAccount As Sage.Manufacturing.AccountsBusinessObjects.NominalAccount
+    Public Property NominalAccount As Sage.Manufacturing.AccountsBusinessObjects.NominalAccount = New Sage.Manufacturing.AccountsBusinessObjects.NominalAccount
     Public Property OverheadNominalAccount As Object = New Sage.ObjectStore.DetailObject
-    Public Property CostHeading As Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading
+    Public Property CostHeading As Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading = New Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading
 End Class
 Public Class MachineResourceGroupCollection
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Manufacturing.BusinessObjects.Machines.MachineResourceGroup)
@@ -4650,9 +4768,9 @@ Inherits Sage.ObjectStore.PersistentObject
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
-    Public Property NominalAccount As Sage.Manufacturing.AccountsBusinessObjects.NominalAccount
+    Public Property NominalAccount As Sage.Manufacturing.AccountsBusinessObjects.NominalAccount = New Sage.Manufacturing.AccountsBusinessObjects.NominalAccount
     Public Property OverheadNominalAccount As Object = New Sage.ObjectStore.DetailObject
-    Public Property CostHeading As Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading
+    Public Property CostHeading As Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading = New Sage.Manufacturing.BusinessObjects.SystemManager.CostHeading
 End Class
 Public Class ToolResourceGroupCollection
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Manufacturing.BusinessObjects.Tools.ToolResourceGroup)
