@@ -324,8 +324,15 @@ Public Class zzStuff
         Public Function CheckIfProcessRunning(ByVal processName As String) As Boolean
             For Each p As Process In Process.GetProcesses()
                 Try
-                    If String.Equals(Path.GetFileNameWithoutExtension(p.ProcessName), processName, StringComparison.OrdinalIgnoreCase) Then Return True
+                    Dim name As String = p.ProcessName
+                    ' A program run through Mono is named after the runtime: its own name is the first .exe of its command line.
+                    If name.StartsWith("mono", StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists("/proc/" & p.Id & "/cmdline") Then
+                        Dim exe As String = IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(ChrW(0)).FirstOrDefault(Function(a) a.EndsWith(".exe", StringComparison.OrdinalIgnoreCase))
+                        If exe IsNot Nothing Then name = Path.GetFileName(exe)
+                    End If
+                    If String.Equals(Path.GetFileNameWithoutExtension(name), processName, StringComparison.OrdinalIgnoreCase) Then Return True
                 Catch ex As InvalidOperationException
+                Catch ex As IOException
                 End Try
             Next
             Return False

@@ -215,7 +215,7 @@ Public Class SageLine200AssemerblyPaths
     ''' each program writes its own file.
     ''' </summary>
     Public Sub LogToDocs_AddinExpress(ByVal Mess1 As String)
-        LogToActualFile(My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\Add-in Express\" & logName, Mess1, "", "", "", "", "", "", "", "", "", "", 1024000)
+        Tools.logs.LogToActualFile(My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\Add-in Express\" & logName, Mess1, "", "", "", "", "", "", "", "", "", "", 1024000)
     End Sub
 
 End Class
