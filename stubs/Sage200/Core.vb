@@ -337,6 +337,15 @@ Namespace Sage.ObjectStore
         Public Overridable Sub Read()
         End Sub
 
+        ''' <summary>A key column's value: the one set, else the key of the object held under its stem (Warehouse for WarehouseDbKey).</summary>
+        Protected Function KeyOr(stored As Object, stem As String) As Object
+            If stored IsNot Nothing Then Return stored
+            Dim p = Store.Prop(Me.GetType(), stem)
+            Dim held = If(p Is Nothing, Nothing, p.GetValue(Me, Nothing))
+            If TypeOf held Is PersistentObject AndAlso Not CType(held, PersistentObject).IsNew Then Return New Sage.Common.Data.DbKey(CType(held, PersistentObject).Id)
+            Return Nothing
+        End Function
+
         ''' <summary>Value of a column: declared property, extra bag value, or a key derived from a held object.</summary>
         Public Function GetField(name As String) As Object
             Dim n = If(name, "")

@@ -36,7 +36,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Set(v As Object)
     End Set
     End Property
+    Private _TaxCodeDbKey As Object
     Public Property TaxCodeDbKey As Object
+    Get
+    Return KeyOr(_TaxCodeDbKey, "TaxCode")
+    End Get
+    Set(v As Object)
+    _TaxCodeDbKey = v
+    End Set
+    End Property
     Public Property ItemType As Object
     Public ReadOnly Property Item As Sage.Common.Data.DbKey
     Get
@@ -56,10 +64,34 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Holding As Object = New Sage.ObjectStore.DetailObject
     Public Property StandardCost As Object
     Public Property Units As Object
+    Private _ProductGroupDbKey As Object
     Public Property ProductGroupDbKey As Object
+    Get
+    Return KeyOr(_ProductGroupDbKey, "ProductGroup")
+    End Get
+    Set(v As Object)
+    _ProductGroupDbKey = v
+    End Set
+    End Property
+    Private _StockItemStatusDbKey As Object
     Public Property StockItemStatusDbKey As Object
+    Get
+    Return KeyOr(_StockItemStatusDbKey, "StockItemStatus")
+    End Get
+    Set(v As Object)
+    _StockItemStatusDbKey = v
+    End Set
+    End Property
     Public Property InactiveDate As Object
+    Private _CountryOfOriginDbKey As Object
     Public Property CountryOfOriginDbKey As Object
+    Get
+    Return KeyOr(_CountryOfOriginDbKey, "CountryOfOrigin")
+    End Get
+    Set(v As Object)
+    _CountryOfOriginDbKey = v
+    End Set
+    End Property
     Public Property TraceableItems As Object
     Public Property Description As String = ""
     Public Property BomStockItemType As Object
@@ -121,7 +153,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property NominalAccountRef As Object
     Public Property NominalDepartment As Object
     Public Property NominalCostCentre As Object
+    Private _TaxCodeDbKey As Object
     Public Property TaxCodeDbKey As Object
+    Get
+    Return KeyOr(_TaxCodeDbKey, "TaxCode")
+    End Get
+    Set(v As Object)
+    _TaxCodeDbKey = v
+    End Set
+    End Property
     Public Property UnitDiscountValue As Object
     Public Property LineTaxValue As Object
     Public Property LineDescription As Object
@@ -180,13 +220,29 @@ End Enum
 Public Class PersistentProductGroupNominalCode
 Inherits Sage.ObjectStore.PersistentObject
     Public Property NominalUsage As Object
+    Private _NominalCodeDbKey As Object
     Public Property NominalCodeDbKey As Object
+    Get
+    Return KeyOr(_NominalCodeDbKey, "NominalCode")
+    End Get
+    Set(v As Object)
+    _NominalCodeDbKey = v
+    End Set
+    End Property
     Public Property NominalCode As Object
 End Class
 Public Class PersistentStockItemNominalCode
 Inherits Sage.ObjectStore.PersistentObject
     Public Property NominalUsageType As Object
+    Private _NominalCodeDbKey As Object
     Public Property NominalCodeDbKey As Object
+    Get
+    Return KeyOr(_NominalCodeDbKey, "NominalCode")
+    End Get
+    Set(v As Object)
+    _NominalCodeDbKey = v
+    End Set
+    End Property
     Public Property NominalCode As Object
 End Class
 Public Class PersistentStockItemPrice
@@ -220,9 +276,25 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property BankAccountNominalCostCentre As Object
     Public Property BankAccountNominalDepartment As Object
     Public Property BankAccountNominalNumber As Object
+    Private _AccountSYSCurrencyDbKey As Object
     Public Property AccountSYSCurrencyDbKey As Object
+    Get
+    Return KeyOr(_AccountSYSCurrencyDbKey, "AccountSYSCurrency")
+    End Get
+    Set(v As Object)
+    _AccountSYSCurrencyDbKey = v
+    End Set
+    End Property
     Public Property AccountSYSCurrency As Object = New Sage.ObjectStore.DetailObject
+    Private _AccountSYSCurrencyID As Object
     Public Property AccountSYSCurrencyID As Object
+    Get
+    Return KeyOr(_AccountSYSCurrencyID, "AccountSYSCurrency")
+    End Get
+    Set(v As Object)
+    _AccountSYSCurrencyID = v
+    End Set
+    End Property
 End Class
 Public Enum ControlNominalCodeTypeEnum
     ControlAccountSuspense = 0
@@ -1075,14 +1147,30 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Warehouse As Object
     Public Property DeliveryDirectFromSupplier As Object
     Public Property DirectDeliveryAddress As Object = New Sage.ObjectStore.DetailObject
+    Private _SupplierDbKey As Object
     Public Property SupplierDbKey As Object
+    Get
+    Return KeyOr(_SupplierDbKey, "Supplier")
+    End Get
+    Set(v As Object)
+    _SupplierDbKey = v
+    End Set
+    End Property
     Public ReadOnly Property POPOrderReturn As Sage.Common.Data.DbKey
     Get
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
     Public Property AuthorisationStatus As Object
+    Private _WarehouseDbKey As Object
     Public Property WarehouseDbKey As Object
+    Get
+    Return KeyOr(_WarehouseDbKey, "Warehouse")
+    End Get
+    Set(v As Object)
+    _WarehouseDbKey = v
+    End Set
+    End Property
     Public Property DefaultDeliveryAddress As Object
     Public Property DocumentDiscountPercent As Object
     Public Property AnalysisCode1 As String = ""
@@ -1300,7 +1388,15 @@ Inherits Sage.ObjectStore.PersistentObject
     End Property
     Public Property Name As String = ""
     Public Property Description As String = ""
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
 End Class
 Public Class OrderValueDiscounts
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.PriceBook.OrderValueDiscount)
@@ -1338,7 +1434,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
     Public Property ThisIsTheStandardBand As Object
 End Class
 Public Enum NewSellingPriceTerms
@@ -1361,13 +1465,29 @@ Inherits Sage.ObjectStore.PersistentObject
     End Property
     Public Property Name As String = ""
     Public Property Currency As Object = New Sage.ObjectStore.DetailObject
+    Private _StockItemDbKey As Object
     Public Property StockItemDbKey As Object
+    Get
+    Return KeyOr(_StockItemDbKey, "StockItem")
+    End Get
+    Set(v As Object)
+    _StockItemDbKey = v
+    End Set
+    End Property
     Public Property StockItem As Sage.Accounting.Stock.StockItem
     Public Property StockItemUnit As Sage.Accounting.Stock.StockItemUnit
     Public Function AddCustomerGroup(ParamArray a() As Object) As Object
     Return Nothing
     End Function
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
     Public Property CustomerDiscountGroups As Object
 End Class
 Public Enum DiscountTypeEnum
@@ -1410,7 +1530,15 @@ Inherits Sage.ObjectStore.PersistentObject
     End Get
     End Property
     Public Property Name As String = ""
+    Private _ProductGroupDbKey As Object
     Public Property ProductGroupDbKey As Object
+    Get
+    Return KeyOr(_ProductGroupDbKey, "ProductGroup")
+    End Get
+    Set(v As Object)
+    _ProductGroupDbKey = v
+    End Set
+    End Property
     Public Property ProductGroup As Object
     Public Function AddCustomerGroup(ParamArray a() As Object) As Object
     Return Nothing
@@ -1506,7 +1634,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property UniqueIdentity As Object
     Public Property Title As String = ""
     Public Property InstanceID As Object
+    Private _PCProjectItemID As Object
     Public Property PCProjectItemID As Object
+    Get
+    Return KeyOr(_PCProjectItemID, "PCProjectItem")
+    End Get
+    Set(v As Object)
+    _PCProjectItemID = v
+    End Set
+    End Property
     Public Property Code As String = ""
     Public Property PCProjectItemParentID As Object
     Public Property Sequence As Object
@@ -1563,7 +1699,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowDefaultWIPNominalCode As Object
     Public Property DefaultWIPNominalCode As Object = New Sage.ObjectStore.DetailObject
     Public Property PCCostItemID As Object
+    Private _PCProjectStatusID As Object
     Public Property PCProjectStatusID As Object
+    Get
+    Return KeyOr(_PCProjectStatusID, "PCProjectStatus")
+    End Get
+    Set(v As Object)
+    _PCProjectStatusID = v
+    End Set
+    End Property
     Public Property Description As String = ""
     Public Property PercentageComplete As Object
     Public Property ShowTimeAndMaterialsPricingInfo As Object
@@ -1574,7 +1718,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property OverrideSubItemRevenueBudgets As Object
     Public Property AnalyseBudgetsByTradingPeriod As Object
     Public Property PCProjectStatus As Sage.Accounting.ProjectCosting.PCProjectStatus = New Sage.Accounting.ProjectCosting.PCProjectStatus
+    Private _PCProjectItemTypeID As Object
     Public Property PCProjectItemTypeID As Object
+    Get
+    Return KeyOr(_PCProjectItemTypeID, "PCProjectItemType")
+    End Get
+    Set(v As Object)
+    _PCProjectItemTypeID = v
+    End Set
+    End Property
     Public Property ShowPercentageComplete As Object
     Public Property StatusNarrative As Object
     Public Property Attachments As Object = New Sage.ObjectStore.DetailObject
@@ -2224,7 +2376,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Faxes As Object = New Sage.ObjectStore.DetailObject
     Public Property Websites As Object = New Sage.ObjectStore.DetailObject
     Public Property Emails As Object = New Sage.ObjectStore.DetailObject
+    Private _SalutationDbKey As Object
     Public Property SalutationDbKey As Object
+    Get
+    Return KeyOr(_SalutationDbKey, "Salutation")
+    End Get
+    Set(v As Object)
+    _SalutationDbKey = v
+    End Set
+    End Property
 End Class
 Public Class PurchaseLedger
 Inherits Sage.ObjectStore.PersistentObject
@@ -2407,9 +2567,25 @@ Inherits Sage.Accounting.SOP.SOPDocument
     Public Property InstrumentNo As String = ""
     Public Property SecondReferenceNo As String = ""
     Public Property Supplier As Object
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
     Public Property PaymentMethodDbKey As Object
+    Private _WarehouseDbKey As Object
     Public Property WarehouseDbKey As Object
+    Get
+    Return KeyOr(_WarehouseDbKey, "Warehouse")
+    End Get
+    Set(v As Object)
+    _WarehouseDbKey = v
+    End Set
+    End Property
     Public Property SOPDocDelAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property CashAcctInvoiceAddress As Object = New Sage.ObjectStore.DetailObject
 End Class
@@ -2558,7 +2734,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property NominalDepartment As Object
     Public Property NominalCostCentre As Object
     Public Property CostPrice As Object
+    Private _TaxCodeDbKey As Object
     Public Property TaxCodeDbKey As Object
+    Get
+    Return KeyOr(_TaxCodeDbKey, "TaxCode")
+    End Get
+    Set(v As Object)
+    _TaxCodeDbKey = v
+    End Set
+    End Property
     Public Property UnitDiscountValue As Object
     Public Property DiscountPercentSpecified As Object
     Public Property LineDescription As Object
@@ -2690,9 +2874,25 @@ Inherits Sage.Accounting.SOP.SOPDocument
     Public Property InstrumentNo As String = ""
     Public Property SecondReferenceNo As String = ""
     Public Property Supplier As Object
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
     Public Property PaymentMethodDbKey As Object
+    Private _WarehouseDbKey As Object
     Public Property WarehouseDbKey As Object
+    Get
+    Return KeyOr(_WarehouseDbKey, "Warehouse")
+    End Get
+    Set(v As Object)
+    _WarehouseDbKey = v
+    End Set
+    End Property
 End Class
 Public Enum SOPPostInvCredSelectorTypeEnum
     SingleDocument = 0
@@ -2778,9 +2978,25 @@ Inherits Sage.Accounting.SOP.SOPDocument
     Public Property InstrumentNo As String = ""
     Public Property SecondReferenceNo As String = ""
     Public Property Supplier As Object
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
     Public Property PaymentMethodDbKey As Object
+    Private _WarehouseDbKey As Object
     Public Property WarehouseDbKey As Object
+    Get
+    Return KeyOr(_WarehouseDbKey, "Warehouse")
+    End Get
+    Set(v As Object)
+    _WarehouseDbKey = v
+    End Set
+    End Property
     Public Property SOPDocDelAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property CashAcctInvoiceAddress As Object = New Sage.ObjectStore.DetailObject
 End Class
@@ -2813,7 +3029,15 @@ End Class
 Public Class CustDeliveryAddress
 Inherits Sage.ObjectStore.PersistentObject
     Public Property PostCode As String = ""
+    Private _CountryCodeDbKey As Object
     Public Property CountryCodeDbKey As Object
+    Get
+    Return KeyOr(_CountryCodeDbKey, "CountryCode")
+    End Get
+    Set(v As Object)
+    _CountryCodeDbKey = v
+    End Set
+    End Property
     Public Property TaxCode As Sage.Accounting.TaxModule.TaxCode
     Public Property ThisIsDefaultAddress As Object
     Public ReadOnly Property CustDeliveryAddress As Sage.Common.Data.DbKey
@@ -2835,7 +3059,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property FaxNo As String = ""
     Public Property TelephoneNo As String = ""
     Public Property Customer As Object
+    Private _CustomerDbKey As Object
     Public Property CustomerDbKey As Object
+    Get
+    Return KeyOr(_CustomerDbKey, "Customer")
+    End Get
+    Set(v As Object)
+    _CustomerDbKey = v
+    End Set
+    End Property
     Public Property CountryCode As Object
 End Class
 Public Class SOPSetting
@@ -2913,9 +3145,25 @@ Inherits Sage.Accounting.SOP.SOPDocument
     Public Property InstrumentNo As String = ""
     Public Property SecondReferenceNo As String = ""
     Public Property Supplier As Object
+    Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
+    Get
+    Return KeyOr(_CurrencyDbKey, "Currency")
+    End Get
+    Set(v As Object)
+    _CurrencyDbKey = v
+    End Set
+    End Property
     Public Property PaymentMethodDbKey As Object
+    Private _WarehouseDbKey As Object
     Public Property WarehouseDbKey As Object
+    Get
+    Return KeyOr(_WarehouseDbKey, "Warehouse")
+    End Get
+    Set(v As Object)
+    _WarehouseDbKey = v
+    End Set
+    End Property
     Public Property SOPDocDelAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property CashAcctInvoiceAddress As Object = New Sage.ObjectStore.DetailObject
 End Class
@@ -3139,7 +3387,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Faxes As Object = New Sage.ObjectStore.DetailObject
     Public Property Websites As Object = New Sage.ObjectStore.DetailObject
     Public Property Emails As Object = New Sage.ObjectStore.DetailObject
+    Private _SalutationDbKey As Object
     Public Property SalutationDbKey As Object
+    Get
+    Return KeyOr(_SalutationDbKey, "Salutation")
+    End Get
+    Set(v As Object)
+    _SalutationDbKey = v
+    End Set
+    End Property
     Public Property IsDefaultContact As Object
 End Class
 Public Class CustomerContactRole
@@ -3366,7 +3622,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property MinimumLevel As Object
     Public Property MaximumLevel As Object
     Public Property Warehouse As Sage.Accounting.Stock.Warehouse
+    Private _WarehouseDbKey As Object
     Public Property WarehouseDbKey As Object
+    Get
+    Return KeyOr(_WarehouseDbKey, "Warehouse")
+    End Get
+    Set(v As Object)
+    _WarehouseDbKey = v
+    End Set
+    End Property
     Public Property Item As Object = New Sage.ObjectStore.DetailObject
     Public Property Holding As Object = New Sage.ObjectStore.DetailObject
 End Class
@@ -3543,7 +3807,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DateLastOrder As Object
     Public Property MinimumOrderQuantity As Object
     Public Property DateListPriceChanged As Object
+    Private _SupplierDbKey As Object
     Public Property SupplierDbKey As Object
+    Get
+    Return KeyOr(_SupplierDbKey, "Supplier")
+    End Get
+    Set(v As Object)
+    _SupplierDbKey = v
+    End Set
+    End Property
     Public Property PricingSource As Object
     Public Property ListBasePrice As Object
     Public Property Supplier As Sage.Accounting.PurchaseLedger.Supplier
@@ -3554,7 +3826,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property CataloguePriceDate As Object
     Public Property CountryOfOrigin As Object
     Public Property ItemDbKey As Object
+    Private _CountryOfOriginDbKey As Object
     Public Property CountryOfOriginDbKey As Object
+    Get
+    Return KeyOr(_CountryOfOriginDbKey, "CountryOfOrigin")
+    End Get
+    Set(v As Object)
+    _CountryOfOriginDbKey = v
+    End Set
+    End Property
     Public Property ListPriceInBase As Object
 End Class
 Public Class WriteOffCategories
@@ -3624,7 +3904,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Return New Sage.Common.Data.DbKey(Id)
     End Get
     End Property
+    Private _SearchValueDbKey As Object
     Public Property SearchValueDbKey As Object
+    Get
+    Return KeyOr(_SearchValueDbKey, "SearchValue")
+    End Get
+    Set(v As Object)
+    _SearchValueDbKey = v
+    End Set
+    End Property
     Public Property ValueName As Object
     Public Property SearchValue As Object
 End Class
@@ -4102,8 +4390,24 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ActivityItem As Object
     Public Property StartDate As Object
     Public Property PeriodWorkSpan As Object
+    Private _ChargeRateID As Object
     Public Property ChargeRateID As Object
+    Get
+    Return KeyOr(_ChargeRateID, "ChargeRate")
+    End Get
+    Set(v As Object)
+    _ChargeRateID = v
+    End Set
+    End Property
+    Private _CostRateID As Object
     Public Property CostRateID As Object
+    Get
+    Return KeyOr(_CostRateID, "CostRate")
+    End Get
+    Set(v As Object)
+    _CostRateID = v
+    End Set
+    End Property
     Public Property ChargeRate As Sage.Accounting.People.ChargeRate
     Public Property TotalCharge As Object
     Public Property CostRate As Sage.Accounting.People.CostRate

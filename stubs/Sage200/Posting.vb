@@ -976,6 +976,9 @@ Namespace Sage.ObjectStore
         Public Sub Totals(doc As PersistentObject, lines As IEnumerable, priceField As String)
             Dim net As Decimal = 0, tax As Decimal = 0
             For Each l As PersistentObject In lines
+                Dim item = TryCast(l.GetField("Item"), PersistentObject)
+                If item IsNot Nothing AndAlso CStr(If(l.GetField("ItemCode"), "")) = "" Then l.SetField("ItemCode", item.GetField("Code"))
+                If item IsNot Nothing AndAlso CStr(If(l.GetField("ItemDescription"), "")) = "" Then l.SetField("ItemDescription", item.GetField("Name"))
                 Dim qty = Num(l.GetField("LineQuantity"))
                 Dim lineNet = If(l.GetField("ChargeValue") IsNot Nothing AndAlso qty = 0, Num(l.GetField("ChargeValue")), Math.Round(qty * (Num(l.GetField(priceField)) - Num(l.GetField("UnitDiscountValue"))), 2))
                 Dim rate = Num(Member(l.GetField("TaxCode"), "TaxRate"))
@@ -1046,18 +1049,22 @@ Namespace Sage.Accounting.SOP
         End Property
         Public Overrides Sub Update(ParamArray args() As Object)
             If Customer Is Nothing OrElse Not TypeOf Customer Is PersistentObject Then Throw New Sage.Accounting.Exceptions.SageAccountingException("A customer account is required.")
-            Dim wasNew = IsNew
             If DocumentType Is Nothing Then DocumentType = Kind
             If DocumentStatus Is Nothing Then DocumentStatus = 0
             If DocumentDate Is Nothing Then DocumentDate = Date.Today
             Posting.Totals(Me, Lines, "UnitSellingPrice")
-            If wasNew AndAlso Kind = 0 Then
+            ' an order allocates its lines' stock once; an invoice or credit posts once it has lines
+            If Kind = 0 AndAlso Bag.ContainsKey("Allocated") = False AndAlso Lines.Count > 0 Then
                 For Each l As PersistentObject In Lines
                     Posting.Reserve(l, "QuantityAllocatedSOP", 1D)
                 Next
+                Bag("Allocated") = True
             End If
             MyBase.Update(args)
-            If wasNew AndAlso (Kind = 8 OrElse Kind = 9) Then Posting.InvoiceSales(Me, Lines, CInt(DocumentType) = 9)
+            If (Kind = 8 OrElse Kind = 9) AndAlso Not Bag.ContainsKey("PostedURN") AndAlso Lines.Count > 0 Then
+                Bag("PostedURN") = Posting.InvoiceSales(Me, Lines, CInt(DocumentType) = 9).URN
+                Store.Current.Save(Me)
+            End If
         End Sub
     End Class
 
@@ -1144,14 +1151,14 @@ Namespace Sage.Accounting.POP
         Public Property TotalGrossValue As Decimal
         Public Overrides Sub Update(ParamArray args() As Object)
             If Supplier Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("A supplier account is required.")
-            Dim wasNew = IsNew
             If DocumentStatus Is Nothing Then DocumentStatus = 0
             If DocumentDate Is Nothing Then DocumentDate = Date.Today
             Posting.Totals(Me, Lines, "UnitBuyingPrice")
-            If wasNew Then
+            If Not Bag.ContainsKey("OnOrder") AndAlso Lines.Count > 0 Then
                 For Each l As PersistentObject In Lines
                     Posting.Reserve(l, "QuantityOnPOPOrder", 1D)
                 Next
+                Bag("OnOrder") = True
             End If
             MyBase.Update(args)
         End Sub
