@@ -294,6 +294,7 @@ Public Class zzStuff
         ''' it ends, hideWindow starts it without a window.
         ''' </summary>
         Public Sub ExecuteProcessWithLongName(ByVal exe As String, ByVal arguments As String, ByVal waitForExit As Boolean, ByVal hideWindow As Boolean)
+            exe = LocalPath(exe)
             Dim info As New ProcessStartInfo(exe, arguments)
             info.UseShellExecute = False
             info.CreateNoWindow = hideWindow
@@ -310,15 +311,21 @@ Public Class zzStuff
 
         ''' <summary>Shell-starts a file (.msi, .bat, a document) without waiting.</summary>
         Public Sub startProcess(ByVal path As String)
-            Dim info As New ProcessStartInfo(path)
+            Dim info As New ProcessStartInfo(LocalPath(path))
             info.UseShellExecute = True
             Process.Start(info)
         End Sub
 
         ''' <summary>Starts a program with arguments without waiting.</summary>
         Public Sub ExecuteProcessWithArg(ByVal exe As String, ByVal arguments As String)
+            exe = LocalPath(exe)
             Process.Start(New ProcessStartInfo(exe, arguments) With {.UseShellExecute = False, .WorkingDirectory = Path.GetDirectoryName(exe)})
         End Sub
+
+        ''' <summary>The path with this system's folder separator: a program started from a path written with "\" finds the files beside it.</summary>
+        Private Shared Function LocalPath(ByVal p As String) As String
+            Return p.Replace("\"c, Path.DirectorySeparatorChar)
+        End Function
 
         ''' <summary>True when a process of that name (without .exe, any case) runs on this machine.</summary>
         Public Function CheckIfProcessRunning(ByVal processName As String) As Boolean

@@ -83,7 +83,7 @@ Public Class Form1
             Me.Hide()
             ' The installer hides, starts the exe and then ends without waiting for /install to
             ' finish. The End after the Try block runs on both the success and error paths.
-            System.Diagnostics.Process.Start(donkeyFile, "/install")
+            System.Diagnostics.Process.Start(donkeyFile.Replace("\", IO.Path.DirectorySeparatorChar), "/install")
 
         Catch ex As Exception
             ' LastErrorPosition2 holds the last folder being synced or the exe being launched,

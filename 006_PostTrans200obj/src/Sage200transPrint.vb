@@ -221,7 +221,7 @@ Public Class Sage200transPrint
                     Process.Start("C:\Projects\vbnet\Projects\PostTransV2\PostTrans200_2015\postTransPrintServer\postTransPrintServer\bin\Debug_2017\postTransPrintServer.exe")
                 Else
                     LastErrorPosition2 = "PrintToRemoteServer: run = " & settings.LocalWokingDirectory & "\postTransPrintServer.exe"
-                    Process.Start(settings.LocalWokingDirectory & "\postTransPrintServer.exe")
+                    Process.Start((settings.LocalWokingDirectory & "\postTransPrintServer.exe").Replace("\", IO.Path.DirectorySeparatorChar))
                 End If
             End If
 

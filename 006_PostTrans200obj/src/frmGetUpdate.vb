@@ -84,7 +84,7 @@ Public Class frmGetUpdate
                     My.Computer.FileSystem.RenameFile(PREV_Version, PREV_VersionFileName)
                     Globals.Tools.Registry.SaveLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "PREV_Version", "")
 
-                    Process.Start(settings.LocalWokingDirectory & "\PostTransDonkey.exe", "/upgrade")
+                    Process.Start((settings.LocalWokingDirectory & "\PostTransDonkey.exe").Replace("\", IO.Path.DirectorySeparatorChar), "/upgrade")
                 End If
             End If
         Catch ex As Exception
@@ -233,7 +233,7 @@ Public Class frmGetUpdate
 
                         LastErrorPosition2 = "Run " & settings.LocalWokingDirectory & "\PostTransDonkey.exe /upgrade"
 
-                        Process.Start(settings.LocalWokingDirectory & "\PostTransDonkey.exe", "/upgrade")
+                        Process.Start((settings.LocalWokingDirectory & "\PostTransDonkey.exe").Replace("\", IO.Path.DirectorySeparatorChar), "/upgrade")
                     End If
                 End If
             End If

@@ -487,7 +487,7 @@ Public Class zSettings
                           "New Version:" & FormatDate(fileDate) & " your current version V" & tools.Registry.getLocalUser("Software\" & settingsInRegistery & "\Settings", "LastInstallDate", "") & vbCrLf & NetWorkDirectory & "\PostTransSetup.msi", MsgBoxStyle.YesNo + MsgBoxStyle.Question, ApplicationName) = MsgBoxResult.Yes Then
                             LastErrorPosition2 = "Settings.initialise : Run " & settings.LocalWokingDirectory & "\PostTransDonkey.exe /upgrade"
                             tools.logs.debugPrintLine("initialise", "Start  Install", settings.LocalWokingDirectory & "\PostTransDonkey.exe", "/upgrade", "", "", "", "", "", "", "", 1024000)
-                            System.Diagnostics.Process.Start(settings.LocalWokingDirectory & "\PostTransDonkey.exe", "/upgrade")
+                            System.Diagnostics.Process.Start((settings.LocalWokingDirectory & "\PostTransDonkey.exe").Replace("\", IO.Path.DirectorySeparatorChar), "/upgrade")
 
                         End If
 

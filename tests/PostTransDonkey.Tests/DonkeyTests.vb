@@ -19,8 +19,7 @@ Public Class DonkeyTests
     Public Sub New()
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
         Directory.CreateDirectory(product) : Directory.CreateDirectory(home) : Directory.CreateDirectory(tools)
-        For Each name In {"PostTransDonkey.Tests.exe", "PostTransDonkey.exe", "zzStuff.dll", "Interop.IWshRuntimeLibrary.dll", "adxregistrator.exe",
-                          "System.Resources.Extensions.dll", "System.Memory.dll", "System.Buffers.dll", "System.Numerics.Vectors.dll", "System.Runtime.CompilerServices.Unsafe.dll"}
+        For Each name In {"PostTransDonkey.Tests.exe", "PostTransDonkey.exe", "zzStuff.dll", "Interop.IWshRuntimeLibrary.dll", "adxregistrator.exe"}
             File.Copy(Path.Combine(bin, name), Path.Combine(product, name))
         Next
         File.Copy(Path.Combine(bin, "PostTransDonkey.Tests.exe"), Path.Combine(product, "PostTrans200.dll"))
