@@ -8,6 +8,8 @@ Imports Microsoft.Win32
 ''' ExcelHost &lt;workbook&gt; [/addin:&lt;dll&gt;] [action ...]
 ''' Actions run in order: /click:&lt;caption&gt; (ribbon button), /type:&lt;cell&gt;=&lt;value&gt;, /select:&lt;cell&gt;,
 ''' /dblclick:&lt;cell&gt;, /sheet:&lt;name&gt;, /save:&lt;file&gt; (XML Spreadsheet 2003, or CSV for *.csv).
+''' /answer:&lt;button&gt;[,&lt;button&gt;...] plays the user at the add-in's message boxes and dialogs: in each modal
+''' window the first of these buttons it shows is pressed (the window's title and text are printed).
 ''' The add-in is the one registered for Excel (HKCU\Software\Microsoft\Office\Excel\Addins, LoadBehavior 3,
 ''' as adxregistrator /install records it); /addin names the dll when none is registered.
 ''' Exit code 0, or 1 for a bad command line / no add-in, 2 when a button was not shown, 3 when an action raised an error.
@@ -15,14 +17,16 @@ Imports Microsoft.Win32
 Module Host
     <STAThread>
     Function Main(ByVal args As String()) As Integer
-        Dim switches As String() = {"/addin:", "/click:", "/type:", "/select:", "/dblclick:", "/sheet:", "/save:"}
+        Dim switches As String() = {"/addin:", "/answer:", "/click:", "/type:", "/select:", "/dblclick:", "/sheet:", "/save:"}
         Dim workbook As String = args.FirstOrDefault(Function(a) Not switches.Any(Function(s) a.StartsWith(s, StringComparison.OrdinalIgnoreCase)))
         Dim addinDll As String = Arg(args, "/addin:")
         If workbook Is Nothing Then
-            Console.Error.WriteLine("usage: ExcelHost <workbook> [/addin:<dll>] [/click:<caption>] [/type:<cell>=<value>] [/select:<cell>] [/dblclick:<cell>] [/sheet:<name>] [/save:<file>]")
+            Console.Error.WriteLine("usage: ExcelHost <workbook> [/addin:<dll>] [/answer:<button>,...] [/click:<caption>] [/type:<cell>=<value>] [/select:<cell>] [/dblclick:<cell>] [/sheet:<name>] [/save:<file>]")
             Return 1
         End If
 
+        Dim answers As String = Arg(args, "/answer:")
+        If answers IsNot Nothing Then StartAnswering(answers.Split(","c))
         Dim app As New Excel.Application
         Dim addin As ADXAddinModule = LoadAddin(addinDll)
         If addin Is Nothing Then
@@ -62,6 +66,45 @@ Module Host
         Next
         addin.DisconnectFromHost()
         Return result
+    End Function
+
+    Private answering As System.Threading.Timer
+
+    ''' <summary>Every half second presses, in each open modal window, the first of the answers among its buttons (on the window's own thread).</summary>
+    Private Sub StartAnswering(ByVal answers As String())
+        answering = New System.Threading.Timer(
+            Sub(state)
+                For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToArray()
+                    If Not f.Modal OrElse Not f.IsHandleCreated Then Continue For
+                    For Each a As String In answers
+                        Dim b As System.Windows.Forms.Button = FindButton(f, a.Trim())
+                        If b Is Nothing Then Continue For
+                        Console.WriteLine("Answered " & a.Trim() & " to: " & f.Text & ": " & AllText(f).Trim())
+                        f.BeginInvoke(New Action(AddressOf b.PerformClick))
+                        Exit For
+                    Next
+                Next
+            End Sub, Nothing, 500, 500)
+    End Sub
+
+    Private Function FindButton(ByVal c As System.Windows.Forms.Control, ByVal text As String) As System.Windows.Forms.Button
+        For Each child As System.Windows.Forms.Control In c.Controls
+            If TypeOf child Is System.Windows.Forms.Button AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, System.Windows.Forms.Button)
+            Dim inner As System.Windows.Forms.Button = FindButton(child, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Private Function AllText(ByVal c As System.Windows.Forms.Control) As String
+        ' Mono's message box draws its text itself: read it from the box.
+        Dim boxText As FieldInfo = c.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim s As String = If(boxText Is Nothing, "", CStr(boxText.GetValue(c)).Replace(vbCr, "").Replace(vbLf, " ") & " ")
+        For Each child As System.Windows.Forms.Control In c.Controls
+            If Not TypeOf child Is System.Windows.Forms.Button AndAlso child.Text <> "" Then s &= child.Text & " "
+            s &= AllText(child)
+        Next
+        Return s
     End Function
 
     Private Function Arg(ByVal args As String(), ByVal name As String) As String
