@@ -105,8 +105,8 @@ Public Class zClearData
     Sub ClearStaticData(Optional SkipColumnNo As Long = -1)
         'Clear the tagged columns
         Dim lastRow As Long = excelHelper.ActiveSheetGetLastRow()
-        ' Nothing is cleared when no rows lie below the data start row.
-        If lastRow <= templateStructure.PostTrans_DataStartRow Then Exit Sub
+        ' Nothing is cleared when the sheet ends above the data start row.
+        If lastRow < templateStructure.PostTrans_DataStartRow Then Exit Sub
 
         For Each fldCol As KeyValuePair(Of Long, zTag) In templateStructure.tagDefinitions.tagList
             Dim fld As zTag = fldCol.Value
