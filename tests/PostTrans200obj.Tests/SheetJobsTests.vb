@@ -52,4 +52,68 @@ Public Class SheetJobsTests
         Assert.Equal("WIDGET01", Cell(wb, "Stock", "C5"))
         wb.Close(False)
     End Sub
+
+    Private Shared Function OpenForm(ByVal name As String) As Form
+        Application.DoEvents()
+        Return Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Name = name AndAlso f.Visible)
+    End Function
+
+    Private Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal name As String) As T
+        Return CType(f.Controls.Find(name, True)(0), T)
+    End Function
+
+    ''' <summary>Tags: the window lists the template's tags, searches them, inserts the chosen one into the active column, sets its options and deletes it.</summary>
+    <Fact>
+    Public Sub TagsWindowSearchesInsertsSetsOptionsAndDeletesATag()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Using d As New DialogAnswers("OK", "Close")
+            Assert.True(EngineHost.Addin.ClickControl("Tags"))
+            Dim w = CType(OpenForm("frmTagsWindow"), PostTrans200obj.frmTagsWindow)
+            Assert.NotNull(w)
+            Dim list = Ctl(Of ListBox)(w, "ListBox1")
+            Dim all As Integer = list.Items.Count
+            Ctl(Of TextBox)(w, "inpSearch").Text = "Barcode"
+            w.DoSearch()
+            Assert.InRange(list.Items.Count, 1, all - 1)
+            Dim chosen As String = CStr(list.Items(0))
+            EngineHost.App.SelectCell("H1")
+            list.SelectedIndex = 0
+            w.insertTags(1)
+            Assert.NotEqual("", Cell(wb, "Stock", "H1"))
+            Assert.Contains(Cell(wb, "Stock", "H1"), chosen)
+            ' the options of the tag under the cursor: ^ in-cell search, ' no trim, # no extract
+            EngineHost.App.SelectCell("H1")
+            Ctl(Of CheckBox)(w, "CheckBoxInCell").Checked = True
+            Ctl(Of CheckBox)(w, "CheckBoxDontTrim").Checked = True
+            Ctl(Of CheckBox)(w, "CheckNoExtract").Checked = True
+            Assert.Equal("StBarcode^'#", Cell(wb, "Stock", "H1"))
+            Ctl(Of CheckBox)(w, "CheckBoxDontTrim").Checked = False
+            Assert.Equal("StBarcode^#", Cell(wb, "Stock", "H1"))
+            Ctl(Of TabControl)(w, "TabControl2").SelectedIndex = 1
+            Ctl(Of Button)(w, "ButtonDeleteTag").PerformClick()
+            Assert.Equal("", Cell(wb, "Stock", "H1"))
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Tags: on a transaction header cell, unticking Blank marks it "!" (kept by Clear) in its comment only.</summary>
+    <Fact>
+    Public Sub HeaderTagKeptOnClearIsMarkedInItsComment()
+        Dim wb = EngineHost.Open("Sage200 Transactions.xls")
+        Using d As New DialogAnswers("OK", "Close")
+            EngineHost.Addin.ClickControl("Tags")
+            Dim w = CType(OpenForm("frmTagsWindow"), PostTrans200obj.frmTagsWindow)
+            EngineHost.App.SelectCell("C4")
+            w.UpdateCellProperties(4, 3)
+            Dim blank = Ctl(Of CheckBox)(w, "CheckBlank")
+            blank.Checked = True
+            blank.Checked = False
+            Dim ws = CType(wb.Sheets("Invoice"), Excel.Worksheet)
+            Assert.Contains("!", ws.Range("C4").Comment.Text().Split(ChrW(10))(0))
+            Assert.Equal("ABC001", Cell(wb, "Invoice", "C4"))
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
 End Class
