@@ -99,6 +99,8 @@ Public NotInheritable Class DialogAnswers
 
     Private Shared Function AllText(ByVal c As Control) As String
         Dim s As String = ""
+        Dim msg = c.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) ' Mono's message box paints its text
+        If msg IsNot Nothing Then s &= CStr(msg.GetValue(c)) & " "
         For Each child As Control In c.Controls
             If Not TypeOf child Is Button AndAlso child.Text <> "" Then s &= child.Text & " "
             s &= AllText(child)

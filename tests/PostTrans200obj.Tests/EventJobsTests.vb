@@ -1,0 +1,206 @@
+Imports Xunit
+Imports PostTrans200obj
+
+''' <summary>
+''' Jobs the add-in runs on Excel events (issue 16): cell look-ups, double-click drill-downs, printing posted
+''' documents, next sheet. Typed look-ups stop at the licence check here (its server can't be reached), so
+''' their tests begin behind it, at the look-up classes the check guards, and hand the chosen code on as the
+''' look-up does (queued cell writes and the PASTE / AndFillInOtherHeaderValues / EXTRACTLINE messages).
+''' </summary>
+Public Class EventJobsTests
+    Const Settings As String = ",F,F,F,F,F,F,F,F,F,T,T,F,T,T,T,T,T,T,T,F,T,F,F,F,F,F,F,F,T,F,T,T,T,T,F,T,0,T,F,T,,,*.csv,,,Comma,Lf,T,None,,T,,,T,F,F,F,F,F,F,F,F,,,,,,,,,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,F,"
+
+    ''' <summary>Typing into a look-up cell raises SheetChange; the look-up runs its licence check, which can't reach its server here and says so, and the typed text stays.</summary>
+    <Fact>
+    Public Sub TypedLookupStopsAtTheLicenceCheckWithItsMessage()
+        Dim wb = EngineHost.Open(Book("THTransactionType=SI", "THAccCode=", "|TLStock^"))
+        Try
+            Using d As New DialogAnswers("OK")
+                EngineHost.App.TypeIntoCell("C4", "AB")
+                Pump(20)
+                Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
+            End Using
+            Assert.Equal("AB", wb.ActiveSheet.Range("C4").Text)
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>The company look-up has no licence check: typing part of the company code into THCompany runs it whole, and the code is written back.</summary>
+    <Fact>
+    Public Sub TypedCompanyLookupWritesTheCompanyBack()
+        Dim wb = OpenConnected(Book("THCompany=", "THTransactionType=SI", "|TLStock^"))
+        Try
+            Using d As New DialogAnswers("OK"), p As New PickRow("HARB01")
+                EngineHost.App.TypeIntoCell("C3", "HAR")
+                Pump(20)
+            End Using
+            Assert.Equal("HARB01, Harbour Joinery Ltd", wb.ActiveSheet.Range("C3").Text)
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Account look-up in the header: "AB" matches two customers, the pick list shows both, the chosen one goes back into the cell and the account's header values are filled.</summary>
+    <Fact>
+    Public Sub AccountLookupPicksACustomerAndFillsTheHeader()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=", "THAccName=", "THAccAdd1=", "THAccContact=", "|TLStock^"))
+        Try
+            AddCustomer("ABD002", "Abbey Doors Ltd")
+            Dim picked As String
+            Using p As New PickRow("ABD002")
+                picked = Globals.acc.curDB.customer.SearchForTyedSoFar(False, "AB", "Search for Customer", True)
+                Assert.Equal({"ABC001", "ABD002"}, p.Rows)
+            End Using
+            Assert.Equal("ABD002, Abbey Doors Ltd", picked)
+            Globals.updateCellsAfterLookup.AddCellToWriteTo(4, 3, picked)
+            Globals.message.sendCommand("PASTE")
+            Globals.message.sendCommand2("AndFillInOtherHeaderValues", "CUST", picked)
+            Using d As New DialogAnswers("OK")
+                Pump(20)
+            End Using
+            Dim ws = wb.ActiveSheet
+            Assert.Equal("ABD002, Abbey Doors Ltd", ws.Range("C4").Text)
+            Assert.Equal("Abbey Doors Ltd", ws.Range("C5").Text)
+            Assert.Equal("1 Quay Street", ws.Range("C6").Text)
+            Assert.Equal("Ann Abbey", ws.Range("C7").Text)
+            ' a supplier code typed in full is its one match: no list, the code comes straight back
+            Assert.Equal("SUP001, Parts Direct Ltd", Globals.acc.curDB.supplier.SearchForTyedSoFar(False, "SUP001", "Search for Supplier", True))
+            Assert.Equal("", Globals.acc.curDB.customer.SearchForTyedSoFar(False, "ZZ", "Search for Customer", True))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ' ---- helpers ----
+
+    Private Shared Sub Pump(ByVal ticks As Integer)
+        For i = 1 To ticks
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Next
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>A transaction workbook made for a run: A1 names the type, header cells "tag=value" from row 3 (label in B, value in C with the tag as comment), "|tags" gives the tag row 28 (from column 2), further "|values" the lines from row 30.</summary>
+    Friend Shared Function Book(ByVal ParamArray parts As String()) As String
+        Dim sb As New Text.StringBuilder("<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet""><Worksheet ss:Name=""Trans""><Table>")
+        sb.Append("<Row ss:Index=""1""><Cell><Data ss:Type=""String"">SAGE200TRANS</Data><Comment><ss:Data>SAGE200TRANS&#10;Settings:&#10;&lt;headerpath&gt;&lt;/headerpath&gt;&lt;linepath&gt;&lt;/linepath&gt;&lt;settings&gt;" & Settings & "&lt;/settings&gt;</ss:Data></Comment></Cell></Row>")
+        Dim hr As Integer = 3, lr As Integer = 28
+        For Each p In parts
+            If p.StartsWith("|") Then
+                sb.Append("<Row ss:Index=""" & lr & """>" & If(lr = 28, Cell(1, "TLPosted", Nothing), ""))
+                Dim v = p.Substring(1).Split("|"c)
+                For c As Integer = 0 To v.Length - 1
+                    If v(c) <> "" Then sb.Append(Cell(c + 2, v(c), Nothing))
+                Next
+                sb.Append("</Row>")
+                lr = If(lr = 28, 30, lr + 1)
+            Else
+                Dim kv = p.Split("="c)
+                sb.Append("<Row ss:Index=""" & hr & """>" & Cell(2, kv(0) & ":", Nothing) & Cell(3, kv(1), kv(0)) & "</Row>")
+                hr += 1
+            End If
+        Next
+        sb.Append("</Table></Worksheet><Worksheet ss:Name=""PostTransSettings""><Table><Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row></Table></Worksheet></Workbook>")
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "j16_" & Guid.NewGuid().ToString("N") & ".xls")
+        IO.File.WriteAllText(file, sb.ToString())
+        Return file
+    End Function
+
+    Private Shared Function Cell(ByVal col As Integer, ByVal value As String, ByVal comment As String) As String
+        Return "<Cell ss:Index=""" & col & """><Data ss:Type=""String"">" & Security.SecurityElement.Escape(value) & "</Data>" &
+               If(comment Is Nothing, "", "<Comment><ss:Data>" & comment & "</ss:Data></Comment>") & "</Cell>"
+    End Function
+
+    ''' <summary>Opens a workbook and connects its company as the look-ups do before their searches (the company picker answered).</summary>
+    Private Shared Function OpenConnected(ByVal workbook As String) As Excel.Workbook
+        Dim wb = EngineHost.Open(workbook)
+        Using d As New PickRow(), a As New DialogAnswers("OK")
+            Globals.excelHelper.ExcelInitialise200(EngineHost.App.ActiveWindow, EngineHost.App)
+            Assert.True(Globals.templateStructControl.LoadStructure(zStructureControl.loadTypes.loadStructureIfNeeedBe))
+            Assert.True(Globals.templateStructControl.connectToAccountsIfNeedBe(Globals.templateStructControl.GetMultiCompanyCode(0), False))
+        End Using
+        Return wb
+    End Function
+
+    ''' <summary>A customer as Sage keeps one: credit terms agreed, a default contact with its address and numbers.</summary>
+    Private Shared Sub AddCustomer(ByVal code As String, ByVal name As String)
+        Dim customers = Sage.Accounting.SalesLedger.CustomersFactory.Factory.CreateNew()
+        If customers(code) IsNot Nothing Then Return
+        Dim c = Sage.Accounting.SalesLedger.CustomerFactory.Factory.CreateNew()
+        c.Reference = code
+        c.Name = name
+        c.CustomerCreditInfo.TermsAgreed = True
+        c.CustomerCreditInfo.TraderCreditMemoNote = ""
+        c.DefaultContact.ContactName = "Ann Abbey"
+        c.DefaultContact.FirstName = "Ann"
+        c.DefaultContact.LastName = "Abbey"
+        For Each part In {"ContactAddress", "DefaultTelephone", "DefaultFax", "DefaultMobile", "DefaultWebsite", "DefaultEmail"}
+            Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateSet(c.DefaultContact, Nothing, part, {New Sage.ObjectStore.DetailObject}, Nothing, Nothing)
+        Next
+        c.DefaultContact.ContactAddress.AddressLine1 = "1 Quay Street"
+        c.DefaultContact.ContactAddress.PostCode = "HJ1 1AA"
+        c.MainAddress.AddressLine1 = "1 Quay Street"
+        c.MainAddress.PostCode = "HJ1 1AA"
+        c.Update()
+    End Sub
+End Class
+
+''' <summary>
+''' Answers a look-up's pick list (a modal window with a list view): records its rows, selects the row
+''' whose code is given (or leaves the selection as the list made it) and presses OK.
+''' </summary>
+Public NotInheritable Class PickRow
+    Implements IDisposable
+    Private ReadOnly timer As New Timer With {.Interval = 150}
+    Private ReadOnly code As String
+    Public Rows As New List(Of String)
+    Public Title As String = Nothing
+    Shared dumped As Boolean
+
+    Public Sub New(Optional ByVal code As String = Nothing)
+        Me.code = code
+        AddHandler timer.Tick, AddressOf Answer
+        timer.Start()
+    End Sub
+
+    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f0 As Form In Application.OpenForms
+            If f0.Text.StartsWith("Failed to talk") AndAlso Not dumped Then dumped = True : Console.WriteLine("STACK:" & Environment.StackTrace)
+        Next
+        For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
+            Dim f As Form = Application.OpenForms(i)
+            If Not f.Modal OrElse Not f.Visible Then Continue For
+            Dim lv As ListView = Find(Of ListView)(f, Nothing)
+            Dim ok As Button = Find(Of Button)(f, "OK")
+            If lv Is Nothing OrElse ok Is Nothing Then Continue For
+            Title = f.Text
+            Rows = lv.Items.Cast(Of ListViewItem).Select(Function(x) x.Text).ToList()
+            If code IsNot Nothing Then
+                For Each it As ListViewItem In lv.Items
+                    it.Selected = (it.Text = code)
+                Next
+            ElseIf lv.SelectedItems.Count = 0 AndAlso lv.Items.Count > 0 Then
+                lv.Items(0).Selected = True
+            End If
+            ok.Enabled = True
+            ok.PerformClick()
+            Return
+        Next
+    End Sub
+
+    Private Shared Function Find(Of T As Control)(ByVal c As Control, ByVal text As String) As T
+        For Each child As Control In c.Controls
+            If TypeOf child Is T AndAlso (text Is Nothing OrElse child.Text.Replace("&", "") = text) Then Return CType(child, T)
+            Dim inner As T = Find(Of T)(child, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Stop()
+        timer.Dispose()
+    End Sub
+End Class
