@@ -149,7 +149,7 @@ Public Class ImportCommon
             Else
 
                 '--- if the CRC hasnt changed since last import - dont re-import
-                If templateStructure.RowCRCCheck() Then
+                If Not templateStructure.RowCRCCheck() Then
                 Else
                     Dim DataErrorText As String
 

@@ -35,8 +35,9 @@ Partial Public Class zSheetSettings
         If Not excelHelper.DoesSheetExist(settings.settingsSheetName) Then Exit Sub
         Dim sheet As Excel._Worksheet = CType(excelHelper.ActiveWindow, Excel.Window).Application.Sheets(settings.settingsSheetName)
         Dim used As Excel.Range = sheet.UsedRange
-        Dim lastRow As Long = used.Row + used.Rows.Count + 1
-        Dim lastCol As Long = used.Column + used.Columns.Count + 1
+        ' At least down to A102, the last setting the code reads, and across its type and name.
+        Dim lastRow As Long = Math.Max(used.Row + used.Rows.Count + 1, 102)
+        Dim lastCol As Long = Math.Max(used.Column + used.Columns.Count + 1, 3)
         SettingsSheetContents = sheet.Range("A1:" & excelHelper.FuncGetColumnLetterFromNumber(lastCol) & lastRow).Value2
         SettingsSheetContentsTopRow = 1
         Last_GetSettingByRef = excelHelper.WorkbookGetFullPath

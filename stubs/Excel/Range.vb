@@ -601,8 +601,8 @@ Public Class Range
     ''' <summary>Widths in characters per column (8.43 by default); Width in points.</summary>
     Public Property ColumnWidth As Object
         Get
-            Dim w As Double = 8.43
-            Sheet.ColWidths.TryGetValue(C1, w)
+            Dim w As Double
+            If Not Sheet.ColWidths.TryGetValue(C1, w) Then w = 8.43
             Return w
         End Get
         Set(ByVal v As Object)
@@ -613,8 +613,8 @@ Public Class Range
     End Property
     Public Property RowHeight As Object
         Get
-            Dim h As Double = 15
-            Sheet.RowHeights.TryGetValue(R1, h)
+            Dim h As Double
+            If Not Sheet.RowHeights.TryGetValue(R1, h) Then h = 15
             Return h
         End Get
         Set(ByVal v As Object)
@@ -637,8 +637,8 @@ Public Class Range
         Get
             Dim w As Double = 0
             For c As Integer = C1 To Math.Min(C2, C1 + 1000)
-                Dim cw As Double = 8.43
-                Sheet.ColWidths.TryGetValue(c, cw)
+                Dim cw As Double
+                If Not Sheet.ColWidths.TryGetValue(c, cw) Then cw = 8.43
                 w += cw * 5.6
             Next
             Return w

@@ -76,7 +76,8 @@ Public NotInheritable Class DialogAnswers
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
-            If Not f.Modal Then Continue For
+            ' a box of another thread (the warm-up's) may stay open: it must not hold up the rest
+            If Not f.Modal OrElse f.InvokeRequired Then Continue For
             For Each a In answers
                 Dim b As Button = FindButton(f, a)
                 If b IsNot Nothing Then
@@ -90,7 +91,7 @@ Public NotInheritable Class DialogAnswers
 
     Private Shared Function FindButton(ByVal c As Control, ByVal text As String) As Button
         For Each child As Control In c.Controls
-            If TypeOf child Is Button AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
+            If TypeOf child Is Button AndAlso child.Visible AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
             Dim inner = FindButton(child, text)
             If inner IsNot Nothing Then Return inner
         Next
@@ -98,7 +99,9 @@ Public NotInheritable Class DialogAnswers
     End Function
 
     Private Shared Function AllText(ByVal c As Control) As String
-        Dim s As String = ""
+        ' Mono's message box draws its text itself: it is read from the box.
+        Dim boxText = c.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim s As String = If(boxText Is Nothing, "", CStr(boxText.GetValue(c)) & " ")
         For Each child As Control In c.Controls
             If Not TypeOf child Is Button AndAlso child.Text <> "" Then s &= child.Text & " "
             s &= AllText(child)

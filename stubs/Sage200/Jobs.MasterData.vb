@@ -1,0 +1,33 @@
+' Stand-in for the Sage 200 SDK: master-data records (nominal accounts, …) found and kept unique by their full key.
+Option Strict Off
+
+Namespace Sage.Accounting.NominalLedger
+    Partial Public Class NominalCodeFactory
+        ''' <summary>A nominal specification: the account with that reference, cost centre and department.</summary>
+        Public Overrides Function Fetch(ParamArray args() As Object) As NominalCode
+            If args IsNot Nothing AndAlso args.Length = 1 AndAlso TypeOf args(0) Is Sage.Accounting.Common.NominalSpecification Then
+                Dim s = CType(args(0), Sage.Accounting.Common.NominalSpecification)
+                Return Sage.ObjectStore.Store.Current.Rows(GetType(NominalCode)).Cast(Of NominalCode)().FirstOrDefault(Function(n) SameAccount(n, s.Reference, s.CostCentre, s.Department))
+            End If
+            Return MyBase.Fetch(args)
+        End Function
+
+        Friend Shared Function SameAccount(n As NominalCode, reference As Object, costCentre As Object, department As Object) As Boolean
+            Return String.Equals(n.Reference, Sage.ObjectStore.Posting.CodeText(reference), StringComparison.OrdinalIgnoreCase) AndAlso
+                String.Equals(Sage.ObjectStore.Posting.CodeText(n.CostCentre), Sage.ObjectStore.Posting.CodeText(costCentre), StringComparison.OrdinalIgnoreCase) AndAlso
+                String.Equals(Sage.ObjectStore.Posting.CodeText(n.Department), Sage.ObjectStore.Posting.CodeText(department), StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+    Partial Public Class NominalCode
+        ''' <summary>An account is unique by reference, cost centre and department together.</summary>
+        Public Overrides Sub Validate()
+            If Reference.Trim() = "" Then Throw New Sage.Accounting.Exceptions.SageAccountingException("NominalCode: Reference is required.")
+            For Each o As NominalCode In Sage.ObjectStore.Store.Current.Table(GetType(NominalCode))
+                If o IsNot Me AndAlso o.Id <> Id AndAlso NominalCodeFactory.SameAccount(o, Reference, CostCentre, Department) Then
+                    Throw New Sage.Accounting.Exceptions.SageAccountingException("NominalCode: Reference '" & Reference & "' already exists.")
+                End If
+            Next
+        End Sub
+    End Class
+End Namespace
