@@ -31,3 +31,31 @@ Namespace Sage.Accounting.NominalLedger
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Accounting.SOP
+    Partial Public Class SOPLedger
+        ''' <summary>The ledger's settings are the company's SOP settings record.</summary>
+        Public Sub New()
+            Setting = If(Sage.ObjectStore.Store.Current.Rows(GetType(SOPSetting)).FirstOrDefault(), New SOPSetting)
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.SystemManager
+    Partial Public Class CostCentre
+        ''' <summary>The code column as FetchWithCostCentreCode names it.</summary>
+        Public ReadOnly Property CostCentreCode As String
+            Get
+                Return Code
+            End Get
+        End Property
+    End Class
+    Partial Public Class Department
+        ''' <summary>The code column as FetchWithDepartmentCode names it.</summary>
+        Public ReadOnly Property DepartmentCode As String
+            Get
+                Return Code
+            End Get
+        End Property
+    End Class
+End Namespace

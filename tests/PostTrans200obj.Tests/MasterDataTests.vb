@@ -89,4 +89,58 @@ Public Class MasterDataTests
         seen = ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
+
+    ''' <summary>The Cost Centres sheet of the nominal example, or the same sheet made a departments template (its A1 type and tag names).</summary>
+    Private Shared Function CodeAndNameSheet(typeCode As String) As Excel.Worksheet
+        Dim ws = OpenSheet("Sage200 Nominal.xls", "Cost Centres")
+        If typeCode = "SAGE200DEPART" Then
+            Dim c = CType(ws.Range("A1"), Excel.Range).Comment
+            c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
+            SetRow(ws, 1, 1, "DpPosted", "DpCRC", "DpCode", "DpName")
+        End If
+        Return ws
+    End Function
+
+    Private Shared Function CodeName(typeCode As String, code As String) As String
+        Dim r As Object = If(typeCode = "SAGE200DEPART",
+            CObj(Sage.Accounting.SystemManager.DepartmentFactory.Factory.FetchWithDepartmentCode(code)),
+            Sage.Accounting.SystemManager.CostCentreFactory.Factory.FetchWithCostCentreCode(code))
+        Return If(r Is Nothing, Nothing, CStr(r.Name))
+    End Function
+
+    ''' <summary>Cost centre and department import (ImportCommon.ImportRow): an existing code renamed, a new one created, an over-long code reported; the next import skips the done rows through their checksums.</summary>
+    <Theory>
+    <InlineData("SAGE200COSTCENTRE", "ADM")>
+    <InlineData("SAGE200DEPART", "SAL")>
+    Public Sub CodeAndNameImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows(typeCode As String, existing As String)
+        Dim ws = CodeAndNameSheet(typeCode)
+        SetRow(ws, 5, 3, existing, "Renamed " & existing)
+        SetRow(ws, 6, 3, "NTH", "North")
+        SetRow(ws, 7, 3, "LONG", "Too long")
+        Dim seen = ImportSheet("OK")
+        Assert.Contains(seen, Function(s) s.Contains("Code cannot not be longer than 3"))
+        Assert.Equal({"UPDATED", "POSTED", "ERROR:Code cannot not be longer than 3"}, {Cell(ws, 5, 1), Cell(ws, 6, 1), Cell(ws, 7, 1)})
+        Assert.Equal({"Renamed " & existing, "North", Nothing}, {CodeName(typeCode, existing), CodeName(typeCode, "NTH"), CodeName(typeCode, "LONG")})
+
+        SetRow(ws, 7, 3, "STH", "South")
+        seen = ImportSheet("OK")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 0 updated"))
+        Assert.Equal("South", CodeName(typeCode, "STH"))
+    End Sub
+
+    ''' <summary>Cost centre and department extract (Extract button, "Overwrite all" in its criteria dialog): every coded record written with its checksum, so importing the unchanged sheet changes nothing.</summary>
+    <Theory>
+    <InlineData("SAGE200COSTCENTRE", "Production")>
+    <InlineData("SAGE200DEPART", "Sales")>
+    Public Sub CodeAndNameExtractWritesTheRecordsWithChecksumsThatReimportUnchanged(typeCode As String, seeded As String)
+        Dim ws = CodeAndNameSheet(typeCode)
+        Dim seen = Extract("Overite All", "OK")
+        Assert.Contains(seen, Function(s) s.StartsWith("Extract Data"))
+        Dim count = CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
+        Assert.Contains(seeded, Enumerable.Range(5, count).Select(Function(r) Cell(ws, r, 4)))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", Cell(ws, r, 2)))
+
+        seen = ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
 End Class
