@@ -87,7 +87,7 @@ Public Class ImportSage200stkLoc
         If Not IsNothing(record) Then
         Else
             addNew = True
-            record = WarehouseFactory.FetchHomeWarehouse()
+            record = WarehouseFactory.Factory.CreateNew()
             record.Name = DetailCode
         End If
 

@@ -59,3 +59,14 @@ Namespace Sage.Accounting.SystemManager
         End Property
     End Class
 End Namespace
+
+Namespace Sage.Accounting.NominalLedger
+    Partial Public Class NominalCategory
+        ''' <summary>The code column as FetchWithNominalCategoryCode names it.</summary>
+        Public ReadOnly Property NominalCategoryCode As String
+            Get
+                Return Code
+            End Get
+        End Property
+    End Class
+End Namespace

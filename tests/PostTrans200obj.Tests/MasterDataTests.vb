@@ -90,55 +90,86 @@ Public Class MasterDataTests
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
 
-    ''' <summary>The Cost Centres sheet of the nominal example, or the same sheet made a departments template (its A1 type and tag names).</summary>
-    Private Shared Function CodeAndNameSheet(typeCode As String) As Excel.Worksheet
+    ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the type's status, checksum, key and description tags.</summary>
+    Private Shared Function CodeAndDescriptionSheet(typeCode As String, tags As String) As Excel.Worksheet
         Dim ws = OpenSheet("Sage200 Nominal.xls", "Cost Centres")
-        If typeCode = "SAGE200DEPART" Then
-            Dim c = CType(ws.Range("A1"), Excel.Range).Comment
-            c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
-            SetRow(ws, 1, 1, "DpPosted", "DpCRC", "DpCode", "DpName")
-        End If
+        Dim c = CType(ws.Range("A1"), Excel.Range).Comment
+        c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
+        SetRow(ws, 1, 1, tags.Split(","c))
         Return ws
     End Function
 
-    Private Shared Function CodeName(typeCode As String, code As String) As String
-        Dim r As Object = If(typeCode = "SAGE200DEPART",
-            CObj(Sage.Accounting.SystemManager.DepartmentFactory.Factory.FetchWithDepartmentCode(code)),
-            Sage.Accounting.SystemManager.CostCentreFactory.Factory.FetchWithCostCentreCode(code))
-        Return If(r Is Nothing, Nothing, CStr(r.Name))
+    ''' <summary>Records of the simple code-and-description types, by the collection their extract reads.</summary>
+    Private Shared Function Descriptions(typeCode As String) As Dictionary(Of String, String)
+        Dim records As IEnumerable, key = "Code", desc = "Description"
+        Select Case typeCode
+            Case "SAGE200COSTCENTRE" : records = New Sage.Accounting.SystemManager.CostCentres : desc = "Name"
+            Case "SAGE200DEPART" : records = New Sage.Accounting.SystemManager.Departments : desc = "Name"
+            Case "SAGE200NOMREPCAT" : records = New Sage.Accounting.NominalLedger.NominalCategories
+            Case "SAGE200STKLOC" : records = New Sage.Accounting.Stock.Warehouses : key = "Name"
+            Case "SAGE200PRICEBAND" : records = New Sage.Accounting.PriceBook.PriceBands : key = "Name"
+            Case Else : records = New Sage.Accounting.Stock.ProductGroups
+        End Select
+        Dim d As New Dictionary(Of String, String)
+        For Each r As Object In records
+            d(CStr(r.Fields(key).Value)) = CStr(r.Fields(desc).Value)
+        Next
+        Return d
     End Function
 
-    ''' <summary>Cost centre and department import (ImportCommon.ImportRow): an existing code renamed, a new one created, an over-long code reported; the next import skips the done rows through their checksums.</summary>
+    ''' <summary>Import of the code-and-description types: new records created, an over-long code reported in the status column; on the next import a changed row is updated, an unchanged one skipped through its checksum, the put-right row created.</summary>
     <Theory>
-    <InlineData("SAGE200COSTCENTRE", "ADM")>
-    <InlineData("SAGE200DEPART", "SAL")>
-    Public Sub CodeAndNameImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows(typeCode As String, existing As String)
-        Dim ws = CodeAndNameSheet(typeCode)
-        SetRow(ws, 5, 3, existing, "Renamed " & existing)
-        SetRow(ws, 6, 3, "NTH", "North")
-        SetRow(ws, 7, 3, "LONG", "Too long")
-        Dim seen = ImportSheet("OK")
-        Assert.Contains(seen, Function(s) s.Contains("Code cannot not be longer than 3"))
-        Assert.Equal({"UPDATED", "POSTED", "ERROR:Code cannot not be longer than 3"}, {Cell(ws, 5, 1), Cell(ws, 6, 1), Cell(ws, 7, 1)})
-        Assert.Equal({"Renamed " & existing, "North", Nothing}, {CodeName(typeCode, existing), CodeName(typeCode, "NTH"), CodeName(typeCode, "LONG")})
+    <InlineData("SAGE200COSTCENTRE", "CcPosted,CcCRC,CcCode,CcName")>
+    <InlineData("SAGE200DEPART", "DpPosted,DpCRC,DpCode,DpName")>
+    <InlineData("SAGE200NOMREPCAT", "RcPosted,RcCRC,RcCode,RcDescription")>
+    <InlineData("SAGE200STKLOC", "LcPosted,LcCRC,LcName,LcDescription")>
+    <InlineData("SAGE200PRICEBAND", "PbPosted,PbCRC,PbName,PbDescription")>
+    <InlineData("SAGE200STKPRDGRP", "SgPosted,SgCRC,SgCode,SgDescription")>
+    Public Sub CodeAndDescriptionImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows(typeCode As String, tags As String)
+        Dim ws = CodeAndDescriptionSheet(typeCode, tags)
+        SetRow(ws, 5, 3, "Q1", "First")
+        SetRow(ws, 6, 3, "Q2", "Second")
+        SetRow(ws, 7, 3, New String("L"c, 40), "Too long")
+        Dim seen = ImportSheet("OK", "Yes")
+        Assert.Equal({"POSTED", "POSTED"}, {Cell(ws, 5, 1), Cell(ws, 6, 1)})
+        Assert.Matches("^ERROR:.*cannot not be longer than \d+$", Cell(ws, 7, 1))
 
-        SetRow(ws, 7, 3, "STH", "South")
-        seen = ImportSheet("OK")
-        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 0 updated"))
-        Assert.Equal("South", CodeName(typeCode, "STH"))
+        SetRow(ws, 5, 4, "First renamed")
+        SetRow(ws, 7, 3, "Q3")
+        seen = ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 1 updated"))
+        Assert.Equal({"UPDATED", "", "POSTED"}, {Cell(ws, 5, 1), Cell(ws, 6, 1), Cell(ws, 7, 1)})
+        Dim d = Descriptions(typeCode)
+        Assert.Equal({"First renamed", "Second", "Too long"}, {d("Q1"), d("Q2"), d("Q3")})
+        Assert.False(d.ContainsKey(New String("L"c, 40)))
     End Sub
 
-    ''' <summary>Cost centre and department extract (Extract button, "Overwrite all" in its criteria dialog): every coded record written with its checksum, so importing the unchanged sheet changes nothing.</summary>
+    ''' <summary>Extract of the code-and-description types (Extract button, "Overwrite all" in its criteria dialog): the company's records written with their checksums, so importing the unchanged sheet changes nothing.</summary>
     <Theory>
-    <InlineData("SAGE200COSTCENTRE", "Production")>
-    <InlineData("SAGE200DEPART", "Sales")>
-    Public Sub CodeAndNameExtractWritesTheRecordsWithChecksumsThatReimportUnchanged(typeCode As String, seeded As String)
-        Dim ws = CodeAndNameSheet(typeCode)
+    <InlineData("SAGE200COSTCENTRE", "CcPosted,CcCRC,CcCode,CcName")>
+    <InlineData("SAGE200DEPART", "DpPosted,DpCRC,DpCode,DpName")>
+    <InlineData("SAGE200NOMREPCAT", "RcPosted,RcCRC,RcCode,RcDescription")>
+    <InlineData("SAGE200STKLOC", "LcPosted,LcCRC,LcName,LcDescription")>
+    <InlineData("SAGE200PRICEBAND", "PbPosted,PbCRC,PbName,PbDescription")>
+    <InlineData("SAGE200STKPRDGRP", "SgPosted,SgCRC,SgCode,SgDescription")>
+    Public Sub CodeAndDescriptionExtractWritesTheRecordsWithChecksumsThatReimportUnchanged(typeCode As String, tags As String)
+        If typeCode = "SAGE200NOMREPCAT" AndAlso Descriptions(typeCode).Count = 0 Then
+            Dim cat = Sage.Accounting.NominalLedger.NominalCategoryFactory.Factory.CreateNew()
+            cat.Code = "SAL" : cat.Description = "Sales"
+            cat.Update()
+        ElseIf typeCode = "SAGE200PRICEBAND" AndAlso Descriptions(typeCode).Count = 0 Then
+            Dim band As New Sage.Accounting.PriceBook.PriceBand
+            band.Name = "TRADE" : band.Fields("Description").Value = "Trade prices"
+            band.Update()
+        End If
+        Dim expected = Descriptions(typeCode).Where(Function(kv) kv.Key <> "").ToList()
+        Dim ws = CodeAndDescriptionSheet(typeCode, tags)
         Dim seen = Extract("Overite All", "OK")
         Assert.Contains(seen, Function(s) s.StartsWith("Extract Data"))
-        Dim count = CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
-        Assert.Contains(seeded, Enumerable.Range(5, count).Select(Function(r) Cell(ws, r, 4)))
-        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", Cell(ws, r, 2)))
+        Assert.Contains(seen, Function(s) s.Contains("written " & expected.Count & " records"))
+        Assert.Equal(expected.OrderBy(Function(kv) kv.Key).Select(Function(kv) kv.Key & "=" & kv.Value),
+                     Enumerable.Range(5, expected.Count).Select(Function(r) Cell(ws, r, 3) & "=" & Cell(ws, r, 4)).OrderBy(Function(s) s.Split("="c)(0)))
+        Assert.All(Enumerable.Range(5, expected.Count), Sub(r) Assert.StartsWith("_01", Cell(ws, r, 2)))
 
         seen = ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
