@@ -70,3 +70,21 @@ Namespace Sage.Accounting.NominalLedger
         End Property
     End Class
 End Namespace
+
+Namespace Sage.Accounting.SalesLedger
+    Partial Public Class Customer
+        ''' <summary>A customer keeps the layouts of its documents.</summary>
+        Public Sub New()
+            DocumentTypes = New Sage.Accounting.TradeLedger.TraderDocumentTypes
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.TradeLedger
+    Partial Public Class Trader
+        ''' <summary>A supplier keeps the layouts of its documents.</summary>
+        Public Sub New()
+            DocumentTypes = New TraderDocumentTypes
+        End Sub
+    End Class
+End Namespace

@@ -174,4 +174,56 @@ Public Class MasterDataTests
         seen = ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
+
+    ''' <summary>The Customers or Suppliers sheet of the test example (customer contact columns left out: the company's contact lists are not held).</summary>
+    Private Shared Function AccountSheet(sheet As String) As Excel.Worksheet
+        Dim ws = OpenSheet("Sage200 A TestSheet.xls", sheet)
+        CType(ws.Range("I1:L6"), Excel.Range).ClearContents()
+        Return ws
+    End Function
+
+    Private Shared Function AccountName(sheet As String, code As String) As String
+        Dim accounts As IEnumerable = If(sheet = "Customers", CType(New Sage.Accounting.SalesLedger.Customers, IEnumerable), New Sage.Accounting.PurchaseLedger.Suppliers)
+        For Each a As Object In accounts
+            If CStr(a.Reference) = code Then Return CStr(a.Name)
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Customer and supplier import: an account renamed (after the code's rename warning), a new account created, an over-long account code reported; the next import skips the done rows through their checksums.</summary>
+    <Theory>
+    <InlineData("Customers", "ABC001")>
+    <InlineData("Suppliers", "SUP001")>
+    Public Sub AccountImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows(sheet As String, existing As String)
+        Dim ws = AccountSheet(sheet)
+        SetRow(ws, 5, 3, existing, "Renamed " & existing)
+        SetRow(ws, 6, 3, "N" & existing, "New account", "1 New Road", "Hull", "HU1 1AA", "1000")
+        SetRow(ws, 7, 3, "TOOLONGCODE", "Too long", "", "", "", "1000")
+        Dim seen = ImportSheet("OK", "Yes", "Proceed")
+        Assert.Contains(seen, Function(s) s.Contains("is being changed for account '" & existing & "'"))
+        Assert.Equal({"UPDATED", "POSTED"}, {Cell(ws, 5, 1), Cell(ws, 6, 1)})
+        Assert.Matches("^ERROR:.*8", Cell(ws, 7, 1))
+        Assert.Equal({"Renamed " & existing, "New account", Nothing}, {AccountName(sheet, existing), AccountName(sheet, "N" & existing), AccountName(sheet, "TOOLONGCODE")})
+
+        SetRow(ws, 7, 3, "TOOLONG")
+        seen = ImportSheet("OK", "Yes", "Proceed")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 0 updated"))
+        Assert.Equal({"", "", "POSTED"}, {Cell(ws, 5, 1), Cell(ws, 6, 1), Cell(ws, 7, 1)})
+    End Sub
+
+    ''' <summary>Customer and supplier extract (Extract button, its account criteria dialog answered Extract): the accounts written with their checksums, so importing the unchanged sheet changes nothing.</summary>
+    <Theory>
+    <InlineData("Customers", "ABC001")>
+    <InlineData("Suppliers", "SUP001")>
+    Public Sub AccountExtractWritesTheAccountsWithChecksumsThatReimportUnchanged(sheet As String, seeded As String)
+        Dim ws = AccountSheet(sheet)
+        Dim seen = Extract("Extract", "OK")
+        Dim count = CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
+        Assert.Contains(seeded, Enumerable.Range(5, count).Select(Function(r) Cell(ws, r, 3)))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", Cell(ws, r, 2)))
+        Assert.Equal("", Cell(ws, 5 + count, 3))
+
+        seen = ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
 End Class
