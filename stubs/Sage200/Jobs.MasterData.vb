@@ -88,3 +88,12 @@ Namespace Sage.Accounting.TradeLedger
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Accounting.PriceBook
+    Partial Public Class PriceBand
+        ''' <summary>A band is a standard one (1) unless made a promotion (PriceBandTypeEnum.Promotion, 0).</summary>
+        Public Sub New()
+            PriceBandType = 1
+        End Sub
+    End Class
+End Namespace
