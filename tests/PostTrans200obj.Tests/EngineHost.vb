@@ -76,8 +76,7 @@ Public NotInheritable Class DialogAnswers
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
-            ' a box of another thread (the warm-up's) may stay open: it must not hold up the rest
-            If Not f.Modal OrElse f.InvokeRequired Then Continue For
+            If Not f.Modal Then Continue For
             For Each a In answers
                 Dim b As Button = FindButton(f, a)
                 If b IsNot Nothing Then
