@@ -15,7 +15,7 @@ Public Class EventJobsTests
     Public Sub TypedLookupStopsAtTheLicenceCheckWithItsMessage()
         Dim wb = EngineHost.Open(Book("THTransactionType=SI", "THAccCode=", "|TLStock^"))
         Try
-            Using d As New DialogAnswers("OK")
+            Using d As New DialogAnswers("OK"), p As New PickRow()
                 EngineHost.App.TypeIntoCell("C4", "AB")
                 Pump(20)
                 Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
@@ -72,7 +72,113 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Nominal look-up on a line: "40" lists both sales accounts, the chosen one is written back into the typed cell; cost centre and department lists come from the company.</summary>
+    <Fact>
+    Public Sub NominalLookupPicksAnAccountAndWritesItBack()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^|TLNomCode^", "||40"))
+        Try
+            Dim db = Globals.acc.curDB
+            Dim picked As String
+            Using p As New PickRow("4010")
+                picked = db.gl.SearchForTyedSoFar(False, "40", "Select Nominal", True, SageLine200gl.NominalTypeEnum.none, SageLine200gl.NominalMajTypeEnum.none, True, "")
+                Assert.Equal({"4000", "4010"}, p.Rows)
+            End Using
+            Assert.Equal("4010, Sales - Services", picked)
+            Paste(30, 3, picked)
+            Assert.Equal("4010, Sales - Services", wb.ActiveSheet.Range("C30").Text)
+            Using p As New PickRow("WKS")
+                Assert.Equal("WKS, Workshop", db.gl.lookup.department.SearchForTyedSoFar(False, " ", "Select Department", True, -1, False))
+                Assert.Equal({"", "SAL", "WKS"}, p.Rows)
+            End Using
+            ' one cost centre starts with "P": no list, it comes straight back
+            Assert.Equal("PRD, Production", db.gl.lookup.costCentre.SearchForTyedSoFar(False, "P", "Select Cost Centre", True, -1, False))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Stock look-up: the typed part finds the one matching item and it is written back; the warehouse look-up finds the warehouse; an unknown code finds nothing.</summary>
+    <Fact>
+    Public Sub StockLookupFindsTheItemAndWarehouse()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^|TLLoc^", "|WID|HO"))
+        Try
+            Dim db = Globals.acc.curDB
+            Dim stock = db.stock.SearchForTyedSoFar(False, "WID", "Select Stock", True, False, False, False, 0)
+            Assert.Equal("WIDGET01, Widget", stock)
+            Paste(30, 2, stock)
+            Assert.Equal("WIDGET01, Widget", wb.ActiveSheet.Range("B30").Text)
+            Assert.Equal("HOME, Home warehouse", db.stock.lookup.location.SearchForTyedSoFar(False, "HO", "Select Warehouse", True, 150, False))
+            Assert.Equal("", db.stock.SearchForTyedSoFar(False, "NOSUCH", "Select Stock", True, False, False, False, 0))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Tax and currency look-ups: " " (a words search) lists every tax code, "E" lists the currencies whose code starts so; the chosen ones come back as "code, name".</summary>
+    <Fact>
+    Public Sub TaxAndCurrencyLookupsListTheCompanyCodes()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^|TLTaxCode^"))
+        Try
+            Dim db = Globals.acc.curDB
+            Using p As New PickRow("1")
+                Assert.Equal("1, Standard rate", db.vat.SearchForTyedSoFar(False, " ", "Select Tax", True, False, False, False))
+                Assert.Equal({"0", "1", "2", "5"}, p.Rows)
+            End Using
+            Using p As New PickRow("EUR")
+                Assert.Equal("EUR, Euro", db.currency.SearchForTyedSoFar(False, "E", "Select Currency", True, False, False))
+                Assert.Equal("Select Currency", p.Title)
+            End Using
+            Using p As New PickRow("FR")
+                Assert.Equal("FR, France", db.lookup.countryCode.SearchForTyedSoFar(False, " ", "Select Country", True, -1, False))
+                Assert.Equal({"GB", "IE", "FR", "DE", "US"}, p.Rows)
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Double-click on the account header cell: the ledger window opens on that customer with its posted transactions.</summary>
+    <Fact>
+    Public Sub DoubleClickOnTheAccountShowsItsLedger()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            Dim cust = Sage.Accounting.SalesLedger.CustomersFactory.Factory.CreateNew()("ABC001")
+            Sage.ObjectStore.Posting.SalesEntry(cust, 8, "INV-7001", "PO-77", Date.Today, Nothing, 100D, 20D, 1D, Sage.ObjectStore.Posting.NextUrn(), Nothing)
+            Using w As New WindowReader("frmShowLedger"), d As New DialogAnswers("OK")
+                EngineHost.App.DoubleClickCell("C4")
+                Pump(40)
+                Assert.True(w.Seen, "ledger window shown")
+                Assert.Contains(w.Rows, Function(r) r.Contains("PO-77") AndAlso r.Contains("120"))
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Double-click on a stock code in a line: the stock level window shows the item's warehouses.</summary>
+    <Fact>
+    Public Sub DoubleClickOnAStockLineShowsItsLevels()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^", "|WIDGET01"))
+        Try
+            Using w As New WindowReader("frmShowStockLevel"), d As New DialogAnswers("OK")
+                EngineHost.App.DoubleClickCell("B30")
+                Pump(40)
+                Assert.True(w.Seen, "stock level window shown")
+                Assert.Contains(w.Rows, Function(r) r.Contains("HOME"))
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
+
+    ''' <summary>Hands a chosen code on as the look-up does: queued for the cell, written by the PASTE message.</summary>
+    Private Shared Sub Paste(ByVal row As Integer, ByVal col As Integer, ByVal value As String)
+        Globals.updateCellsAfterLookup.AddCellToWriteTo(row, col, value)
+        Globals.message.sendCommand("PASTE")
+        Pump(10)
+    End Sub
 
     Private Shared Sub Pump(ByVal ticks As Integer)
         For i = 1 To ticks
@@ -198,6 +304,56 @@ Public NotInheritable Class PickRow
         Next
         Return Nothing
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Stop()
+        timer.Dispose()
+    End Sub
+End Class
+
+''' <summary>Reads a window the code shows (by its class name) once it has filled: the rows of its lists and its texts, then closes it.</summary>
+Public NotInheritable Class WindowReader
+    Implements IDisposable
+    Private ReadOnly timer As New Timer With {.Interval = 300}
+    Private ReadOnly typeName As String
+    Private ticks As Integer = 0
+    Public Rows As New List(Of String)
+    Public Seen As Boolean = False
+
+    Public Sub New(ByVal typeName As String)
+        Me.typeName = typeName
+        AddHandler timer.Tick, AddressOf Read
+        timer.Start()
+    End Sub
+
+    Private Sub Read(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            If f.GetType().Name <> typeName OrElse Not f.Visible Then Continue For
+            ticks += 1
+            If ticks < 3 Then Return
+            Seen = True
+            Collect(f)
+            f.Close()
+            Return
+        Next
+    End Sub
+
+    Private Sub Collect(ByVal c As Control)
+        For Each child As Control In c.Controls
+            If TypeOf child Is ListView Then
+                For Each it As ListViewItem In CType(child, ListView).Items
+                    Rows.Add(String.Join("|", it.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(x) x.Text)))
+                Next
+            ElseIf TypeOf child Is ListBox Then
+                For Each it In CType(child, ListBox).Items
+                    Rows.Add(CStr(it))
+                Next
+            ElseIf TypeOf child Is TextBox OrElse TypeOf child Is Label Then
+                Rows.Add(child.Text)
+            End If
+            Collect(child)
+        Next
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         timer.Stop()
