@@ -2427,7 +2427,7 @@ End Class
 Public Class SupplierContactViewsFactory
 Inherits Sage.ObjectStore.FactoryBase(Of SupplierContactViewsFactory, Sage.Accounting.PurchaseLedger.SupplierContactViews)
     Public Function FetchWithSupplier(ParamArray a() As Object) As Sage.Accounting.PurchaseLedger.SupplierContactViews
-    Return FetchWhere("Supplier", a(0))
+    Dim v As New Sage.Accounting.PurchaseLedger.SupplierContactViews : v.Query.Filters.Add(New Sage.ObjectStore.Filter("Supplier", a(0))) : Return v
     End Function
 End Class
 Public Class SupplierContactView
@@ -3427,7 +3427,7 @@ End Class
 Public Class CustomerContactViewsFactory
 Inherits Sage.ObjectStore.FactoryBase(Of CustomerContactViewsFactory, Sage.Accounting.SalesLedger.CustomerContactViews)
     Public Function FetchWithCustomer(ParamArray a() As Object) As Sage.Accounting.SalesLedger.CustomerContactViews
-    Return FetchWhere("Customer", a(0))
+    Dim v As New Sage.Accounting.SalesLedger.CustomerContactViews : v.Query.Filters.Add(New Sage.ObjectStore.Filter("Customer", a(0))) : Return v
     End Function
 End Class
 Public Class CustomerContactView

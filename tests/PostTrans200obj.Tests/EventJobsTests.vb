@@ -171,6 +171,29 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Double-click on a posted line's status: the print options window opens (A1 setting 33), "Print to printer" and Print/Send hand the order to the print server through a request file in PrintSemephore.</summary>
+    <Fact>
+    Public Sub DoubleClickOnAPostedOrderHandsItToThePrintServer()
+        Dim wb = OpenConnected(Book("THTransactionType=SO", "THAccCode=ABC001", "|TLStock^", "|WIDGET01"))
+        Dim requests As String = IO.Path.Combine(EngineHost.WorkingDirectory, "PrintSemephore")
+        Try
+            wb.ActiveSheet.Range("A30").Value = "POSTED:SO12_0"
+            Using pr As New PrintOptionsAnswer(), d As New DialogAnswers("OK")
+                EngineHost.App.DoubleClickCell("A30")
+                Pump(40)
+                Assert.Equal("Sales Order SO12", pr.Title)
+            End Using
+            Dim request = IO.Directory.GetFiles(requests, "p*.txt").Single()
+            Dim text = IO.File.ReadAllText(request)
+            Assert.Contains("<DocNo>12</DocNo>", text)
+            Assert.Contains("<Destination>1</Destination>", text)
+            Assert.Contains("<Filename>#SOPOrderAcknowledgement</Filename>", text)
+        Finally
+            wb.Close(False)
+            If IO.Directory.Exists(requests) Then IO.Directory.Delete(requests, True)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>Hands a chosen code on as the look-up does: queued for the cell, written by the PASTE message.</summary>
@@ -208,7 +231,7 @@ Public Class EventJobsTests
                 hr += 1
             End If
         Next
-        sb.Append("</Table></Worksheet><Worksheet ss:Name=""PostTransSettings""><Table><Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row></Table></Worksheet></Workbook>")
+        sb.Append("</Table></Worksheet><Worksheet ss:Name=""PostTransSettings""><Table><Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""140""><Cell ss:Index=""3""><Data ss:Type=""String"">end of settings</Data></Cell></Row></Table></Worksheet></Workbook>")
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "j16_" & Guid.NewGuid().ToString("N") & ".xls")
         IO.File.WriteAllText(file, sb.ToString())
         Return file
@@ -354,6 +377,43 @@ Public NotInheritable Class WindowReader
             Collect(child)
         Next
     End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Stop()
+        timer.Dispose()
+    End Sub
+End Class
+
+''' <summary>Answers the print options window (frmPrint): ticks "Print to printer" and presses Print/Send.</summary>
+Public NotInheritable Class PrintOptionsAnswer
+    Implements IDisposable
+    Private ReadOnly timer As New Timer With {.Interval = 200}
+    Public Title As String = Nothing
+
+    Public Sub New()
+        AddHandler timer.Tick, AddressOf Answer
+        timer.Start()
+    End Sub
+
+    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            If f.GetType().Name <> "frmPrint" OrElse Not f.Visible Then Continue For
+            Title = f.Text
+            Dim controls = All(f).ToList()
+            CType(controls.First(Function(c) TypeOf c Is CheckBox AndAlso c.Text = "Print to printer"), CheckBox).Checked = True
+            CType(controls.First(Function(c) TypeOf c Is Button AndAlso c.Text = "Print/Send"), Button).PerformClick()
+            Return
+        Next
+    End Sub
+
+    Private Shared Iterator Function All(ByVal c As Control) As IEnumerable(Of Control)
+        For Each child As Control In c.Controls
+            Yield child
+            For Each inner In All(child)
+                Yield inner
+            Next
+        Next
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         timer.Stop()
