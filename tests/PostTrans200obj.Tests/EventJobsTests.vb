@@ -194,6 +194,35 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>After a clean transaction import the header's next-sheet cells are acted on: THPostNextSheet3 switches to the named sheet, THPostNextSheet switches and presses Import there (which stops at its licence check here).</summary>
+    <Fact>
+    Public Sub AfterAnImportTheNextSheetIsSwitchedToOrPosted()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "THPostNextSheet3=Second", "|TLStock^", "@Second"))
+        Try
+            Globals.templateStructControl.ReadTransHeaderStructureAboveTagLineWithValues()
+            Using d As New DialogAnswers("OK")
+                Call New zTransactionFunctions().PostNextSheetIfNeedBe()
+                Pump(10)
+                Assert.DoesNotContain(d.Seen, Function(m) m.Contains("Selecting Sheet"))
+            End Using
+            Assert.Equal("Second", wb.ActiveSheet.Name)
+        Finally
+            wb.Close(False)
+        End Try
+        wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "THPostNextSheet=Second", "|TLStock^", "@Second"))
+        Try
+            Globals.templateStructControl.ReadTransHeaderStructureAboveTagLineWithValues()
+            Using d As New DialogAnswers("OK", "No"), p As New PickRow()
+                Call New zTransactionFunctions().PostNextSheetIfNeedBe()
+                Pump(30)
+                Assert.Equal("Second", wb.ActiveSheet.Name)
+                Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>Hands a chosen code on as the look-up does: queued for the cell, written by the PASTE message.</summary>
@@ -211,13 +240,16 @@ Public Class EventJobsTests
         Application.DoEvents()
     End Sub
 
-    ''' <summary>A transaction workbook made for a run: A1 names the type, header cells "tag=value" from row 3 (label in B, value in C with the tag as comment), "|tags" gives the tag row 28 (from column 2), further "|values" the lines from row 30.</summary>
+    ''' <summary>A transaction workbook made for a run: A1 names the type, header cells "tag=value" from row 3 (label in B, value in C with the tag as comment), "|tags" gives the tag row 28 (from column 2), further "|values" the lines from row 30, "@name" one more sheet.</summary>
     Friend Shared Function Book(ByVal ParamArray parts As String()) As String
         Dim sb As New Text.StringBuilder("<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet""><Worksheet ss:Name=""Trans""><Table>")
         sb.Append("<Row ss:Index=""1""><Cell><Data ss:Type=""String"">SAGE200TRANS</Data><Comment><ss:Data>SAGE200TRANS&#10;Settings:&#10;&lt;headerpath&gt;&lt;/headerpath&gt;&lt;linepath&gt;&lt;/linepath&gt;&lt;settings&gt;" & Settings & "&lt;/settings&gt;</ss:Data></Comment></Cell></Row>")
         Dim hr As Integer = 3, lr As Integer = 28
+        Dim extra As String = ""
         For Each p In parts
-            If p.StartsWith("|") Then
+            If p.StartsWith("@") Then
+                extra &= "<Worksheet ss:Name=""" & p.Substring(1) & """><Table><Row><Cell><Data ss:Type=""String"">" & p.Substring(1) & "</Data></Cell></Row></Table></Worksheet>"
+            ElseIf p.StartsWith("|") Then
                 sb.Append("<Row ss:Index=""" & lr & """>" & If(lr = 28, Cell(1, "TLPosted", Nothing), ""))
                 Dim v = p.Substring(1).Split("|"c)
                 For c As Integer = 0 To v.Length - 1
@@ -231,7 +263,7 @@ Public Class EventJobsTests
                 hr += 1
             End If
         Next
-        sb.Append("</Table></Worksheet><Worksheet ss:Name=""PostTransSettings""><Table><Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""140""><Cell ss:Index=""3""><Data ss:Type=""String"">end of settings</Data></Cell></Row></Table></Worksheet></Workbook>")
+        sb.Append("</Table></Worksheet>" & extra & "<Worksheet ss:Name=""PostTransSettings""><Table><Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""140""><Cell ss:Index=""3""><Data ss:Type=""String"">end of settings</Data></Cell></Row></Table></Worksheet></Workbook>")
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "j16_" & Guid.NewGuid().ToString("N") & ".xls")
         IO.File.WriteAllText(file, sb.ToString())
         Return file
