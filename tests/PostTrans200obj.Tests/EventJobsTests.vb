@@ -199,9 +199,8 @@ Public Class EventJobsTests
     Public Sub AfterAnImportTheNextSheetIsSwitchedToOrPosted()
         Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "THPostNextSheet3=Second", "|TLStock^", "@Second"))
         Try
-            Globals.templateStructControl.ReadTransHeaderStructureAboveTagLineWithValues()
             Using d As New DialogAnswers("OK")
-                Call New zTransactionFunctions().PostNextSheetIfNeedBe()
+                ImportEnd()
                 Pump(10)
                 Assert.DoesNotContain(d.Seen, Function(m) m.Contains("Selecting Sheet"))
             End Using
@@ -211,9 +210,8 @@ Public Class EventJobsTests
         End Try
         wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "THPostNextSheet=Second", "|TLStock^", "@Second"))
         Try
-            Globals.templateStructControl.ReadTransHeaderStructureAboveTagLineWithValues()
             Using d As New DialogAnswers("OK", "No"), p As New PickRow()
-                Call New zTransactionFunctions().PostNextSheetIfNeedBe()
+                ImportEnd()
                 Pump(30)
                 Assert.Equal("Second", wb.ActiveSheet.Name)
                 Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
@@ -224,6 +222,14 @@ Public Class EventJobsTests
     End Sub
 
     ' ---- helpers ----
+
+    ''' <summary>The end of a clean transaction import as the Import button runs it (structure loaded for the import, header read, next-sheet step, job done).</summary>
+    Private Shared Sub ImportEnd()
+        Globals.templateStructControl.LoadStructure(zStructureControl.loadTypes.actionOnImportButton)
+        Globals.templateStructControl.ReadTransHeaderStructureAboveTagLineWithValues()
+        Call New zTransactionFunctions().PostNextSheetIfNeedBe()
+        Globals.templateStructControl.doneJob(zStructureControl.doneJobTypes.actionOnImportButton)
+    End Sub
 
     ''' <summary>Hands a chosen code on as the look-up does: queued for the cell, written by the PASTE message.</summary>
     Private Shared Sub Paste(ByVal row As Integer, ByVal col As Integer, ByVal value As String)
