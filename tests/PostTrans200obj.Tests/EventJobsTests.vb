@@ -221,6 +221,34 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Delivery address: a double-click on a delivery header cell runs the look-up's licence check, which stops it here with its message; behind it the customer's addresses are listed (invoice address first) and the chosen delivery address comes back.</summary>
+    <Fact>
+    Public Sub DeliveryAddressListsTheCustomersAddresses()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "THDelAdd1=", "|TLStock^"))
+        Try
+            Using d As New DialogAnswers("OK"), p As New PickRow()
+                EngineHost.App.DoubleClickCell("C5")
+                Pump(20)
+                Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
+            End Using
+            Assert.Equal("", wb.ActiveSheet.Range("C5").Text)
+            AddCustomer("ABD002", "Abbey Doors Ltd")
+            Dim db = Globals.acc.curDB
+            Assert.True(db.customer.GetRecord("ABD002"))
+            Dim site As New Sage.Accounting.SOP.CustDeliveryAddress With {.Customer = db.customer.rec, .Description = "Site", .PostalName = "Abbey Doors Yard", .AddressLine1 = "9 Dock Road", .PostCode = "HJ9 9ZZ"}
+            site.Update()
+            Dim chosen As Sage.Accounting.SOP.CustDeliveryAddress
+            Using p As New PickRow(CStr(CLng(site.CustDeliveryAddress)))
+                chosen = db.customer.DisplayDeliveryAddresses()
+                Assert.Equal("Addresses for ABD002 Abbey Doors Ltd", p.Title)
+                Assert.Equal(2, p.Rows.Count)
+            End Using
+            Assert.Equal("9 Dock Road", chosen.AddressLine1)
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>The end of a clean transaction import as the Import button runs it (structure loaded for the import, header read, next-sheet step, job done).</summary>
