@@ -69,9 +69,13 @@ Module Host
         Return If(a Is Nothing, Nothing, a.Substring(name.Length))
     End Function
 
-    ''' <summary>Lets the add-in's windows and timers run between the user's actions.</summary>
+    ''' <summary>Lets the add-in's windows and timers run between the user's actions (half a second, as Excel's message loop would).</summary>
     Private Sub Pump()
-        System.Windows.Forms.Application.DoEvents()
+        Dim until As Date = Date.Now.AddMilliseconds(500)
+        Do
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop While Date.Now < until
     End Sub
 
     ''' <summary>The first add-in registered to load at start-up (its class and dll from its CLSID), else the add-in module in addinDll.</summary>
