@@ -249,6 +249,30 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Whole-row fill: a stock code chosen on a stock sheet is handed on as EXTRACTLINE and the row is filled from the item in Sage.</summary>
+    <Fact>
+    Public Sub ChosenStockCodeFillsTheWholeRow()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Try
+            Using p As New PickRow(), d As New DialogAnswers("OK")
+                Globals.excelHelper.ExcelInitialise200(EngineHost.App.ActiveWindow, EngineHost.App)
+                Assert.True(Globals.templateStructControl.LoadStructure(zStructureControl.loadTypes.loadStructureIfNeeedBe))
+                Assert.True(Globals.templateStructControl.connectToAccountsIfNeedBe(Globals.templateStructControl.GetMultiCompanyCode(0), False))
+                Dim ws = wb.ActiveSheet
+                For Each c In {"D5", "E5", "F5", "G5"}
+                    ws.Range(c).Value = ""
+                Next
+                Dim tag = Globals.templateStructure.tagDefinitions.GetTagByName("StCode", False)
+                Call New SageLine200extractLine().processLookUpWholeLine("Sage200stk", "WIDGET01, Widget", 5, 3, tag)
+                Pump(20)
+                Assert.Equal("WIDGET01", ws.Range("C5").Text)
+                Assert.Equal("Widget", ws.Range("D5").Text)
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>The end of a clean transaction import as the Import button runs it (structure loaded for the import, header read, next-sheet step, job done).</summary>
