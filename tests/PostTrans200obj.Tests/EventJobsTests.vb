@@ -273,6 +273,33 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Postcode look-up: with a data key set it opens the address search, whose web service can't be reached here; the search shows the code's own (credits/error) message, nothing is chosen and the typed postcode stays.</summary>
+    <Fact>
+    Public Sub PostcodeLookupReportsTheUnreachableService()
+        Dim xml = "<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet""><Worksheet ss:Name=""Customers""><Table>" &
+                  "<Row ss:Index=""1""><Cell><Data ss:Type=""String"">CuPosted</Data><Comment><ss:Data>SAGE200CUST&#10;Settings:&#10;&lt;settings&gt;" & Settings & "&lt;/settings&gt;</ss:Data></Comment></Cell>" & Cell(2, "CuCode", Nothing) & Cell(3, "CuName", Nothing) & Cell(4, "CuAdd1", Nothing) & Cell(5, "CuAdd2", Nothing) & Cell(6, "CuAdd3", Nothing) & Cell(7, "CuAdd4", Nothing) & Cell(8, "CuMainPostcode^", Nothing) & "</Row>" &
+                  "<Row ss:Index=""5"">" & Cell(2, "ABC001", Nothing) & Cell(8, "HJ1 1AA", Nothing) & "</Row></Table></Worksheet>" &
+                  "<Worksheet ss:Name=""PostTransSettings""><Table><Row ss:Index=""140""><Cell ss:Index=""3""><Data ss:Type=""String"">end of settings</Data></Cell></Row></Table></Worksheet></Workbook>"
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "j16_" & Guid.NewGuid().ToString("N") & ".xls")
+        IO.File.WriteAllText(file, xml)
+        Dim wb = OpenConnected(file)
+        Dim key As String = Globals.settings.globalSettings.getSimply_DataKey()
+        Try
+            Globals.settings.globalSettings.setSimply_DataKey("HJ-TEST-KEY")
+            Using d As New DialogAnswers("OK", "Cancel")
+                Dim ret = Globals.accLookup.SearchForAddress(5, 8, False, "HJ1 1AA", "CuMainPostcode^")
+                Pump(10)
+                Assert.Equal("HJ1 1AA", ret)
+                Assert.Contains(d.Seen, Function(s) s.StartsWith("Simply Postcode Lookup"))
+                Assert.Contains(d.Seen, Function(s) s.StartsWith("PostTrans for Sage Line 200:"))
+            End Using
+            Assert.Equal("HJ1 1AA", wb.ActiveSheet.Range("H5").Text)
+        Finally
+            Globals.settings.globalSettings.setSimply_DataKey(key)
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>The end of a clean transaction import as the Import button runs it (structure loaded for the import, header read, next-sheet step, job done).</summary>
