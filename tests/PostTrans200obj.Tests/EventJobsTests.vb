@@ -395,7 +395,7 @@ End Class
 
 ''' <summary>
 ''' Answers a look-up's pick list (a modal window with a list view): records its rows, selects the row
-''' whose code is given (or leaves the selection as the list made it) and presses OK.
+''' whose code is given (else the first row when none is selected) and presses OK.
 ''' </summary>
 Public NotInheritable Class PickRow
     Implements IDisposable
@@ -403,7 +403,6 @@ Public NotInheritable Class PickRow
     Private ReadOnly code As String
     Public Rows As New List(Of String)
     Public Title As String = Nothing
-    Shared dumped As Boolean
 
     Public Sub New(Optional ByVal code As String = Nothing)
         Me.code = code
@@ -412,9 +411,6 @@ Public NotInheritable Class PickRow
     End Sub
 
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
-        For Each f0 As Form In Application.OpenForms
-            If f0.Text.StartsWith("Failed to talk") AndAlso Not dumped Then dumped = True : Console.WriteLine("STACK:" & Environment.StackTrace)
-        Next
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
             If Not f.Modal OrElse Not f.Visible Then Continue For
