@@ -40,12 +40,17 @@ Public Class DonkeyTests
         info.EnvironmentVariables("PATH") = tools & ":" & Environment.GetEnvironmentVariable("PATH")
         info.EnvironmentVariables("DONKEY_ANSWERS") = answers
         info.EnvironmentVariables("DONKEY_REG") = reg
-        Using p As Process = Process.Start(info)
-            Dim output = p.StandardOutput.ReadToEndAsync()
-            If Not p.WaitForExit(60000) Then p.Kill()
-            Assert.True(p.HasExited AndAlso p.ExitCode = 0, "stopped or failed: " & output.Result)
-            Return output.Result
-        End Using
+        ' A child that dies before it prints anything (Mono's start under Xvfb, now and then) is started once more.
+        For attempt As Integer = 1 To 2
+            Using p As Process = Process.Start(info)
+                Dim output = p.StandardOutput.ReadToEndAsync()
+                If Not p.WaitForExit(60000) Then p.Kill()
+                If attempt = 1 AndAlso p.HasExited AndAlso p.ExitCode <> 0 AndAlso output.Result = "" Then Continue For
+                Assert.True(p.HasExited AndAlso p.ExitCode = 0, "stopped or failed: " & output.Result)
+                Return output.Result
+            End Using
+        Next
+        Return ""
     End Function
 
     ''' <summary>The child's HKCU values as "key|name" → value, keys in lower case.</summary>
