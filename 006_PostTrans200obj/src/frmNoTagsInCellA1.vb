@@ -94,6 +94,7 @@ Public Class frmNoTagsInCellA1
                         If lngCounter = 0 Then lvItemToAdd.Selected = True
                         lvItemToAdd.SubItems.Add(TypeName)
                         Me.ListViewBox.Items.Add(lvItemToAdd)
+                        lngCounter += 1
                     Else
                         ' CompareMethod.Text ignores case, so "inv" matches a TypeName of "Sales
                         ' Invoice".
@@ -104,6 +105,7 @@ Public Class frmNoTagsInCellA1
                             If lngCounter = 0 Then lvItemToAdd.Selected = True
                             lvItemToAdd.SubItems.Add(TypeName)
                             Me.ListViewBox.Items.Add(lvItemToAdd)
+                            lngCounter += 1
                         End If
                     End If
 

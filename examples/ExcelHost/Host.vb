@@ -112,9 +112,13 @@ Module Host
         Return If(a Is Nothing, Nothing, a.Substring(name.Length))
     End Function
 
-    ''' <summary>Lets the add-in's windows and timers run between the user's actions.</summary>
+    ''' <summary>Lets the add-in's windows and timers run between the user's actions (its message timer posts work for later, as Excel's idle loop would run it).</summary>
     Private Sub Pump()
-        System.Windows.Forms.Application.DoEvents()
+        Dim until As DateTime = DateTime.Now.AddSeconds(1.5)
+        Do
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop While DateTime.Now < until
     End Sub
 
     ''' <summary>The first add-in registered to load at start-up (its class and dll from its CLSID), else the add-in module in addinDll.</summary>

@@ -66,6 +66,7 @@ Public NotInheritable Class DialogAnswers
     Private ReadOnly timer As New Timer With {.Interval = 200}
     Private ReadOnly answers As String()
     Public ReadOnly Seen As New List(Of String)
+    Private ReadOnly pressed As New HashSet(Of Form)
 
     Public Sub New(ByVal ParamArray answers As String())
         Me.answers = answers
@@ -76,11 +77,12 @@ Public NotInheritable Class DialogAnswers
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
-            If Not f.Modal Then Continue For
+            If Not f.Modal OrElse pressed.Contains(f) Then Continue For
             For Each a In answers
                 Dim b As Button = FindButton(f, a)
                 If b IsNot Nothing Then
                     Seen.Add(f.Text & ": " & AllText(f))
+                    pressed.Add(f) ' a box of another thread (the warm-up's) may stay open: it must not hold up the rest
                     b.PerformClick()
                     Return
                 End If
@@ -98,7 +100,9 @@ Public NotInheritable Class DialogAnswers
     End Function
 
     Private Shared Function AllText(ByVal c As Control) As String
-        Dim s As String = ""
+        ' Mono's message box draws its text itself: it is read from the box.
+        Dim boxText = c.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim s As String = If(boxText Is Nothing, "", CStr(boxText.GetValue(c)) & " ")
         For Each child As Control In c.Controls
             If Not TypeOf child Is Button AndAlso child.Text <> "" Then s &= child.Text & " "
             s &= AllText(child)

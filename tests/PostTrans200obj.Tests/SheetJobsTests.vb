@@ -116,4 +116,31 @@ Public Class SheetJobsTests
         End Using
         wb.Close(False)
     End Sub
+    Private Shared Sub PumpUntil(ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 15)
+        Dim until = DateTime.Now.AddSeconds(seconds)
+        While Not done() AndAlso DateTime.Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+    ''' <summary>Setup: the window loads the sheet's settings, OK saves them into the A1 comment, and opening it again reads them back.</summary>
+    <Fact>
+    Public Sub SetupSavesTheSheetSettingsAndLoadsThemAgain()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Dim ws = CType(wb.Sheets("Stock"), Excel.Worksheet)
+        Using d As New DialogAnswers("OK", "No")
+            Assert.True(EngineHost.Addin.ClickControl("Setup"))
+            Dim w = OpenForm("frmSageSetupWindow")
+            Assert.NotNull(w)
+            Ctl(Of TextBox)(w, "A45").Text = "C"
+            Ctl(Of Button)(w, "Button1").PerformClick()
+            Assert.False(w.Visible)
+            Assert.Contains(",C,", ws.Range("A1").Comment.Text())
+            EngineHost.Addin.ClickControl("Setup")
+            w = OpenForm("frmSageSetupWindow")
+            Assert.Equal("C", Ctl(Of TextBox)(w, "A45").Text)
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
 End Class
