@@ -143,4 +143,45 @@ Public Class SheetJobsTests
         End Using
         wb.Close(False)
     End Sub
+
+    ''' <summary>Runs act once on the named window when the code shows it (a modal window blocks the caller meanwhile).</summary>
+    Private Shared Function WhenShown(ByVal name As String, ByVal act As Action(Of Form)) As Timer
+        Dim t As New Timer With {.Interval = 300}
+        AddHandler t.Tick, Sub()
+                               Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Name = name AndAlso x.Visible)
+                               If f Is Nothing Then Return
+                               t.Stop()
+                               act(f)
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>As the user's double-click on a list.</summary>
+    Private Shared Sub DoubleClick(ByVal c As Control)
+        GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Examples: the window lists help pages and examples; double-clicking an example opens its workbook on its sheet.</summary>
+    <Fact>
+    Public Sub ExamplesWindowOpensTheChosenExample()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Dim helpItems As Integer = 0
+        Using d As New DialogAnswers("OK", "No")
+            Using t = WhenShown("frmHelp", Sub(f)
+                                               helpItems = Ctl(Of ListBox)(f, "ListBox2").Items.Count
+                                               Dim list = Ctl(Of ListBox)(f, "ListBox1")
+                                               list.SelectedIndex = list.Items.Cast(Of Object).ToList().FindIndex(Function(i) CStr(i).Contains("Sales invoice"))
+                                               DoubleClick(list)
+                                           End Sub)
+                Assert.True(EngineHost.Addin.ClickControl("Examples"))
+            End Using
+            PumpUntil(Function() EngineHost.App.ActiveWorkbook.Name = "Sage200 Transactions.xls", 5)
+        End Using
+        Assert.InRange(helpItems, 1, 1000)
+        Assert.Equal("Sage200 Transactions.xls", EngineHost.App.ActiveWorkbook.Name)
+        Assert.Equal("Invoice", CType(EngineHost.App.ActiveSheet, Excel.Worksheet).Name)
+        EngineHost.App.ActiveWorkbook.Close(False)
+        wb.Close(False)
+    End Sub
 End Class
