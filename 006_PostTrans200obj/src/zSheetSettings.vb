@@ -25,7 +25,7 @@ Partial Public Class zSheetSettings
     End Sub
 
     ''' <summary>
-    ''' Reads the settings sheet from A1 (two columns and rows past its used range, so a setting's
+    ''' Reads the settings sheet from A1 (two columns and rows past its used range, at least to row 200, so a setting's
     ''' type and name beside it are always in the array) into the cache, indexed (row, column) as
     ''' FuncGetColRowFromRange gives them, and notes the workbook it came from.
     ''' </summary>
@@ -35,7 +35,9 @@ Partial Public Class zSheetSettings
         If Not excelHelper.DoesSheetExist(settings.settingsSheetName) Then Exit Sub
         Dim sheet As Excel._Worksheet = CType(excelHelper.ActiveWindow, Excel.Window).Application.Sheets(settings.settingsSheetName)
         Dim used As Excel.Range = sheet.UsedRange
-        Dim lastRow As Long = used.Row + used.Rows.Count + 1
+        ' At least down to row 200: settings are read by address (A12 to A102) whether or not the
+        ' sheet holds them yet.
+        Dim lastRow As Long = Math.Max(used.Row + used.Rows.Count + 1, 200)
         Dim lastCol As Long = used.Column + used.Columns.Count + 1
         SettingsSheetContents = sheet.Range("A1:" & excelHelper.FuncGetColumnLetterFromNumber(lastCol) & lastRow).Value2
         SettingsSheetContentsTopRow = 1

@@ -7,13 +7,13 @@ Public Class SheetJobsTests
         Return CStr(CType(wb.Sheets(sheet), Excel.Worksheet).Range(address).Text)
     End Function
 
-    ''' <summary>Start-up: Setup, Tags, Examples and Support are shown; Find, File and Unlock are hidden.</summary>
+    ''' <summary>Start-up: Setup, Tags, Examples and Support are shown; Find and Unlock are hidden.</summary>
     <Fact>
-    Public Sub StartupShowsTheDesignButtonsAndHidesFindFileAndUnlock()
+    Public Sub StartupShowsTheDesignButtonsAndHidesFindAndUnlock()
         Dim a = EngineHost.Addin
         Assert.True(a.InitSageObjects(True))
         Assert.True(a.AdxRibbonButtonSetup.Visible And a.AdxRibbonButtonDesign.Visible And a.AdxRibbonButtonHelp.Visible And a.AdxRibbonButtonSupport.Visible)
-        Assert.False(a.AdxRibbonButtonFind.Visible Or a.AdxRibbonGetFile.Visible Or a.AdxRibbonButton3.Visible)
+        Assert.False(a.AdxRibbonButtonFind.Visible Or a.AdxRibbonButton3.Visible)
     End Sub
 
     ''' <summary>Clear on a transaction template: header values go, lines are cleared by the X markers of the delete row.</summary>
@@ -182,6 +182,64 @@ Public Class SheetJobsTests
         Assert.Equal("Sage200 Transactions.xls", EngineHost.App.ActiveWorkbook.Name)
         Assert.Equal("Invoice", CType(EngineHost.App.ActiveSheet, Excel.Worksheet).Name)
         EngineHost.App.ActiveWorkbook.Close(False)
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>A copy of an example workbook whose first sheet's A1 settings (comma list in its comment) take these values.</summary>
+    Private Shared Function WithSettings(ByVal example As String, ByVal ParamArray idValue As Object()) As String
+        Dim text As String = File.ReadAllText(Path.Combine(EngineHost.WorkingDirectory, "Examples", example))
+        Dim a As Integer = text.IndexOf("&lt;settings&gt;") + "&lt;settings&gt;".Length
+        Dim b As Integer = text.IndexOf("&lt;/settings&gt;", a)
+        Dim values = text.Substring(a, b - a).Split(","c)
+        For i As Integer = 0 To idValue.Length - 1 Step 2
+            values(CInt(idValue(i))) = CStr(idValue(i + 1))
+        Next
+        Dim target As String = Path.Combine(Path.GetTempPath(), "j11." & Guid.NewGuid().ToString("N") & ".xls")
+        File.WriteAllText(target, text.Substring(0, a) & String.Join(",", values) & text.Substring(b))
+        Return target
+    End Function
+
+    Private Shared Function ImportFolder(ByVal name As String, ByVal content As String) As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "j11.import." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, name), content)
+        Return dir
+    End Function
+
+    ''' <summary>File: the sheet setting shows the File button; it imports every delimited file of the folder (header line skipped) into the data rows from the set column, after clearing them.</summary>
+    <Fact>
+    Public Sub FileButtonFollowsTheSheetSettingAndImportsDelimitedFiles()
+        Dim dir = ImportFolder("a.csv", "Code,Name,Group,Price" & vbLf & "GADGET02,Gadget,GEN,7.5" & vbLf & "WIDGET03,Widget 3,GEN,4.5" & vbLf)
+        Dim wb = EngineHost.Open(WithSettings("Sage200 Stock.xls", 42, dir, 43, "*.csv", 45, "C", 46, "Comma", 48, "T", 53, "1"))
+        PumpUntil(Function() EngineHost.Addin.AdxRibbonGetFile.Visible, 3)
+        Assert.True(EngineHost.Addin.AdxRibbonGetFile.Visible)
+        Using d As New DialogAnswers("Yes", "OK")
+            Assert.True(EngineHost.Addin.ClickControl("File"))
+        End Using
+        Assert.Equal("GADGET02", Cell(wb, "Stock", "C5"))
+        Assert.Equal("7.5", Cell(wb, "Stock", "F5"))
+        Assert.Equal("Widget 3", Cell(wb, "Stock", "D6"))
+        Assert.Equal("a.csv", Cell(wb, "Stock", "G5"))
+        wb.Close(False)
+        ' a sheet without the setting hides it again
+        Dim other = EngineHost.Open("Sage200 Nominal.xls")
+        PumpUntil(Function() Not EngineHost.Addin.AdxRibbonGetFile.Visible, 3)
+        Assert.False(EngineHost.Addin.AdxRibbonGetFile.Visible)
+        other.Close(False)
+    End Sub
+
+    ''' <summary>File: a fixed-width specification cuts each line into the widths given.</summary>
+    <Fact>
+    Public Sub FileImportsFixedWidthFiles()
+        Dim dir = ImportFolder("b.txt", "GADGET02Gadget  GEN" & vbLf & "WIDGET03Widget 3GEN" & vbLf)
+        Dim wb = EngineHost.Open(WithSettings("Sage200 Stock.xls", 42, dir, 43, "*.txt", 45, "C", 48, "F", 50, "8@8@3", 53, "1"))
+        PumpUntil(Function() EngineHost.Addin.AdxRibbonGetFile.Visible, 3)
+        Using d As New DialogAnswers("Yes", "OK")
+            Assert.True(EngineHost.Addin.ClickControl("File"))
+        End Using
+        Assert.Equal("GADGET02", Cell(wb, "Stock", "C5"))
+        Assert.Equal("Gadget", Cell(wb, "Stock", "D5"))
+        Assert.Equal("GEN", Cell(wb, "Stock", "E6"))
         wb.Close(False)
     End Sub
 End Class
