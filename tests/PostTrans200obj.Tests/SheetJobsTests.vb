@@ -242,4 +242,32 @@ Public Class SheetJobsTests
         Assert.Equal("GEN", Cell(wb, "Stock", "E6"))
         wb.Close(False)
     End Sub
+
+    ''' <summary>New template: Clear on a sheet without a template type offers a new one; choosing Customers builds the sheet (recommended tags, labels, settings sheet).</summary>
+    <Fact>
+    Public Sub ClearOnAPlainSheetMakesANewTemplateOfTheChosenType()
+        Dim wb = EngineHost.App.Workbooks.Add()
+        Application.DoEvents()
+        Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
+        Using d As New DialogAnswers("Yes", "OK")
+            Using t = WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                         Dim list = Ctl(Of ListView)(f, "ListViewBox")
+                                                         Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
+                                                         Application.DoEvents()
+                                                         list.SelectedIndices.Clear()
+                                                         list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200CUST").Index)
+                                                         CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
+                                                     End Sub)
+                Using t2 = WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
+                EngineHost.Addin.ClickControl("Clear")
+                PumpUntil(Function() CStr(ws.Range("B1").Text) <> "")
+                End Using
+            End Using
+        End Using
+        ' the recommended tags of Tags\SAGE200CUST.xml with their labels, and the hidden settings sheet
+        Assert.Equal("CuCRC", CStr(ws.Range("B1").Text))
+        Assert.Equal("CuName", CStr(ws.Range("D4").Text))
+        Assert.Equal("PostTransSettings", CType(wb.Sheets(1), Excel.Worksheet).Name)
+        wb.Close(False)
+    End Sub
 End Class
