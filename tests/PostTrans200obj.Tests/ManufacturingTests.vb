@@ -1,0 +1,158 @@
+Imports Xunit
+Imports PostTrans200obj
+
+''' <summary>
+''' Runs a template job as the add-in joins it: an import from where the Import button passes the
+''' licence check (Sage200Top.DoImportData, template sheet active, company connected), an extract
+''' through the Extract button; modal windows are answered.
+''' </summary>
+Friend NotInheritable Class JobRun
+    ''' <summary>Opens the example workbook (fresh copy) and activates a sheet of it.</summary>
+    Public Shared Function Sheet(ByVal workbook As String, ByVal sheetName As String) As Excel.Worksheet
+        Assert.True(EngineHost.Addin.InitSageObjects(True))
+        Dim wb = EngineHost.Open(workbook)
+        EngineHost.App.ActivateSheet(sheetName)
+        Application.DoEvents()
+        ' A set-up sheet's settings rows (the example holds only a few): each setting's type in B, its value (empty = default) in A.
+        Dim settingsSheet As Excel.Worksheet = wb.Sheets("PostTransSettings")
+        For r = 1 To 140
+            If settingsSheet.Cells(r, 2).Value Is Nothing Then settingsSheet.Cells(r, 2).Value = 1
+        Next
+        ' Connected to the company as the first import or extract on the sheet connects.
+        Using picker = CompanyPicker()
+            Assert.True(excelHelper.ExcelInitialise200(EngineHost.Addin.HostApplication.ActiveWindow, EngineHost.Addin.ExcelApp))
+            Assert.True(templateStructControl.LoadStructure(zStructureControl.loadTypes.actionOnImportButton))
+            Assert.True(templateStructControl.connectToAccountsIfNeedBe(templateStructControl.GetMultiCompanyCode(0), False))
+            templateStructControl.doneJob(zStructureControl.doneJobTypes.actionOnImportButton)
+        End Using
+        Return CType(EngineHost.App.ActiveSheet, Excel.Worksheet)
+    End Function
+
+    ''' <summary>Writes rows of values from row <paramref name="firstRow"/> (Nothing leaves a cell empty).</summary>
+    Public Shared Sub Rows(ByVal sh As Excel.Worksheet, ByVal firstRow As Integer, ByVal ParamArray rows As Object()())
+        For r = 0 To rows.Length - 1
+            For c = 0 To rows(r).Length - 1
+                If rows(r)(c) IsNot Nothing Then sh.Cells(firstRow + r, c + 1).Value = rows(r)(c)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>Answers the company selection the first connect of a new workbook shows: picks the first company.</summary>
+    Private Shared Sub PickCompany(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            Dim pick = TryCast(f, frmCompanySelection)
+            If pick IsNot Nothing AndAlso pick.Visible AndAlso pick.CompanyListView.Items.Count > 0 Then
+                pick.CompanyListView.Items(0).Selected = True
+                pick.SelectCompany()
+                Return
+            End If
+        Next
+    End Sub
+
+    Private Shared Function CompanyPicker() As Timer
+        Dim t As New Timer With {.Interval = 200}
+        AddHandler t.Tick, AddressOf PickCompany
+        t.Start()
+        Return t
+    End Function
+
+    Public Shared Function Cell(ByVal sh As Excel.Worksheet, ByVal row As Integer, ByVal col As Integer) As String
+        Return CStr(If(sh.Cells(row, col).Value, ""))
+    End Function
+
+    ''' <summary>What ButtonImport does before and after the licence check, with DoImportData in between.</summary>
+    Public Shared Function Import(ByVal ParamArray answers As String()) As List(Of String)
+        Dim addin = EngineHost.Addin
+        Assert.True(addin.InitSageObjects(True))
+        Using d As New DialogAnswers(If(answers.Length = 0, {"OK", "Yes", "Post", "Continue"}, answers)), picker = CompanyPicker()
+            SetInhibitEvent(True)
+            Try
+                Assert.True(excelHelper.ExcelInitialise200(addin.HostApplication.ActiveWindow, addin.ExcelApp))
+                Assert.True(templateStructControl.LoadStructure(zStructureControl.loadTypes.actionOnImportButton))
+                templateStructure.RowCurrentSetDefaultForImport()
+                templateStructure.warnAboutDeletionReset()
+                Assert.True(templateStructControl.connectToAccountsIfNeedBe(templateStructControl.GetMultiCompanyCode(0), False))
+                SW_PostAllSilently = a1SheetSettings.GetSettingA1(62, zA1SheetSettings.a1DataTypes.a1boolean, False)
+                Dim top As New Sage200Top
+                top.DoImportData()
+            Finally
+                templateStructControl.doneJob(zStructureControl.doneJobTypes.actionOnImportButton)
+                SetInhibitEvent(False)
+            End Try
+            Return d.Seen
+        End Using
+    End Function
+
+    ''' <summary>Presses Extract as the user does.</summary>
+    Public Shared Function Extract(ByVal ParamArray answers As String()) As List(Of String)
+        Using d As New DialogAnswers(answers), picker = CompanyPicker()
+            Assert.True(EngineHost.Addin.ClickControl("Extract"))
+            Application.DoEvents()
+            Return d.Seen
+        End Using
+    End Function
+End Class
+
+Public Class ManufacturingTests
+    ''' <summary>Stock items of the company the bills are built on (as the stock module holds them).</summary>
+    Friend Shared Sub StockItems(ByVal ParamArray codes As String())
+        For Each code In codes
+            If Not Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.Stock.StockItem)).Any(Function(x) String.Equals(CStr(x.GetField("Code")), code)) Then
+                Dim item As New Sage.Accounting.Stock.StockItem
+                item.SetField("Code", code)
+                item.SetField("Name", "Item " & code)
+                item.SetField("Description", "Item " & code)
+                item.SetField("BOMItemType", Sage.Accounting.Stock.BOMItemTypeEnum.Built)
+                item.Update()
+            End If
+        Next
+    End Sub
+
+    Private Shared Function Dump(ByVal sh As Excel.Worksheet, ByVal fromRow As Integer, ByVal toRow As Integer) As String
+        Dim s As String = ""
+        For r = fromRow To toRow
+            For c = 1 To 10
+                s &= JobRun.Cell(sh, r, c) & "|"
+            Next
+            s &= vbLf
+        Next
+        Return s
+    End Function
+
+    Friend Shared Function Records(ByVal kind As Type, ByVal column As String, ByVal value As String) As List(Of Sage.ObjectStore.PersistentObject)
+        Return Sage.ObjectStore.Store.Current.Rows(kind).Where(Function(x) String.Equals(CStr(x.GetField(column)), value)).ToList()
+    End Function
+
+    ''' <summary>Bills of materials are created on existing stock codes (upper-cased); a code the stock module lacks is reported and its row left unposted.</summary>
+    <Fact>
+    Public Sub BomImportCreatesBills()
+        Dim sh = JobRun.Sheet("Sage200 Manufacturing.xls", "BOM")
+        StockItems("ASSY01", "ASSY02")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY01", "Widget assembly", ""}, {Nothing, Nothing, "", "assy02", "Frame", ""}, {Nothing, Nothing, "", "NOSUCH", "Wrong", ""})
+        Dim seen = JobRun.Import()
+        Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
+        Assert.Equal("POSTED", JobRun.Cell(sh, 6, 1))
+        Assert.Equal("", JobRun.Cell(sh, 7, 1))
+        Assert.Contains(seen, Function(m) m.Contains("Cannot find BOM Code item 'NOSUCH'"))
+        Dim bom As Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord = Records(GetType(Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord), "Reference", "ASSY01").Single()
+        Assert.Equal("Widget assembly", bom.Description)
+        Assert.Single(Records(GetType(Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord), "Reference", "ASSY02"))
+    End Sub
+
+    ''' <summary>Extract (stock criteria dialog) writes the company's bills back to the sheet.</summary>
+    <Fact>
+    Public Sub BomExtractWritesTheBills()
+        Dim sh = JobRun.Sheet("Sage200 Manufacturing.xls", "BOM")
+        StockItems("ASSY03")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY03", "Gate", ""})
+        JobRun.Import()
+        sh.Range("A5:F5").ClearContents()
+        Dim seen = JobRun.Extract("Overwrite All", "OK", "Yes")
+        Assert.Contains(seen, Function(m) m.StartsWith("Extract Stock"))
+        Dim rows As New List(Of String)
+        For r = 5 To 12
+            rows.Add(JobRun.Cell(sh, r, 4) & "|" & JobRun.Cell(sh, r, 5))
+        Next
+        Assert.Contains("ASSY03|Gate", rows)
+    End Sub
+End Class
