@@ -56,6 +56,19 @@ Friend NotInheritable Class JobRun
         Return t
     End Function
 
+    ''' <summary>The workbook's first sheet re-made as a template of another type: A1 comment names the type (the sheet's settings kept), row 1 the tags, data from row 5.</summary>
+    Public Shared Function Template(ByVal workbook As String, ByVal sheetName As String, ByVal typeCode As String, ByVal ParamArray tags As String()) As Excel.Worksheet
+        Dim sh = Sheet(workbook, sheetName)
+        Dim comment As String = CStr(sh.Range("A1").Comment.Text())
+        sh.Range("A1:Z40").ClearContents()
+        sh.Range("A1").Comment.Text(typeCode & comment.Substring(comment.IndexOfAny({ChrW(13), ChrW(10)})))
+        For c = 0 To tags.Length - 1
+            sh.Cells(1, c + 1).Value = tags(c)
+            sh.Cells(4, c + 1).Value = tags(c)
+        Next
+        Return sh
+    End Function
+
     Public Shared Function Cell(ByVal sh As Excel.Worksheet, ByVal row As Integer, ByVal col As Integer) As String
         Return CStr(If(sh.Cells(row, col).Value, ""))
     End Function
@@ -154,5 +167,33 @@ Public Class ManufacturingTests
             rows.Add(JobRun.Cell(sh, r, 4) & "|" & JobRun.Cell(sh, r, 5))
         Next
         Assert.Contains("ASSY03|Gate", rows)
+    End Sub
+
+    ''' <summary>Labour, machine and tool resources and their groups: each template imports its rows into its own register (the groups no longer into cost centres); Extract writes them back.</summary>
+    <Theory>
+    <InlineData("SAGE200MANLAB", "Ml", "LabourResource", "Reference")>
+    <InlineData("SAGE200MANMAC", "Mm", "MachineResource", "Reference")>
+    <InlineData("SAGE200MANTOOL", "Mt", "ToolResource", "Reference")>
+    <InlineData("SAGE200MANLABGRP", "Lg", "LabourResourceGroup", "GroupReference")>
+    <InlineData("SAGE200MANMACGRP", "Mg", "MachineResourceGroup", "GroupReference")>
+    <InlineData("SAGE200MANTOOLGRP", "Tg", "ToolResourceGroup", "GroupReference")>
+    Public Sub ResourceImportAndExtract(ByVal typeCode As String, ByVal prefix As String, ByVal kind As String, ByVal codeField As String)
+        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", typeCode, prefix & "Posted", prefix & "CRC", prefix & "Reference", prefix & "Description")
+        Dim code As String = prefix.ToUpper() & "01"
+        JobRun.Rows(sh, 5, {Nothing, Nothing, code, "Made for " & typeCode})
+        JobRun.Import()
+        Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
+        Dim t As Type = GetType(Sage.ObjectStore.PersistentObject).Assembly.GetTypes().Single(Function(x) x.Name = kind AndAlso x.Namespace.StartsWith("Sage.Manufacturing"))
+        Dim rec = Records(t, codeField, code).Single()
+        Assert.Equal("Made for " & typeCode, CStr(rec.GetField("Description")))
+        Assert.Empty(Records(GetType(Sage.Accounting.SystemManager.CostCentre), "Code", code))
+
+        sh.Range("A5:D5").ClearContents()
+        JobRun.Extract("Overite All", "OK", "Yes")
+        Dim rows As New List(Of String)
+        For r = 5 To 12
+            rows.Add(JobRun.Cell(sh, r, 3) & "|" & JobRun.Cell(sh, r, 4))
+        Next
+        Assert.Contains(code & "|Made for " & typeCode, rows)
     End Sub
 End Class
