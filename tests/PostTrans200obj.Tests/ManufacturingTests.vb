@@ -10,6 +10,10 @@ Friend NotInheritable Class JobRun
     ''' <summary>Opens the example workbook (fresh copy) and activates a sheet of it.</summary>
     Public Shared Function Sheet(ByVal workbook As String, ByVal sheetName As String) As Excel.Worksheet
         Assert.True(EngineHost.Addin.InitSageObjects(True))
+        ' A fresh copy of the example: the one an earlier run left open is closed unsaved.
+        For Each open As Excel.Workbook In EngineHost.App.Workbooks.Cast(Of Excel.Workbook)().ToList()
+            If open.Name = workbook Then open.Close(False)
+        Next
         Dim wb = EngineHost.Open(workbook)
         EngineHost.App.ActivateSheet(sheetName)
         Application.DoEvents()
@@ -169,7 +173,7 @@ Public Class ManufacturingTests
         Assert.Contains("ASSY03|Gate", rows)
     End Sub
 
-    ''' <summary>Labour, machine and tool resources and their groups: each template imports its rows into its own register (the groups no longer into cost centres); Extract writes them back.</summary>
+    ''' <summary>Labour, machine and tool resources, their groups and the operations register: each template imports its rows into its own register (the groups no longer into cost centres); Extract writes them back.</summary>
     <Theory>
     <InlineData("SAGE200MANLAB", "Ml", "LabourResource", "Reference")>
     <InlineData("SAGE200MANMAC", "Mm", "MachineResource", "Reference")>
@@ -177,6 +181,7 @@ Public Class ManufacturingTests
     <InlineData("SAGE200MANLABGRP", "Lg", "LabourResourceGroup", "GroupReference")>
     <InlineData("SAGE200MANMACGRP", "Mg", "MachineResourceGroup", "GroupReference")>
     <InlineData("SAGE200MANTOOLGRP", "Tg", "ToolResourceGroup", "GroupReference")>
+    <InlineData("SAGE200MANOPREG", "Mo", "Operation", "Reference")>
     Public Sub ResourceImportAndExtract(ByVal typeCode As String, ByVal prefix As String, ByVal kind As String, ByVal codeField As String)
         Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", typeCode, prefix & "Posted", prefix & "CRC", prefix & "Reference", prefix & "Description")
         Dim code As String = prefix.ToUpper() & "01"
