@@ -92,7 +92,7 @@ Public NotInheritable Class DialogAnswers
 
     Private Shared Function FindButton(ByVal c As Control, ByVal text As String) As Button
         For Each child As Control In c.Controls
-            If TypeOf child Is Button AndAlso child.Visible AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
+            If TypeOf child Is Button AndAlso child.Visible AndAlso child.Enabled AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
             Dim inner = FindButton(child, text)
             If inner IsNot Nothing Then Return inner
         Next
