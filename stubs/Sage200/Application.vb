@@ -23,7 +23,8 @@ Namespace Sage.Accounting
 
         Public Shared ReadOnly Property RootPath As String
             Get
-                Return Path.GetDirectoryName(GetType(Application).Assembly.Location)
+                ' CodeBase: the assembly's own folder also when a test runner shadow-copies it.
+                Return Path.GetDirectoryName(New Uri(GetType(Application).Assembly.CodeBase).LocalPath)
             End Get
         End Property
         Public Shared ReadOnly Property VersionString As String

@@ -515,6 +515,7 @@ Namespace Sage.ObjectStore
                     v.Bag("WarehouseTypeDbKey") = If(w.Warehouse Is Nothing, 0L, Store.KeyOf(w.Warehouse.WarehouseType))
                     v.Bag("UseForSalesTrading") = True
                 End Sub)
+            RegisterPeriods()
         End Sub
 
         ''' <summary>One view row per stored record of a kind, carrying the record's columns and what the view adds.</summary>

@@ -76,7 +76,7 @@ Public NotInheritable Class DialogAnswers
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
-            If Not f.Modal Then Continue For
+            If Not f.Modal OrElse f.InvokeRequired Then Continue For ' (a box of a worker thread is not the test's)
             For Each a In answers
                 Dim b As Button = FindButton(f, a)
                 If b IsNot Nothing Then
@@ -90,7 +90,7 @@ Public NotInheritable Class DialogAnswers
 
     Private Shared Function FindButton(ByVal c As Control, ByVal text As String) As Button
         For Each child As Control In c.Controls
-            If TypeOf child Is Button AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
+            If TypeOf child Is Button AndAlso child.Enabled AndAlso child.Visible AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
             Dim inner = FindButton(child, text)
             If inner IsNot Nothing Then Return inner
         Next
@@ -99,6 +99,8 @@ Public NotInheritable Class DialogAnswers
 
     Private Shared Function AllText(ByVal c As Control) As String
         Dim s As String = ""
+        Dim msg = c.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) ' Mono's message box paints its text
+        If msg IsNot Nothing Then s &= CStr(msg.GetValue(c)) & " "
         For Each child As Control In c.Controls
             If Not TypeOf child Is Button AndAlso child.Text <> "" Then s &= child.Text & " "
             s &= AllText(child)

@@ -1,0 +1,32 @@
+' Stand-in for the Sage 200 SDK: what the transaction jobs read besides postings (the company's accounting periods).
+Option Strict Off
+Imports Sage.Accounting.SystemManager
+
+Namespace Sage.ObjectStore
+    Partial Public Module Posting
+        ''' <summary>Calendar financial years of twelve monthly periods, from last year to next, open in every module.</summary>
+        Friend Sub RegisterPeriods()
+            Dim first = Date.Today.Year - 1
+            Store.Derived(GetType(SYSFinancialYear)) = Function() Enumerable.Range(first, 3).Select(Function(y) CType(New SYSFinancialYear With {.Id = y, .StartDate = New Date(y, 1, 1)}, PersistentObject)).ToList()
+            Store.Derived(GetType(SYSCurrentFinancialYear)) = Function() New List(Of PersistentObject) From {New SYSCurrentFinancialYear With {.Id = 1, .StartDate = New Date(Date.Today.Year, 1, 1), .NumberOfPeriodsInYear = 12}}
+            Store.Derived(GetType(SYSAccountingPeriod)) = Function() Enumerable.Range(first * 12, 36).Select(Function(m) CType(New SYSAccountingPeriod With {.Id = m, .StartDate = New Date(m \ 12, m Mod 12 + 1, 1), .EndDate = New Date(m \ 12, m Mod 12 + 1, 1).AddMonths(1).AddDays(-1)}, PersistentObject)).ToList()
+            Store.Derived(GetType(SYSModuleAccountingPeriod)) =
+                Function()
+                    Dim l As New List(Of PersistentObject)
+                    For m = first * 12 To first * 12 + 35
+                        For moduleId = 1 To 12
+                            Dim p As New SYSModuleAccountingPeriod With {.Id = m * 100 + moduleId, .SYSModulePostingStatusID = 0L}
+                            p.Bag("SYSAccountingPeriodID") = CLng(m)
+                            p.Bag("SYSModuleID") = CLng(moduleId)
+                            Dim a As New DetailObject
+                            a.Bag("Period") = m Mod 12 + 1
+                            a.Bag("SYSFinancialYearDbKey") = CLng(m \ 12)
+                            p.AccountingPeriod = a
+                            l.Add(p)
+                        Next
+                    Next
+                    Return l
+                End Function
+        End Sub
+    End Module
+End Namespace

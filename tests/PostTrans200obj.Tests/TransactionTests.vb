@@ -1,0 +1,118 @@
+Imports System.IO
+Imports System.Security
+Imports PostTrans200obj
+Imports Sage.ObjectStore
+Imports Xunit
+
+''' <summary>
+''' Transaction templates imported behind the licence check (as ButtonImport does once registered: structure, company,
+''' Sage200Top.DoImportData), each sheet made for its case, the result read back from the sheet and the stand-in company.
+''' </summary>
+Public Class TransactionTests
+    Const Settings As String = ",F,F,F,F,F,F,F,F,F,T,T,F,T,T,T,T,T,T,T,T,T,F,F,F,F,F,F,F,T,F,T,T,T,T,F,T,0,T,F,T,,,*.csv,,,Comma,Lf,T,None,,T,,,T,F,F,F,F,F,F,F,F,,,,,,,,,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,F,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,T,F,"
+
+    ''' <summary>A transaction workbook: A1 names the type, header cells (tag=value) from row 3, tag row 28, lines from row 30.</summary>
+    Friend Shared Function Book(ByVal typeCode As String, ByVal header As String(), ByVal tags As String(), ParamArray rows As String()()) As String
+        Dim sb As New Text.StringBuilder("<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet""><Worksheet ss:Name=""Trans""><Table>")
+        sb.Append("<Row ss:Index=""1""><Cell><Data ss:Type=""String"">" & typeCode & "</Data><Comment><ss:Data>" & typeCode & "&#10;Settings:&#10;&lt;headerpath&gt;&lt;/headerpath&gt;&lt;linepath&gt;&lt;/linepath&gt;&lt;settings&gt;" & Settings & "&lt;/settings&gt;</ss:Data></Comment></Cell></Row>")
+        For i As Integer = 0 To header.Length - 1
+            Dim p = header(i).Split("="c)
+            sb.Append("<Row ss:Index=""" & (i + 3) & """><Cell ss:Index=""2""><Data ss:Type=""String"">" & p(0) & "</Data></Cell>" & DataCell(3, p(1), p(0)) & "</Row>")
+        Next
+        sb.Append("<Row ss:Index=""28"">" & DataCell(1, "TLPosted", Nothing))
+        For c As Integer = 0 To tags.Length - 1
+            sb.Append(DataCell(c + 2, tags(c), Nothing))
+        Next
+        sb.Append("</Row>")
+        For r As Integer = 0 To rows.Length - 1
+            sb.Append("<Row ss:Index=""" & (r + 30) & """>")
+            For c As Integer = 0 To rows(r).Length - 1
+                If rows(r)(c) <> "" Then sb.Append(DataCell(c + 2, rows(r)(c), Nothing))
+            Next
+            sb.Append("</Row>")
+        Next
+        sb.Append("</Table></Worksheet><Worksheet ss:Name=""PostTransSettings""><Table>")
+        For Each r In {13, 14}
+            sb.Append("<Row ss:Index=""" & r & """><Cell><Data ss:Type=""String"">HARB01</Data></Cell><Cell><Data ss:Type=""Number"">1</Data></Cell></Row>")
+        Next
+        sb.Append("<Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row></Table></Worksheet></Workbook>")
+        Dim file As String = Path.Combine(Path.GetTempPath(), "j15_" & typeCode & "_" & Guid.NewGuid().ToString("N") & ".xls")
+        IO.File.WriteAllText(file, sb.ToString())
+        Return file
+    End Function
+
+    Private Shared Function DataCell(ByVal col As Integer, ByVal value As String, ByVal comment As String) As String
+        Dim d As Double
+        Dim isNum As Boolean = Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d) AndAlso Not (value.StartsWith("0") AndAlso value.Length > 1 AndAlso Not value.StartsWith("0."))
+        Return "<Cell ss:Index=""" & col & """><Data ss:Type=""" & If(isNum, "Number", "String") & """>" & SecurityElement.Escape(value) & "</Data>" &
+               If(comment Is Nothing, "", "<Comment><ss:Data>" & comment & "</ss:Data></Comment>") & "</Cell>"
+    End Function
+
+    ''' <summary>Opens the workbook and runs the import as the Import button does behind its licence check, answering the dialogs shown.</summary>
+    Friend Shared Function Import(ByVal file As String, ParamArray answers As String()) As (Sheet As Excel.Worksheet, Seen As List(Of String))
+        Dim wb = EngineHost.Open(file)
+        Using d As New DialogAnswers(answers)
+            excelHelper.ExcelInitialise200(EngineHost.App.ActiveWindow, EngineHost.App)
+            SetInhibitEvent(True)
+            Try
+                Assert.True(templateStructControl.LoadStructure(zStructureControl.loadTypes.actionOnImportButton), "structure: " & String.Join(" | ", d.Seen))
+                templateStructure.RowCurrentSetDefaultForImport()
+                templateStructure.warnAboutDeletionReset()
+                Assert.True(templateStructControl.connectToAccountsIfNeedBe(templateStructControl.GetMultiCompanyCode(0), False), "company")
+                SW_PostAllSilently = a1SheetSettings.GetSettingA1(62, zA1SheetSettings.a1DataTypes.a1boolean, False)
+                Call New Sage200Top().DoImportData()
+            Finally
+                templateStructControl.doneJob(zStructureControl.doneJobTypes.actionOnImportButton)
+                SetInhibitEvent(False)
+            End Try
+            Return (CType(wb.Worksheets(1), Excel.Worksheet), d.Seen)
+        End Using
+    End Function
+
+    Friend Shared Function Today() As String
+        Return Date.Today.ToString("yyyy-MM-dd")
+    End Function
+
+    Friend Shared Function Cell(ByVal ws As Excel.Worksheet, ByVal r As Integer, ByVal c As Integer) As String
+        Return CStr(If(ws.Cells(r, c).Value, ""))
+    End Function
+
+    Friend Shared Function Rows(Of T)() As List(Of PersistentObject)
+        Return Store.Current.Rows(GetType(T))
+    End Function
+
+    ''' <summary>Nominal ledger entries of one account posted since a given entry count.</summary>
+    Friend Shared Function Entries(ByVal account As String) As List(Of Sage.Accounting.NominalLedger.NominalAccountEntryView)
+        Return Rows(Of Sage.Accounting.NominalLedger.NominalAccountEntryView)().Cast(Of Sage.Accounting.NominalLedger.NominalAccountEntryView).Where(Function(e) e.AccountNumber = account).ToList()
+    End Function
+
+    ''' <summary>Normal journals grouped by reference post; the unbalanced one is refused on its summary and stops the run; reversing, recurring and batch journals post their copies.</summary>
+    <Fact>
+    Public Sub NominalJournalsPostByTypeAndTheUnbalancedIsRefused()
+        Dim before = Entries("7510").Count
+        Dim r = Import(Book("SAGE200TRANSNOM", {"THJournalType=NOM", "THDate=" & Today()}, {"THRef", "TLNomCode", "TLDetails", "TLDebit", "TLCredit"},
+                     {"J1", "7510", "Accrued fees", "250", ""}, {"J1", "2109", "Accrued fees", "", "250"},
+                     {"J2", "7500", "Stationery", "40", ""}, {"J2", "2109", "Stationery", "", "40"},
+                     {"J3", "7510", "Bad journal", "100", ""}, {"J3", "2109", "Bad journal", "", "90"}), "Post Transaction", "Cancel", "OK")
+        Assert.StartsWith("POSTED", Cell(r.Sheet, 30, 1))
+        Assert.StartsWith("POSTED", Cell(r.Sheet, 33, 1))
+        Assert.DoesNotContain("POSTED", Cell(r.Sheet, 34, 1))
+        Assert.Contains(r.Seen, Function(s) s.Contains("Nominal Journal does not balance by 10"))
+        Assert.Equal(before + 1, Entries("7510").Count)
+        Assert.Equal(-40D, Entries("2109").Last().GoodsValueInBaseCurrency)
+
+        For Each journal In {"REV|THReversalDate=" & Date.Today.AddDays(1).ToString("yyyy-MM-dd"), "REC|THRecDates1=" & Date.Today.AddMonths(1).ToString("yyyy-MM-dd"), "BAT|THRef=B1"}
+            Dim p = journal.Split("|"c)
+            before = Entries("0030").Count
+            r = Import(Book("SAGE200TRANSNOM", {"THJournalType=" & p(0), "THDate=" & Today(), p(1)}, {"TLNomCode", "TLDetails", "TLDebit", "TLCredit"},
+                            {"0030", "Desk", "300", ""}, {"2109", "Desk", "", "300"}), "Post Transaction", "OK")
+            Assert.StartsWith("POSTED", Cell(r.Sheet, 30, 1))
+            Assert.Equal(before + If(p(0) = "BAT", 1, 2), Entries("0030").Count)
+        Next
+
+        r = Import(Book("SAGE200TRANSNOM", {"THJournalType=NOM", "THDate=" & Today()}, {"TLNomCode", "TLDetails", "TLDebit", "TLCredit"},
+                        {"7777", "Unknown", "5", ""}, {"2109", "Unknown", "", "5"}), "Post Transaction", "OK")
+        Assert.Contains(r.Seen, Function(s) s.Contains("Invalid Nominal code, or Cost Centre/Depatment combination in row 30"))
+        Assert.Equal("", Cell(r.Sheet, 30, 1))
+    End Sub
+End Class
