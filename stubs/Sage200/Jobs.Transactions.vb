@@ -30,3 +30,14 @@ Namespace Sage.ObjectStore
         End Sub
     End Module
 End Namespace
+
+Namespace Sage.Accounting.SystemManager
+    Partial Public Class FinancialCurrency
+        ''' <summary>The currency's ISO code as a bank account's currency gives it.</summary>
+        Public ReadOnly Property SYSCurrencyISOCode As Object
+            Get
+                Return CurrencyISOCode
+            End Get
+        End Property
+    End Class
+End Namespace

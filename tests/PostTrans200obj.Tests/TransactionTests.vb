@@ -115,4 +115,24 @@ Public Class TransactionTests
         Assert.Contains(r.Seen, Function(s) s.Contains("Invalid Nominal code, or Cost Centre/Depatment combination in row 30"))
         Assert.Equal("", Cell(r.Sheet, 30, 1))
     End Sub
+
+    ''' <summary>Bank payments and receipts, grouped by cheque number on the lines, post with and without tax against the bank; an unknown tax code is refused.</summary>
+    <Fact>
+    Public Sub CashbookPaymentsAndReceiptsPostWithAndWithoutTax()
+        Dim bank = Entries("1200").Count
+        Dim r = Import(Book("SAGE200TRANSCASH", {"THDate=" & Today(), "THBankAcc=1200"}, {"THJournalType", "THChequeNo", "TLNomCode", "TLDetails", "TLAmountCol", "TLTaxCode"},
+                            {"BP", "CHQ1", "7500", "Paper", "48", "1"}, {"BP", "CHQ1", "7500", "Toner", "24", "1"},
+                            {"BR", "REC1", "4010", "Cash sale", "100", ""}), "Post Transaction", "OK")
+        Assert.StartsWith("POSTED", Cell(r.Sheet, 30, 1))
+        Assert.StartsWith("POSTED", Cell(r.Sheet, 32, 1))
+        Dim posted = Entries("1200").Skip(bank).Select(Function(e) CDec(e.GoodsValueInBaseCurrency)).ToList()
+        Assert.Equal(New Decimal() {-72D, 100D}, posted.ToArray())
+        Assert.Equal(-100D, CDec(Entries("4010").Last().GoodsValueInBaseCurrency))
+        Assert.Equal(12D, Entries("2201").Skip(Entries("2201").Count - 2).Sum(Function(e) CDec(e.GoodsValueInBaseCurrency)))
+
+        r = Import(Book("SAGE200TRANSCASH", {"THDate=" & Today(), "THBankAcc=1200", "THJournalType=BP"}, {"TLNomCode", "TLDetails", "TLAmountCol", "TLTaxCode"},
+                        {"7500", "Paper", "48", "9"}), "Post Transaction", "OK")
+        Assert.Contains(r.Seen, Function(s) s.Contains("TAX Code is invalid."))
+        Assert.Equal("", Cell(r.Sheet, 30, 1))
+    End Sub
 End Class
