@@ -764,6 +764,11 @@ Namespace Sage.ObjectStore
         End Function
         ''' <summary>The first record whose column has the value.</summary>
         Public Function FetchWhere(column As String, value As Object) As T
+            If Not GetType(PersistentObject).IsAssignableFrom(GetType(T)) AndAlso GetType(T).GetProperty("Query") IsNot Nothing Then ' a collection: its records with that value
+                Dim c As Object = Activator.CreateInstance(Of T)()
+                c.Query.Filters.Add(New Filter(column, Sage.Common.Data.FilterOperator.Equal, value))
+                Return CType(c, T)
+            End If
             Return CType(CObj(Store.Current.Rows(GetType(T)).FirstOrDefault(Function(x) Store.Compare(x.GetField(column), Sage.Common.Data.FilterOperator.Equal, value))), T)
         End Function
     End Class

@@ -41,3 +41,18 @@ Namespace Sage.Accounting.SystemManager
         End Property
     End Class
 End Namespace
+
+Namespace Sage.Accounting.NominalLedger
+    Partial Public Class NominalCodes
+        ''' <summary>The nominal account a specification names, Nothing when the company has none.</summary>
+        Default Public Overloads ReadOnly Property Item(spec As Sage.Accounting.Common.NominalSpecification) As NominalCode
+            Get
+                Try
+                    Return Sage.ObjectStore.Posting.Nominal(spec)
+                Catch ex As Sage.Accounting.Exceptions.SageAccountingException
+                    Return Nothing
+                End Try
+            End Get
+        End Property
+    End Class
+End Namespace

@@ -35,7 +35,7 @@ Public Class TransactionTests
         For Each r In {13, 14}
             sb.Append("<Row ss:Index=""" & r & """><Cell><Data ss:Type=""String"">HARB01</Data></Cell><Cell><Data ss:Type=""Number"">1</Data></Cell></Row>")
         Next
-        sb.Append("<Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row></Table></Worksheet></Workbook>")
+        sb.Append("<Row ss:Index=""12""><Cell><Data ss:Type=""Number"">500</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""26""><Cell><Data ss:Type=""Number"">30</Data></Cell><Cell><Data ss:Type=""Number"">2</Data></Cell></Row><Row ss:Index=""200""><Cell ss:Index=""3""><Data ss:Type=""String"">-</Data></Cell></Row></Table></Worksheet></Workbook>")
         Dim file As String = Path.Combine(Path.GetTempPath(), "j15_" & typeCode & "_" & Guid.NewGuid().ToString("N") & ".xls")
         IO.File.WriteAllText(file, sb.ToString())
         Return file
@@ -134,5 +134,17 @@ Public Class TransactionTests
                         {"7500", "Paper", "48", "9"}), "Post Transaction", "OK")
         Assert.Contains(r.Seen, Function(s) s.Contains("TAX Code is invalid."))
         Assert.Equal("", Cell(r.Sheet, 30, 1))
+    End Sub
+
+    ''' <summary>A sales invoice with a stock line and a free-text charge posts into the sales ledger; the print window the sheet asks for is shown after posting.</summary>
+    <Fact>
+    Public Sub SalesAndPurchaseDocumentsPostByType()
+        Dim sales = Entries("4000").Count
+        Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=PO-1001"}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                            {"ABC001", "WIDGET01", "Widget", "10", "4.5", "1", "4000"}, {"ABC001", "", "Delivery charge", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Assert.Equal("POSTED:PO-1001_1", Cell(r.Sheet, 30, 1))
+        Assert.Equal("POSTED:PO-1001_2", Cell(r.Sheet, 31, 1))
+        Assert.Contains(r.Seen, Function(s) s.Contains("Posted 1 transaction"))
+        Assert.True(Entries("4000").Count > sales)
     End Sub
 End Class
