@@ -2819,7 +2819,7 @@ Public Class SOPOrders
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPOrder)
 End Class
 Public Partial Class SOPOrder
-Inherits Sage.Accounting.SOP.SOPDocument
+Inherits Sage.Accounting.SOP.SOPOrderReturn
     Public Property DocumentDueDate As Object
     Public Property PromisedDeliveryDate As Object
     Public Property CustomerDocumentNo As String = ""
@@ -2925,7 +2925,7 @@ Public Class SOPQuotes
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPQuote)
 End Class
 Public Partial Class SOPQuote
-Inherits Sage.Accounting.SOP.SOPDocument
+Inherits Sage.Accounting.SOP.SOPOrderReturn
     Public Property DocumentDueDate As Object
     Public Property AnalysisCode1 As String = ""
     Public Property AnalysisCode2 As String = ""
@@ -3092,7 +3092,7 @@ Public Class SOPProformas
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPProforma)
 End Class
 Public Partial Class SOPProforma
-Inherits Sage.Accounting.SOP.SOPDocument
+Inherits Sage.Accounting.SOP.SOPOrderReturn
     Public Property DocumentDueDate As Object
     Public Property AnalysisCode1 As String = ""
     Public Property AnalysisCode2 As String = ""

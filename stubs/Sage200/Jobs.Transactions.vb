@@ -56,3 +56,16 @@ Namespace Sage.Accounting.NominalLedger
         End Property
     End Class
 End Namespace
+
+Namespace Sage.Accounting
+    Partial Public Class PersistentStockItem
+        ''' <summary>The item's nominal accounts by usage (stock, revenue, cost of sales, accrued receipts) the company holds for it.</summary>
+        Public ReadOnly Property NominalCodes As Sage.Accounting.Stock.StockItemNominalCodes
+            Get
+                Dim c As New Sage.Accounting.Stock.StockItemNominalCodes
+                c.Query.Filters.Add(New Sage.ObjectStore.Filter("StockItem", Sage.Common.Data.FilterOperator.Equal, Me))
+                Return c
+            End Get
+        End Property
+    End Class
+End Namespace

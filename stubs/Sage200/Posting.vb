@@ -513,6 +513,7 @@ Namespace Sage.ObjectStore
                     v.Bag("WarehouseItem") = w
                     v.Bag("Name") = If(w.Warehouse Is Nothing, "", w.Warehouse.Name)
                     v.Bag("WarehouseTypeDbKey") = If(w.Warehouse Is Nothing, 0L, Store.KeyOf(w.Warehouse.WarehouseType))
+                    v.Bag("WarehouseKey") = If(w.Warehouse Is Nothing, 0L, CLng(w.Warehouse.Id))
                     v.Bag("UseForSalesTrading") = True
                 End Sub)
             RegisterPeriods()

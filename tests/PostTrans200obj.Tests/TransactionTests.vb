@@ -136,15 +136,20 @@ Public Class TransactionTests
         Assert.Equal("", Cell(r.Sheet, 30, 1))
     End Sub
 
-    ''' <summary>A sales invoice with a stock line and a free-text charge posts into the sales ledger; the print window the sheet asks for is shown after posting.</summary>
+    ''' <summary>Sales and purchase invoices and credits (SI, SC, PI, PC) with a stock line and a free-text charge post into the ledgers, the reference written back to the rows; the print window the sheet asks for is shown after posting.</summary>
     <Fact>
-    Public Sub SalesAndPurchaseDocumentsPostByType()
-        Dim sales = Entries("4000").Count
-        Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=PO-1001"}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
-                            {"ABC001", "WIDGET01", "Widget", "10", "4.5", "1", "4000"}, {"ABC001", "", "Delivery charge", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
-        Assert.Equal("POSTED:PO-1001_1", Cell(r.Sheet, 30, 1))
-        Assert.Equal("POSTED:PO-1001_2", Cell(r.Sheet, 31, 1))
-        Assert.Contains(r.Seen, Function(s) s.Contains("Posted 1 transaction"))
-        Assert.True(Entries("4000").Count > sales)
+    Public Sub SalesAndPurchaseInvoicesAndCreditsPost()
+        For Each t In {"SI|ABC001|-", "SC|ABC001|+", "PI|SUP001|+", "PC|SUP001|-"}
+            Dim p = t.Split("|"c)
+            Dim before = Entries("4000").Count
+            Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=" & p(0), "THTransDate=" & Today(), "THCustRef=R-" & p(0)}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                            {p(1), "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {p(1), "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+            Assert.Equal("POSTED:R-" & p(0) & "_1", Cell(r.Sheet, 30, 1))
+            Assert.Equal("POSTED:R-" & p(0) & "_2", Cell(r.Sheet, 31, 1))
+            Assert.Contains(r.Seen, Function(s) s.Contains("Posted 1 transaction"))
+            Dim posted = Entries("4000").Skip(before).Sum(Function(e) CDec(e.GoodsValueInBaseCurrency))
+            Assert.Equal(If(p(2) = "-", -1, 1), Math.Sign(posted))
+        Next
     End Sub
+
 End Class
