@@ -143,12 +143,12 @@ Public Class TransactionTests
             Dim p = t.Split("|"c)
             Dim before = Entries("4000").Count
             Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=" & p(0), "THTransDate=" & Today(), "THCustRef=R-" & p(0)}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
-                            {p(1), "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {p(1), "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+                            {p(1), "WIDGET01", "Widget", "1", "9", "1", "4000"}, {p(1), "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
             Assert.Equal("POSTED:R-" & p(0) & "_1", Cell(r.Sheet, 30, 1))
             Assert.Equal("POSTED:R-" & p(0) & "_2", Cell(r.Sheet, 31, 1))
             Assert.Contains(r.Seen, Function(s) s.Contains("Posted 1 transaction"))
             Dim posted = Entries("4000").Skip(before).Sum(Function(e) CDec(e.GoodsValueInBaseCurrency))
-            Assert.Equal(If(p(2) = "-", -1, 1), Math.Sign(posted))
+            Assert.Equal(If(p(2) = "-", -24D, 24D), posted)
         Next
     End Sub
 
