@@ -152,4 +152,19 @@ Public Class TransactionTests
         Next
     End Sub
 
+
+    ''' <summary>Sales orders and quotes and purchase orders (postIt_SO, postIt_SQ, postIt_PO) are saved as documents with their lines, the document number written back to the rows.</summary>
+    <Fact>
+    Public Sub OrdersAndQuotesSaveAsDocuments()
+        For Each t In {"SO|ABC001", "SQ|ABC001", "SP|ABC001", "PO|SUP001"}
+            Dim p = t.Split("|"c)
+            Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=" & p(0), "THTransDate=" & Today()}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                            {p(1), "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {p(1), "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+            Dim docs = If(p(0) = "PO", Rows(Of Sage.Accounting.POP.POPOrder)(), If(p(0) = "SO", Rows(Of Sage.Accounting.SOP.SOPOrder)(), If(p(0) = "SQ", Rows(Of Sage.Accounting.SOP.SOPQuote)(), Rows(Of Sage.Accounting.SOP.SOPProforma)())))
+            Dim doc As Object = docs.Last()
+            Assert.Equal("POSTED:" & CStr(doc.DocumentNo) & "_1", Cell(r.Sheet, 30, 1))
+            Assert.Equal(24D, CDec(doc.TotalNetValue))
+            Assert.Equal(2, CInt(doc.Lines.Count))
+        Next
+    End Sub
 End Class
