@@ -167,4 +167,25 @@ Public Class TransactionTests
             Assert.Equal(2, CInt(doc.Lines.Count))
         Next
     End Sub
+    ''' <summary>Stock movements in and out change the bin's stock by the line quantities; a write-off without its category is refused on its row.</summary>
+    <Fact>
+    Public Sub StockAdjustmentsMoveStock()
+        Dim before As Decimal = 100 ' the seed company's stock of the item
+        For Each t In {"AI|5", "AO|-3"}
+            Dim p = t.Split("|"c)
+            Dim r = Import(Book("SAGE200TRANSADJ", {"THAdjType=" & p(0), "THTranRef=ADJ-" & p(0)}, {"TLStock", "TLDesc", "TLLoc", "TLQty", "TLCost"},
+                            {"WIDGET01", "Widget", "HOME", CStr(Math.Abs(CInt(p(1)))), "2.1"}), "Post Transaction", "Cancel", "OK")
+            Assert.StartsWith("POSTED", Cell(r.Sheet, 30, 1))
+            Assert.Equal(before + CDec(p(1)), BinQty())
+            before = BinQty()
+        Next
+        Dim w = Import(Book("SAGE200TRANSADJ", {"THAdjType=WO", "THTranRef=ADJ-WO"}, {"TLStock", "TLDesc", "TLLoc", "TLQty", "TLCost"},
+                            {"WIDGET01", "Widget", "HOME", "1", "2.1"}), "Post Transaction", "Cancel", "OK")
+        Assert.StartsWith("ERROR:Stock WO Category is invalid.", Cell(w.Sheet, 30, 1))
+        Assert.Equal(before, BinQty())
+    End Sub
+
+    Private Shared Function BinQty() As Decimal
+        Return Rows(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) CStr(b.GetField("BinName")) = "Unspecified").Sum(Function(b) CDec(b.GetField("ConfirmedQtyInStock")))
+    End Function
 End Class
