@@ -188,4 +188,21 @@ Public Class TransactionTests
     Private Shared Function BinQty() As Decimal
         Return Rows(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) CStr(b.GetField("BinName")) = "Unspecified").Sum(Function(b) CDec(b.GetField("ConfirmedQtyInStock")))
     End Function
+    ''' <summary>A receipt matched by value to the customer's outstanding invoice posts and allocates it; a second receipt finds nothing outstanding, is refused on its row, and the debtors list is written to DebtorsList.csv.</summary>
+    <Fact>
+    Public Sub ReceiptsMatchOutstandingInvoicesAndAllocate()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=INV-R"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                    {"ABC001", "Fitting", "1", "77", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Dim receipt = Function() Book("SAGE200TRANSRECEIPT", {"THMatchMode=VALUE", "THBankAccList=GBP,1200", "THTolerance=1"}, {"TLAccount", "TLPayDate", "TLRef", "TLNet", "TLDetails", "TLMatchURN"},
+                           {"ABC001", Today(), "BACS1", "77", "Receipt", "77"})
+        Dim r = Import(receipt(), "Post Transaction", "OK")
+        Assert.StartsWith("POSTED RcURN:", Cell(r.Sheet, 30, 1))
+        Dim debtors = Path.Combine(EngineHost.WorkingDirectory, "DebtorsList.csv")
+        If IO.File.Exists(debtors) Then IO.File.Delete(debtors)
+        r = Import(receipt(), "Post Transaction", "OK", "Yes")
+        Assert.Equal("ERROR:Cannot match: '77' is it outstanding?", Cell(r.Sheet, 30, 1))
+        Assert.Contains(r.Seen, Function(s) s.Contains("Matching errors occured."))
+        Assert.StartsWith("""EntryType""", IO.File.ReadAllText(debtors))
+        Assert.DoesNotContain("INV-R", IO.File.ReadAllText(debtors)) ' allocated, so no longer outstanding
+    End Sub
 End Class
