@@ -513,8 +513,10 @@ Namespace Sage.ObjectStore
                     v.Bag("WarehouseItem") = w
                     v.Bag("Name") = If(w.Warehouse Is Nothing, "", w.Warehouse.Name)
                     v.Bag("WarehouseTypeDbKey") = If(w.Warehouse Is Nothing, 0L, Store.KeyOf(w.Warehouse.WarehouseType))
+                    v.Bag("WarehouseKey") = If(w.Warehouse Is Nothing, 0L, CLng(w.Warehouse.Id))
                     v.Bag("UseForSalesTrading") = True
                 End Sub)
+            RegisterPeriods()
         End Sub
 
         ''' <summary>One view row per stored record of a kind, carrying the record's columns and what the view adds.</summary>
