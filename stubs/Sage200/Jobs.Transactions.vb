@@ -71,12 +71,6 @@ Namespace Sage.Accounting
 End Namespace
 
 Namespace Sage.Accounting.SOP
-    Partial Public Class SOPLedger
-        ''' <summary>The ledger's settings are a SOPSetting record (all switches off unless the company sets them).</summary>
-        Public Sub New()
-            Setting = New SOPSetting
-        End Sub
-    End Class
     Partial Public Class SOPSetting
         Public Property RecordCancelledOrdLines As Object
     End Class

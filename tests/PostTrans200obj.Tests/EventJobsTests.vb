@@ -194,7 +194,7 @@ Public Class EventJobsTests
         End Try
     End Sub
 
-    ''' <summary>After a clean transaction import the header's next-sheet cells are acted on: THPostNextSheet3 switches to the named sheet, THPostNextSheet switches and presses Import there (which stops at its licence check here).</summary>
+    ''' <summary>After a clean transaction import the header's next-sheet cells are acted on: THPostNextSheet3 switches to the named sheet, THPostNextSheet switches and presses Import there (the plain sheet has no template type, so Import offers a new template).</summary>
     <Fact>
     Public Sub AfterAnImportTheNextSheetIsSwitchedToOrPosted()
         Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "THPostNextSheet3=Second", "|TLStock^", "@Second"))
@@ -214,7 +214,7 @@ Public Class EventJobsTests
                 ImportEnd()
                 Pump(30)
                 Assert.Equal("Second", wb.ActiveSheet.Name)
-                Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
+                Assert.Contains(d.Seen, Function(s) s.StartsWith("PostTrans for Sage Line 200 - New Template?"))
             End Using
         Finally
             wb.Close(False)
