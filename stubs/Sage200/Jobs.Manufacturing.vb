@@ -13,3 +13,13 @@ Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories
         End Function
     End Class
 End Namespace
+
+Namespace Sage.Manufacturing.BusinessObjects.Operations.Factories
+    Partial Public Class OperationFactory
+        ''' <summary>A text: the operation of the register with that reference; else as the base.</summary>
+        Public Overrides Function Fetch(ParamArray args() As Object) As Sage.Manufacturing.BusinessObjects.Operations.Operation
+            If args Is Nothing OrElse args.Length = 0 OrElse Not TypeOf args(0) Is String Then Return MyBase.Fetch(args)
+            Return FetchWhere("Reference", args(0))
+        End Function
+    End Class
+End Namespace

@@ -201,4 +201,26 @@ Public Class ManufacturingTests
         Next
         Assert.Contains(code & "|Made for " & typeCode, rows)
     End Sub
+
+    ''' <summary>Operation resources attach a labour resource to an operation of the register; an unknown operation is reported on its row.</summary>
+    <Fact>
+    Public Sub OperationResourceImport()
+        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANOPREGRES", "MrPosted", "MrCRC", "MrID", "MrOperation", "MrType", "MrResource", "MrDescription")
+        If Not Records(GetType(Sage.Manufacturing.BusinessObjects.Operations.Operation), "Reference", "OPR1").Any() Then
+            Dim op As New Sage.Manufacturing.BusinessObjects.Operations.Operation With {.Reference = "OPR1"}
+            op.Update()
+            Dim lab As New Sage.Manufacturing.BusinessObjects.Labour.LabourResource
+            lab.SetField("Reference", "LABR1")
+            lab.SetField("Description", "Welder")
+            lab.Update()
+        End If
+        JobRun.Rows(sh, 5, {Nothing, Nothing, Nothing, "OPR1", "0", "LABR1", ""}, {Nothing, Nothing, Nothing, "NOOP", "0", "LABR1", ""})
+        JobRun.Import()
+        Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
+        Assert.Equal("ERROR:Invalid Resource Parent Ref 'NOOP'", JobRun.Cell(sh, 6, 1))
+        Assert.Equal("Welder", JobRun.Cell(sh, 5, 7))
+        Dim res = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Manufacturing.BusinessObjects.Operations.OperationResource)).Cast(Of Sage.Manufacturing.BusinessObjects.Operations.OperationResource)().Where(Function(r) CStr(r.GetField("Reference")) = "LABR1").ToList()
+        Assert.Single(res)
+        Assert.Equal("OPR1", CStr(CType(res(0).GetField("Operation"), Sage.Manufacturing.BusinessObjects.Operations.Operation).Reference))
+    End Sub
 End Class
