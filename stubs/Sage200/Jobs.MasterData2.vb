@@ -53,3 +53,13 @@ Namespace Sage.Accounting.PriceBook
         End Function
     End Class
 End Namespace
+
+Namespace Sage.Accounting.SOP
+    Partial Public Class CustDeliveryAddress
+        ''' <summary>A new delivery address takes the company's tax code for deliveries unless one is given.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            If TaxCode Is Nothing Then TaxCode = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TaxModule.TaxCode)).Cast(Of Sage.Accounting.TaxModule.TaxCode)().OrderByDescending(Function(t) Sage.ObjectStore.Store.CompareValues(t.Rate, 0) > 0).FirstOrDefault()
+            MyBase.Update(args)
+        End Sub
+    End Class
+End Namespace

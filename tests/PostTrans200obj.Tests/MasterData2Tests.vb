@@ -48,4 +48,56 @@ Public Class MasterData2Tests
         seen = MasterDataTests.ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
+
+    ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the given tags.</summary>
+    Private Shared Function TemplateSheet(typeCode As String, tags As String) As Excel.Worksheet
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Nominal.xls", "Cost Centres")
+        Dim c = CType(ws.Range("A1"), Excel.Range).Comment
+        c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
+        CType(ws.Range("A1:H8"), Excel.Range).ClearContents()
+        MasterDataTests.SetRow(ws, 1, 1, tags.Split(","c))
+        Return ws
+    End Function
+
+    Private Shared Function DeliveryAddresses() As List(Of String)
+        Return New Sage.Accounting.SOP.CustDeliveryAddresses().Cast(Of Sage.Accounting.SOP.CustDeliveryAddress)().Select(Function(a) a.AddressLine1 & "|" & a.City).ToList()
+    End Function
+
+    ''' <summary>Customer delivery address import: each row a new address of its customer, the next import skipping them through their checksums; an unknown customer is reported and stops the import.</summary>
+    <Fact>
+    Public Sub DeliveryAddressImportAddsAddressesSkipsUnchangedRowsAndReportsAnUnknownCustomer()
+        Dim ws = TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CdCity")
+        Dim before = DeliveryAddresses().Count
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Dock", "2 Dock Road", "Hull")
+        MasterDataTests.SetRow(ws, 6, 3, "ABC001", "Yard", "3 Yard Lane", "Leeds")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"POSTED", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.Equal({"2 Dock Road|Hull", "3 Yard Lane|Leeds"}, DeliveryAddresses().Skip(before))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
+        Assert.Equal(before + 2, DeliveryAddresses().Count)
+
+        MasterDataTests.SetRow(ws, 7, 3, "NOSUCH", "Nowhere", "1 Lane", "York")
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Cannot find Address parent account 'NOSUCH'"))
+        Assert.Equal(before + 2, DeliveryAddresses().Count)
+    End Sub
+
+    ''' <summary>Delivery address extract (Extract button, customer criteria answered Extract): each address of the customers written with its checksum, so importing the unchanged sheet changes nothing.</summary>
+    <Fact>
+    Public Sub DeliveryAddressExtractWritesTheAddressesWithChecksumsThatReimportUnchanged()
+        Dim ws = TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CdCity")
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Dock", "2 Dock Road", "Hull")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Dim count = DeliveryAddresses().Count
+        CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Extract", "OK")
+        Assert.Contains("ABC001, ABC Trading Ltd|Dock|2 Dock Road|Hull", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(3, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+        Assert.Equal(count, DeliveryAddresses().Count)
+    End Sub
 End Class
