@@ -100,4 +100,16 @@ Public Class MasterData2Tests
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
         Assert.Equal(count, DeliveryAddresses().Count)
     End Sub
+    ''' <summary>Stock bin import: a new bin of an item's location created, the next import skipping the done rows through their checksums.</summary>
+    <Fact>
+    Public Sub StockBinImportAddsABinAndSkipsUnchangedRows()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        MasterDataTests.SetRow(ws, 6, 3, "WIDGET01", "HOME", "B2", "5")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"UPDATED:Bin", "POSTED:Bin"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.Contains("B2", New Sage.Accounting.Stock.BinItems().Cast(Of Sage.Accounting.Stock.BinItem)().Select(Function(b) CStr(b.BinName)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records"))
+    End Sub
 End Class
