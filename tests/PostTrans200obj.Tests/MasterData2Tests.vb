@@ -1,0 +1,115 @@
+Imports Xunit
+Imports PostTrans200obj
+
+''' <summary>Further master-data templates (stock items, …): imported behind the Import button's licence check and extracted back through the Extract button.</summary>
+Public Class MasterData2Tests
+    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
+    Shared Sub New()
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
+    End Sub
+
+    Private Shared Function StandardPrice(code As String) As Object
+        Dim item = New Sage.Accounting.Stock.StockItems().Item(code)
+        If item Is Nothing Then Return Nothing
+        For Each p As Sage.Accounting.PriceBook.StockItemPrice In item.StockItemPrices
+            Return CDec(p.Price)
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Stock import: a new item created with its standard price, a changed price updated, an unknown product group reported; the next import skips the done rows through their checksums.</summary>
+    <Fact>
+    Public Sub StockImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        MasterDataTests.SetRow(ws, 5, 6, "4.75")
+        MasterDataTests.SetRow(ws, 6, 3, "GADGET01", "Gadget", "GEN", "7.25", "SUP001")
+        MasterDataTests.SetRow(ws, 7, 3, "BADGRP01", "Bad group", "NOGROUP", "1", "SUP001")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"UPDATED", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.StartsWith("ERROR:", MasterDataTests.Cell(ws, 7, 1))
+        Assert.Equal(New Object() {4.75D, 7.25D, Nothing}, {StandardPrice("WIDGET01"), StandardPrice("GADGET01"), StandardPrice("BADGRP01")})
+
+        MasterDataTests.SetRow(ws, 7, 5, "GEN")
+        seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 0 updated"))
+        Assert.Equal({"", "", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1), MasterDataTests.Cell(ws, 7, 1)})
+    End Sub
+
+    ''' <summary>Stock extract (Extract button and its criteria dialog): the items written with their standard prices and checksums, so importing the unchanged sheet changes nothing.</summary>
+    <Fact>
+    Public Sub StockExtractWritesTheItemsWithChecksumsThatReimportUnchanged()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        CType(ws.Range("C5:G5"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Overwrite All", "OK")
+        Dim count = CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
+        Assert.Contains("WIDGET01|Widget|4.5", Enumerable.Range(5, count).Select(Function(r) MasterDataTests.Cell(ws, r, 3) & "|" & MasterDataTests.Cell(ws, r, 4) & "|" & MasterDataTests.Cell(ws, r, 6)))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
+
+    ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the given tags.</summary>
+    Private Shared Function TemplateSheet(typeCode As String, tags As String) As Excel.Worksheet
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Nominal.xls", "Cost Centres")
+        Dim c = CType(ws.Range("A1"), Excel.Range).Comment
+        c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
+        CType(ws.Range("A1:H8"), Excel.Range).ClearContents()
+        MasterDataTests.SetRow(ws, 1, 1, tags.Split(","c))
+        Return ws
+    End Function
+
+    Private Shared Function DeliveryAddresses() As List(Of String)
+        Return New Sage.Accounting.SOP.CustDeliveryAddresses().Cast(Of Sage.Accounting.SOP.CustDeliveryAddress)().Select(Function(a) a.AddressLine1 & "|" & a.City).ToList()
+    End Function
+
+    ''' <summary>Customer delivery address import: each row a new address of its customer, the next import skipping them through their checksums; an unknown customer is reported and stops the import.</summary>
+    <Fact>
+    Public Sub DeliveryAddressImportAddsAddressesSkipsUnchangedRowsAndReportsAnUnknownCustomer()
+        Dim ws = TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CdCity")
+        Dim before = DeliveryAddresses().Count
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Dock", "2 Dock Road", "Hull")
+        MasterDataTests.SetRow(ws, 6, 3, "ABC001", "Yard", "3 Yard Lane", "Leeds")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"POSTED", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.Equal({"2 Dock Road|Hull", "3 Yard Lane|Leeds"}, DeliveryAddresses().Skip(before))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
+        Assert.Equal(before + 2, DeliveryAddresses().Count)
+
+        MasterDataTests.SetRow(ws, 7, 3, "NOSUCH", "Nowhere", "1 Lane", "York")
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Cannot find Address parent account 'NOSUCH'"))
+        Assert.Equal(before + 2, DeliveryAddresses().Count)
+    End Sub
+
+    ''' <summary>Delivery address extract (Extract button, customer criteria answered Extract): each address of the customers written with its checksum, so importing the unchanged sheet changes nothing.</summary>
+    <Fact>
+    Public Sub DeliveryAddressExtractWritesTheAddressesWithChecksumsThatReimportUnchanged()
+        Dim ws = TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CdCity")
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Dock", "2 Dock Road", "Hull")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Dim count = DeliveryAddresses().Count
+        CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Extract", "OK")
+        Assert.Contains("ABC001, ABC Trading Ltd|Dock|2 Dock Road|Hull", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(3, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+        Assert.Equal(count, DeliveryAddresses().Count)
+    End Sub
+    ''' <summary>Stock bin import: a new bin of an item's location created, the next import skipping the done rows through their checksums.</summary>
+    <Fact>
+    Public Sub StockBinImportAddsABinAndSkipsUnchangedRows()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        MasterDataTests.SetRow(ws, 6, 3, "WIDGET01", "HOME", "B2", "5")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"UPDATED:Bin", "POSTED:Bin"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.Contains("B2", New Sage.Accounting.Stock.BinItems().Cast(Of Sage.Accounting.Stock.BinItem)().Select(Function(b) CStr(b.BinName)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records"))
+    End Sub
+End Class
