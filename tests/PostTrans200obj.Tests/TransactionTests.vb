@@ -204,5 +204,27 @@ Public Class TransactionTests
         Assert.Contains(r.Seen, Function(s) s.Contains("Matching errors occured."))
         Assert.StartsWith("""EntryType""", IO.File.ReadAllText(debtors))
         Assert.DoesNotContain("INV-R", IO.File.ReadAllText(debtors)) ' allocated, so no longer outstanding
+        ' Extract on a receipts sheet in MANUAL mode fills the rows with the outstanding invoices
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=INV-X"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                    {"ABC001", "Survey", "1", "33", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Dim wb = EngineHost.Open(Book("SAGE200TRANSRECEIPT", {"THMatchMode=MANUAL", "THBankAccList=GBP,1200", "THTolerance=1"}, {"TLAccount", "TLDocRef", "TLOutstanding", "TLNet", "TLMatchURN"}))
+        Using d As New DialogAnswers("Yes", "OK")
+            Assert.True(EngineHost.Addin.ClickControl("Extract"))
+            Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
+            Dim refs = Enumerable.Range(30, 10).Select(Function(x) Cell(ws, x, 3)).ToList()
+            Dim row = 30 + refs.IndexOf("INV-X")
+            Assert.True(row >= 30, "invoice extracted")
+            Assert.StartsWith("ABC001", Cell(ws, row, 2))
+            Assert.Equal("33", Cell(ws, row, 4))
+        End Using
+    End Sub
+    ''' <summary>The Extract button: a nominal journal sheet says extract is not possible.</summary>
+    <Fact>
+    Public Sub ExtractOnTransactionSheets()
+        EngineHost.Open(Book("SAGE200TRANSNOM", {"THJournalType=NOM", "THDate=" & Today()}, {"TLNomCode", "TLDetails", "TLDebit", "TLCredit"}))
+        Using d As New DialogAnswers("OK")
+            Assert.True(EngineHost.Addin.ClickControl("Extract"))
+            Assert.Contains(d.Seen, Function(s) s.Contains("Extract not possible on this type of transaction..."))
+        End Using
     End Sub
 End Class
