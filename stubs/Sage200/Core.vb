@@ -1022,6 +1022,10 @@ Namespace Sage.ObjectStore
                         For Each c In CType(v, IEnumerable)
                             target.GetType().GetMethod("Add").Invoke(target, {c})
                         Next
+                    ElseIf p IsNot Nothing AndAlso TypeOf v Is DetailObject AndAlso TypeOf p.GetValue(o, Nothing) Is DetailObject Then ' details the object made itself: the read ones go into them
+                        For Each kv In CType(v, DetailObject).Bag
+                            MergeDetail(CType(p.GetValue(o, Nothing), DetailObject), kv.Key, kv.Value)
+                        Next
                     Else
                         CType(o, PersistentObject).SetField(n, v)
                     End If
@@ -1029,6 +1033,22 @@ Namespace Sage.ObjectStore
                     If n = "" Then CType(o, DetailObject).Items.Add(v) Else CType(o, DetailObject).Bag(n) = v
                 End If
             Next
+        End Sub
+
+        Private Shared Sub MergeDetail(d As DetailObject, n As String, v As Object)
+            Dim held As Object = Nothing
+            d.Bag.TryGetValue(n, held)
+            If TypeOf held Is DetailObject AndAlso TypeOf v Is DetailObject Then
+                For Each kv In CType(v, DetailObject).Bag
+                    MergeDetail(CType(held, DetailObject), kv.Key, kv.Value)
+                Next
+            ElseIf TypeOf v Is List(Of Object) AndAlso held IsNot Nothing AndAlso held.GetType().GetMethod("Add") IsNot Nothing Then
+                For Each c In CType(v, IEnumerable)
+                    held.GetType().GetMethod("Add").Invoke(held, {c})
+                Next
+            Else
+                d.Bag(n) = v
+            End If
         End Sub
 
         Private Function ReadValue(f As XmlElement, byKey As Dictionary(Of String, PersistentObject)) As Object

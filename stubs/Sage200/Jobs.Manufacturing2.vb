@@ -26,6 +26,7 @@ Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials
         ''' <summary>A bill holds its default build package: the component and operation lines.</summary>
         Public Sub New()
             BuildPackageSelector.DefaultBuildPackage = New Sage.ObjectStore.DetailObject
+            BomVersion = "1"
             BuildPackageSelector.DefaultBuildPackage.BomComponentLineCollection = New BomComponentLineCollection With {.IsChildList = True}
             BuildPackageSelector.DefaultBuildPackage.BomOperationLineCollection = New BomOperationLineCollection With {.IsChildList = True}
         End Sub

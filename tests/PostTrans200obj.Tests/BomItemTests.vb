@@ -16,4 +16,23 @@ Public Class BomItemTests
         Next
         Assert.Contains(lines, Function(l) l.StockCode = "COMP20" AndAlso CDbl(l.Quantity) = 2)
     End Sub
+
+    ''' <summary>Extract (stock criteria dialog) writes a built-in-house item's component lines back to the sheet.</summary>
+    <Fact>
+    Public Sub ComponentLineExtracts()
+        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiType", "SiCode", "SiQty")
+        ManufacturingTests.StockItems("ASSY21", "COMP21")
+        Dim item = ManufacturingTests.Records(GetType(Sage.Accounting.Stock.StockItem), "Code", "ASSY21").Single()
+        item.SetField("BOMItemType", Sage.Accounting.Stock.BOMItemTypeEnum.BuiltInHouse)
+        item.Update()
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY21", "CO", "COMP21", 3})
+        JobRun.Import()
+        sh.Range("A5:G5").ClearContents()
+        JobRun.Extract("Overwrite All", "OK", "Yes")
+        Dim rows As New List(Of String)
+        For r = 5 To 12
+            rows.Add(JobRun.Cell(sh, r, 4) & "|" & JobRun.Cell(sh, r, 5) & "|" & JobRun.Cell(sh, r, 6) & "|" & JobRun.Cell(sh, r, 7))
+        Next
+        Assert.Contains("ASSY21,Item ASSY21|CO,Component|COMP21|3", rows)
+    End Sub
 End Class
