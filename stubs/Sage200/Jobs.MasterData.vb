@@ -76,6 +76,7 @@ Namespace Sage.Accounting.SalesLedger
         ''' <summary>A customer keeps the layouts of its documents.</summary>
         Public Sub New()
             DocumentTypes = New Sage.Accounting.TradeLedger.TraderDocumentTypes
+            Contacts = New Sage.ObjectStore.OwnedRecords(Of CustomerContact)(Me, "SLCustomerAccountDbKey")
         End Sub
     End Class
 End Namespace

@@ -1,0 +1,148 @@
+' Stand-in for the Sage 200 SDK: contacts of customers and suppliers (a list per account, with their roles and values), saved with the account.
+Option Strict Off
+
+Namespace Sage.ObjectStore
+    ''' <summary>The records of type T pointing at one owner through a key column, read from the company each time; new and changed ones are stored when the owner is saved.</summary>
+    Public Class OwnedRecords(Of T As {PersistentObject, New})
+        Implements IEnumerable
+        Private ReadOnly owner As PersistentObject
+        Private ReadOnly keyName As String
+        Private ReadOnly typeName As String
+        Private ReadOnly typeValue As Object
+        Private ReadOnly added As New List(Of T)
+        ''' <summary>Not a child list the owner's record holds: the records are stored on their own.</summary>
+        Public ReadOnly Property IsChildList As Boolean = False
+
+        ''' <param name="typeName">With typeValue: only the records of that type (a contact's telephones, e-mails, …).</param>
+        Public Sub New(owner As PersistentObject, keyName As String, Optional typeName As String = Nothing, Optional typeValue As Object = Nothing)
+            Me.owner = owner
+            Me.keyName = keyName
+            Me.typeName = typeName
+            Me.typeValue = typeValue
+        End Sub
+
+        ''' <summary>AddNew(owner [, type or role, preferred]): a new record of the owner, stored when the owner is saved.</summary>
+        Public Function AddNew(ParamArray args() As Object) As T
+            Dim r As New T
+            If typeName IsNot Nothing Then r.SetField(typeName, If(args.Length > 1, Store.KeyOf(args(1)), typeValue))
+            If TypeOf r Is Sage.Accounting.SalesLedger.CustomerContactRole OrElse TypeOf r Is Sage.Accounting.PurchaseLedger.SupplierContactRole Then
+                If args.Length > 1 Then r.SetField("ContactRoleDbKey", Store.KeyOf(args(1)))
+                If args.Length > 2 Then r.SetField("IsPreferredContact", CBool(args(2)))
+            ElseIf args.Length > 2 AndAlso Store.Prop(GetType(T), "IsPreferredValue") IsNot Nothing Then
+                r.SetField("IsPreferredValue", CBool(args(2)))
+            End If
+            added.Add(r)
+            Return r
+        End Function
+
+        Public Sub Remove(item As Object)
+            Dim r = CType(item, T)
+            If added.Remove(r) Then Return
+            If Not r.IsNew Then Store.Current.Remove(r)
+        End Sub
+
+        Private Function Stored() As List(Of T)
+            If owner.IsNew Then Return New List(Of T)
+            Return Store.Current.Rows(GetType(T)).Cast(Of T)().Where(Function(r) Store.CompareValues(r.GetField(keyName), owner.Id) = 0 AndAlso
+                (typeName Is Nothing OrElse Store.CompareValues(r.GetField(typeName), typeValue) = 0)).ToList()
+        End Function
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Stored().Count + added.Count
+            End Get
+        End Property
+
+        ''' <summary>Stores the owner's records: the new ones take the owner's key.</summary>
+        Public Sub SaveAll()
+            For Each r In Stored().Concat(added.ToList())
+                r.SetField(keyName, owner.Id)
+                r.Update()
+            Next
+            added.Clear()
+        End Sub
+
+        ''' <summary>The default value set on the owner (DefaultTelephone, DefaultEmail, ...) becomes the list's preferred value.</summary>
+        Public Sub TakeDefault(d As Object)
+            Dim bag = TryCast(d, DetailObject)?.Bag
+            If bag Is Nothing OrElse bag.Count = 0 Then Return
+            Dim r = Stored().Concat(added).FirstOrDefault(Function(x) CBool(If(x.GetField("IsPreferredValue"), False)))
+            If r Is Nothing Then r = AddNew(owner, typeValue, True)
+            For Each kv In bag
+                r.SetField(kv.Key, kv.Value)
+            Next
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Stored().Concat(added).ToList().GetEnumerator()
+        End Function
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.SalesLedger
+    Partial Public Class Customer
+        ''' <summary>A customer is saved with its contacts.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            MyBase.Update(args)
+            Dim l = TryCast(Contacts, Sage.ObjectStore.OwnedRecords(Of CustomerContact))
+            If l IsNot Nothing Then l.SaveAll()
+        End Sub
+    End Class
+
+    Partial Public Class CustomerContact
+        ''' <summary>A contact holds its roles and its telephone, fax, e-mail, website and mobile values.</summary>
+        Public Sub New()
+            ContactRoles = New Sage.ObjectStore.OwnedRecords(Of CustomerContactRole)(Me, "SLCustomerContactDbKey")
+            Telephones = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 0L)
+            Faxes = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 1L)
+            Emails = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 2L)
+            Websites = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 3L)
+            Mobiles = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 5L)
+        End Sub
+        ''' <summary>A contact is saved with its roles and values.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            MyBase.Update(args)
+            Telephones.TakeDefault(DefaultTelephone) : Faxes.TakeDefault(DefaultFax) : Emails.TakeDefault(DefaultEmail)
+            Websites.TakeDefault(DefaultWebsite) : Mobiles.TakeDefault(DefaultMobile)
+            For Each l In {ContactRoles, Telephones, Faxes, Emails, Websites, Mobiles}
+                l.SaveAll()
+            Next
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.PurchaseLedger
+    Partial Public Class Supplier
+        ''' <summary>A supplier keeps its contacts.</summary>
+        Public Sub New()
+            Contacts = New Sage.ObjectStore.OwnedRecords(Of SupplierContact)(Me, "PLSupplierAccountDbKey")
+        End Sub
+        ''' <summary>A supplier is saved with its contacts.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            MyBase.Update(args)
+            Dim l = TryCast(Contacts, Sage.ObjectStore.OwnedRecords(Of SupplierContact))
+            If l IsNot Nothing Then l.SaveAll()
+        End Sub
+    End Class
+
+    Partial Public Class SupplierContact
+        ''' <summary>A contact holds its roles and its telephone, fax, e-mail, website and mobile values.</summary>
+        Public Sub New()
+            ContactRoles = New Sage.ObjectStore.OwnedRecords(Of SupplierContactRole)(Me, "PLSupplierContactDbKey")
+            Telephones = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 0L)
+            Faxes = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 1L)
+            Emails = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 2L)
+            Websites = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 3L)
+            Mobiles = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 5L)
+        End Sub
+        ''' <summary>A contact is saved with its roles and values.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            MyBase.Update(args)
+            Telephones.TakeDefault(DefaultTelephone) : Faxes.TakeDefault(DefaultFax) : Emails.TakeDefault(DefaultEmail)
+            Websites.TakeDefault(DefaultWebsite) : Mobiles.TakeDefault(DefaultMobile)
+            For Each l In {ContactRoles, Telephones, Faxes, Emails, Websites, Mobiles}
+                l.SaveAll()
+            Next
+        End Sub
+    End Class
+End Namespace

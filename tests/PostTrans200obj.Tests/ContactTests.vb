@@ -1,0 +1,35 @@
+Imports Xunit
+Imports PostTrans200obj
+
+''' <summary>Customer and supplier contact templates, imported behind the Import button's licence check.</summary>
+Public Class ContactTests
+    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
+    Shared Sub New()
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
+    End Sub
+
+    ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the given tags.</summary>
+    Private Shared Function TemplateSheet(typeCode As String, tags As String) As Excel.Worksheet
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Nominal.xls", "Cost Centres")
+        Dim c = CType(ws.Range("A1"), Excel.Range).Comment
+        c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
+        CType(ws.Range("A1:H8"), Excel.Range).ClearContents()
+        MasterDataTests.SetRow(ws, 1, 1, tags.Split(","c))
+        Return ws
+    End Function
+
+    ''' <summary>Customer contact import: a new contact of its customer with its e-mail, the next import skipping the row through its checksum.</summary>
+    <Fact>
+    Public Sub CustomerContactImportAddsAContactAndSkipsTheUnchangedRow()
+        Dim ws = TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Ann", "Walker", "ann@abc.example")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1)) ' the row updates an existing account
+        Dim contact = New Sage.Accounting.SalesLedger.CustomerContacts().Cast(Of Sage.Accounting.SalesLedger.CustomerContact)().Last()
+        Assert.Equal("Ann|Walker", contact.FirstName & "|" & contact.LastName)
+        Assert.Contains("ann@abc.example", CType(contact.Emails, IEnumerable).Cast(Of Sage.Accounting.SalesLedger.CustomerContactValue)().Select(Function(v) CStr(v.Value)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
+    End Sub
+End Class
