@@ -32,4 +32,19 @@ Public Class ContactTests
         seen = MasterDataTests.ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
     End Sub
+
+    ''' <summary>Supplier contact import: a new contact of its supplier with its telephone, the next import skipping the row through its checksum.</summary>
+    <Fact>
+    Public Sub SupplierContactImportAddsAContactAndSkipsTheUnchangedRow()
+        Dim ws = TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
+        MasterDataTests.SetRow(ws, 5, 3, "SUP001", "Mr", "Bob", "Parts", "01234 567890")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1)) ' the row updates an existing account
+        Dim contact = New Sage.Accounting.PurchaseLedger.SupplierContacts().Cast(Of Sage.Accounting.PurchaseLedger.SupplierContact)().Last()
+        Assert.Equal("Bob|Parts", contact.FirstName & "|" & contact.LastName)
+        Assert.Contains("01234 567890", CType(contact.Telephones, IEnumerable).Cast(Of Sage.Accounting.PurchaseLedger.SupplierContactValue)().Select(Function(v) CStr(v.ValueSubscriberNumber)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
+    End Sub
 End Class
