@@ -146,3 +146,14 @@ Namespace Sage.Accounting.PurchaseLedger
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Accounting.Common
+    Partial Public Class Salutation
+        ''' <summary>A salutation is looked up by its code under the column name SalutationCode.</summary>
+        Public ReadOnly Property SalutationCode As String
+            Get
+                Return Code
+            End Get
+        End Property
+    End Class
+End Namespace
