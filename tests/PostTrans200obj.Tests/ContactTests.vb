@@ -8,20 +8,10 @@ Public Class ContactTests
         Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
     End Sub
 
-    ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the given tags.</summary>
-    Private Shared Function TemplateSheet(typeCode As String, tags As String) As Excel.Worksheet
-        Dim ws = MasterDataTests.OpenSheet("Sage200 Nominal.xls", "Cost Centres")
-        Dim c = CType(ws.Range("A1"), Excel.Range).Comment
-        c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
-        CType(ws.Range("A1:H8"), Excel.Range).ClearContents()
-        MasterDataTests.SetRow(ws, 1, 1, tags.Split(","c))
-        Return ws
-    End Function
-
     ''' <summary>Customer contact import: a new contact of its customer with its e-mail, the next import skipping the row through its checksum.</summary>
     <Fact>
     Public Sub CustomerContactImportAddsAContactAndSkipsTheUnchangedRow()
-        Dim ws = TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
         MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Ann", "Walker", "ann@abc.example")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
         Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1)) ' the row updates an existing account
@@ -36,7 +26,7 @@ Public Class ContactTests
     ''' <summary>Supplier contact import: a new contact of its supplier with its telephone, the next import skipping the row through its checksum.</summary>
     <Fact>
     Public Sub SupplierContactImportAddsAContactAndSkipsTheUnchangedRow()
-        Dim ws = TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
         MasterDataTests.SetRow(ws, 5, 3, "SUP001", "Mr", "Bob", "Parts", "01234 567890")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
         Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1)) ' the row updates an existing account
@@ -51,7 +41,7 @@ Public Class ContactTests
     ''' <summary>Customer contact extract (Extract button, customer criteria answered Extract): the contacts written with their checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub CustomerContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
-        Dim ws = TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
         MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Cara", "Hill", "cara@abc.example")
         MasterDataTests.ImportSheet("OK", "Yes")
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
@@ -67,7 +57,7 @@ Public Class ContactTests
     ''' <summary>Supplier contact extract (Extract button, supplier criteria answered Extract): the contacts written with their checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub SupplierContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
-        Dim ws = TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
         MasterDataTests.SetRow(ws, 5, 3, "SUP001", "Mr", "Dan", "Stone", "0113 000111")
         MasterDataTests.ImportSheet("OK", "Yes")
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()

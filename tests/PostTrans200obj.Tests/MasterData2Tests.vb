@@ -50,7 +50,7 @@ Public Class MasterData2Tests
     End Sub
 
     ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the given tags.</summary>
-    Private Shared Function TemplateSheet(typeCode As String, tags As String) As Excel.Worksheet
+    Friend Shared Function TemplateSheet(typeCode As String, tags As String) As Excel.Worksheet
         Dim ws = MasterDataTests.OpenSheet("Sage200 Nominal.xls", "Cost Centres")
         Dim c = CType(ws.Range("A1"), Excel.Range).Comment
         c.Text(c.Text().Replace("SAGE200COSTCENTRE", typeCode))
