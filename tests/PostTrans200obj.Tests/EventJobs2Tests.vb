@@ -1,0 +1,150 @@
+Imports Xunit
+Imports PostTrans200obj
+
+''' <summary>
+''' More jobs the add-in runs on Excel events (issue 16): look-ups as you type for price books, analysis codes,
+''' projects, manufacturing, bins and batches (their licence check stops them here, so they begin at the look-up
+''' classes it guards), the bin and batch double-clicks, the chosen delivery address written back, and posted
+''' documents printed to a file or e-mailed.
+''' </summary>
+Public Class EventJobs2Tests
+
+    ''' <summary>Price bands, customer discount groups and product group discounts: " " lists the company's records, the chosen one comes back; a typed start with one match comes straight back.</summary>
+    <Fact>
+    Public Sub PriceBookLookupsListBandsAndDiscountGroups()
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            Add(New Sage.Accounting.PriceBook.PriceBand, "Name", "TRADE", "Description", "Trade prices")
+            Add(New Sage.Accounting.PriceBook.CustomerDiscountGroup, "Name", "GOLD", "Description", "Gold customers")
+            Add(New Sage.Accounting.PriceBook.CustomerDiscountGroup, "Name", "SILVER", "Description", "Silver customers")
+            Add(New Sage.Accounting.PriceBook.ProductGroupDiscount, "Name", "Timber 5%")
+            Dim lookup = Globals.acc.curDB.priceBook.lookup
+            lookup.ResetAllCache()
+            Using p As New PickRow("TRADE")
+                Assert.Equal("TRADE", lookup.priceBands.SearchForTyedSoFar(False, " ", "Select Price Band"))
+                Assert.Equal({"Standard", "TRADE"}, p.Rows)
+            End Using
+            Using p As New PickRow("SILVER")
+                Assert.Equal("SILVER", lookup.groupDiscount.SearchForTyedSoFar(False, " ", "Select Discount Group", False, 150, False))
+                Assert.Equal({"GOLD", "SILVER"}, p.Rows)
+            End Using
+            Assert.Equal("Timber 5%", lookup.discGrp.SearchForTyedSoFar(False, "Tim", "Select Group Discount", True))
+            Assert.Equal("", lookup.discGrp.SearchForTyedSoFar(False, "Zz", "Select Group Discount", True))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Analysis codes: the customer's code 1 lists its values, a typed part finds its one value.</summary>
+    <Fact>
+    Public Sub AnalysisCodeLookupListsTheCodesValues()
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            Dim code As New Sage.Accounting.Common.AnalysisCodeMappingView With {.FriendlyClassName = "Customer", .Name = "Region", .PropertyName = "AnalysisCode1", .AllowOvertype = False}
+            Dim values = From v In {"North", "South", "West"} Select New Sage.Accounting.Common.AnalysisCodeValue With {.Value = v, .IsDefault = (v = "North")}
+            Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateSet(code.AnalysisCodeObject, Nothing, "Values", {values.ToList()}, Nothing, Nothing)
+            code.Update()
+            Dim analysis = Globals.acc.curDB.analysisCode
+            analysis.ResetAllCache()
+            Using p As New PickRow("South")
+                Assert.Equal("South", analysis.SearchForTyedSoFar(SageLine200analysisCode.classAreas.anCustomer, 1, False, " "))
+                Assert.Equal({"North", "South", "West"}, p.Rows)
+                Assert.StartsWith("Select 'Region'", p.Title)
+            End Using
+            Assert.Equal("West", analysis.SearchForTyedSoFar(SageLine200analysisCode.classAreas.anCustomer, 1, False, "we"))
+            Assert.Equal("North", analysis.getDefault(SageLine200analysisCode.classAreas.anCustomer, 1, "", ""))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Projects: the live projects whose code starts with the typed text are listed, the chosen code comes back with its title; a project whose status takes no costs is left out of the cost look-up.</summary>
+    <Fact>
+    Public Sub ProjectLookupListsTheLiveProjects()
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=PI", "THAccCode=SUP001", "|TLStock^"))
+        Try
+            Dim closed As New Sage.Accounting.ProjectCosting.PCProjectStatus With {.Description = "Closed", .AllowCosts = False, .AllowRevenue = False}
+            closed.Update()
+            Add(New Sage.Accounting.ProjectCosting.PCProject, "Code", "J16-A", "Title", "Harbour wall")
+            Add(New Sage.Accounting.ProjectCosting.PCProject, "Code", "J16-B", "Title", "Boat shed")
+            Add(New Sage.Accounting.ProjectCosting.PCProject, "Code", "J16-C", "Title", "Old pier", "PCProjectStatusID", closed.PCProjectStatusID)
+            Dim project = Globals.acc.curDB.jobCosting.project
+            Using p As New PickRow("J16-B")
+                Assert.Equal("J16-B, Boat shed", project.SearchForTyedSoFar(False, "J16", "Select Project", True, "", SageLine200jobCosting.SageLine200project.JobGroupTypeEnum.Job))
+                Assert.Equal({"J16-A", "J16-B", "J16-C"}, p.Rows)
+            End Using
+            Using p As New PickRow("J16-A")
+                Assert.Equal("J16-A", project.SearchForTyedSoFar(False, "J16", "Select Project", False, "", SageLine200jobCosting.SageLine200project.JobGroupTypeEnum.LiveJobCostOnly))
+                Assert.Equal({"J16-A", "J16-B"}, p.Rows)
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Manufacturing look-ups: each register lists the records whose code starts with the typed text and the chosen one comes back as "code, description".</summary>
+    <Theory>
+    <InlineData("LabourResource", "Reference")>
+    <InlineData("LabourResourceGroup", "GroupReference")>
+    <InlineData("MachineResource", "Reference")>
+    <InlineData("ToolResource", "Reference")>
+    <InlineData("Operation", "Reference")>
+    Public Sub ManufacturingLookupsListTheRegister(ByVal kind As String, ByVal codeField As String)
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            Dim t As Type = GetType(Sage.ObjectStore.PersistentObject).Assembly.GetTypes().Single(Function(x) x.Name = kind AndAlso x.Namespace.StartsWith("Sage.Manufacturing"))
+            Dim prefix = "Q" & kind.Substring(0, 3).ToUpper()
+            For Each c In {"1", "2"}
+                Dim r = CType(Activator.CreateInstance(t), Sage.ObjectStore.PersistentObject)
+                If Not ManufacturingTests.Records(t, codeField, prefix & c).Any() Then Add(r, codeField, prefix & c, "Description", kind & " " & c)
+            Next
+            Dim man = Globals.acc.curDB.manufacturing
+            Dim search As Func(Of String, String) =
+                Function(typed)
+                    Select Case kind
+                        Case "LabourResource" : Return man.labour.SearchForTyedSoFar(False, typed, "Select", True)
+                        Case "LabourResourceGroup" : Return man.labourGroup.SearchForTyedSoFar(False, typed, "Select", True)
+                        Case "MachineResource" : Return man.machines.SearchForTyedSoFar(False, typed, "Select", True)
+                        Case "ToolResource" : Return man.tools.SearchForTyedSoFar(False, typed, "Select", True)
+                        Case Else : Return man.operations.SearchForTyedSoFar(False, typed, "Select", True)
+                    End Select
+                End Function
+            Using p As New PickRow(prefix & "2")
+                Assert.Equal(prefix & "2, " & kind & " 2", search(prefix))
+                Assert.Equal({prefix & "1", prefix & "2"}, p.Rows)
+            End Using
+            Assert.Equal("", search("ZZ"))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ' ---- helpers ----
+
+    ''' <summary>Stores a new record with the given field values (name, value pairs).</summary>
+    Private Shared Sub Add(ByVal rec As Sage.ObjectStore.PersistentObject, ByVal ParamArray fields As Object())
+        For i = 0 To fields.Length - 1 Step 2
+            rec.SetField(CStr(fields(i)), fields(i + 1))
+        Next
+        rec.Update()
+    End Sub
+
+    Private Shared Sub Pump(ByVal ticks As Integer)
+        For i = 1 To ticks
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Next
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Opens a workbook and connects its company as the look-ups do before their searches (the company picker answered).</summary>
+    Private Shared Function OpenConnected(ByVal workbook As String) As Excel.Workbook
+        Dim wb = EngineHost.Open(workbook)
+        Using d As New PickRow(), a As New DialogAnswers("OK")
+            Globals.excelHelper.ExcelInitialise200(EngineHost.App.ActiveWindow, EngineHost.App)
+            Assert.True(Globals.templateStructControl.LoadStructure(zStructureControl.loadTypes.loadStructureIfNeeedBe))
+            Assert.True(Globals.templateStructControl.connectToAccountsIfNeedBe(Globals.templateStructControl.GetMultiCompanyCode(0), False))
+        End Using
+        Return wb
+    End Function
+End Class
