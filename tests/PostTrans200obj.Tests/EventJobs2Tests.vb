@@ -89,14 +89,16 @@ Public Class EventJobs2Tests
     <InlineData("MachineResource", "Reference")>
     <InlineData("ToolResource", "Reference")>
     <InlineData("Operation", "Reference")>
+    <InlineData("StockItem", "Code")>
     Public Sub ManufacturingLookupsListTheRegister(ByVal kind As String, ByVal codeField As String)
         Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
         Try
-            Dim t As Type = GetType(Sage.ObjectStore.PersistentObject).Assembly.GetTypes().Single(Function(x) x.Name = kind AndAlso x.Namespace.StartsWith("Sage.Manufacturing"))
+            ' a bill of materials is looked up by its stock item (a built item)
+            Dim t As Type = GetType(Sage.ObjectStore.PersistentObject).Assembly.GetTypes().Single(Function(x) x.Name = kind AndAlso (x.Namespace.StartsWith("Sage.Manufacturing") OrElse x.Namespace = "Sage.Accounting.Stock"))
             Dim prefix = "Q" & kind.Substring(0, 3).ToUpper()
             For Each c In {"1", "2"}
                 Dim r = CType(Activator.CreateInstance(t), Sage.ObjectStore.PersistentObject)
-                If Not ManufacturingTests.Records(t, codeField, prefix & c).Any() Then Add(r, codeField, prefix & c, "Description", kind & " " & c)
+                If Not ManufacturingTests.Records(t, codeField, prefix & c).Any() Then Add(r, codeField, prefix & c, "Description", kind & " " & c, If(kind = "StockItem", "BOMItemType", "Name"), If(kind = "StockItem", CObj(1), kind & " " & c))
             Next
             Dim man = Globals.acc.curDB.manufacturing
             Dim search As Func(Of String, String) =
@@ -106,11 +108,12 @@ Public Class EventJobs2Tests
                         Case "LabourResourceGroup" : Return man.labourGroup.SearchForTyedSoFar(False, typed, "Select", True)
                         Case "MachineResource" : Return man.machines.SearchForTyedSoFar(False, typed, "Select", True)
                         Case "ToolResource" : Return man.tools.SearchForTyedSoFar(False, typed, "Select", True)
-                        Case Else : Return man.operations.SearchForTyedSoFar(False, typed, "Select", True)
+                        Case "Operation" : Return man.operations.SearchForTyedSoFar(False, typed, "Select", True)
+                        Case Else : Return man.bom.SearchForTyedSoFarNoVersion(False, typed, "Select", False)
                     End Select
                 End Function
             Using p As New PickRow(prefix & "2")
-                Assert.Equal(prefix & "2, " & kind & " 2", search(prefix))
+                Assert.Equal(prefix & "2" & If(kind = "StockItem", "", ", " & kind & " 2"), search(prefix))
                 Assert.Equal({prefix & "1", prefix & "2"}, p.Rows)
             End Using
             Assert.Equal("", search("ZZ"))
@@ -119,7 +122,70 @@ Public Class EventJobs2Tests
         End Try
     End Sub
 
+    ''' <summary>Bins and batches as typed on a line: the item's bins in the warehouse are listed and the chosen one comes back; the item's batches are listed with their warehouse and bin, and the chosen batch brings its warehouse and bin back.</summary>
+    <Fact>
+    Public Sub BinAndBatchLookupsListTheItemsStock()
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            AddBinAndBatches()
+            Dim stock = Globals.acc.curDB.stock
+            Assert.True(stock.GetRecord("WIDGET01", True))
+            Dim chosen As SageLine200stockLocBins.SageLine200wareBins
+            Using p As New PickRow("3")
+                chosen = stock.StockLocBins.SearchForTyedSoFar(False, " ", "Bins", True, "HOME")
+                Assert.Equal(2, p.Rows.Count)
+            End Using
+            Assert.Equal("J16-B1", chosen.Bin)
+            Assert.Equal("HOME", chosen.WhareHouse)
+            Dim wh As String = "", binName As String = ""
+            Using p As New PickRow("LOT-B")
+                Assert.Equal("LOT-B", stock.TraceableItems.SearchForTyedSoFar_Batch("LOT", "Select Batch", "WIDGET01", "", "", wh, binName, True))
+                Assert.Equal({"LOT-A", "LOT-B"}, p.Rows)
+            End Using
+            Assert.Equal({"HOME", "J16-B1"}, {wh.Trim(), binName.Trim()})
+            ' a batch with nothing free is left out when only available stock is shown
+            Assert.Null(stock.TraceableItems.SearchForTyedSoFar_Batch("LOT-C", "Select Batch", "WIDGET01", "", "", wh, binName, True))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    ''' <summary>Double-click on a line's bin or batch cell: the item's bins in the line's warehouse, or its batches, are shown.</summary>
+    <Theory>
+    <InlineData("D30", "Bins - WIDGET01 HOME", "2,3")>
+    <InlineData("E30", "Batches - WIDGET01", "LOT-A,LOT-B")>
+    Public Sub DoubleClickOnABinOrBatchShowsThem(ByVal cell As String, ByVal title As String, ByVal rows As String)
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLLoc|TLStock^|TLBin|TLBatSerial", "|HOME|WIDGET01|J16-B1|LOT-A"))
+        Try
+            AddBinAndBatches()
+            Using p As New PickRow()
+                EngineHost.App.DoubleClickCell(cell)
+                Pump(40)
+                Assert.Equal(title, p.Title)
+                Assert.Equal(rows, String.Join(",", p.Rows))
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
+
+    ''' <summary>WIDGET01 gets a second bin in HOME, J16-B1, holding two batches with stock free and one without.</summary>
+    Private Shared Sub AddBinAndBatches()
+        Dim item = (New Sage.Accounting.Stock.StockItems)("WIDGET01")
+        Dim bin = item.Warehouses.First().AddBin("J16-B1")
+        If ManufacturingTests.Records(GetType(Sage.Accounting.Stock.TraceableItem), "IdentificationNo", "LOT-A").Any() Then Return
+        For Each lot In {"LOT-A", "LOT-B", "LOT-C"}
+            Dim free As Decimal = If(lot = "LOT-C", 0D, 5D)
+            Dim batch As New Sage.Accounting.Stock.TraceableItem With {.IdentificationNo = lot, .FreeStockAvailable = free}
+            batch.SetField("StockItemDbKey", item.PrimaryKey.DbValue)
+            batch.TraceableBinItems = New List(Of Sage.Accounting.Stock.TraceableBinItem) From {
+                New Sage.Accounting.Stock.TraceableBinItem With {.TraceableItem = batch, .BinItem = bin, .WarehouseName = "HOME", .BinName = "J16-B1", .FreeStockAvailable = free, .QuantityReserved = 0D}}
+            batch.Update()
+        Next
+    End Sub
+
 
     ''' <summary>Stores a new record with the given field values (name, value pairs).</summary>
     Private Shared Sub Add(ByVal rec As Sage.ObjectStore.PersistentObject, ByVal ParamArray fields As Object())
