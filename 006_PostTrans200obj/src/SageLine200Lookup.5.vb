@@ -278,8 +278,8 @@ Partial Public Class SageLine200Lookup
 
                                 WriteBackToHeaderTagData(zTag.tagNumber.THDelPostcode, delPostcode)
                                 WriteBackToHeaderTagData(zTag.tagNumber.THDelEmail, delEmail)
-                                WriteBackToHeaderTagData(zTag.tagNumber.THDelTelephone, delAddress3) ' dont have single layer tag +compare and replace
-                                WriteBackToHeaderTagData(zTag.tagNumber.THDelFax, delTelephone)
+                                WriteBackToHeaderTagData(zTag.tagNumber.THDelTelephone, delTelephone)
+                                WriteBackToHeaderTagData(zTag.tagNumber.THDelFax, delFax)
 
                                 ' The paste command sends the written-back values. Setting cancel
                                 ' tells the caller the double-click has been handled.

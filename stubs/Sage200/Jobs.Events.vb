@@ -23,3 +23,12 @@ Namespace Sage.Accounting.ProjectCosting.Views
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Accounting.SOP
+    Partial Public Class CustDeliveryAddress
+        ''' <summary>A delivery address's contact is text, empty until given.</summary>
+        Public Sub New()
+            Contact = ""
+        End Sub
+    End Class
+End Namespace

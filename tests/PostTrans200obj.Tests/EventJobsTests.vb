@@ -371,7 +371,7 @@ Public Class EventJobsTests
     End Function
 
     ''' <summary>A customer as Sage keeps one: credit terms agreed, a default contact with its address and numbers.</summary>
-    Private Shared Sub AddCustomer(ByVal code As String, ByVal name As String)
+    Friend Shared Sub AddCustomer(ByVal code As String, ByVal name As String)
         Dim customers = Sage.Accounting.SalesLedger.CustomersFactory.Factory.CreateNew()
         If customers(code) IsNot Nothing Then Return
         Dim c = Sage.Accounting.SalesLedger.CustomerFactory.Factory.CreateNew()
