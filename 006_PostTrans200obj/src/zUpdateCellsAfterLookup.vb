@@ -298,10 +298,10 @@ Public Class zUpdateCellsAfterLookup
                                             If registration.isProVersion("Print Transaction", True) Then
                                                 '16'08'19 print transaction should look and print heading now as well - ie use same logic as line cell
                                                 Select Case Left(t, 2)
-                                                    Case "SQ" : line.print(1, tono, "Sales Quote " & tono, issued, True)
-                                                    Case "SP" : line.print(2, tono, "Sales ProForma " & tono, issued, True)
-                                                    Case "SO" : line.print(3, tono, "Sales Order " & tono, issued, True)
-                                                    Case "PO" : line.print(6, tono, "Purchase Order " & tono, issued, True)
+                                                    Case "SQ" : line.print(1, t, "Sales Quote " & tono, issued, True)
+                                                    Case "SP" : line.print(2, t, "Sales ProForma " & tono, issued, True)
+                                                    Case "SO" : line.print(3, t, "Sales Order " & tono, issued, True)
+                                                    Case "PO" : line.print(6, t, "Purchase Order " & tono, issued, True)
                                                     Case Else
                                                         MsgBox("Transaction type not supported '" & Left(t, 2) & "'", MsgBoxStyle.Critical, ApplicationName)
                                                 End Select

@@ -196,6 +196,59 @@ Public Class EventJobs2Tests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Double-click on the header's posted reference (THAftWriteRef): the print options window offers the
+    ''' order; an address typed there and Print/Send hand it to the print server as an e-mail request, and the
+    ''' print server's Sage200transPrint writes the document file and tries to mail it, which fails offline
+    ''' (no mail program), so no "e-mail sent" follows and the file stays.
+    ''' </summary>
+    <Fact>
+    Public Sub DoubleClickOnAPostedReferenceEmailsTheDocument()
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^"))
+        Dim requests As String = IO.Path.Combine(EngineHost.WorkingDirectory, "PrintSemephore")
+        Try
+            Dim order As New Sage.Accounting.SOP.SOPOrder With {.Customer = (New Sage.Accounting.SalesLedger.Customers)("ABC001")}
+            order.Update()
+            Dim docNo As Long = CLng(order.DocumentNo)
+            wb.ActiveSheet.Range("C5").Value = "SO" & docNo
+            Using pr As New PrintEmailAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
+                EngineHost.App.DoubleClickCell("C5")
+                Pump(40)
+                Assert.Equal("Sales Order " & docNo, pr.Title)
+            End Using
+            Dim request = IO.File.ReadAllText(IO.Directory.GetFiles(requests, "p*.txt").Single())
+            Assert.Contains("<Destination>2</Destination>", request)
+            Assert.Contains("<EmailTO>ann@abbey.example</EmailTO>", request)
+            Assert.Contains("<Ref>SO" & docNo & "</Ref>", request)
+
+            ' the print server's part: the request read as it reads it, printed with Sage200transPrint itself
+            Dim ptr As New Sage200transPrint With {.UseRemoteServer = False}
+            For Each tag In {"Destination", "DocNo", "Title", "Ref", "Filename", "EmailTO"}
+                Dim v = Globals.Tools.Tags.HTMLGetSectionFromTag(tag, request, "", 0)
+                Select Case tag
+                    Case "Destination" : ptr.params.Destination = CType(Val(v), Sage200transPrint.transPrintDestination)
+                    Case "DocNo" : ptr.params.DocNumber = CLng(Val(v))
+                    Case "Title" : ptr.params.Title = v
+                    Case "Ref" : ptr.params.Ref = v
+                    Case "Filename" : ptr.params.formNameOrFilename = v
+                    Case "EmailTO" : ptr.params.EmailTO = v
+                End Select
+            Next
+            Dim file As String = IO.Path.Combine(EngineHost.WorkingDirectory, "SalesOrder_" & Format(docNo, "0000000000") & ".pdf")
+            Using d As New DialogAnswers("OK")
+                Assert.True(ptr.PrintTransaction("", 1, False, True))
+                Pump(5)
+                Assert.DoesNotContain(d.Seen, Function(s) s.Contains("e-mail sent"))
+            End Using
+            Dim printed = IO.File.ReadAllText(file)
+            Assert.Contains("Output: OutputFile", printed)
+            Assert.Contains("DocumentNo = " & Format(docNo, "0000000000"), printed)
+        Finally
+            wb.Close(False)
+            If IO.Directory.Exists(requests) Then IO.Directory.Delete(requests, True)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>WIDGET01 gets a second bin in HOME, J16-B1, holding two batches with stock free and one without.</summary>
@@ -240,4 +293,34 @@ Public Class EventJobs2Tests
         End Using
         Return wb
     End Function
+End Class
+
+''' <summary>Answers the print options window (frmPrint): types an e-mail address, ticks "Email to" and presses Print/Send.</summary>
+Public NotInheritable Class PrintEmailAnswer
+    Implements IDisposable
+    Private ReadOnly timer As New Timer With {.Interval = 200}
+    Private ReadOnly address As String
+    Public Title As String = Nothing
+
+    Public Sub New(ByVal address As String)
+        Me.address = address
+        AddHandler timer.Tick, AddressOf Answer
+        timer.Start()
+    End Sub
+
+    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            If f.GetType().Name <> "frmPrint" OrElse Not f.Visible Then Continue For
+            Title = f.Text
+            f.Controls.Find("TextManualEmail", True).Single().Text = address
+            CType(f.Controls.Find("CheckEmail", True).Single(), CheckBox).Checked = True
+            CType(f.Controls.Find("Button3", True).Single(), Button).PerformClick()
+            Return
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Stop()
+        timer.Dispose()
+    End Sub
 End Class
