@@ -249,6 +249,25 @@ Public Class EventJobs2Tests
         End Try
     End Sub
 
+    ''' <summary>Posted references that are not printed from a double-click: a sales invoice line while A1 setting 59 is off shows nothing; a header reference of a type the print does not know says so.</summary>
+    <Theory>
+    <InlineData("A30", "POSTED:SI5_0", "")>
+    <InlineData("C5", "XX5", "Transaction type not supported 'XX'")>
+    Public Sub DoubleClickOnAReferenceThatIsNotPrinted(ByVal cell As String, ByVal value As String, ByVal message As String)
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^", "|WIDGET01"))
+        Try
+            wb.ActiveSheet.Range(cell).Value = value
+            Using pr As New PrintEmailAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
+                EngineHost.App.DoubleClickCell(cell)
+                Pump(30)
+                Assert.Null(pr.Title)
+                Assert.Equal(message, String.Join("|", d.Seen.Select(Function(s) s.Substring(s.IndexOf(": ") + 2).Trim())))
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ' ---- helpers ----
 
     ''' <summary>WIDGET01 gets a second bin in HOME, J16-B1, holding two batches with stock free and one without.</summary>
