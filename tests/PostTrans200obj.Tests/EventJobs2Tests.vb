@@ -172,11 +172,11 @@ Public Class EventJobs2Tests
     ''' <summary>Delivery address written back: with "show delivery addresses after account selection" (A1 settings 20, 21) the account's header fill lists the customer's delivery addresses and writes the chosen one into the delivery header cells.</summary>
     <Fact>
     Public Sub ChosenDeliveryAddressIsWrittenToTheHeader()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABD002", "THPostalName=", "THDelAdd1=", "THDelPostcode=", "THDelTelNo=", "|TLStock^"))
+        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=QUA001", "THPostalName=", "THDelAdd1=", "THDelPostcode=", "THDelTelNo=", "|TLStock^"))
         Try
-            EventJobsTests.AddCustomer("ABD002", "Abbey Doors Ltd")
+            EventJobsTests.AddCustomer("QUA001", "Quayside Ltd")
             Dim db = Globals.acc.curDB
-            Assert.True(db.customer.GetRecord("ABD002"))
+            Assert.True(db.customer.GetRecord("QUA001"))
             Dim site = New Sage.Accounting.SOP.CustDeliveryAddresses().Cast(Of Sage.Accounting.SOP.CustDeliveryAddress)().FirstOrDefault(Function(a) a.PostalName = "Quay Yard")
             If site Is Nothing Then
                 site = New Sage.Accounting.SOP.CustDeliveryAddress With {.Customer = db.customer.rec, .Description = "Yard", .PostalName = "Quay Yard", .AddressLine1 = "4 Slipway", .PostCode = "HJ4 4QY", .TelephoneNo = "01234 567890"}
@@ -185,9 +185,9 @@ Public Class EventJobs2Tests
             Globals.a1SheetSettings.SetSettingA1(20, True, zA1SheetSettings.a1DataTypes.a1boolean)
             Globals.a1SheetSettings.SetSettingA1(21, True, zA1SheetSettings.a1DataTypes.a1boolean)
             Using p As New PickRow(CStr(CLng(site.CustDeliveryAddress))), d As New DialogAnswers("OK")
-                Globals.message.sendCommand2("AndFillInOtherHeaderValues", "CUST", "ABD002, Abbey Doors Ltd")
+                Globals.message.sendCommand2("AndFillInOtherHeaderValues", "CUST", "QUA001, Quayside Ltd")
                 Pump(30)
-                Assert.Equal("Addresses for ABD002 Abbey Doors Ltd", p.Title)
+                Assert.Equal("Addresses for QUA001 Quayside Ltd", p.Title)
             End Using
             Dim ws = wb.ActiveSheet
             Assert.Equal({"Quay Yard", "4 Slipway", "HJ4 4QY", "01234 567890"}, {ws.Range("C5").Text, ws.Range("C6").Text, ws.Range("C7").Text, ws.Range("C8").Text})
