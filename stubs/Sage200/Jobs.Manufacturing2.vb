@@ -27,6 +27,7 @@ Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials
         Public Sub New()
             BuildPackageSelector.DefaultBuildPackage = New Sage.ObjectStore.DetailObject
             BomVersion = "1"
+            VersionCoordinator = New BomVersionCoordinator(Me)
             BuildPackageSelector.DefaultBuildPackage.BomComponentLineCollection = New BomComponentLineCollection With {.IsChildList = True}
             BuildPackageSelector.DefaultBuildPackage.BomOperationLineCollection = New BomOperationLineCollection With {.IsChildList = True}
         End Sub

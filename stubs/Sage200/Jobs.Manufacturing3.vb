@@ -1,0 +1,83 @@
+' Stand-in for the Sage 200 Manufacturing SDK: BOM versions (fetch by reference and version, the version coordinator's workflow).
+Option Strict Off
+
+Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials.Factories
+    Partial Public Class BomRecordFactory
+        ''' <summary>A reference (and version): that version of the bill; without a version its active one, else its most recent; else as the base.</summary>
+        Public Overrides Function Fetch(ParamArray args() As Object) As BomRecord
+            If args Is Nothing OrElse args.Length = 0 OrElse Not TypeOf args(0) Is String Then Return MyBase.Fetch(args)
+            Dim boms = BomVersionCoordinator.Versions(args(0))
+            If args.Length > 1 AndAlso CStr(If(args(1), "")) <> "" Then Return boms.FirstOrDefault(Function(b) Sage.ObjectStore.Store.Compare(b.BomVersion, Sage.Common.Data.FilterOperator.Equal, args(1)))
+            Return If(boms.FirstOrDefault(Function(b) Equals(b.BomVersionStatus, BomVersionStatus.Active)), boms.LastOrDefault())
+        End Function
+
+        ''' <summary>A new bill of a reference: the version after its most recent, status None (not yet active).</summary>
+        Public Overrides Function CreateNew(ParamArray args() As Object) As BomRecord
+            Dim bom = MyBase.CreateNew(args)
+            bom.BomVersionStatus = BomVersionStatus.None
+            If args IsNot Nothing AndAlso args.Length > 0 AndAlso TypeOf args(0) Is String Then
+                bom.Reference = args(0)
+                Dim stored = BomVersionCoordinator.Versions(args(0))
+                bom.BomVersion = If(stored.Count = 0, "1", CStr(stored.Max(Function(b) CInt(Val(CStr(If(b.BomVersion, "0"))))) + 1))
+            End If
+            Return bom
+        End Function
+    End Class
+End Namespace
+
+Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials
+    ''' <summary>The versions of one bill (records sharing its reference): numbering, new versions, activation, retirement.</summary>
+    Public Class BomVersionCoordinator
+        Private ReadOnly bom As BomRecord
+        Public Property MakeActiveBomsObsoleteOnActivate As Boolean
+        Public Sub New(ByVal bom As BomRecord)
+            Me.bom = bom
+        End Sub
+
+        ''' <summary>The stored bills of a reference, lowest version first.</summary>
+        Public Shared Function Versions(ByVal reference As Object) As List(Of BomRecord)
+            Return Sage.ObjectStore.Store.Current.Rows(GetType(BomRecord)).Cast(Of BomRecord)().Where(Function(b) String.Equals(CStr(If(b.Reference, "")), CStr(If(reference, "")), StringComparison.OrdinalIgnoreCase)).OrderBy(Function(b) Val(CStr(If(b.BomVersion, "0")))).ToList()
+        End Function
+
+        Public ReadOnly Property MostRecentBomVersionNumber As Integer
+            Get
+                Dim stored = Versions(bom.Reference).Where(Function(b) b IsNot bom).Select(Function(b) CInt(Val(CStr(If(b.BomVersion, "0"))))).ToList()
+                Return If(stored.Count = 0, CInt(Val(CStr(If(bom.BomVersion, "0")))), stored.Max())
+            End Get
+        End Property
+
+        ''' <summary>A new empty version after the most recent one, stored.</summary>
+        Public Function CreateNewVersion() As BomRecord
+            Dim v = Factories.BomRecordFactory.Factory.CreateNew(CStr(bom.Reference))
+            v.Description = bom.Description
+            v.Update()
+            Return v
+        End Function
+
+        Public Sub Activate()
+            If MakeActiveBomsObsoleteOnActivate Then
+                For Each other In Versions(bom.Reference).Where(Function(b) b IsNot bom AndAlso Equals(b.BomVersionStatus, BomVersionStatus.Active))
+                    other.VersionCoordinator.MakeObsolete()
+                Next
+            End If
+            SetStatus(BomVersionStatus.Active)
+        End Sub
+
+        Public Sub Retire()
+            SetStatus(BomVersionStatus.Retired)
+        End Sub
+
+        Public Sub MakeObsolete()
+            SetStatus(BomVersionStatus.Obsolete)
+        End Sub
+
+        Public Sub CheckIn()
+            bom.IsCheckedOut = False
+        End Sub
+
+        Private Sub SetStatus(ByVal status As BomVersionStatus)
+            bom.BomVersionStatus = status
+            If Not bom.IsNew Then bom.Update()
+        End Sub
+    End Class
+End Namespace
