@@ -928,7 +928,7 @@ Namespace Sage.ObjectStore
                     f.SetAttribute("k", "ref")
                     f.SetAttribute("t", po.GetType().FullName)
                     f.SetAttribute("id", po.Id.ToString(CultureInfo.InvariantCulture))
-                ElseIf top Then
+                ElseIf top OrElse TypeOf po Is Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomOperation Then ' a BOM line's operation is held by value
                     f.SetAttribute("k", "obj")
                     f.AppendChild(WriteObject(doc, po, False))
                 Else

@@ -4786,10 +4786,7 @@ Public Class BomReasonForHoldCollection
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomReasonForHold)
 End Class
 Public Class BomOperation
-Inherits Sage.ObjectStore.PersistentObject
-    Public Function PopulateFromOperationsRegister(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
+Inherits Sage.Manufacturing.BusinessObjects.Operations.Operation
 End Class
 End Namespace
 

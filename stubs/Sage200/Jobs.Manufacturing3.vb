@@ -81,3 +81,79 @@ Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials
+    Partial Public Class BomRecord
+        ''' <summary>The component and operation lines of the bill's default build package.</summary>
+        Friend ReadOnly Property Lines As List(Of Sage.ObjectStore.PersistentObject)
+            Get
+                Dim pkg = BuildPackageSelector.DefaultBuildPackage
+                Return CType(pkg.BomComponentLineCollection, IEnumerable).Cast(Of Sage.ObjectStore.PersistentObject)().Concat(CType(pkg.BomOperationLineCollection, IEnumerable).Cast(Of Sage.ObjectStore.PersistentObject)()).ToList()
+            End Get
+        End Property
+
+        ''' <summary>The stored bill that holds a line.</summary>
+        Friend Shared Function Holding(ByVal line As Sage.ObjectStore.PersistentObject) As BomRecord
+            Return Sage.ObjectStore.Store.Current.Rows(GetType(BomRecord)).Cast(Of BomRecord)().FirstOrDefault(Function(b) b.Lines.Contains(line))
+        End Function
+
+        ''' <summary>Saving a bill saves its lines: a new line gets its line ID.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            For Each l In Lines
+                Sage.ObjectStore.Store.Current.GiveKey(l)
+            Next
+            MyBase.Update(args)
+        End Sub
+    End Class
+
+    ''' <summary>A line is saved and deleted through the bill that holds it.</summary>
+    Partial Public Class BomComponentLine
+        Public Overrides Sub Update(ParamArray args() As Object)
+            Dim bom = BomRecord.Holding(Me)
+            If bom Is Nothing Then MyBase.Update(args) Else bom.Update()
+        End Sub
+        Public Overrides Sub Delete(ParamArray args() As Object)
+            Dim bom = BomRecord.Holding(Me)
+            If bom Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The BOM component line is not on a bill.")
+            bom.BuildPackageSelector.DefaultBuildPackage.BomComponentLineCollection.Remove(Me)
+            bom.Update()
+        End Sub
+    End Class
+
+    Partial Public Class BomOperationLine
+        Public Overrides Sub Update(ParamArray args() As Object)
+            Dim bom = BomRecord.Holding(Me)
+            If bom Is Nothing Then MyBase.Update(args) Else bom.Update()
+        End Sub
+        Public Overrides Sub Delete(ParamArray args() As Object)
+            Dim bom = BomRecord.Holding(Me)
+            If bom Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The BOM operation line is not on a bill.")
+            bom.BuildPackageSelector.DefaultBuildPackage.BomOperationLineCollection.Remove(Me)
+            bom.Update()
+        End Sub
+    End Class
+
+    ''' <summary>A bill's copy of an operation of the register (its values can differ per bill).</summary>
+    Partial Public Class BomOperation
+        Public Function PopulateFromOperationsRegister(ByVal operation As Object) As Object
+            For Each p In GetType(Sage.Manufacturing.BusinessObjects.Operations.Operation).GetProperties()
+                If Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
+                Dim v = p.GetValue(operation, Nothing)
+                If Not TypeOf v Is Sage.ObjectStore.PersistentObject AndAlso Not TypeOf v Is Sage.ObjectStore.DetailObject Then p.SetValue(Me, v, Nothing)
+            Next
+            Return Me
+        End Function
+    End Class
+End Namespace
+
+Namespace Sage.ObjectStore
+    Partial Public Class Store
+        ''' <summary>Gives a record held inside another (a bill's line) its own key.</summary>
+        Friend Sub GiveKey(ByVal o As PersistentObject)
+            If o.Id = 0 Then
+                o.Id = nextId
+                nextId += 1
+            End If
+        End Sub
+    End Class
+End Namespace

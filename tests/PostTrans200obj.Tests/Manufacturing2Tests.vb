@@ -66,4 +66,46 @@ Public Class Manufacturing2Tests
             VersionControl(False)
         End Try
     End Sub
+
+    Private Shared Function ItemSheet() As Excel.Worksheet
+        Return JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiSeq", "SiType", "SiCode", "SiQty", "SiLineID")
+    End Function
+
+    Private Shared Sub RegisterOperation(ByVal reference As String)
+        If Not ManufacturingTests.Records(GetType(Operations.Operation), "Reference", reference).Any() Then
+            Dim op As New Operations.Operation With {.Reference = reference, .Description = "Cut " & reference, .QuantityPerRun = 1}
+            op.Update()
+        End If
+    End Sub
+
+    Private Shared Function Package(ByVal reference As String) As Object
+        Return Bills(reference).Single().BuildPackageSelector.DefaultBuildPackage
+    End Function
+
+    ''' <summary>An operation line imports into the bill (a copy of the register's operation); each new line's ID is written back, and a row carrying a line ID updates that line instead of adding one.</summary>
+    <Fact>
+    Public Sub BomItemOperationLineAndUpdateById()
+        Dim sh = ItemSheet()
+        ManufacturingTests.StockItems("ASSY1310", "COMP1310")
+        RegisterOperation("OP1310")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1310", 10, "CO", "COMP1310", 2}, {Nothing, Nothing, "", "ASSY1310", 20, "OP", "OP1310", 5})
+        JobRun.Import()
+        Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
+        Assert.Equal("POSTED", JobRun.Cell(sh, 6, 1))
+        Dim comp As BomComponentLine = CType(Package("ASSY1310").BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Single()
+        Dim op As BomOperationLine = CType(Package("ASSY1310").BomOperationLineCollection, IEnumerable).Cast(Of BomOperationLine)().Single()
+        Assert.NotEqual(0L, CLng(comp.BomComponentLineID))
+        Assert.Equal("C" & CLng(comp.BomComponentLineID), JobRun.Cell(sh, 5, 9))
+        Assert.Equal("O" & CLng(op.BomOperationLineID), JobRun.Cell(sh, 6, 9))
+        Dim bomOp As Operations.Operation = op.BomOperationObject
+        Assert.Equal("OP1310", CStr(bomOp.Reference))
+        Assert.Equal(5, CInt(bomOp.QuantityPerRun))
+
+        sh.Cells(5, 8).Value = 7
+        JobRun.Import()
+        Assert.Equal("UPDATED", JobRun.Cell(sh, 5, 1))
+        comp = CType(Package("ASSY1310").BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Single()
+        Assert.Equal(7, CInt(comp.Quantity))
+        Assert.Equal("C" & CLng(comp.BomComponentLineID), JobRun.Cell(sh, 5, 9))
+    End Sub
 End Class
