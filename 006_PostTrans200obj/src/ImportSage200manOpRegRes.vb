@@ -235,7 +235,7 @@ UPDATETOSAGE:
                         Case UpdateORCreate 'We don't pass to business object
                         Case ROcode
 
-                            If acc.curDB.manufacturing.operations.GetRecord(tagdataValue, False) Then
+                            If acc.curDB.manufacturing.operations.GetRecord(templateStructure.TagRowImportGetString(tag, True, True), False) Then
                                 opRecRes.Operation = acc.curDB.manufacturing.operations.opRec
                                 acc.curDB.manufacturing.operations.ResetCacheSoft()
                             Else

@@ -157,3 +157,33 @@ Namespace Sage.ObjectStore
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Manufacturing.BusinessObjects.Operations
+    Partial Public Class Operation
+        ''' <summary>An operation lists its resources (the stored resources of this operation).</summary>
+        Public Sub New()
+            OperationResources = New OperationResourceCollection(Me)
+        End Sub
+    End Class
+
+    Partial Public Class OperationResourceCollection
+        Public Sub New()
+        End Sub
+        ''' <summary>The resources of one operation.</summary>
+        Public Sub New(ByVal operation As Operation)
+            MyBase.New({operation})
+        End Sub
+    End Class
+
+    Partial Public Class OperationResource
+        ''' <summary>Saving or deleting a resource renews its operation's list of resources.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            MyBase.Update(args)
+            If Operation IsNot Nothing Then Operation.OperationResources = New OperationResourceCollection(Operation)
+        End Sub
+        Public Overrides Sub Delete(ParamArray args() As Object)
+            MyBase.Delete(args)
+            If Operation IsNot Nothing Then Operation.OperationResources = New OperationResourceCollection(Operation)
+        End Sub
+    End Class
+End Namespace

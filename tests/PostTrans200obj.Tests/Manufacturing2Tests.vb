@@ -108,4 +108,37 @@ Public Class Manufacturing2Tests
         Assert.Equal(7, CInt(comp.Quantity))
         Assert.Equal("C" & CLng(comp.BomComponentLineID), JobRun.Cell(sh, 5, 9))
     End Sub
+
+    ''' <summary>Extract (criteria dialog) writes each operation's resources under their operation; re-importing the extracted sheet changes nothing, an edited row updates its resource (the operation column holds code and name).</summary>
+    <Fact>
+    Public Sub OperationResourceExtractAndReimport()
+        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANOPREGRES", "MrPosted", "MrCRC", "MrID", "MrOperation", "MrType", "MrResource", "MrDescription")
+        RegisterOperation("OPR1320")
+        If Not ManufacturingTests.Records(GetType(Labour.LabourResource), "Reference", "LABR1320").Any() Then
+            Dim lab As New Labour.LabourResource
+            lab.SetField("Reference", "LABR1320")
+            lab.SetField("Description", "Fitter")
+            lab.Update()
+        End If
+        JobRun.Rows(sh, 5, {Nothing, Nothing, Nothing, "OPR1320", "0", "LABR1320", ""})
+        JobRun.Import()
+        Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
+        Dim count = Sage.ObjectStore.Store.Current.Rows(GetType(Operations.OperationResource)).Count
+
+        sh.Range("A5:G5").ClearContents()
+        Dim seen = JobRun.Extract("Overite All", "OK", "Yes")
+        Assert.Contains(seen, Function(m) m.StartsWith("Extract"))
+        Dim row = Enumerable.Range(5, 10).Single(Function(r) JobRun.Cell(sh, r, 4).StartsWith("OPR1320"))
+        Assert.Equal("OPR1320, Cut OPR1320|0,Labour|LABR1320|Fitter", JobRun.Cell(sh, row, 4) & "|" & JobRun.Cell(sh, row, 5) & "|" & JobRun.Cell(sh, row, 6) & "|" & JobRun.Cell(sh, row, 7))
+
+        seen = JobRun.Import("OK", "No")
+        Assert.Contains(seen, Function(m) m.Contains("nothing has changed"))
+        Assert.Equal(count, Sage.ObjectStore.Store.Current.Rows(GetType(Operations.OperationResource)).Count)
+
+        sh.Cells(row, 7).Value = "Senior fitter"
+        JobRun.Import()
+        Assert.Equal("UPDATED", JobRun.Cell(sh, row, 1))
+        Assert.Equal(count, Sage.ObjectStore.Store.Current.Rows(GetType(Operations.OperationResource)).Count)
+        Assert.Equal("Senior fitter", ManufacturingTests.Records(GetType(Operations.OperationResource), "Reference", "LABR1320").Cast(Of Operations.OperationResource)().Single().Description)
+    End Sub
 End Class
