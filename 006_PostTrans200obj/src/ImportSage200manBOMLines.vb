@@ -157,7 +157,7 @@ Public Class ImportSage200manBOMLines
                             ' ShowCommentOnReport. Any other code leaves rec.LineType unchanged
                             ' and sets an error, which the check at the end of this column
                             ' reports.
-                            Select Case UCase(newValue)
+                            Select Case UCase(templateStructure.TagRowImportGetString(tag, True, True))
                                 Case "CO"
                                     '--------------------------
                                     rec.LineType = BomComponentLineType.Component
@@ -544,7 +544,7 @@ LineExit:
                         Case TagID.billRecord 'by TagID
                             ' Only OP, OC, OS and OD are valid here. Component codes such as CO
                             ' give the invalid type error.
-                            Select Case UCase(newValue)
+                            Select Case UCase(templateStructure.TagRowImportGetString(tag, True, True))
                                 Case "OP"
                                     '--------------------------
                                     rec.LineType = BomOperationLineType.Operation

@@ -141,4 +141,61 @@ Public Class Manufacturing2Tests
         Assert.Equal(count, Sage.ObjectStore.Store.Current.Rows(GetType(Operations.OperationResource)).Count)
         Assert.Equal("Senior fitter", ManufacturingTests.Records(GetType(Operations.OperationResource), "Reference", "LABR1320").Cast(Of Operations.OperationResource)().Single().Description)
     End Sub
+
+    ''' <summary>With version control on, Extract asks for the versions too (stock criteria, then BOM version criteria: highest version by default) and writes code and version; re-importing the extracted sheet changes nothing.</summary>
+    <Fact>
+    Public Sub BomVersionExtractAndReimport()
+        Dim sh = JobRun.Sheet("Sage200 Manufacturing.xls", "BOM")
+        ManufacturingTests.StockItems("ASSY1330")
+        VersionControl(True)
+        Try
+            JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1330", "Hinge", ""})
+            JobRun.Import()
+            sh.Cells(5, 3).Value = "C"
+            JobRun.Import()
+            Assert.Equal("None,Active", Statuses("ASSY1330"))
+
+            sh.Range("A5:F6").ClearContents()
+            Dim seen = JobRun.Extract("Overwrite All", "OK", "Yes")
+            Assert.Contains(seen, Function(m) m.StartsWith("Extract BOM Version"))
+            Dim rows = Enumerable.Range(5, 10).Select(Function(r) JobRun.Cell(sh, r, 4) & "|" & JobRun.Cell(sh, r, 5) & "|" & JobRun.Cell(sh, r, 6)).ToList()
+            Assert.Contains("ASSY1330|Hinge|A_2", rows)
+            Assert.Single(rows, Function(r) r.StartsWith("ASSY1330|"))
+
+            seen = JobRun.Import("OK", "No")
+            Assert.Contains(seen, Function(m) m.Contains("nothing has changed"))
+            Assert.Equal("None,Active", Statuses("ASSY1330"))
+        Finally
+            VersionControl(False)
+        End Try
+    End Sub
+
+    ''' <summary>Extract (stock criteria dialog) writes a bill's operation lines with their IDs; re-importing the extracted sheet changes nothing, and an edited operation row updates its line.</summary>
+    <Fact>
+    Public Sub BomItemOperationLineExtractAndReimport()
+        Dim sh = ItemSheet()
+        ManufacturingTests.StockItems("ASSY1340", "COMP1340")
+        Dim item = ManufacturingTests.Records(GetType(Sage.Accounting.Stock.StockItem), "Code", "ASSY1340").Single()
+        item.SetField("BOMItemType", Sage.Accounting.Stock.BOMItemTypeEnum.BuiltInHouse)
+        item.Update()
+        RegisterOperation("OP1340")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1340", 10, "CO", "COMP1340", 2}, {Nothing, Nothing, "", "ASSY1340", 20, "OP", "OP1340", 5})
+        JobRun.Import()
+
+        sh.Range("A5:I6").ClearContents()
+        JobRun.Extract("Overwrite All", "OK", "Yes")
+        Dim op As BomOperationLine = CType(Package("ASSY1340").BomOperationLineCollection, IEnumerable).Cast(Of BomOperationLine)().Single()
+        Dim row = Enumerable.Range(5, 10).Single(Function(r) JobRun.Cell(sh, r, 4).StartsWith("ASSY1340") AndAlso JobRun.Cell(sh, r, 6).StartsWith("OP"))
+        Assert.Equal("ASSY1340,Item ASSY1340|OP,Operation|OP1340|5|O" & CLng(op.BomOperationLineID), String.Join("|", {4, 6, 7, 8, 9}.Select(Function(c) JobRun.Cell(sh, row, c))))
+
+        Dim seen = JobRun.Import("OK", "No")
+        Assert.Contains(seen, Function(m) m.Contains("nothing has changed"))
+        Assert.Equal(2, CType(Package("ASSY1340").BomComponentLineCollection, IEnumerable).Cast(Of Object)().Count() + CType(Package("ASSY1340").BomOperationLineCollection, IEnumerable).Cast(Of Object)().Count())
+
+        sh.Cells(row, 8).Value = 9
+        JobRun.Import()
+        Assert.Equal("UPDATED", JobRun.Cell(sh, row, 1))
+        op = CType(Package("ASSY1340").BomOperationLineCollection, IEnumerable).Cast(Of BomOperationLine)().Single()
+        Assert.Equal(9, CInt(CType(op.BomOperationObject, Operations.Operation).QuantityPerRun))
+    End Sub
 End Class
