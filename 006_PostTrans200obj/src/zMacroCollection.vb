@@ -617,6 +617,7 @@ Public Class ImportSage200manBOM
 
             End If
             LocalobjItems = Nothing
+            If BOMITEMcommand = "Y" Or BOMITEMcommand = "X" Then Return True ' the row's bill is deleted (or its failure written): it is not saved again
 
         End If
 

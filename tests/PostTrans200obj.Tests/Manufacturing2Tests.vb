@@ -198,4 +198,50 @@ Public Class Manufacturing2Tests
         op = CType(Package("ASSY1340").BomOperationLineCollection, IEnumerable).Cast(Of BomOperationLine)().Single()
         Assert.Equal(9, CInt(CType(op.BomOperationObject, Operations.Operation).QuantityPerRun))
     End Sub
+
+    ''' <summary>SbCommand X deletes the bill of its row (after the deletion warning); the other rows go through.</summary>
+    <Fact>
+    Public Sub BomDeleteByCommand()
+        Dim sh = JobRun.Sheet("Sage200 Manufacturing.xls", "BOM")
+        ManufacturingTests.StockItems("ASSY1350", "ASSY1351")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1350", "Shelf", ""}, {Nothing, Nothing, "", "ASSY1351", "Rail", ""})
+        JobRun.Import()
+        Assert.Single(Bills("ASSY1350"))
+
+        sh.Cells(5, 3).Value = "X"
+        sh.Cells(6, 5).Value = "Long rail"
+        Dim seen = JobRun.Import("OK", "Yes")
+        Assert.Contains(seen, Function(m) m.Contains("You have opted to delete records"))
+        Assert.Empty(Bills("ASSY1350"))
+        Assert.Equal("Long rail", Bills("ASSY1351").Single().Description)
+    End Sub
+
+    ''' <summary>SiCommand X deletes the line of its row's ID from the bill (after the deletion warning); the bill's other lines stay.</summary>
+    <Fact>
+    Public Sub BomItemLineDeleteByCommand()
+        Dim sh = ItemSheet()
+        ManufacturingTests.StockItems("ASSY1360", "COMP1360", "COMP1361")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1360", 10, "CO", "COMP1360", 1}, {Nothing, Nothing, "", "ASSY1360", 20, "CO", "COMP1361", 1})
+        JobRun.Import()
+        Assert.StartsWith("C", JobRun.Cell(sh, 5, 9))
+
+        sh.Cells(5, 3).Value = "X"
+        Dim seen = JobRun.Import("OK", "Yes")
+        Assert.Contains(seen, Function(m) m.Contains("You have opted to delete records"))
+        Dim codes = CType(Package("ASSY1360").BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Select(Function(l) l.StockCode).ToList()
+        Assert.Equal({"COMP1361"}, codes)
+    End Sub
+
+    ''' <summary>A line with an unknown stock code is reported on its row; the bill keeps the lines before it and the import stops there (as the code is written).</summary>
+    <Fact>
+    Public Sub BomItemWrongLineReported()
+        Dim sh = ItemSheet()
+        ManufacturingTests.StockItems("ASSY1361", "COMP1362", "COMP1363")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1361", 10, "CO", "COMP1362", 1}, {Nothing, Nothing, "", "ASSY1361", 20, "CO", "NOSUCH13", 1}, {Nothing, Nothing, "", "ASSY1361", 30, "CO", "COMP1363", 1})
+        JobRun.Import()
+        Assert.Equal("POSTED|ERROR|", String.Join("|", {5, 6, 7}.Select(Function(r) JobRun.Cell(sh, r, 1).Split(":"c)(0))))
+        Assert.Contains("NOSUCH13", JobRun.Cell(sh, 6, 1))
+        Dim codes = CType(Package("ASSY1361").BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Select(Function(l) l.StockCode).ToList()
+        Assert.Equal({"COMP1362"}, codes)
+    End Sub
 End Class
