@@ -244,4 +244,25 @@ Public Class Manufacturing2Tests
         Dim codes = CType(Package("ASSY1361").BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Select(Function(l) l.StockCode).ToList()
         Assert.Equal({"COMP1362"}, codes)
     End Sub
+
+    ''' <summary>With version control on, BOM item rows build version 1 of a new bill (written back to SiVersion); SiCommand C on the bill's first row makes a new version from the sheet's lines and activates it.</summary>
+    <Fact>
+    Public Sub BomItemNewVersionCommand()
+        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiSeq", "SiType", "SiCode", "SiQty", "SiLineID", "SiVersion")
+        ManufacturingTests.StockItems("ASSY1370", "COMP1370", "COMP1371")
+        VersionControl(True)
+        Try
+            JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1370", 10, "CO", "COMP1370", 1}, {Nothing, Nothing, "", "ASSY1370", 20, "CO", "COMP1371", 2})
+            JobRun.Import()
+            Assert.Equal("POSTED|POSTED|N_1|N_1", JobRun.Cell(sh, 5, 1) & "|" & JobRun.Cell(sh, 6, 1) & "|" & JobRun.Cell(sh, 5, 10) & "|" & JobRun.Cell(sh, 6, 10))
+
+            sh.Cells(5, 3).Value = "C"
+            JobRun.Import()
+            Assert.Equal("None,Active", Statuses("ASSY1370"))
+            Dim v2 = Bills("ASSY1370")(1).BuildPackageSelector.DefaultBuildPackage
+            Assert.Equal({"COMP1370", "COMP1371"}, CType(v2.BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Select(Function(l) l.StockCode))
+        Finally
+            VersionControl(False)
+        End Try
+    End Sub
 End Class
