@@ -92,7 +92,7 @@ Public Class ImportSage200manBOMitem
         setLastPos(ProcName & " : Import BOM Items " & templateStructure.RowCurrent, "")
 
         If tagcSSSBOM <> "" Then
-            If Not acc.curDB.manufacturing.bom.GetRecord(tagcSSSBOM, tagVersion, False) Then  'version blank if not using versioning
+            If Not acc.curDB.manufacturing.bom.GetRecord(tagcSSSBOM, acc.curDB.manufacturing.bom.bomCodeVersion.getBOMversionFromString(tagVersion), False) Then  'version blank if not using versioning; the sheet holds it as written back ("A_2")
                 bomRecAddingNew = True
 
                 If Not acc.curDB.stock.validate(tagcSSSBOM, stockType) Then

@@ -12,12 +12,11 @@ Public Class Manufacturing2Tests
     End Function
 
     ''' <summary>Switches the company's BOM version control on for the length of a test.</summary>
-    Private Shared Function VersionControl(ByVal isOn As Boolean) As Boolean
+    Private Shared Sub VersionControl(ByVal isOn As Boolean)
         Dim settings = Factories.BomSettingFactory.Factory.Fetch()
         settings.UseVersionControl = isOn
         settings.Update()
-        Return isOn
-    End Function
+    End Sub
 
     ''' <summary>A re-import skips the row whose checksum is unchanged (the user is told why, and Sage keeps its value); a changed row updates the bill.</summary>
     <Fact>
@@ -245,7 +244,7 @@ Public Class Manufacturing2Tests
         Assert.Equal({"COMP1362"}, codes)
     End Sub
 
-    ''' <summary>With version control on, BOM item rows build version 1 of a new bill (written back to SiVersion); SiCommand C on the bill's first row makes a new version from the sheet's lines and activates it.</summary>
+    ''' <summary>With version control on, BOM item rows build version 1 of a new bill (written back to SiVersion) whose rows then update it; SiCommand C on the bill's first row makes a new version from the sheet's lines and activates it.</summary>
     <Fact>
     Public Sub BomItemNewVersionCommand()
         Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiSeq", "SiType", "SiCode", "SiQty", "SiLineID", "SiVersion")
@@ -255,6 +254,12 @@ Public Class Manufacturing2Tests
             JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1370", 10, "CO", "COMP1370", 1}, {Nothing, Nothing, "", "ASSY1370", 20, "CO", "COMP1371", 2})
             JobRun.Import()
             Assert.Equal("POSTED|POSTED|N_1|N_1", JobRun.Cell(sh, 5, 1) & "|" & JobRun.Cell(sh, 6, 1) & "|" & JobRun.Cell(sh, 5, 10) & "|" & JobRun.Cell(sh, 6, 10))
+
+            sh.Cells(6, 8).Value = 3
+            JobRun.Import()
+            Assert.Equal("UPDATED", JobRun.Cell(sh, 6, 1))
+            Dim v1 = Bills("ASSY1370").Single().BuildPackageSelector.DefaultBuildPackage
+            Assert.Equal(3, CInt(CType(v1.BomComponentLineCollection, IEnumerable).Cast(Of BomComponentLine)().Single(Function(l) l.StockCode = "COMP1371").Quantity))
 
             sh.Cells(5, 3).Value = "C"
             JobRun.Import()
