@@ -1477,7 +1477,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property StockItem As Sage.Accounting.Stock.StockItem
     Public Property StockItemUnit As Sage.Accounting.Stock.StockItemUnit
     Public Function AddCustomerGroup(ParamArray a() As Object) As Object
-    Return Nothing
+    Return Sage.Accounting.PriceBook.DiscountLinks.Link(Me, a(0))
     End Function
     Private _CurrencyDbKey As Object
     Public Property CurrencyDbKey As Object
@@ -1491,11 +1491,11 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property CustomerDiscountGroups As Object
 End Class
 Public Enum DiscountTypeEnum
-    Special = 0
-    Amount = 1
-    Percentage = 2
-    Value = 3
-    ConvertValue = 4
+    Percentage = 0
+    Value = 1
+    ConvertValue = 2
+    Special = 3
+    Amount = 4
 End Enum
 Public Class StockItemQtyDiscBreak
 Inherits Sage.ObjectStore.PersistentObject
@@ -1541,7 +1541,7 @@ Inherits Sage.ObjectStore.PersistentObject
     End Property
     Public Property ProductGroup As Object
     Public Function AddCustomerGroup(ParamArray a() As Object) As Object
-    Return Nothing
+    Return Sage.Accounting.PriceBook.DiscountLinks.Link(Me, a(0))
     End Function
     Public Property CustomerDiscountGroups As Object
 End Class

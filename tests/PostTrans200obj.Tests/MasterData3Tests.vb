@@ -1,0 +1,168 @@
+Imports Xunit
+Imports PostTrans200obj
+
+''' <summary>Discount, order value, fixed asset and stock bin templates: imported behind the Import button's licence check and extracted back through the Extract button.</summary>
+Public Class MasterData3Tests
+    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
+    Shared Sub New()
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
+    End Sub
+
+    Private Const DiscTags = "DiPosted,DiCRC,DiID,DiName,DiDescription"
+
+    Private Shared Function Row(ws As Excel.Worksheet, r As Integer, cols As Integer) As String
+        Return String.Join("|", Enumerable.Range(1, cols).Select(Function(k) MasterDataTests.Cell(ws, r, k)))
+    End Function
+
+    Private Shared Function ExtractedRows(seen As List(Of String)) As Integer
+        Return CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
+    End Function
+
+    ''' <summary>Customer discount groups made through their own template's import (which refreshes the add-in's list of groups).</summary>
+    Private Shared Sub Groups(ParamArray names As String())
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISC", DiscTags)
+        For i = 0 To names.Length - 1
+            MasterDataTests.SetRow(ws, 5 + i, 4, names(i), names(i) & " customers")
+        Next
+        MasterDataTests.ImportSheet("OK", "Yes")
+    End Sub
+
+    Private Shared Function GroupDescription(name As String) As String
+        Return New Sage.Accounting.PriceBook.CustomerDiscountGroups().Where(Function(g) g.Name = name).Select(Function(g) g.Description).SingleOrDefault()
+    End Function
+
+    ''' <summary>Customer discount group import: new groups created and their ids written back, an over-long name reported; on the next import the changed row (found by its id) updated, the unchanged one skipped, the put-right row created.</summary>
+    <Fact>
+    Public Sub DiscountGroupImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows()
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISC", DiscTags)
+        MasterDataTests.SetRow(ws, 5, 4, "RETAIL", "Retail")
+        MasterDataTests.SetRow(ws, 6, 4, "CASH", "Cash")
+        MasterDataTests.SetRow(ws, 7, 4, New String("L"c, 61), "Too long")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"POSTED", "POSTED", "ERROR:Discount code cannot not be longer than 60"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1), MasterDataTests.Cell(ws, 7, 1)})
+        Assert.NotEqual("0", MasterDataTests.Cell(ws, 5, 3))
+
+        MasterDataTests.SetRow(ws, 5, 5, "Retail renamed")
+        MasterDataTests.SetRow(ws, 7, 4, "STAFF")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 1 updated"))
+        Assert.Equal({"UPDATED", "", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1), MasterDataTests.Cell(ws, 7, 1)})
+        Assert.Equal({"Retail renamed", "Cash", "Too long"}, {GroupDescription("RETAIL"), GroupDescription("CASH"), GroupDescription("STAFF")})
+    End Sub
+
+    ''' <summary>Customer discount group extract (Extract button, "Overwrite All" in its criteria dialog): the groups written with their ids and checksums, so importing the unchanged sheet changes nothing.</summary>
+    <Fact>
+    Public Sub DiscountGroupExtractWritesTheGroupsWithChecksumsThatReimportUnchanged()
+        Groups("WHOLESALE")
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISC", DiscTags)
+        Dim seen = MasterDataTests.Extract("Overite All", "OK")
+        Dim count = ExtractedRows(seen)
+        Assert.Contains("WHOLESALE|WHOLESALE customers", Enumerable.Range(5, count).Select(Function(r) MasterDataTests.Cell(ws, r, 4) & "|" & MasterDataTests.Cell(ws, r, 5)))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
+
+    ''' <summary>The quantity breaks ("qty=value") of the stock item or product group discount of that name.</summary>
+    Private Shared Function Breaks(typeCode As String, name As String) As List(Of String)
+        Dim discounts As IEnumerable = If(typeCode = "SAGE200DISCSTK", CType(New Sage.Accounting.PriceBook.StockItemDiscounts, IEnumerable), New Sage.Accounting.PriceBook.ProductGroupDiscounts)
+        For Each d As Object In discounts
+            If d.Name = name Then Return CType(d.QuantityBreaks, IEnumerable).Cast(Of Object)().Select(Function(b) CDec(b.QuantityMoreThan) & "=" & CDec(b.DiscountPercentValue)).ToList()
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Stock item and product group discount import: a discount created with its quantity break and customer group, an unknown stock item or product group reported; on the next import a changed break updated and the put-right row created.</summary>
+    <Theory>
+    <InlineData("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc", "WIDGET01 TRADE,0,WIDGET01,Each,TRADE,10,5", "WIDGET02,0,NOSUCH,Each,,10,5", 6)>
+    <InlineData("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc", "GEN TRADE,GEN,TRADE,10,5", "GEN2,NOGROUP,TRADE,10,5", 5)>
+    Public Sub QuantityDiscountImportAddsUpdatesAndReportsAWrongRow(typeCode As String, tags As String, good As String, bad As String, codeCol As Integer)
+        Groups("TRADE")
+        Dim ws = MasterData2Tests.TemplateSheet(typeCode, tags)
+        MasterDataTests.SetRow(ws, 5, 4, good.Split(","c))
+        MasterDataTests.SetRow(ws, 6, 4, bad.Split(","c))
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("POSTED", MasterDataTests.Cell(ws, 5, 1))
+        Assert.StartsWith("ERROR:", MasterDataTests.Cell(ws, 6, 1))
+        Dim name = good.Split(","c)(0)
+        Assert.Equal({"10=5"}, Breaks(typeCode, name))
+
+        Dim breakCol = tags.Split(","c).Length
+        MasterDataTests.SetRow(ws, 5, breakCol, "7.5")
+        MasterDataTests.SetRow(ws, 6, codeCol, MasterDataTests.Cell(ws, 5, codeCol))
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 1 updated"))
+        Assert.Equal({"UPDATED", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.Equal({"10=7.5"}, Breaks(typeCode, name))
+        Assert.Equal({"10=5"}, Breaks(typeCode, bad.Split(","c)(0)))
+    End Sub
+
+    ''' <summary>Stock item and product group discount extract (Extract button, discount criteria "Overwrite All"): each discount written with its item or group, customer group and breaks, so importing the unchanged sheet changes nothing.</summary>
+    <Theory>
+    <InlineData("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc", "WIDGET01 BULK,0,WIDGET01,Each,BULK,50,12", "WIDGET01 BULK|0|WIDGET01, Widget|Each|BULK|50|12")>
+    <InlineData("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc", "GEN BULK,GEN,BULK,50,12", "GEN BULK|GEN, General|BULK|50|12")>
+    Public Sub QuantityDiscountExtractWritesTheDiscountsWithChecksumsThatReimportUnchanged(typeCode As String, tags As String, values As String, written As String)
+        Groups("BULK")
+        Dim ws = MasterData2Tests.TemplateSheet(typeCode, tags)
+        MasterDataTests.SetRow(ws, 5, 4, values.Split(","c))
+        MasterDataTests.ImportSheet("OK", "Yes")
+        CType(ws.Range("A5:L8"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Overwrite All", "OK")
+        Dim count = ExtractedRows(seen)
+        Dim cols = tags.Split(","c).Length
+        Assert.Contains(written, Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(4, cols - 3).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
+
+    ''' <summary>Discount link import: a customer group linked to a stock item discount and to a product group discount (the links' ids written back), an unknown customer group reported; the extract lists the links with their break summaries and re-importing them changes nothing.</summary>
+    <Fact>
+    Public Sub DiscountLinkImportLinksGroupsToDiscountsAndTheExtractListsThem()
+        Groups("CONTRACT", "SITE")
+        Dim wd = MasterData2Tests.TemplateSheet("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc")
+        MasterDataTests.SetRow(wd, 5, 4, "WIDGET01 CONTRACT", "0", "WIDGET01", "Each", "CONTRACT", "20", "4")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Dim wg = MasterData2Tests.TemplateSheet("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc")
+        MasterDataTests.SetRow(wg, 5, 4, "GEN CONTRACT", "GEN", "CONTRACT", "30", "3")
+        MasterDataTests.ImportSheet("OK", "Yes")
+
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISCLINK", "DlPosted,DlCRC,DlID,DlGroup,DlStockDiscount,DlGroupDiscount,DlSummary")
+        MasterDataTests.SetRow(ws, 5, 4, "SITE", "WIDGET01 CONTRACT", "")
+        MasterDataTests.SetRow(ws, 6, 4, "SITE", "", "GEN CONTRACT")
+        MasterDataTests.SetRow(ws, 7, 4, "NOSUCHGRP", "WIDGET01 CONTRACT", "")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"POSTED", "POSTED", "ERROR:Cannot find Customer Discount Group 'NOSUCHGRP'"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1), MasterDataTests.Cell(ws, 7, 1)})
+        Assert.NotEqual("0", MasterDataTests.Cell(ws, 5, 3))
+
+        CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Overwrite All", "OK")
+        Dim rows = Enumerable.Range(5, ExtractedRows(seen)).Select(Function(r) String.Join("|", Enumerable.Range(4, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))).ToList()
+        Assert.Contains("SITE|WIDGET01 CONTRACT||20=4%", rows)
+        Assert.Contains("SITE||GEN CONTRACT|30=3%", rows)
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
+    End Sub
+
+    ''' <summary>Order value discounts: the import is refused as written (unless Ctrl is held), creating nothing; the extract writes the company's discounts with their value breaks.</summary>
+    <Fact>
+    Public Sub OrderValueImportIsRefusedAndTheExtractWritesTheDiscounts()
+        Dim d As New Sage.Accounting.PriceBook.OrderValueDiscount With {.Name = "BIG ORDERS", .Description = "Orders over 500"}
+        d.Update()
+        Dim b As New Sage.Accounting.PriceBook.ValueDiscountBreak With {.ValueMoreThan = 500D, .DiscountPercentValue = 2.5D, .OrderValueDiscountDbKey = d.OrderValueDiscount}
+        b.Update()
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200ORDVAL", "OvPosted,OvCRC,OvID,OvName,OvDescription,DiBreak1From,DiBreak1Disc")
+        MasterDataTests.SetRow(ws, 5, 4, "SMALL ORDERS", "Orders over 50", "50", "1")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("Sorry PostTrans does not allow the import of Order Value records"))
+        Assert.DoesNotContain("SMALL ORDERS", New Sage.Accounting.PriceBook.OrderValueDiscounts().Select(Function(o) o.Name))
+
+        CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
+        seen = MasterDataTests.Extract("Overite All", "OK")
+        Dim count = ExtractedRows(seen)
+        Assert.Contains("BIG ORDERS|Orders over 500|500|2.5", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(4, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+    End Sub
+End Class
