@@ -165,4 +165,35 @@ Public Class MasterData3Tests
         Assert.Contains("BIG ORDERS|Orders over 500|500|2.5", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(4, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
         Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
     End Sub
+
+    ''' <summary>Ticks every location listed in the open bins criteria dialog (the locations the bins are extracted for), as the user would before pressing its button.</summary>
+    Private Shared Sub TickLocations(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            Dim list = TryCast(f.Controls.Find("InpLocationList", True).FirstOrDefault(), CheckedListBox)
+            If list IsNot Nothing Then
+                For i = 0 To list.Items.Count - 1
+                    list.SetItemChecked(i, True)
+                Next
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Stock bin extract (Extract button, the locations ticked in its criteria dialog): each bin of the items in those locations written with its stock and checksum, so importing the unchanged sheet changes nothing.</summary>
+    <Fact>
+    Public Sub StockBinExtractWritesTheBinsOfTheTickedLocationsWithChecksumsThatReimportUnchanged()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        CType(ws.Range("A5:L8"), Excel.Range).ClearContents()
+        Dim seen As List(Of String)
+        Using t As New Timer With {.Interval = 50}
+            AddHandler t.Tick, AddressOf TickLocations
+            t.Start()
+            seen = MasterDataTests.Extract("Overwrite All", "OK")
+        End Using
+        Dim count = Enumerable.Range(5, 20).Count(Function(r) MasterDataTests.Cell(ws, r, 3) <> "")
+        Assert.Contains("WIDGET01, Widget|HOME|Unspecified|100", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(3, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records"))
+    End Sub
 End Class
