@@ -141,6 +141,19 @@ Namespace Sage.Accounting.PriceBook
     End Module
 End Namespace
 
+Namespace Sage.Accounting.NominalLedger
+    Partial Public Class NominalCategory
+        ''' <summary>A reporting category carries its own number as NLAccountReportCategory once stored.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            MyBase.Update(args)
+            If NLAccountReportCategory Is Nothing Then
+                NLAccountReportCategory = Id
+                Sage.ObjectStore.Store.Current.Save(Me)
+            End If
+        End Sub
+    End Class
+End Namespace
+
 Namespace Sage.Accounting.Stock
     Partial Public Class Unit
         ''' <summary>A unit carries its own key as Unit once stored.</summary>
@@ -177,6 +190,27 @@ Namespace Sage.Accounting
                 l.Add(New Sage.Accounting.Stock.StockItemUnit With {.UnitName = item.StockUnitName, .MultipleOfStockUnit = 1D, .MultipleOfBaseUnit = 1D, .UnitDbKey = If(unit Is Nothing, Nothing, New Sage.Common.Data.DbKey(unit.Id))})
             End If
             Return l.GetEnumerator()
+        End Function
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.FixedAssets
+    Partial Public Class FixedAssetItem
+        ''' <summary>The balance sheet depreciation account as "reference/cost centre/department".</summary>
+        Public ReadOnly Property BSFormattedDepreciationNominalCode As String
+            Get
+                Return Formatted(BSDepreciationAccountDetails)
+            End Get
+        End Property
+        ''' <summary>The profit and loss depreciation account as "reference/cost centre/department".</summary>
+        Public ReadOnly Property PLFormattedDepreciationNominalCode As String
+            Get
+                Return Formatted(PLDepreciationAccountDetails)
+            End Get
+        End Property
+        Private Shared Function Formatted(spec As Object) As String
+            If spec Is Nothing Then Return ""
+            Return Sage.ObjectStore.Posting.CodeText(spec.Reference) & "/" & Sage.ObjectStore.Posting.CodeText(spec.CostCentre) & "/" & Sage.ObjectStore.Posting.CodeText(spec.Department)
         End Function
     End Class
 End Namespace

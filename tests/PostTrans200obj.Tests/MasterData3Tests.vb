@@ -196,4 +196,63 @@ Public Class MasterData3Tests
         seen = MasterDataTests.ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records"))
     End Sub
+    ''' <summary>Account 0030 made a balance sheet account: given a reporting category of that type (the seed's accounts have none), the add-in's nominal list read again.</summary>
+    Private Shared Sub BalanceSheetAccount()
+        Dim cat = New Sage.Accounting.NominalLedger.NominalCategories().FirstOrDefault(Function(c) c.Code = "FA")
+        If cat Is Nothing Then
+            cat = Sage.Accounting.NominalLedger.NominalCategoryFactory.Factory.CreateNew()
+            cat.Code = "FA" : cat.Description = "Fixed assets" : cat.NominalReportingType = 1
+            cat.Update()
+        End If
+        Dim account = New Sage.Accounting.NominalLedger.NominalCodes().AsEnumerable().First(Function(n) n.Reference = "0030")
+        account.NLAccountReportCategoryID = cat.NLAccountReportCategory
+        account.Update()
+        acc.curDB.gl.ResetAllCache()
+    End Sub
+
+    Private Const AssetTags = "AsPosted,AsCRC,AsNumber,AsDescription,AsInitialValue,AsAcquiredDate,AsDepreciationType,AsExpectedLife,AsBalNominal,AsPLNominal"
+
+    Private Shared Function AssetSheet() As Excel.Worksheet
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200ASSET", AssetTags)
+        CType(ws.Range("I5:J8"), Excel.Range).NumberFormat = "@"
+        BalanceSheetAccount()
+        Return ws
+    End Function
+
+    Private Shared Function AssetValue(number As String) As Object
+        Return New Sage.Accounting.FixedAssets.FixedAssetItems().Where(Function(a) CStr(a.AssetNumber) = number).Select(Function(a) CDec(a.InitialValue)).Cast(Of Object).SingleOrDefault()
+    End Function
+
+    ''' <summary>Fixed asset import: an asset created with its depreciation accounts, an unknown balance sheet account reported; on the next import a changed value updated, the put-right row created.</summary>
+    <Fact>
+    Public Sub AssetImportAddsUpdatesAndReportsAWrongRow()
+        Dim ws = AssetSheet()
+        MasterDataTests.SetRow(ws, 5, 3, "VAN01", "Delivery van", "12000", "2024-03-01", "1", "5", "0030", "7500")
+        MasterDataTests.SetRow(ws, 6, 3, "PC01", "Computer", "900", "2024-03-01", "1", "3", "9999", "7500")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"POSTED", "ERROR:'9999' GL Code is invalid."}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1).Trim()})
+        Assert.Equal(New Object() {12000D, Nothing}, {AssetValue("VAN01"), AssetValue("PC01")})
+
+        MasterDataTests.SetRow(ws, 5, 5, "11500")
+        MasterDataTests.SetRow(ws, 6, 9, "0030")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 1 new, 1 updated"))
+        Assert.Equal(New Object() {11500D, 900D}, {AssetValue("VAN01"), AssetValue("PC01")})
+    End Sub
+
+    ''' <summary>Fixed asset extract (Extract button, "Overwrite All" in its criteria dialog): each asset written with its value, date, depreciation and accounts and its checksum, so importing the unchanged sheet changes nothing.</summary>
+    <Fact>
+    Public Sub AssetExtractWritesTheAssetsWithChecksumsThatReimportUnchanged()
+        Dim ws = AssetSheet()
+        MasterDataTests.SetRow(ws, 5, 3, "LATHE01", "Lathe", "8000", "2023-06-30", "1", "10", "0030", "7500")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        CType(ws.Range("A5:J8"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Overite All", "OK")
+        Dim count = ExtractedRows(seen)
+        Assert.Contains("LATHE01|Lathe|8000|30 Jun 2023|1|10|0030|7500", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(3, 8).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
+
+        seen = MasterDataTests.ImportSheet("OK", "No")
+        Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
 End Class
