@@ -255,4 +255,59 @@ Public Class MasterData3Tests
         seen = MasterDataTests.ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
+    ''' <summary>Presses "Post Transaction" in the confirmation the bins import shows for each item's stock take or movement (one window shown again for each item, so it is answered here on every showing).</summary>
+    Private Shared Sub PostStockChange(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            If f.Modal AndAlso f.Name = "frmSummary" AndAlso f.Text.StartsWith("Post Stock Take") Then
+                Dim b = CType(f.Controls.Find("Button1", True).First(), Button)
+                If b.Enabled Then b.PerformClick()
+                Return
+            End If
+        Next
+    End Sub
+
+    Private Shared Function ImportStockChange() As List(Of String)
+        Using t As New Timer With {.Interval = 300}
+            AddHandler t.Tick, AddressOf PostStockChange
+            t.Start()
+            Return MasterDataTests.ImportSheet("OK", "Yes")
+        End Using
+    End Function
+
+    ''' <summary>Stock held in a bin of the seeded item WIDGET01.</summary>
+    Private Shared Function BinQty(bin As String) As Decimal
+        Return New Sage.Accounting.Stock.BinItems().Cast(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) CStr(b.BinName) = bin AndAlso Sage.ObjectStore.Store.KeyOf(b.Fields("ItemDbKey").Value) = 53).Sum(Function(b) CDec(If(b.Fields("ConfirmedQtyInStock").Value, 0D)))
+    End Function
+
+    ''' <summary>Stock movement on the bins sheet (SbMovIn/SbMovOut): stock moved out of one bin into a new bin of the same location, once confirmed.</summary>
+    <Fact>
+    Public Sub StockBinMovementMovesStockIntoANewBin()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        MasterDataTests.SetRow(ws, 1, 8, "SbMovIn", "SbMovOut")
+        Dim before = BinQty("Unspecified")
+        MasterDataTests.SetRow(ws, 5, 8, "", "5")
+        MasterDataTests.SetRow(ws, 6, 3, "WIDGET01", "HOME", "SHELF1", "", "", "5", "")
+        Dim seen = ImportStockChange()
+        Assert.Equal({"UPDATED:Bin,OUT 5", "POSTED:Bin,IN 5"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1)})
+        Assert.Equal({before - 5D, 5D}, {BinQty("Unspecified"), BinQty("SHELF1")})
+    End Sub
+
+    ''' <summary>Stock take on the bins sheet (SbNewInStk): the extracted bins given their counted stock, the difference written off (the company's one write-off category) once confirmed.</summary>
+    <Fact>
+    Public Sub StockTakeWritesOffTheCountedDifference()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        MasterDataTests.SetRow(ws, 1, 8, "SbNewInStk")
+        CType(ws.Range("A5:L8"), Excel.Range).ClearContents()
+        Using t As New Timer With {.Interval = 50}
+            AddHandler t.Tick, AddressOf TickLocations
+            t.Start()
+            MasterDataTests.Extract("Overwrite All", "OK")
+        End Using
+        Dim r = Enumerable.Range(5, 20).First(Function(x) MasterDataTests.Cell(ws, x, 3).StartsWith("WIDGET01") AndAlso MasterDataTests.Cell(ws, x, 5) = "Unspecified")
+        Dim before = BinQty("Unspecified")
+        MasterDataTests.SetRow(ws, r, 8, CStr(before - 10D))
+        Dim seen = ImportStockChange()
+        Assert.StartsWith("UPDATED", MasterDataTests.Cell(ws, r, 1))
+        Assert.Equal(before - 10D, BinQty("Unspecified"))
+    End Sub
 End Class
