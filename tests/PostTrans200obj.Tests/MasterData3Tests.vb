@@ -310,4 +310,21 @@ Public Class MasterData3Tests
         Assert.StartsWith("UPDATED", MasterDataTests.Cell(ws, r, 1))
         Assert.Equal(before - 10D, BinQty("Unspecified"))
     End Sub
+
+    ''' <summary>Bin delete marker (an "X" in the SbDelete column, the template's delete column): a bin added by an earlier import deleted after the deletion warning.</summary>
+    <Fact>
+    Public Sub StockBinDeleteMarkerDeletesTheBin()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        MasterDataTests.SetRow(ws, 1, 8, "SbDelete")
+        CType(ws.Range("A5:L8"), Excel.Range).ClearContents()
+        MasterDataTests.SetRow(ws, 5, 3, "WIDGET01", "HOME", "TEMP1")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("POSTED:Bin", MasterDataTests.Cell(ws, 5, 1))
+        Assert.Contains("TEMP1", New Sage.Accounting.Stock.BinItems().Cast(Of Sage.Accounting.Stock.BinItem)().Select(Function(b) CStr(b.BinName)))
+
+        MasterDataTests.SetRow(ws, 5, 8, "X")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(m) m.Contains("1 deleted"))
+        Assert.DoesNotContain("TEMP1", New Sage.Accounting.Stock.BinItems().Cast(Of Sage.Accounting.Stock.BinItem)().Select(Function(b) CStr(b.BinName)))
+    End Sub
 End Class
