@@ -327,4 +327,20 @@ Public Class MasterData3Tests
         Assert.Contains(seen, Function(m) m.Contains("1 deleted"))
         Assert.DoesNotContain("TEMP1", New Sage.Accounting.Stock.BinItems().Cast(Of Sage.Accounting.Stock.BinItem)().Select(Function(b) CStr(b.BinName)))
     End Sub
+
+    ''' <summary>Customer contact roles (a role column named by its heading, the company's "Accounts" role): the new contact given the role marked on its row; a row of an unknown account is reported and makes no contact.</summary>
+    <Fact>
+    Public Sub ContactImportGivesTheMarkedRoleAndReportsAnUnknownAccount()
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcRole1")
+        MasterDataTests.SetRow(ws, 3, 7, "Accounts")
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Eve", "Stone", "Y")
+        MasterDataTests.SetRow(ws, 6, 3, "NOSUCH", "Mr", "Noel", "Body", "Y")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1))
+        Assert.Contains(seen, Function(m) m.Contains("Cannot find contact parent account 'NOSUCH'"))
+        Dim contacts = New Sage.Accounting.SalesLedger.CustomerContacts().Cast(Of Sage.Accounting.SalesLedger.CustomerContact)().ToList()
+        Dim eve = contacts.Single(Function(c) c.FirstName = "Eve")
+        Assert.Equal({1202L}, CType(eve.ContactRoles, IEnumerable).Cast(Of Object)().Select(Function(r) Sage.ObjectStore.Store.KeyOf(r.Fields("ContactRoleDbKey").Value)))
+        Assert.DoesNotContain(contacts, Function(c) c.FirstName = "Noel")
+    End Sub
 End Class
