@@ -10,10 +10,6 @@ Public Class MasterData3Tests
 
     Private Const DiscTags = "DiPosted,DiCRC,DiID,DiName,DiDescription"
 
-    Private Shared Function Row(ws As Excel.Worksheet, r As Integer, cols As Integer) As String
-        Return String.Join("|", Enumerable.Range(1, cols).Select(Function(k) MasterDataTests.Cell(ws, r, k)))
-    End Function
-
     Private Shared Function ExtractedRows(seen As List(Of String)) As Integer
         Return CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
     End Function
