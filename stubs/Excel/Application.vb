@@ -148,6 +148,23 @@ Public Class _Application
         If EnableEvents Then RaiseEvent SheetBeforeDoubleClick(sh, sh.Range(address), cancel)
         Return cancel
     End Function
+    ''' <summary>The user inserts whole columns (e.g. "C:D") into the active sheet: Excel reports them as one change.</summary>
+    Public Sub InsertColumns(ByVal columns As String)
+        Dim sh As Worksheet = ActiveWorkbook.ActiveSheet
+        Dim target As Range = sh.Range(columns)
+        target.Insert()
+        If EnableEvents Then RaiseEvent SheetChange(sh, target)
+    End Sub
+    ''' <summary>The user drags a cell (value and comment) onto another cell of the active sheet: Excel reports the emptied source, then the target.</summary>
+    Public Sub DragCell(ByVal source As String, ByVal target As String)
+        Dim sh As Worksheet = ActiveWorkbook.ActiveSheet
+        Dim s As Range = sh.Range(source), t As Range = sh.Range(target)
+        sh.SetCell(t.R1, t.C1, sh.GetCell(s.R1, s.C1))
+        sh.SetCell(s.R1, s.C1, Nothing)
+        If Not EnableEvents Then Exit Sub
+        RaiseEvent SheetChange(sh, s)
+        RaiseEvent SheetChange(sh, t)
+    End Sub
     ''' <summary>The user clicks a sheet's tab.</summary>
     Public Sub ActivateSheet(ByVal name As String)
         CType(ActiveWorkbook.Worksheets(name), Worksheet).Activate()

@@ -117,6 +117,8 @@ Public Class Range
                             Optional ByVal External As Object = Nothing, Optional ByVal RelativeTo As Object = Nothing) As String
         Dim ra As Boolean = _Workbook.IsMissing(RowAbsolute) OrElse CBool(RowAbsolute)
         Dim ca As Boolean = _Workbook.IsMissing(ColumnAbsolute) OrElse CBool(ColumnAbsolute)
+        ' whole columns read as Excel writes them: "$C:$D"
+        If WholeColumns Then Return If(ca, "$", "") & _Worksheet.ColumnLetters(C1) & ":" & If(ca, "$", "") & _Worksheet.ColumnLetters(C2)
         Dim a As String = Ref(R1, C1, ra, ca)
         If R2 <> R1 OrElse C2 <> C1 Then a &= ":" & Ref(R2, C2, ra, ca)
         Return a

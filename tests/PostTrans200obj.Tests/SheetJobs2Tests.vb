@@ -1,0 +1,181 @@
+Imports System.IO
+Imports Microsoft.Win32
+Imports Xunit
+
+''' <summary>The add-in's Setup window pieces, Support/Unlock/Find and the sheet events, as AddinModule reaches them.</summary>
+Public Class SheetJobs2Tests
+    Private Shared Function Cell(ByVal wb As Excel.Workbook, ByVal sheet As String, ByVal address As String) As String
+        Return CStr(CType(wb.Sheets(sheet), Excel.Worksheet).Range(address).Text)
+    End Function
+
+    Private Shared Sub Pump(Optional ByVal ticks As Integer = 10)
+        For i = 1 To ticks
+            Application.DoEvents()
+            Threading.Thread.Sleep(30)
+        Next
+    End Sub
+
+    ''' <summary>A control of the window by name, also one on a tab the window took away (the Misc tab without Ctrl held).</summary>
+    Private Shared Function Ctl(Of T As Class)(ByVal f As Form, ByVal name As String) As T
+        Return CType(f.GetType().GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(f), T)
+    End Function
+
+    ''' <summary>As the user's click, tab change or leaving a box (On&lt;event&gt; of the control).</summary>
+    Private Shared Sub Raise(ByVal c As Object, ByVal ev As String)
+        c.GetType().GetMethod("On" & ev, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {GetType(EventArgs)}, Nothing).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    Private Shared Sub Menu(ByVal w As Form, ByVal item As String)
+        Raise(Ctl(Of ToolStripMenuItem)(w, item), "Click")
+        Pump()
+    End Sub
+
+    ''' <summary>Setup: Change lists the Sage companies and writes the chosen one into the window and the settings sheet; the Options menu clears cached data and hides/shows all tips.</summary>
+    <Fact>
+    Public Sub SetupChangesCompanyClearsCacheAndSwitchesTips()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Using d As New DialogAnswers("OK"), p As New PickRow("HARB01")
+            Dim w = OpenSetup()
+            Raise(Ctl(Of Button)(w, "Button3"), "Click")
+            Assert.Contains("HARB01", p.Rows)
+            Assert.Equal("Harbour Joinery Ltd", Ctl(Of Label)(w, "txtA1").Text)
+            Assert.Equal("HARB01", Cell(wb, "PostTransSettings", "A14"))
+            Assert.Equal("Harbour Joinery Ltd", Cell(wb, "PostTransSettings", "A1"))
+            Menu(w, "ClearCachedDataToolStripMenuItem")
+            Assert.Contains(d.Seen, Function(s) s.Contains("Cached Data cleared."))
+            Const tips As String = "HKEY_CURRENT_USER\Software\PostTran200\Settings\tip"
+            Menu(w, "SuppressTipsToolStripMenuItem")
+            Assert.Equal("N", Registry.GetValue(tips, "5", Nothing))
+            Menu(w, "ResetTipsToolStripMenuItem")
+            Assert.Equal("", Registry.GetValue(tips, "5", Nothing))
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Lock design hides Setup and Tags and shows Unlock and File; Unlock (as written) only writes FALSE into the sheet's lock cell, the buttons stay as they are; the menu's Unlock Design clears the lock, which the next workbook activation shows.</summary>
+    <Fact>
+    Public Sub LockDesignHidesSetupAndUnlockOnlyMarksTheSheet()
+        Dim a = EngineHost.Addin
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Try
+            Using d As New DialogAnswers("Yes", "OK")
+                Dim w = OpenSetup()
+                Menu(w, "LockDesignToolStripMenuItem")
+                Assert.False(a.AdxRibbonButtonSetup.Visible Or a.AdxRibbonButtonDesign.Visible)
+                Assert.True(a.AdxRibbonButton3.Visible And a.AdxRibbonGetFile.Visible)
+                Assert.Equal("&Unlock Design", Ctl(Of ToolStripMenuItem)(w, "LockDesignToolStripMenuItem").Text)
+                Assert.True(a.ClickControl("Unlock"))
+                Assert.Equal("FALSE", Cell(wb, "PostTransSettings", "A3"))
+                Assert.False(a.AdxRibbonButtonSetup.Visible)
+                Menu(w, "LockDesignToolStripMenuItem")
+                Assert.Contains(d.Seen, Function(s) s.Contains("Unlock setup button"))
+                w.Hide()
+            End Using
+        Finally
+            wb.Close(False)
+            wb = EngineHost.Open("Sage200 Stock.xls")
+        End Try
+        Assert.True(a.AdxRibbonButtonSetup.Visible And a.AdxRibbonButtonDesign.Visible)
+        Assert.False(a.AdxRibbonButton3.Visible)
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Setup menus: List tags used writes the sheet's tags to tempOutput.txt and hands it to the shell (no program opens it here); Update tag comments writes each tag's comment; Analysis codes stops at the licence check (its server can't be reached); Reset licence deletes the licence files and the account id.</summary>
+    <Fact>
+    Public Sub SetupMenusListAndUpdateTagsAndResetTheLicence()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Dim ws = CType(wb.Sheets("Stock"), Excel.Worksheet)
+        Dim output = Path.Combine(EngineHost.WorkingDirectory, "tempOutput.txt")
+        File.Delete(output)
+        Using d As New DialogAnswers("Yes", "OK"), p As New PickRow("HARB01")
+            Dim w = OpenSetup()
+            Dim opened As Exception = Assert.ThrowsAny(Of Exception)(Sub() Menu(w, "ListTagsUsedToolStripMenuItem"))
+            Assert.IsType(Of ComponentModel.Win32Exception)(opened.InnerException)
+            Assert.Contains("Tag in Cell A1:SAGE200STK", File.ReadAllText(output))
+            Assert.Contains("StCode", File.ReadAllText(output))
+
+            w = OpenSetup()
+            Menu(w, "UpdateAllTagCommentsToolStripMenuItem")
+            Assert.StartsWith("StName", ws.Range("D1").Comment.Text())
+
+            Menu(w, "AnalysisCodesToolStripMenuItem")
+            Assert.Contains(d.Seen, Function(s) s.StartsWith("Failed to talk to Registration Server"))
+
+            Dim licence = Path.Combine(EngineHost.WorkingDirectory, "Network", "POSTTRAN200.DAT")
+            File.WriteAllText(licence, "x")
+            Registry.SetValue("HKEY_CURRENT_USER\Software\Gardetia\Settings\UserPass", "AccID", "1234")
+            w = OpenSetup()
+            Menu(w, "ResetLicenseToolStripMenuItem")
+            Assert.False(File.Exists(licence))
+            Assert.Equal("", Registry.GetValue("HKEY_CURRENT_USER\Software\Gardetia\Settings\UserPass", "AccID", Nothing))
+            Assert.Contains(d.Seen, Function(s) s.Contains("Please restart excel"))
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Setup look-ups when leaving a box: the warehouse and the write-off category from Sage, the BOM line type from the code's own list.</summary>
+    <Fact>
+    Public Sub SetupLooksUpWarehouseCategoryAndBomTypeOnLeave()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Using d As New DialogAnswers("OK"), p As New PickRow()
+            Dim w = OpenSetup()
+            Dim box = Ctl(Of TextBox)(w, "InpStockLocation")
+            box.Text = "HO"
+            Raise(box, "Leave")
+            Assert.Equal("HOME, Home warehouse", box.Text)
+            box = Ctl(Of TextBox)(w, "A43")
+            box.Text = "CO"
+            Raise(box, "Leave")
+            Assert.Equal("CO, Component", box.Text)
+            w.Hide()
+        End Using
+        Dim category As New Sage.Accounting.Stock.WriteOffCategory With {.Name = "Damaged goods"}
+        category.Update()
+        EngineHost.App.ActivateSheet("Bins")
+        Using d As New DialogAnswers("OK"), p As New PickRow("Damaged goods")
+            Dim w = OpenSetup()
+            Dim box = Ctl(Of TextBox)(w, "InpWOcategory")
+            box.Text = "Dam"
+            Raise(box, "Leave")
+            Assert.Equal("Damaged goods", box.Text)
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Presses Setup and returns the window it shows.</summary>
+    Private Shared Function OpenSetup() As Form
+        Assert.True(EngineHost.Addin.ClickControl("Setup"))
+        Pump()
+        Return Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Name = "frmSageSetupWindow" AndAlso f.Visible)
+    End Function
+
+    ''' <summary>Runs act once on the named window when the code shows it (a modal window blocks the caller meanwhile).</summary>
+    Private Shared Function WhenShown(ByVal name As String, ByVal act As Action(Of Form)) As Timer
+        Dim t As New Timer With {.Interval = 300}
+        AddHandler t.Tick, Sub()
+                               Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Name = name AndAlso x.Visible)
+                               If f Is Nothing Then Return
+                               t.Stop()
+                               act(f)
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>A copy of an example workbook whose first sheet's A1 settings take these values.</summary>
+    Private Shared Function WithSettings(ByVal example As String, ByVal ParamArray idValue As Object()) As String
+        Dim text As String = File.ReadAllText(Path.Combine(EngineHost.WorkingDirectory, "Examples", example))
+        Dim a As Integer = text.IndexOf("&lt;settings&gt;") + "&lt;settings&gt;".Length
+        Dim b As Integer = text.IndexOf("&lt;/settings&gt;", a)
+        Dim values = text.Substring(a, b - a).Split(","c)
+        For i As Integer = 0 To idValue.Length - 1 Step 2
+            values(CInt(idValue(i))) = CStr(idValue(i + 1))
+        Next
+        Dim target As String = Path.Combine(Path.GetTempPath(), "j11b." & Guid.NewGuid().ToString("N") & ".xls")
+        File.WriteAllText(target, text.Substring(0, a) & String.Join(",", values) & text.Substring(b))
+        Return target
+    End Function
+End Class
