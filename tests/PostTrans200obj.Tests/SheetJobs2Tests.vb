@@ -145,6 +145,65 @@ Public Class SheetJobs2Tests
         wb.Close(False)
     End Sub
 
+    ''' <summary>Setup's Misc tab (shown with Ctrl held): show the settings sheet, debug logging on and off, open the debug log (made when missing); MS SQL login asks for the user, tests the connection and gives the code's own message as no SQL Server answers here, and keeps MS SQL off.</summary>
+    <Fact>
+    Public Sub SetupMiscTabAndMsSqlLogin()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Const settingsKey As String = "HKEY_CURRENT_USER\Software\PostTran200\Settings"
+        Using d As New DialogAnswers("Yes", "OK"), p As New PickRow("HARB01")
+            Dim w = OpenSetup()
+            Raise(Ctl(Of Button)(w, "Button20"), "Click")
+            Assert.Equal("1", CStr(Registry.GetValue(settingsKey, "debug", Nothing)))
+            Raise(Ctl(Of Button)(w, "Button21"), "Click")
+            Assert.Equal("0", CStr(Registry.GetValue(settingsKey, "debug", Nothing)))
+            Raise(Ctl(Of Button)(w, "Button22"), "Click")
+            Assert.NotEmpty(Directory.GetFiles(EngineHost.WorkingDirectory, "debuglog.log", SearchOption.AllDirectories))
+            Raise(Ctl(Of Button)(w, "Button64"), "Click")
+            Assert.Equal("PostTransSettings", CType(wb.ActiveSheet, Excel.Worksheet).Name)
+            Assert.False(w.Visible)
+            CType(wb.Sheets("Stock"), Excel.Worksheet).Activate()
+            w = OpenSetup()
+        End Using
+        Dim answers As DialogAnswers = Nothing
+        Using d As New DialogAnswers("Yes"), p As New PickRow("HARB01")
+            Dim w = Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Name = "frmSageSetupWindow" AndAlso f.Visible)
+            Using t = WhenShown("frmSage50CompanyLogIn", Sub(f)
+                                                             Ctl(Of TextBox)(f, "txtUser").Text = "sa"
+                                                             Ctl(Of TextBox)(f, "txtPassword").Text = "secret"
+                                                             answers = New DialogAnswers("OK")
+                                                             Ctl(Of Button)(f, "Button1").PerformClick()
+                                                         End Sub)
+                Raise(Ctl(Of Button)(w, "Button90"), "Click")
+                Pump()
+            End Using
+            answers.Dispose()
+            Assert.Contains(answers.Seen, Function(s) s.Contains("Cannot connect to MS SQL database, Error:"))
+            Assert.Equal("MS SQL not used. The connection is closed after 15 mins of inactivity", Ctl(Of Label)(w, "Label21").Text)
+            w.Hide()
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Setup's cursor path: Record, then the cells the user clicks, Stop and OK keep the path in the A1 comment.</summary>
+    <Fact>
+    Public Sub SetupRecordsTheHeaderCursorPath()
+        Dim wb = EngineHost.Open("Sage200 Transactions.xls")
+        Dim ws = CType(wb.Sheets("Invoice"), Excel.Worksheet)
+        Using d As New DialogAnswers("OK")
+            EngineHost.App.SelectCell("C2")
+            Dim w = OpenSetup()
+            Dim record = Ctl(Of Button)(w, "Button39")
+            Raise(record, "Click")
+            EngineHost.App.SelectCell("C5")
+            EngineHost.App.SelectCell("C3")
+            Raise(record, "Click")
+            Assert.Equal("C2,C5,C3", Ctl(Of TextBox)(w, "txtA66").Text)
+            Raise(Ctl(Of Button)(w, "Button1"), "Click")
+            Assert.Contains("<headerpath>C2,C5,C3</headerpath>", ws.Range("A1").Comment.Text())
+        End Using
+        wb.Close(False)
+    End Sub
+
     ''' <summary>Presses Setup and returns the window it shows.</summary>
     Private Shared Function OpenSetup() As Form
         Assert.True(EngineHost.Addin.ClickControl("Setup"))
