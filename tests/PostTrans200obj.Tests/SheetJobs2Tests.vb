@@ -204,6 +204,82 @@ Public Class SheetJobs2Tests
         wb.Close(False)
     End Sub
 
+    ''' <summary>A copy of the transaction example whose A1 comment holds these cursor paths.</summary>
+    Private Shared Function WithPaths(ByVal header As String, ByVal line As String) As String
+        Dim text As String = File.ReadAllText(Path.Combine(EngineHost.WorkingDirectory, "Examples", "Sage200 Transactions.xls"))
+        Dim target As String = Path.Combine(Path.GetTempPath(), "j11b." & Guid.NewGuid().ToString("N") & ".xls")
+        Dim i As Integer = text.IndexOf("&lt;headerpath&gt;&lt;/headerpath&gt;&lt;linepath&gt;&lt;/linepath&gt;")
+        File.WriteAllText(target, text.Substring(0, i) & "&lt;headerpath&gt;" & header & "&lt;/headerpath&gt;&lt;linepath&gt;" & line & "&lt;/linepath&gt;" & text.Substring(i + "&lt;headerpath&gt;&lt;/headerpath&gt;&lt;linepath&gt;&lt;/linepath&gt;".Length))
+        Return target
+    End Function
+
+    ''' <summary>Guided data entry: a step of one cell from a cell of the header path goes on to the next cell of the path (the line path asks Windows' user32 for the Enter key, which Mono lacks).</summary>
+    <Fact>
+    Public Sub SelectionFollowsTheCursorPaths()
+        Dim wb = EngineHost.Open(WithPaths("C2,C5,C3", ""))
+        Dim app = EngineHost.App
+        Using d As New DialogAnswers("OK")
+            app.SelectCell("C2")
+            app.SelectCell("C3")
+            Assert.Equal("C5", app.ActiveCell.Address(False, False))
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Sort: double-clicking a static template's heading row sorts the data rows by that column, a second double-click sorts them descending.</summary>
+    <Fact>
+    Public Sub DoubleClickOnAHeadingSortsTheStaticData()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Dim ws = CType(wb.Sheets("Stock"), Excel.Worksheet)
+        ws.Range("C6").Value = "AXLE01" : ws.Range("D6").Value = "Axle"
+        ws.Range("C7").Value = "MAST01" : ws.Range("D7").Value = "Mast"
+        Threading.Thread.Sleep(150)
+        EngineHost.App.DoubleClickCell("C4")
+        Assert.Equal({"AXLE01", "MAST01", "WIDGET01"}, {Cell(wb, "Stock", "C5"), Cell(wb, "Stock", "C6"), Cell(wb, "Stock", "C7")})
+        Assert.Equal("Axle", Cell(wb, "Stock", "D5"))
+        Threading.Thread.Sleep(150)
+        EngineHost.App.DoubleClickCell("C4")
+        Assert.Equal({"WIDGET01", "MAST01", "AXLE01"}, {Cell(wb, "Stock", "C5"), Cell(wb, "Stock", "C6"), Cell(wb, "Stock", "C7")})
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Drag a tag: a header tag dragged onto the tag row becomes a column tag with its short name below; a line-only tag dragged into the header is refused with the code's message.</summary>
+    <Fact>
+    Public Sub DraggingATagBetweenHeaderAndTagRow()
+        Dim wb = EngineHost.Open("Sage200 Transactions.xls")
+        Using d As New DialogAnswers("OK")
+            EngineHost.App.SelectCell("C5")
+            Threading.Thread.Sleep(150)
+            EngineHost.App.DragCell("C5", "J28")
+            Pump(20)
+            Assert.Equal("THCustRef", Cell(wb, "Invoice", "J28"))
+            Assert.Equal("THCustRef", Cell(wb, "Invoice", "J29"))
+            Threading.Thread.Sleep(150)
+            EngineHost.App.DragCell("B28", "F10")
+            Pump(20)
+            Assert.Contains(d.Seen, Function(s) s.Contains("Tag TLStock can only be used in row 28"))
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Inserting columns left of the transaction heading column (A1 setting 37) into a transaction template warns that the heading references need correcting; right of it, nothing is said.</summary>
+    <Fact>
+    Public Sub InsertingColumnsIntoATransactionTemplateWarns()
+        Dim wb = EngineHost.Open(WithSettings("Sage200 Transactions.xls", 37, "3"))
+        Using d As New DialogAnswers("OK")
+            EngineHost.App.SelectCell("E30")
+            Threading.Thread.Sleep(150)
+            EngineHost.App.InsertColumns("E:F")
+            Pump()
+            Assert.Empty(d.Seen.Where(Function(s) s.Contains("You have inserted a column")))
+            Threading.Thread.Sleep(150)
+            EngineHost.App.InsertColumns("B:B")
+            Pump()
+            Assert.Contains(d.Seen, Function(s) s.Contains("You have inserted a column/columns which will affect the mappings to transaction headings"))
+        End Using
+        wb.Close(False)
+    End Sub
+
     ''' <summary>Presses Setup and returns the window it shows.</summary>
     Private Shared Function OpenSetup() As Form
         Assert.True(EngineHost.Addin.ClickControl("Setup"))
