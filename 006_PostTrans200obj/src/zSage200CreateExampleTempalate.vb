@@ -100,6 +100,8 @@ Public Class zSage200CreateExampleTempalate
 
             templateStructure.tagDefinitions.DesignWindowInsertTagsSelected("Create new sheet", strCodeString, False, False)
             SetInhibitEvent(True)
+            ' A static sheet's first tag lands in A1 with its own comment: A1's comment holds the template type and settings again.
+            a1SheetSettings.Save("", "")
             excelHelper.ActiveSheetColsAutoFit(1, CountOfTagsInRow)
             excelHelper.ActiveSheetColsAutoFit(1, CountOfTagsInRow)
             excelHelper.ActiveSheetSelectCellRef(1, CountOfTagsInRow)

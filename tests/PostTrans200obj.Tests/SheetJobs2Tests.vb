@@ -280,6 +280,71 @@ Public Class SheetJobs2Tests
         wb.Close(False)
     End Sub
 
+    ''' <summary>Support builds the support page's address and hands it to the browser: under Mono no program opens a web address, and the code keeps the failure quietly (no message).</summary>
+    <Fact>
+    Public Sub SupportHandsThePageToTheBrowser()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Dim internet = PostTrans200obj.Globals.Tools.Internet
+        internet.LastGetURLerror = ""
+        Using d As New DialogAnswers("OK")
+            Assert.True(EngineHost.Addin.ClickControl("Support"))
+            Pump()
+            Assert.Empty(d.Seen.Where(Function(s) Not s.StartsWith("Failed to talk to Registration Server")))
+        End Using
+        Assert.NotEqual("", internet.LastGetURLerror)
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>Find (as written) is hidden at start and never shown; behind it, PostTrans.ButtonFind lists the window's five sample rows and a double-click looks for the quote workbook in the register folder, which isn't there.</summary>
+    <Fact>
+    Public Sub FindIsHiddenAndListsItsSampleRows()
+        Dim wb = EngineHost.Open("Sage200 Stock.xls")
+        Assert.False(EngineHost.Addin.ClickControl("Find"))
+        Dim rows As Integer = 0
+        Using d As New DialogAnswers("OK"), t = WhenShown("frmFindWindow", Sub(f)
+                                                                            Ctl(Of Button)(f, "Button1").PerformClick()
+                                                                            Dim list = Ctl(Of ListView)(f, "ListViewBox")
+                                                                            rows = list.Items.Count
+                                                                            Raise(list, "DoubleClick")
+                                                                        End Sub)
+            Dim pt = CType(GetType(PostTrans200.AddinModule).GetField("postTransObj", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(EngineHost.Addin), PostTrans200obj.PostTrans)
+            pt.ButtonFind(EngineHost.App.ActiveWindow, EngineHost.App)
+            Pump()
+            Assert.Equal(5, rows)
+            Assert.Contains(d.Seen, Function(s) s.Contains("QUOTE00042003.xls to open"))
+        End Using
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>New template: the first recommended tag goes into A1, and A1's comment still names the template type with its settings, so the new sheet reads as that template.</summary>
+    <Fact>
+    Public Sub ANewStaticTemplateKeepsItsTypeInTheA1Comment()
+        Dim wb = EngineHost.App.Workbooks.Add()
+        Application.DoEvents()
+        Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
+        Using d As New DialogAnswers("Yes", "OK")
+            Using t = WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                         Dim list = Ctl(Of ListView)(f, "ListViewBox")
+                                                         Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
+                                                         Application.DoEvents()
+                                                         list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200SUPP").Index)
+                                                         CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
+                                                     End Sub),
+                  t2 = WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
+                EngineHost.Addin.ClickControl("Clear")
+                Dim until = DateTime.Now.AddSeconds(15)
+                While CStr(ws.Range("B1").Text) = "" AndAlso DateTime.Now < until
+                    Pump(1)
+                End While
+            End Using
+        End Using
+        Assert.Equal("SuPosted", CStr(ws.Range("A1").Text))
+        Assert.StartsWith("SAGE200SUPP" & vbCrLf, ws.Range("A1").Comment.Text())
+        Assert.Contains("<settings>", ws.Range("A1").Comment.Text())
+        Assert.Equal("SAGE200SUPP", PostTrans200obj.Globals.a1SheetSettings.GetTemplateTypeInCellA1())
+        wb.Close(False)
+    End Sub
+
     ''' <summary>Presses Setup and returns the window it shows.</summary>
     Private Shared Function OpenSetup() As Form
         Assert.True(EngineHost.Addin.ClickControl("Setup"))
