@@ -70,10 +70,15 @@ Public Class SheetJobs2Tests
                 Assert.False(a.AdxRibbonButtonSetup.Visible)
                 Menu(w, "LockDesignToolStripMenuItem")
                 Assert.Contains(d.Seen, Function(s) s.Contains("Unlock setup button"))
+                Assert.False(PostTrans200obj.Globals.settings.globalSettings.isLockOutSettingsON)
                 w.Hide()
             End Using
         Finally
             wb.Close(False)
+            With PostTrans200obj.Globals.settings.globalSettings
+                .setLockOutSettings(False)
+                .save()
+            End With
             wb = EngineHost.Open("Sage200 Stock.xls")
         End Try
         Assert.True(a.AdxRibbonButtonSetup.Visible And a.AdxRibbonButtonDesign.Visible)
@@ -165,6 +170,7 @@ Public Class SheetJobs2Tests
             w = OpenSetup()
         End Using
         Dim answers As DialogAnswers = Nothing
+        Dim acc = PostTrans200obj.Globals.acc
         Using d As New DialogAnswers("Yes"), p As New PickRow("HARB01")
             Dim w = Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Name = "frmSageSetupWindow" AndAlso f.Visible)
             Using t = WhenShown("frmSage50CompanyLogIn", Sub(f)
@@ -181,6 +187,13 @@ Public Class SheetJobs2Tests
             Assert.Equal("MS SQL not used. The connection is closed after 15 mins of inactivity", Ctl(Of Label)(w, "Label21").Text)
             w.Hide()
         End Using
+        ' the login replaced the add-in's Sage connection and kept the user: the other tests find them as before
+        PostTrans200obj.Globals.acc = acc
+        With PostTrans200obj.Globals.settings.globalSettings
+            .setMSSQLuserName("")
+            .setMSSQLpassword("")
+            .save()
+        End With
         wb.Close(False)
     End Sub
 
