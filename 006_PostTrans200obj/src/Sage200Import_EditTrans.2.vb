@@ -8,7 +8,7 @@ Partial Public Class Sage200Import_EditTrans
     ''' </summary>
     Private Function FindDocumentLine(lines As Object, lineID As Long) As Object
         For Each l As Object In lines
-            If CLng(l.PrimaryKey.DbKey) = lineID Then Return l
+            If CLng(l.PrimaryKey.DbValue) = lineID Then Return l
         Next
         Return Nothing
     End Function

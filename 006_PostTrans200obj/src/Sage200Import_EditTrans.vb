@@ -2124,6 +2124,7 @@ Partial Public Class Sage200Import_EditTrans
             ' with UPDATED.
             If thisTransLineObj.Value.ignoreThisLine = False Then     ' Was not deleted or cancelled
                excelHelper.ActiveSheetSetCellTextRef(thisTransLineObj.Value.RowNumber, templateStructure.MainColumnPOSTEDNo, "UPDATED")
+               TransactionStaus.Count_Update += 1
             End If
          End If
          ' The CRC is written for every line of a saved document, including rows already marked

@@ -121,7 +121,11 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property AnalysisCode19 As String = ""
     Public Property AnalysisCode20 As String = ""
     Public Property POPOrderReturn As Object
-    Public Property POPOrderReturnLine As Object
+    Public ReadOnly Property POPOrderReturnLine As Sage.Common.Data.DbKey
+    Get
+    Return New Sage.Common.Data.DbKey(Id)
+    End Get
+    End Property
     Public Property Item As Object
     Public Property SupplierPartRef As Object
     Public Property ItemDescription As String = ""
@@ -150,9 +154,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DirectDeliveryAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property ItemCode As String = ""
     Public Property LineTotalValue As Object
-    Public Property NominalAccountRef As Object
-    Public Property NominalDepartment As Object
-    Public Property NominalCostCentre As Object
     Private _TaxCodeDbKey As Object
     Public Property TaxCodeDbKey As Object
     Get
@@ -1068,9 +1069,9 @@ End Namespace
 
 Namespace Sage.Accounting.OrderProcessing
 Public Enum DocumentStatusEnum
-    [Complete] = 0
+    [Live] = 0
     OnHold = 1
-    [Live] = 2
+    [Complete] = 2
     Dispute = 3
     Cancel = 4
     Draft = 5
@@ -1124,9 +1125,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DocumentDateTo As Object
     Public Property SingleSupplier As Object
     Public Property OrderReturnNoFrom As Object
-    Public Function Populate(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
     Public Property Items As Object
     Public Property ArchivedItems As Object
 End Class
@@ -1171,7 +1169,7 @@ Inherits Sage.ObjectStore.PersistentObject
     _WarehouseDbKey = v
     End Set
     End Property
-    Public Property DefaultDeliveryAddress As Object
+    Public Property DefaultDeliveryAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property DocumentDiscountPercent As Object
     Public Property AnalysisCode1 As String = ""
     Public Property AnalysisCode12 As String = ""
@@ -2730,9 +2728,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SpareText1 As String = ""
     Public Property SpareText2 As String = ""
     Public Property SpareText3 As String = ""
-    Public Property NominalAccountRef As Object
-    Public Property NominalDepartment As Object
-    Public Property NominalCostCentre As Object
     Public Property CostPrice As Object
     Private _TaxCodeDbKey As Object
     Public Property TaxCodeDbKey As Object

@@ -197,11 +197,11 @@ Namespace Sage.ObjectStore
         ''' <summary>Fills a manage-documents coordinator's item list from the stored documents that match its criteria.</summary>
         Public Function Populate(coord As PersistentObject, docType As Type, itemType As Type) As List(Of Object)
             Dim l As New List(Of Object)
-            Dim cust = TryCast(coord.GetField("SingleCustomer"), PersistentObject)
-            Dim fromNo = CStr(If(coord.GetField("DocumentNoFrom"), "")), toNo = CStr(If(coord.GetField("DocumentNoTo"), ""))
+            Dim cust = TryCast(If(coord.GetField("SingleCustomer"), coord.GetField("SingleSupplier")), PersistentObject)
+            Dim fromNo = CStr(If(coord.GetField("DocumentNoFrom"), If(coord.GetField("OrderReturnNoFrom"), ""))), toNo = CStr(If(coord.GetField("DocumentNoTo"), ""))
             Dim singleNo = CStr(If(coord.GetField("SingleDocumentNo"), If(coord.GetField("SingleOrderNumber"), "")))
             For Each d In Store.Current.Rows(docType)
-                If cust IsNot Nothing AndAlso Store.KeyOf(Member(d, "Customer")) <> cust.Id Then Continue For
+                If cust IsNot Nothing AndAlso Store.KeyOf(If(Member(d, "Customer"), Member(d, "Supplier"))) <> cust.Id Then Continue For
                 Dim no = CStr(If(d.GetField("DocumentNo"), ""))
                 If singleNo <> "" AndAlso Store.CompareValues(no, singleNo) <> 0 Then Continue For
                 If fromNo <> "" AndAlso Store.CompareValues(no, fromNo) < 0 Then Continue For

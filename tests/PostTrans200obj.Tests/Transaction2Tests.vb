@@ -1,0 +1,112 @@
+Imports PostTrans200obj
+Imports Xunit
+
+''' <summary>
+''' Transaction templates, second part: existing documents copied or edited through the Extract button's
+''' transaction picker (frmEditTransGet) and saved back by the edit import (tags 2 and 237), products
+''' extracted to the sheet, and returns; each sheet made for its case, the result read back from the
+''' sheet and the stand-in company.
+''' </summary>
+Public Class Transaction2Tests
+    Shared ReadOnly EditTags As String() = {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "THTransDate"}
+
+    ''' <summary>Saves a sales or purchase order through the import and gives its document number.</summary>
+    Private Shared Function NewOrder(ByVal type As String, ByVal account As String) As String
+        TransactionTests.Import(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & TransactionTests.Today()}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                                {account, "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {account, "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Dim docs = If(type = "PO", TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)(), TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)())
+        Return CStr(CType(docs.Last(), Object).DocumentNo)
+    End Function
+
+    ''' <summary>
+    ''' Presses the Extract button on the open sheet; in the transaction picker it chooses the type, types the
+    ''' document number, gets the list and extracts the one found; other windows are answered as given.
+    ''' </summary>
+    Friend Shared Function ExtractThroughPicker(ByVal typeText As String, ByVal docNo As String, ParamArray answers As String()) As List(Of String)
+        Dim picker As New Timer With {.Interval = 300}
+        Dim state As Integer = 0
+        Dim found As String = ""
+        AddHandler picker.Tick,
+            Sub()
+                Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) TypeOf x Is frmEditTransGet AndAlso x.Visible)
+                If f Is Nothing Then Return
+                Dim ctl = Function(name As String) f.Controls.Find(name, True)(0)
+                If state = 0 Then
+                    ctl("InpTranType").Text = typeText
+                    ctl("InpRef").Text = docNo
+                    state = 1
+                    CType(ctl("Button1"), Button).PerformClick()
+                ElseIf state = 1 Then
+                    state = 2
+                    found = ctl("Label4").Text
+                    CType(ctl(If(CType(ctl("transList"), ListView).Items.Count = 0, "Button3", "Button2")), Button).PerformClick()
+                End If
+            End Sub
+        picker.Start()
+        Try
+            Using d As New DialogAnswers(answers)
+                Assert.True(EngineHost.Addin.ClickControl("Extract"))
+                d.Seen.Add("picker: " & found)
+                Return d.Seen
+            End Using
+        Finally
+            picker.Stop()
+            picker.Dispose()
+        End Try
+    End Function
+
+    ''' <summary>A new order of the type, then a sheet with the edit tags mapped filled with it through the Extract button and its picker.</summary>
+    Private Shared Function ExtractedOrder(ByVal type As String) As (Book As Excel.Workbook, Sheet As Excel.Worksheet, DocNo As String, Seen As List(Of String))
+        Dim docNo = NewOrder(type, If(type = "PO", "SUP001", "ABC001"))
+        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THAccCode=", "THEdTransNo="}, EditTags))
+        Dim seen = ExtractThroughPicker(If(type = "PO", "Purchase Order", "Sales Order"), docNo, "OK")
+        Return (wb, CType(wb.Worksheets(1), Excel.Worksheet), docNo, seen)
+    End Function
+
+    Private Shared Function Row(ByVal ws As Excel.Worksheet, ByVal r As Integer) As String
+        Return String.Join("|", Enumerable.Range(1, 11).Select(Function(c) TransactionTests.Cell(ws, r, c)))
+    End Function
+
+    Private Shared Function Doc(ByVal type As String, ByVal docNo As String) As Object
+        Dim docs = If(type = "PO", TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)(), TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)())
+        Return docs.Cast(Of Object).First(Function(o) o.DocumentNo = docNo)
+    End Function
+
+    Private Shared Function Lines(ByVal doc As Object) As String
+        Return String.Join(";", CType(doc.Lines, IEnumerable).Cast(Of Object).Select(Function(l) l.ItemDescription & "/" & CDec(l.LineQuantity).ToString("0.##")))
+    End Function
+
+    ''' <summary>Extract on a sheet with the edit tags mapped: the sales or purchase order chosen in the picker is written to the rows, one a line, with its line ids and checksums.</summary>
+    <Fact>
+    Public Sub ExtractCopiesAnExistingOrderToTheSheet()
+        For Each type In {"SO", "PO"}
+            Dim x = ExtractedOrder(type)
+            Dim ids = CType(Doc(type, x.DocNo).Lines, IEnumerable).Cast(Of Sage.ObjectStore.PersistentObject).Select(Function(l) CStr(l.PrimaryKey.DbValue)).ToList()
+            Assert.Equal(type & x.DocNo, TransactionTests.Cell(x.Sheet, 5, 3))
+            Assert.Matches("^\|_01\d+_02\d+\|" & ids(0) & "\|Edit\|WIDGET01\|Widget\|2\|4.5\|", Row(x.Sheet, 30))
+            Assert.Matches("^\|_01\d+_02\d+\|" & ids(1) & "\|Edit\|\|Carriage\|1\|15\|1,Standard rate\|", Row(x.Sheet, 31))
+            Assert.Equal("", TransactionTests.Cell(x.Sheet, 32, 6))
+        Next
+    End Sub
+
+    ''' <summary>The edit import (tags 2 and 237 mapped): an extracted order with a changed quantity, description and document date is saved to the existing document, the rows marked.</summary>
+    <Fact>
+    Public Sub EditedOrderValuesAreSavedToTheDocument()
+        For Each type In {"SO", "PO"}
+            Dim x = ExtractedOrder(type)
+            x.Sheet.Cells(30, 7).Value = 5
+            x.Sheet.Cells(31, 6).Value = "Carriage by van"
+            x.Sheet.Cells(30, 11).Value = Date.Today.AddDays(-3)
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15e_" & Guid.NewGuid().ToString("N") & ".xls")
+            x.Book.SaveAs(file)
+            Dim count = TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Count + TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)().Count
+            Dim r = TransactionTests.Import(file, "OK")
+            Assert.Contains(r.Seen, Function(s) s.Contains("Imported 0 new, 2 updated records"))
+            Assert.Equal({"POSTED Header", "UPDATED"}, {TransactionTests.Cell(r.Sheet, 30, 1), TransactionTests.Cell(r.Sheet, 31, 1)})
+            Dim d = Doc(type, x.DocNo)
+            Assert.Equal("Widget/5;Carriage by van/1", Lines(d))
+            Assert.Equal(Date.Today.AddDays(-3), CDate(d.DocumentDate))
+            Assert.Equal(count, TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Count + TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)().Count)
+        Next
+    End Sub
+End Class
