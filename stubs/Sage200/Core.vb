@@ -637,7 +637,7 @@ Namespace Sage.ObjectStore
             If IsChildList Then Return
             Items = New List(Of T)
             For Each o In Store.Current.Rows(GetType(T))
-                If Query.Filters.Matches(o) Then Items.Add(CType(CObj(o), T))
+                If Posting.JoinMatches(o, Query) Then Items.Add(CType(CObj(o), T))
             Next
             For i = Query.Sorts.Count - 1 To 0 Step -1
                 Dim s = Query.Sorts(i)

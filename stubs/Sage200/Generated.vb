@@ -1590,7 +1590,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property PricingUnit As Object
     Public Property TradingUnitMultiple As Object
     Public Property TradingCurrency As Object
-    Public Property Evaluate As Object
 End Class
 Public Class CustProdGroupDiscount
 Inherits Sage.ObjectStore.PersistentObject

@@ -11,6 +11,45 @@ Namespace Sage.ObjectStore
             Dim v As Object = Nothing
             Return If(line.Bag.TryGetValue(column, v), v, "")
         End Function
+
+        ''' <summary>Whether a record matches a query whose filters may name columns of joined tables (Join(table, joinedTable, column, joinedColumn)): some combination of its joined rows must match.</summary>
+        Friend Function JoinMatches(o As PersistentObject, q As Query) As Boolean
+            If q.Joins.Count = 0 Then Return q.Filters.Matches(o)
+            Dim names As New List(Of String)
+            FilterNames(q.Filters, names)
+            Return JoinMatches(o, q, 0, New List(Of PersistentObject), names)
+        End Function
+
+        Private Function JoinMatches(o As PersistentObject, q As Query, k As Integer, joined As List(Of PersistentObject), names As List(Of String)) As Boolean
+            If k = q.Joins.Count Then
+                Dim v As New PersistentObject With {.Id = o.Id}
+                For Each n In names
+                    v.Bag(n) = If(o.GetField(n), joined.Select(Function(j) j.GetField(n)).FirstOrDefault(Function(x) x IsNot Nothing))
+                Next
+                Return q.Filters.Matches(v)
+            End If
+            Dim a = q.Joins(k).Args
+            Dim t = GetType(Posting).Assembly.GetTypes().FirstOrDefault(Function(x) x.Name = CStr(a(1)) AndAlso GetType(PersistentObject).IsAssignableFrom(x))
+            If t Is Nothing Then Return JoinMatches(o, q, k + 1, joined, names)
+            Dim key = If(o.GetField(CStr(a(2))), o.Id)
+            For Each j In Store.Current.Rows(t).Where(Function(r) Store.Compare(r.GetField(CStr(a(3))), Sage.Common.Data.FilterOperator.Equal, key))
+                joined.Add(j)
+                Dim ok = JoinMatches(o, q, k + 1, joined, names)
+                joined.RemoveAt(joined.Count - 1)
+                If ok Then Return True
+            Next
+            Return False
+        End Function
+
+        Private Sub FilterNames(f As Filter, names As List(Of String))
+            If TypeOf f Is Filters Then
+                For Each x In CType(f, Filters)
+                    FilterNames(x, names)
+                Next
+            ElseIf f.Name IsNot Nothing Then
+                names.Add(f.Name)
+            End If
+        End Sub
     End Module
 End Namespace
 
@@ -128,6 +167,30 @@ Namespace Sage.Accounting.POP
                 i.AccountName = CStr(Posting.Member(s, "Name"))
                 i.TraderRefNo = CStr(If(Posting.Member(i, "SupplierDocumentNo"), ""))
             Next
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.PriceBook
+    ''' <summary>The price of the item for the customer: its price in the customer's price band, else in the standard band.</summary>
+    Partial Public Class BestPricePicker
+        Public Function Evaluate() As PriceProfile
+            Dim item = Store.KeyOf(StockItem)
+            Dim band = Store.KeyOf(Posting.Member(Customer, "PriceBand"))
+            Dim prices = Store.Current.Rows(GetType(StockItemPrice)).Where(Function(p) Store.KeyOf(p.GetField("ItemDbKey")) = item).ToList()
+            Dim standard = Store.Current.Rows(GetType(PriceBand)).FirstOrDefault(Function(b) String.Equals(CStr(b.GetField("Name")), "Standard", StringComparison.OrdinalIgnoreCase))
+            Dim price = If(prices.FirstOrDefault(Function(p) band <> 0 AndAlso Store.KeyOf(p.GetField("PriceBandDbKey")) = band),
+                           prices.FirstOrDefault(Function(p) standard IsNot Nothing AndAlso Store.KeyOf(p.GetField("PriceBandDbKey")) = standard.Id))
+            Return New PriceProfile With {.Price = If(price Is Nothing, 0D, Posting.Num(price.GetField("Price")))}
+        End Function
+    End Class
+End Namespace
+
+Namespace Sage.Accounting
+    Partial Public Class PersistentStockItem
+        ''' <summary>An item is held in its stock unit (a multiple of one of itself).</summary>
+        Public Sub New()
+            CType(StockUnitOfMeasure, Sage.ObjectStore.DetailObject).Bag("StockItemUnit") = New Sage.Accounting.Stock.StockItemUnit With {.UnitName = "Each", .MultipleOfBaseUnit = 1D, .MultipleOfStockUnit = 1D}
         End Sub
     End Class
 End Namespace

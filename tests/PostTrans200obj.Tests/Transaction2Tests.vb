@@ -109,4 +109,30 @@ Public Class Transaction2Tests
             Assert.Equal(count, TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Count + TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)().Count)
         Next
     End Sub
+
+    ''' <summary>Only one of the two edit tags mapped: the import and the extract refuse with the code's message, and nothing is posted.</summary>
+    <Fact>
+    Public Sub OnlyOneOfTheEditTagsMappedIsRefused()
+        Dim count = TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Count
+        Dim file = TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SO", "THAccCode=ABC001"}, {"TLEdCRC", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode"}, {"", "WIDGET01", "Widget", "2", "4.5", "1"})
+        Dim r = TransactionTests.Import(file, "Post Transaction", "Cancel", "OK")
+        Assert.Contains(r.Seen, Function(s) s.Contains("If editing Transaction both TLEdCRC and TLEdLineID, must be mapped."))
+        Assert.Equal("", TransactionTests.Cell(r.Sheet, 30, 1))
+        Assert.Equal(count, TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Count)
+        Using d As New DialogAnswers("OK")
+            Assert.True(EngineHost.Addin.ClickControl("Extract"))
+            Assert.Contains(d.Seen, Function(s) s.Contains("If editing Transaction both TLEdCRC and TLEdLineID, must be mapped."))
+        End Using
+        Assert.Equal("WIDGET01", TransactionTests.Cell(r.Sheet, 30, 3))
+    End Sub
+
+    ''' <summary>Extract on a sheet without the edit tags writes the company's products to the rows: on a sales sheet each item with the customer's price, grouped by category as the criteria window offers.</summary>
+    <Fact>
+    Public Sub ExtractProductsToTheSheet()
+        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SI", "THAccCode=ABC001"}, {"TLStock", "TLDesc", "TLQty", "TLUnitPrice"}))
+        Dim seen = MasterDataTests.Extract("Yes", "Overwrite All", "OK")
+        Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
+        Assert.Contains(seen, Function(s) s.Contains("written 1 records"))
+        Assert.Equal({"|GEN, General|||", "|WIDGET01|Widget||4.5"}, Enumerable.Range(30, 2).Select(Function(r) String.Join("|", Enumerable.Range(1, 5).Select(Function(c) TransactionTests.Cell(ws, r, c)))).ToArray())
+    End Sub
 End Class
