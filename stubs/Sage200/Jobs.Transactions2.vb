@@ -41,6 +41,31 @@ Namespace Sage.ObjectStore
             Return False
         End Function
 
+        ''' <summary>A line posted on its own joins its document's lines; a stored document is saved with it, so the line gets its key.</summary>
+        Friend Sub PostLine(line As PersistentObject, doc As Object)
+            Dim d = TryCast(doc, PersistentObject)
+            If d Is Nothing Then Return
+            Dim lines = Member(d, "Lines")
+            If Not CType(lines, IEnumerable).Cast(Of Object).Contains(line) Then lines.Add(line)
+            If Not d.IsNew Then Store.Current.Save(d)
+        End Sub
+
+        ''' <summary>The lines of the stored documents of a kind.</summary>
+        Friend Function DocumentLines(docType As Type) As IEnumerable(Of PersistentObject)
+            Return Store.Current.Rows(docType).SelectMany(Function(d) CType(Member(d, "Lines"), IEnumerable).Cast(Of PersistentObject))
+        End Function
+
+        ''' <summary>A line deleted on its own leaves its document's lines, and the document is saved without it.</summary>
+        Friend Sub DeleteLine(line As PersistentObject, docType As Type)
+            For Each d In Store.Current.Rows(docType)
+                Dim lines = Member(d, "Lines")
+                If CType(lines, IEnumerable).Cast(Of Object).Contains(line) Then
+                    lines.Remove(line)
+                    Store.Current.Save(d)
+                End If
+            Next
+        End Sub
+
         Private Sub FilterNames(f As Filter, names As List(Of String))
             If TypeOf f Is Filters Then
                 For Each x In CType(f, Filters)
@@ -96,6 +121,7 @@ Namespace Sage.Accounting.SOP
         ''' <summary>A line knows its type by its kind (standard, free text, charge, comment); it may be amended until its document is completed.</summary>
         Public Sub New()
             IsLineAmendable = True
+            IsLineDeletable = True
             LineType = If(TypeOf Me Is SOPFreeTextLine, OrderProcessing.LineTypeEnum.EnumLineTypeFreeText, If(TypeOf Me Is SOPAdditionalChargeLine, OrderProcessing.LineTypeEnum.EnumLineTypeCharge,
                        If(TypeOf Me Is SOPCommentLine, OrderProcessing.LineTypeEnum.EnumLineTypeComment, OrderProcessing.LineTypeEnum.EnumLineTypeStandard)))
         End Sub
@@ -144,7 +170,37 @@ Namespace Sage.Accounting.POP
     End Class
 End Namespace
 
+Namespace Sage.Accounting.SOP
+    ''' <summary>The lines of the stored sales documents that match the query (a document's own list keeps its lines).</summary>
+    Partial Public Class SOPOrderReturnLines
+        Public Overrides Sub Find(ParamArray args() As Object)
+            If IsChildList Then Return
+            Items = Posting.DocumentLines(GetType(SOPDocument)).Where(Function(l) Query.Filters.Matches(l)).Cast(Of SOPOrderReturnLine).ToList()
+            Loaded = True
+        End Sub
+    End Class
+    Partial Public Class SOPOrderReturnLine
+        Public Overrides Sub Delete(ParamArray args() As Object)
+            Posting.DeleteLine(Me, GetType(SOPDocument))
+        End Sub
+    End Class
+End Namespace
+
 Namespace Sage.Accounting.POP
+    ''' <summary>The lines of the stored purchase orders that match the query (an order's own list keeps its lines).</summary>
+    Partial Public Class POPOrderReturnLines
+        Public Overrides Sub Find(ParamArray args() As Object)
+            If IsChildList Then Return
+            Items = Posting.DocumentLines(GetType(POPOrderReturn)).Where(Function(l) Query.Filters.Matches(l)).Cast(Of POPOrderReturnLine).ToList()
+            Loaded = True
+        End Sub
+    End Class
+    Partial Public Class POPOrderReturnLine
+        Public Overrides Sub Delete(ParamArray args() As Object)
+            Posting.DeleteLine(Me, GetType(POPOrderReturn))
+        End Sub
+    End Class
+
     ''' <summary>A purchase order as the manage-orders list shows it.</summary>
     Partial Public Class POPOrderItem
         Public Property DocumentType As Object

@@ -1071,8 +1071,9 @@ Namespace Sage.Accounting.SOP
     End Class
 
     Partial Public Class SOPOrderReturnLine
-        ''' <summary>A line is stored with its document.</summary>
+        ''' <summary>A line is stored with its document (one posted for a stored document joins its lines).</summary>
         Public Overrides Sub Post(ParamArray args() As Object)
+            Posting.PostLine(Me, SOPOrderReturn)
         End Sub
         Public Overrides Sub Update(ParamArray args() As Object)
         End Sub
@@ -1167,6 +1168,7 @@ Namespace Sage.Accounting.POP
     End Class
     Partial Public Class POPOrderReturnLine
         Public Overrides Sub Post(ParamArray args() As Object)
+            Posting.PostLine(Me, POPOrderReturn)
         End Sub
         Public Overrides Sub Update(ParamArray args() As Object)
         End Sub

@@ -8,7 +8,7 @@ Imports Xunit
 ''' sheet and the stand-in company.
 ''' </summary>
 Public Class Transaction2Tests
-    Shared ReadOnly EditTags As String() = {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "THTransDate"}
+    Shared ReadOnly EditTags As String() = {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "THTransDate", "TLEdCommand"}
 
     ''' <summary>Saves a sales or purchase order through the import and gives its document number.</summary>
     Private Shared Function NewOrder(ByVal type As String, ByVal account As String) As String
@@ -107,6 +107,26 @@ Public Class Transaction2Tests
             Assert.Equal("Widget/5;Carriage by van/1", Lines(d))
             Assert.Equal(Date.Today.AddDays(-3), CDate(d.DocumentDate))
             Assert.Equal(count, TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Count + TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)().Count)
+        Next
+    End Sub
+
+    ''' <summary>The edit import's line commands: a row without a line id adds a line to the document (its new id written back), a row marked X deletes its line.</summary>
+    <Fact>
+    Public Sub EditAddsAndDeletesOrderLines()
+        For Each type In {"SO", "PO"}
+            Dim x = ExtractedOrder(type)
+            x.Sheet.Cells(31, 12).Value = "X"
+            For Each c In {"5|WIDGET01", "6|Widget", "7|3", "8|4.5", "9|1", "10|4000"}
+                x.Sheet.Cells(32, CInt(c.Split("|"c)(0))).Value = c.Split("|"c)(1)
+            Next
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15e_" & Guid.NewGuid().ToString("N") & ".xls")
+            x.Book.SaveAs(file)
+            Dim r = TransactionTests.Import(file, "OK")
+            Dim d = Doc(type, x.DocNo)
+            Assert.Contains(r.Seen, Function(s) s.Contains("Imported 1 new, 0 updated records, with , 1 deleted"))
+            Assert.Equal("Widget/2;Widget/3", Lines(d))
+            Assert.Equal({"DELETED", "POSTED"}, {TransactionTests.Cell(r.Sheet, 31, 1), TransactionTests.Cell(r.Sheet, 32, 1)})
+            Assert.Equal(CStr(CType(d.Lines, IEnumerable).Cast(Of Sage.ObjectStore.PersistentObject).Last().PrimaryKey.DbValue), TransactionTests.Cell(r.Sheet, 32, 3))
         Next
     End Sub
 
