@@ -89,6 +89,23 @@ Public Class Transaction2Tests
         Next
     End Sub
 
+    ''' <summary>Extract with only the document number tag (239) mapped copies an existing order into the header and rows; importing the sheet posts it as a new order with the same lines.</summary>
+    <Fact>
+    Public Sub CopyOfAnExistingOrderPostsAsANewOrder()
+        Dim docNo = NewOrder("SO", "ABC001")
+        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SO", "THAccCode=", "THEdTransNo=", "THTransDate=" & TransactionTests.Today()}, {"TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"}))
+        ExtractThroughPicker("Sales Order", docNo, "OK")
+        Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
+        Assert.Equal({"ABC001", "SO" & docNo}, {TransactionTests.Cell(ws, 4, 3), TransactionTests.Cell(ws, 5, 3)})
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15c_" & Guid.NewGuid().ToString("N") & ".xls")
+        wb.SaveAs(file)
+        Dim r = TransactionTests.Import(file, "Post Transaction", "Cancel", "OK")
+        Dim copy As Object = TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Last()
+        Assert.NotEqual(docNo, CStr(copy.DocumentNo))
+        Assert.Equal("POSTED:" & CStr(copy.DocumentNo) & "_1", TransactionTests.Cell(r.Sheet, 30, 1))
+        Assert.Equal(Lines(Doc("SO", docNo)), Lines(copy))
+    End Sub
+
     ''' <summary>The edit import (tags 2 and 237 mapped): an extracted order with a changed quantity, description and document date is saved to the existing document, the rows marked.</summary>
     <Fact>
     Public Sub EditedOrderValuesAreSavedToTheDocument()
