@@ -66,6 +66,11 @@ Namespace Sage.ObjectStore
             Next
         End Sub
 
+        ''' <summary>The first of the named criteria a coordinator was given.</summary>
+        Friend Function FirstField(coord As PersistentObject, ParamArray names() As String) As Object
+            Return names.Select(Function(n) coord.GetField(n)).FirstOrDefault(Function(v) v IsNot Nothing)
+        End Function
+
         Private Sub FilterNames(f As Filter, names As List(Of String))
             If TypeOf f Is Filters Then
                 For Each x In CType(f, Filters)

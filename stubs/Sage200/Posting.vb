@@ -198,7 +198,7 @@ Namespace Sage.ObjectStore
         Public Function Populate(coord As PersistentObject, docType As Type, itemType As Type) As List(Of Object)
             Dim l As New List(Of Object)
             Dim cust = TryCast(If(coord.GetField("SingleCustomer"), coord.GetField("SingleSupplier")), PersistentObject)
-            Dim fromNo = CStr(If(coord.GetField("DocumentNoFrom"), If(coord.GetField("OrderReturnNoFrom"), ""))), toNo = CStr(If(coord.GetField("DocumentNoTo"), ""))
+            Dim fromNo = CStr(If(FirstField(coord, "DocumentNoFrom", "OrderReturnNoFrom", "QuotationNoFrom", "ProformaNoFrom"), "")), toNo = CStr(If(FirstField(coord, "DocumentNoTo", "QuotationNoTo", "ProformaNoTo"), ""))
             Dim singleNo = CStr(If(coord.GetField("SingleDocumentNo"), If(coord.GetField("SingleOrderNumber"), "")))
             For Each d In Store.Current.Rows(docType)
                 If cust IsNot Nothing AndAlso Store.KeyOf(If(Member(d, "Customer"), Member(d, "Supplier"))) <> cust.Id Then Continue For

@@ -14,8 +14,7 @@ Public Class Transaction2Tests
     Private Shared Function NewOrder(ByVal type As String, ByVal account As String) As String
         TransactionTests.Import(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & TransactionTests.Today()}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                                 {account, "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {account, "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
-        Dim docs = If(type = "PO", TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)(), TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)())
-        Return CStr(CType(docs.Last(), Object).DocumentNo)
+        Return CStr(CType(Docs(type).Last(), Object).DocumentNo)
     End Function
 
     ''' <summary>
@@ -40,6 +39,8 @@ Public Class Transaction2Tests
                     state = 2
                     found = ctl("Label4").Text
                     CType(ctl(If(CType(ctl("transList"), ListView).Items.Count = 0, "Button3", "Button2")), Button).PerformClick()
+                Else
+                    CType(ctl("Button3"), Button).PerformClick() ' nothing chosen: cancel
                 End If
             End Sub
         picker.Start()
@@ -59,7 +60,7 @@ Public Class Transaction2Tests
     Private Shared Function ExtractedOrder(ByVal type As String) As (Book As Excel.Workbook, Sheet As Excel.Worksheet, DocNo As String, Seen As List(Of String))
         Dim docNo = NewOrder(type, If(type = "PO", "SUP001", "ABC001"))
         Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THAccCode=", "THEdTransNo="}, EditTags))
-        Dim seen = ExtractThroughPicker(If(type = "PO", "Purchase Order", "Sales Order"), docNo, "OK")
+        Dim seen = ExtractThroughPicker(If(type = "PO", "Purchase Order", If(type = "SQ", "Quote", "Sales Order")), docNo, "OK")
         Return (wb, CType(wb.Worksheets(1), Excel.Worksheet), docNo, seen)
     End Function
 
@@ -67,9 +68,12 @@ Public Class Transaction2Tests
         Return String.Join("|", Enumerable.Range(1, 11).Select(Function(c) TransactionTests.Cell(ws, r, c)))
     End Function
 
+    Private Shared Function Docs(ByVal type As String) As List(Of Sage.ObjectStore.PersistentObject)
+        Return If(type = "PO", TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)(), If(type = "SQ", TransactionTests.Rows(Of Sage.Accounting.SOP.SOPQuote)(), TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)()))
+    End Function
+
     Private Shared Function Doc(ByVal type As String, ByVal docNo As String) As Object
-        Dim docs = If(type = "PO", TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)(), TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)())
-        Return docs.Cast(Of Object).First(Function(o) o.DocumentNo = docNo)
+        Return Docs(type).Cast(Of Object).First(Function(o) o.DocumentNo = docNo)
     End Function
 
     Private Shared Function Lines(ByVal doc As Object) As String
@@ -89,21 +93,23 @@ Public Class Transaction2Tests
         Next
     End Sub
 
-    ''' <summary>Extract with only the document number tag (239) mapped copies an existing order into the header and rows; importing the sheet posts it as a new order with the same lines.</summary>
+    ''' <summary>Extract with only the document number tag (239) mapped copies an existing sales order or quote into the header and rows; importing the sheet posts it as a new document with the same lines.</summary>
     <Fact>
     Public Sub CopyOfAnExistingOrderPostsAsANewOrder()
-        Dim docNo = NewOrder("SO", "ABC001")
-        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SO", "THAccCode=", "THEdTransNo=", "THTransDate=" & TransactionTests.Today()}, {"TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"}))
-        ExtractThroughPicker("Sales Order", docNo, "OK")
-        Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
-        Assert.Equal({"ABC001", "SO" & docNo}, {TransactionTests.Cell(ws, 4, 3), TransactionTests.Cell(ws, 5, 3)})
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15c_" & Guid.NewGuid().ToString("N") & ".xls")
-        wb.SaveAs(file)
-        Dim r = TransactionTests.Import(file, "Post Transaction", "Cancel", "OK")
-        Dim copy As Object = TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)().Last()
-        Assert.NotEqual(docNo, CStr(copy.DocumentNo))
-        Assert.Equal("POSTED:" & CStr(copy.DocumentNo) & "_1", TransactionTests.Cell(r.Sheet, 30, 1))
-        Assert.Equal(Lines(Doc("SO", docNo)), Lines(copy))
+        For Each type In {"SO", "SQ"}
+            Dim docNo = NewOrder(type, "ABC001")
+            Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=", "THAccCode=", "THEdTransNo=", "THTransDate=" & TransactionTests.Today()}, {"TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"}))
+            ExtractThroughPicker(If(type = "SQ", "Quote", "Sales Order"), docNo, "OK")
+            Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
+            Assert.Equal({type, "ABC001", type & docNo}, {TransactionTests.Cell(ws, 3, 3).Substring(0, 2), TransactionTests.Cell(ws, 4, 3), TransactionTests.Cell(ws, 5, 3)})
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15c_" & Guid.NewGuid().ToString("N") & ".xls")
+            wb.SaveAs(file)
+            Dim r = TransactionTests.Import(file, "Post Transaction", "Cancel", "OK")
+            Dim copy As Object = Docs(type).Last()
+            Assert.NotEqual(docNo, CStr(copy.DocumentNo))
+            Assert.Equal("POSTED:" & CStr(copy.DocumentNo) & "_1", TransactionTests.Cell(r.Sheet, 30, 1))
+            Assert.Equal(Lines(Doc(type, docNo)), Lines(copy))
+        Next
     End Sub
 
     ''' <summary>The edit import (tags 2 and 237 mapped): an extracted order with a changed quantity, description and document date is saved to the existing document, the rows marked.</summary>
