@@ -27,11 +27,13 @@ Partial Public Class Sage200Import_EditTrans
             DataErrorText = "Cannot find Transaction '" & DocNo & "'"
             Exit Sub
         End If
+        lastRowProcessed = transHeader.RowNumber ' a refused header or line is marked on its row
         LastErrorPosition2 = "updateTransactionFromMemorySales header " & DocNo
         If Not import.updateHeaderFieldsSO(transHeader, sopOrder, transType, DataErrorText) Then Exit Sub
         For Each dicLine As KeyValuePair(Of Long, transLinesObjEdit) In transLines
             Dim thisLine As transLinesObjEdit = dicLine.Value
             If dicLine.Key >= 0 And thisLine.LineHasChanged And thisLine.TLEdCommand = "" Then
+                lastRowProcessed = thisLine.RowNumber
                 Dim l As Object = FindDocumentLine(sopOrder.Lines, thisLine.TLEdLineID)
                 If IsNothing(l) Then
                     DataErrorText = "Cannot find line ID:" & thisLine.TLEdLineID & " in " & DocNo
@@ -70,11 +72,13 @@ Partial Public Class Sage200Import_EditTrans
             DataErrorText = "Cannot find Transaction '" & DocNo & "'"
             Exit Sub
         End If
+        lastRowProcessed = transHeader.RowNumber ' a refused header or line is marked on its row
         LastErrorPosition2 = "updateTransactionFromMemorySalesSI header " & DocNo
         If Not import.updateHeaderFieldsSI(transHeader, invoice, transType, DataErrorText) Then Exit Sub
         For Each dicLine As KeyValuePair(Of Long, transLinesObjEdit) In transLines
             Dim thisLine As transLinesObjEdit = dicLine.Value
             If dicLine.Key >= 0 And thisLine.LineHasChanged And thisLine.TLEdCommand = "" Then
+                lastRowProcessed = thisLine.RowNumber
                 Dim l As Object = FindDocumentLine(invoice.Lines, thisLine.TLEdLineID)
                 If IsNothing(l) Then
                     DataErrorText = "Cannot find line ID:" & thisLine.TLEdLineID & " in " & DocNo
@@ -103,11 +107,13 @@ Partial Public Class Sage200Import_EditTrans
             DataErrorText = "Cannot find Transaction '" & DocNo & "'"
             Exit Sub
         End If
+        lastRowProcessed = transHeader.RowNumber ' a refused header or line is marked on its row
         LastErrorPosition2 = "updateTransactionFromMemoryPurchase header " & DocNo
         If Not import.updateHeaderFieldsPO(transHeader, popOrder, transType, DataErrorText) Then Exit Sub
         For Each dicLine As KeyValuePair(Of Long, transLinesObjEdit) In transLines
             Dim thisLine As transLinesObjEdit = dicLine.Value
             If dicLine.Key >= 0 And thisLine.LineHasChanged And thisLine.TLEdCommand = "" Then
+                lastRowProcessed = thisLine.RowNumber
                 Dim l As Object = FindDocumentLine(popOrder.Lines, thisLine.TLEdLineID)
                 If IsNothing(l) Then
                     DataErrorText = "Cannot find line ID:" & thisLine.TLEdLineID & " in " & DocNo

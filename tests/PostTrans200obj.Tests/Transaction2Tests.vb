@@ -153,6 +153,18 @@ Public Class Transaction2Tests
         Next
     End Sub
 
+    ''' <summary>An edited line with an unknown stock code is refused with the code's message on its row, and the document keeps its lines.</summary>
+    <Fact>
+    Public Sub EditWithAnUnknownStockCodeIsRefusedOnItsRow()
+        Dim x = ExtractedOrder("SO")
+        x.Sheet.Cells(30, 5).Value = "NOSUCH01"
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15e_" & Guid.NewGuid().ToString("N") & ".xls")
+        x.Book.SaveAs(file)
+        Dim r = TransactionTests.Import(file, "OK")
+        Assert.StartsWith("ERROR:Invalid stock code 'NOSUCH01'", TransactionTests.Cell(r.Sheet, 30, 1))
+        Assert.Equal("Widget/2;Carriage/1", Lines(Doc("SO", x.DocNo)))
+    End Sub
+
     ''' <summary>Only one of the two edit tags mapped: the import and the extract refuse with the code's message, and nothing is posted.</summary>
     <Fact>
     Public Sub OnlyOneOfTheEditTagsMappedIsRefused()
