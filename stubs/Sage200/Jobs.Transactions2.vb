@@ -1,4 +1,4 @@
-' Stand-in for the Sage 200 SDK: what the copy/edit of existing sales and purchase documents and the returns read and write.
+' Stand-in for the Sage 200 SDK: what copying, editing and extracting sales and purchase documents and products to a transaction sheet read and write.
 Option Strict Off
 Imports Sage.ObjectStore
 
