@@ -169,9 +169,10 @@ End Namespace
 
 Namespace Sage.Accounting
     Partial Public Class PersistentStockItem
-        ''' <summary>An item's units: the unit records stored for it, else its stock unit.</summary>
+        ''' <summary>An item's units: the unit records stored for it, else its stock unit (a multiple of one of itself).</summary>
         Public Sub New()
             Units = New ItemUnitList(Me)
+            CType(StockUnitOfMeasure, Sage.ObjectStore.DetailObject).Bag("StockItemUnit") = New Sage.Accounting.Stock.StockItemUnit With {.UnitName = "Each", .MultipleOfBaseUnit = 1D, .MultipleOfStockUnit = 1D}
         End Sub
     End Class
 

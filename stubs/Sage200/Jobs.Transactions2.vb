@@ -247,11 +247,3 @@ Namespace Sage.Accounting.PriceBook
     End Class
 End Namespace
 
-Namespace Sage.Accounting
-    Partial Public Class PersistentStockItem
-        ''' <summary>An item is held in its stock unit (a multiple of one of itself).</summary>
-        Public Sub New()
-            CType(StockUnitOfMeasure, Sage.ObjectStore.DetailObject).Bag("StockItemUnit") = New Sage.Accounting.Stock.StockItemUnit With {.UnitName = "Each", .MultipleOfBaseUnit = 1D, .MultipleOfStockUnit = 1D}
-        End Sub
-    End Class
-End Namespace
