@@ -136,15 +136,13 @@ Public Class SheetJobs2Tests
             Assert.Equal("CO, Component", box.Text)
             w.Hide()
         End Using
-        Dim category As New Sage.Accounting.Stock.WriteOffCategory With {.Name = "Damaged goods"}
-        category.Update()
         EngineHost.App.ActivateSheet("Bins")
-        Using d As New DialogAnswers("OK"), p As New PickRow("Damaged goods")
+        Using d As New DialogAnswers("OK"), p As New PickRow("Damaged")
             Dim w = OpenSetup()
             Dim box = Ctl(Of TextBox)(w, "InpWOcategory")
             box.Text = "Dam"
             Raise(box, "Leave")
-            Assert.Equal("Damaged goods", box.Text)
+            Assert.Equal("Damaged", box.Text)
             w.Hide()
         End Using
         wb.Close(False)
