@@ -12,7 +12,7 @@ Public Class EventJobs2Tests
     ''' <summary>Price bands, customer discount groups and product group discounts: " " lists the company's records, the chosen one comes back; a typed start with one match comes straight back.</summary>
     <Fact>
     Public Sub PriceBookLookupsListBandsAndDiscountGroups()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
         Try
             Add(New Sage.Accounting.PriceBook.PriceBand, "Name", "TRADE", "Description", "Trade prices")
             Add(New Sage.Accounting.PriceBook.CustomerDiscountGroup, "Name", "GOLD", "Description", "Gold customers")
@@ -38,7 +38,7 @@ Public Class EventJobs2Tests
     ''' <summary>Analysis codes: the customer's code 1 lists its values, a typed part finds its one value.</summary>
     <Fact>
     Public Sub AnalysisCodeLookupListsTheCodesValues()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
         Try
             Dim code As New Sage.Accounting.Common.AnalysisCodeMappingView With {.FriendlyClassName = "Customer", .Name = "Region", .PropertyName = "AnalysisCode1", .AllowOvertype = False}
             Dim values = From v In {"North", "South", "West"} Select New Sage.Accounting.Common.AnalysisCodeValue With {.Value = v, .IsDefault = (v = "North")}
@@ -61,7 +61,7 @@ Public Class EventJobs2Tests
     ''' <summary>Projects: the live projects whose code starts with the typed text are listed, the chosen code comes back with its title; a project whose status takes no costs is left out of the cost look-up.</summary>
     <Fact>
     Public Sub ProjectLookupListsTheLiveProjects()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=PI", "THAccCode=SUP001", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=PI", "THAccCode=SUP001", "|TLStock^"))
         Try
             Dim closed As New Sage.Accounting.ProjectCosting.PCProjectStatus With {.Description = "Closed", .AllowCosts = False, .AllowRevenue = False}
             closed.Update()
@@ -91,7 +91,7 @@ Public Class EventJobs2Tests
     <InlineData("Operation", "Reference")>
     <InlineData("StockItem", "Code")>
     Public Sub ManufacturingLookupsListTheRegister(ByVal kind As String, ByVal codeField As String)
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
         Try
             ' a bill of materials is looked up by its stock item (a built item)
             Dim t As Type = GetType(Sage.ObjectStore.PersistentObject).Assembly.GetTypes().Single(Function(x) x.Name = kind AndAlso (x.Namespace.StartsWith("Sage.Manufacturing") OrElse x.Namespace = "Sage.Accounting.Stock"))
@@ -125,7 +125,7 @@ Public Class EventJobs2Tests
     ''' <summary>Bins and batches as typed on a line: the item's bins in the warehouse are listed and the chosen one comes back; the item's batches are listed with their warehouse and bin, and the chosen batch brings its warehouse and bin back.</summary>
     <Fact>
     Public Sub BinAndBatchLookupsListTheItemsStock()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
         Try
             AddBinAndBatches()
             Dim stock = Globals.acc.curDB.stock
@@ -155,12 +155,12 @@ Public Class EventJobs2Tests
     <InlineData("D30", "Bins - WIDGET01 HOME", "2,3")>
     <InlineData("E30", "Batches - WIDGET01", "LOT-A,LOT-B")>
     Public Sub DoubleClickOnABinOrBatchShowsThem(ByVal cell As String, ByVal title As String, ByVal rows As String)
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLLoc|TLStock^|TLBin|TLBatSerial", "|HOME|WIDGET01|J16-B1|LOT-A"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SI", "THAccCode=ABC001", "|TLLoc|TLStock^|TLBin|TLBatSerial", "|HOME|WIDGET01|J16-B1|LOT-A"))
         Try
             AddBinAndBatches()
             Using p As New PickRow()
                 EngineHost.App.DoubleClickCell(cell)
-                Pump(40)
+                EventJobsTests.Pump(40)
                 Assert.Equal(title, p.Title)
                 Assert.Equal(rows, String.Join(",", p.Rows))
             End Using
@@ -172,7 +172,7 @@ Public Class EventJobs2Tests
     ''' <summary>Delivery address written back: with "show delivery addresses after account selection" (A1 settings 20, 21) the account's header fill lists the customer's delivery addresses and writes the chosen one into the delivery header cells.</summary>
     <Fact>
     Public Sub ChosenDeliveryAddressIsWrittenToTheHeader()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=QUA001", "THPostalName=", "THDelAdd1=", "THDelPostcode=", "THDelTelNo=", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=QUA001", "THPostalName=", "THDelAdd1=", "THDelPostcode=", "THDelTelNo=", "|TLStock^"))
         Try
             EventJobsTests.AddCustomer("QUA001", "Quayside Ltd")
             Dim db = Globals.acc.curDB
@@ -186,7 +186,7 @@ Public Class EventJobs2Tests
             Globals.a1SheetSettings.SetSettingA1(21, True, zA1SheetSettings.a1DataTypes.a1boolean)
             Using p As New PickRow(CStr(CLng(site.CustDeliveryAddress))), d As New DialogAnswers("OK")
                 Globals.message.sendCommand2("AndFillInOtherHeaderValues", "CUST", "QUA001, Quayside Ltd")
-                Pump(30)
+                EventJobsTests.Pump(30)
                 Assert.Equal("Addresses for QUA001 Quayside Ltd", p.Title)
             End Using
             Dim ws = wb.ActiveSheet
@@ -204,7 +204,7 @@ Public Class EventJobs2Tests
     ''' </summary>
     <Fact>
     Public Sub DoubleClickOnAPostedReferenceEmailsTheDocument()
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^"))
         Dim requests As String = IO.Path.Combine(EngineHost.WorkingDirectory, "PrintSemephore")
         Try
             Dim order As New Sage.Accounting.SOP.SOPOrder With {.Customer = (New Sage.Accounting.SalesLedger.Customers)("ABC001")}
@@ -213,7 +213,7 @@ Public Class EventJobs2Tests
             wb.ActiveSheet.Range("C5").Value = "SO" & docNo
             Using pr As New PrintEmailAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
                 EngineHost.App.DoubleClickCell("C5")
-                Pump(40)
+                EventJobsTests.Pump(40)
                 Assert.Equal("Sales Order " & docNo, pr.Title)
             End Using
             Dim request = IO.File.ReadAllText(IO.Directory.GetFiles(requests, "p*.txt").Single())
@@ -237,7 +237,7 @@ Public Class EventJobs2Tests
             Dim file As String = IO.Path.Combine(EngineHost.WorkingDirectory, "SalesOrder_" & Format(docNo, "0000000000") & ".pdf")
             Using d As New DialogAnswers("OK")
                 Assert.True(ptr.PrintTransaction("", 1, False, True))
-                Pump(5)
+                EventJobsTests.Pump(5)
                 Assert.DoesNotContain(d.Seen, Function(s) s.Contains("e-mail sent"))
             End Using
             Dim printed = IO.File.ReadAllText(file)
@@ -254,12 +254,12 @@ Public Class EventJobs2Tests
     <InlineData("A30", "POSTED:SI5_0", "")>
     <InlineData("C5", "XX5", "Transaction type not supported 'XX'")>
     Public Sub DoubleClickOnAReferenceThatIsNotPrinted(ByVal cell As String, ByVal value As String, ByVal message As String)
-        Dim wb = OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^", "|WIDGET01"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^", "|WIDGET01"))
         Try
             wb.ActiveSheet.Range(cell).Value = value
             Using pr As New PrintEmailAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
                 EngineHost.App.DoubleClickCell(cell)
-                Pump(30)
+                EventJobsTests.Pump(30)
                 Assert.Null(pr.Title)
                 Assert.Equal(message, String.Join("|", d.Seen.Select(Function(s) s.Substring(s.IndexOf(": ") + 2).Trim())))
             End Using
@@ -293,25 +293,6 @@ Public Class EventJobs2Tests
         Next
         rec.Update()
     End Sub
-
-    Private Shared Sub Pump(ByVal ticks As Integer)
-        For i = 1 To ticks
-            Application.DoEvents()
-            Threading.Thread.Sleep(50)
-        Next
-        Application.DoEvents()
-    End Sub
-
-    ''' <summary>Opens a workbook and connects its company as the look-ups do before their searches (the company picker answered).</summary>
-    Private Shared Function OpenConnected(ByVal workbook As String) As Excel.Workbook
-        Dim wb = EngineHost.Open(workbook)
-        Using d As New PickRow(), a As New DialogAnswers("OK")
-            Globals.excelHelper.ExcelInitialise200(EngineHost.App.ActiveWindow, EngineHost.App)
-            Assert.True(Globals.templateStructControl.LoadStructure(zStructureControl.loadTypes.loadStructureIfNeeedBe))
-            Assert.True(Globals.templateStructControl.connectToAccountsIfNeedBe(Globals.templateStructControl.GetMultiCompanyCode(0), False))
-        End Using
-        Return wb
-    End Function
 End Class
 
 ''' <summary>Answers the print options window (frmPrint): types an e-mail address, ticks "Email to" and presses Print/Send.</summary>

@@ -317,7 +317,7 @@ Public Class EventJobsTests
         Pump(10)
     End Sub
 
-    Private Shared Sub Pump(ByVal ticks As Integer)
+    Friend Shared Sub Pump(ByVal ticks As Integer)
         For i = 1 To ticks
             Application.DoEvents()
             Threading.Thread.Sleep(50)
@@ -360,7 +360,7 @@ Public Class EventJobsTests
     End Function
 
     ''' <summary>Opens a workbook and connects its company as the look-ups do before their searches (the company picker answered).</summary>
-    Private Shared Function OpenConnected(ByVal workbook As String) As Excel.Workbook
+    Friend Shared Function OpenConnected(ByVal workbook As String) As Excel.Workbook
         Dim wb = EngineHost.Open(workbook)
         Using d As New PickRow(), a As New DialogAnswers("OK")
             Globals.excelHelper.ExcelInitialise200(EngineHost.App.ActiveWindow, EngineHost.App)
