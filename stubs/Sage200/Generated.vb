@@ -98,7 +98,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property BuiltBoughtDefaultMake As Object
 End Class
 Public Class PersistentPOPOrderReturnLine
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.NominalSpecLine
     Public Property PrintSequenceNumber As Object
     Public Property AnalysisCode1 As String = ""
     Public Property AnalysisCode2 As String = ""
@@ -2660,7 +2660,7 @@ Public Class SOPOrderReturnLines
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.SOP.SOPOrderReturnLine)
 End Class
 Public Partial Class SOPOrderReturnLine
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.NominalSpecLine
     Public Property IsLineDeletable As Object
     Public Function CancelLine(ParamArray a() As Object) As Object
     Return Nothing

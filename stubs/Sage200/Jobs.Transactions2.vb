@@ -97,32 +97,6 @@ End Namespace
 
 Namespace Sage.Accounting.SOP
     Partial Public Class SOPOrderReturnLine
-        ''' <summary>The nominal account, cost centre and department of the line's specification (or as set).</summary>
-        Public Property NominalAccountRef As Object
-            Get
-                Return Posting.SpecPart(Me, "Reference", "NominalAccountRef")
-            End Get
-            Set(v As Object)
-                Bag("NominalAccountRef") = v
-            End Set
-        End Property
-        Public Property NominalCostCentre As Object
-            Get
-                Return Posting.SpecPart(Me, "CostCentre", "NominalCostCentre")
-            End Get
-            Set(v As Object)
-                Bag("NominalCostCentre") = v
-            End Set
-        End Property
-        Public Property NominalDepartment As Object
-            Get
-                Return Posting.SpecPart(Me, "Department", "NominalDepartment")
-            End Get
-            Set(v As Object)
-                Bag("NominalDepartment") = v
-            End Set
-        End Property
-
         ''' <summary>A line knows its type by its kind (standard, free text, charge, comment); it may be amended until its document is completed.</summary>
         Public Sub New()
             IsLineAmendable = True
@@ -134,8 +108,9 @@ Namespace Sage.Accounting.SOP
 End Namespace
 
 Namespace Sage.Accounting
-    Partial Public Class PersistentPOPOrderReturnLine
-        ''' <summary>The nominal account, cost centre and department of the line's specification (or as set).</summary>
+    ''' <summary>A sales or purchase order line: its nominal account, cost centre and department come from its specification (or as set).</summary>
+    Public MustInherit Class NominalSpecLine
+        Inherits Sage.ObjectStore.PersistentObject
         Public Property NominalAccountRef As Object
             Get
                 Return Posting.SpecPart(Me, "Reference", "NominalAccountRef")
