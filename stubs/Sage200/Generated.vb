@@ -4694,7 +4694,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property HistoryCoordinator As Object = New Sage.ObjectStore.DetailObject
 End Class
 Public Class BomComponentLine
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomLine
     Public Property SequenceNumber As Object
     Public Property LineType As Object
     Public Property ShowCommentOnReport As Object
@@ -4727,7 +4727,7 @@ Public Enum BomStockItemType
     Phantom = 2
 End Enum
 Public Class BomOperationLine
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomLine
     Public Property SequenceNumber As Object
     Public Property LineType As Object
     Public Property ShowCommentOnReport As Object

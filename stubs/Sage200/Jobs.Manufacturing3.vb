@@ -106,29 +106,19 @@ Namespace Sage.Manufacturing.BusinessObjects.BillOfMaterials
         End Sub
     End Class
 
-    ''' <summary>A line is saved and deleted through the bill that holds it.</summary>
-    Partial Public Class BomComponentLine
+    ''' <summary>A component or operation line of a bill: saved and deleted through the bill that holds it.</summary>
+    Public MustInherit Class BomLine
+        Inherits Sage.ObjectStore.PersistentObject
         Public Overrides Sub Update(ParamArray args() As Object)
             Dim bom = BomRecord.Holding(Me)
             If bom Is Nothing Then MyBase.Update(args) Else bom.Update()
         End Sub
         Public Overrides Sub Delete(ParamArray args() As Object)
             Dim bom = BomRecord.Holding(Me)
-            If bom Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The BOM component line is not on a bill.")
-            bom.BuildPackageSelector.DefaultBuildPackage.BomComponentLineCollection.Remove(Me)
-            bom.Update()
-        End Sub
-    End Class
-
-    Partial Public Class BomOperationLine
-        Public Overrides Sub Update(ParamArray args() As Object)
-            Dim bom = BomRecord.Holding(Me)
-            If bom Is Nothing Then MyBase.Update(args) Else bom.Update()
-        End Sub
-        Public Overrides Sub Delete(ParamArray args() As Object)
-            Dim bom = BomRecord.Holding(Me)
-            If bom Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The BOM operation line is not on a bill.")
-            bom.BuildPackageSelector.DefaultBuildPackage.BomOperationLineCollection.Remove(Me)
+            Dim component = TypeOf Me Is BomComponentLine
+            If bom Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The BOM " & If(component, "component", "operation") & " line is not on a bill.")
+            Dim pkg = bom.BuildPackageSelector.DefaultBuildPackage
+            If component Then pkg.BomComponentLineCollection.Remove(Me) Else pkg.BomOperationLineCollection.Remove(Me)
             bom.Update()
         End Sub
     End Class
