@@ -211,7 +211,7 @@ Public Class EventJobs2Tests
             order.Update()
             Dim docNo As Long = CLng(order.DocumentNo)
             wb.ActiveSheet.Range("C5").Value = "SO" & docNo
-            Using pr As New PrintEmailAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
+            Using pr As New PrintOptionsAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
                 EngineHost.App.DoubleClickCell("C5")
                 EventJobsTests.Pump(40)
                 Assert.Equal("Sales Order " & docNo, pr.Title)
@@ -257,7 +257,7 @@ Public Class EventJobs2Tests
         Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^", "|WIDGET01"))
         Try
             wb.ActiveSheet.Range(cell).Value = value
-            Using pr As New PrintEmailAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
+            Using pr As New PrintOptionsAnswer("ann@abbey.example"), d As New DialogAnswers("OK")
                 EngineHost.App.DoubleClickCell(cell)
                 EventJobsTests.Pump(30)
                 Assert.Null(pr.Title)
@@ -292,35 +292,5 @@ Public Class EventJobs2Tests
             rec.SetField(CStr(fields(i)), fields(i + 1))
         Next
         rec.Update()
-    End Sub
-End Class
-
-''' <summary>Answers the print options window (frmPrint): types an e-mail address, ticks "Email to" and presses Print/Send.</summary>
-Public NotInheritable Class PrintEmailAnswer
-    Implements IDisposable
-    Private ReadOnly timer As New Timer With {.Interval = 200}
-    Private ReadOnly address As String
-    Public Title As String = Nothing
-
-    Public Sub New(ByVal address As String)
-        Me.address = address
-        AddHandler timer.Tick, AddressOf Answer
-        timer.Start()
-    End Sub
-
-    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
-        For Each f As Form In Application.OpenForms
-            If f.GetType().Name <> "frmPrint" OrElse Not f.Visible Then Continue For
-            Title = f.Text
-            f.Controls.Find("TextManualEmail", True).Single().Text = address
-            CType(f.Controls.Find("CheckEmail", True).Single(), CheckBox).Checked = True
-            CType(f.Controls.Find("Button3", True).Single(), Button).PerformClick()
-            Return
-        Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        timer.Stop()
-        timer.Dispose()
     End Sub
 End Class

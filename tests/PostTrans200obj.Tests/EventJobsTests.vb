@@ -497,13 +497,15 @@ Public NotInheritable Class WindowReader
     End Sub
 End Class
 
-''' <summary>Answers the print options window (frmPrint): ticks "Print to printer" and presses Print/Send.</summary>
+''' <summary>Answers the print options window (frmPrint): ticks "Print to printer" (given an e-mail address: types it and ticks "Email to") and presses Print/Send.</summary>
 Public NotInheritable Class PrintOptionsAnswer
     Implements IDisposable
     Private ReadOnly timer As New Timer With {.Interval = 200}
+    Private ReadOnly address As String
     Public Title As String = Nothing
 
-    Public Sub New()
+    Public Sub New(Optional ByVal address As String = Nothing)
+        Me.address = address
         AddHandler timer.Tick, AddressOf Answer
         timer.Start()
     End Sub
@@ -513,7 +515,8 @@ Public NotInheritable Class PrintOptionsAnswer
             If f.GetType().Name <> "frmPrint" OrElse Not f.Visible Then Continue For
             Title = f.Text
             Dim controls = All(f).ToList()
-            CType(controls.First(Function(c) TypeOf c Is CheckBox AndAlso c.Text = "Print to printer"), CheckBox).Checked = True
+            If address IsNot Nothing Then controls.First(Function(c) c.Name = "TextManualEmail").Text = address
+            CType(controls.First(Function(c) TypeOf c Is CheckBox AndAlso c.Text = If(address Is Nothing, "Print to printer", "Email to")), CheckBox).Checked = True
             CType(controls.First(Function(c) TypeOf c Is Button AndAlso c.Text = "Print/Send"), Button).PerformClick()
             Return
         Next
