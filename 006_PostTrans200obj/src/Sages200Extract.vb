@@ -1712,7 +1712,7 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
     ''' </summary>
     Public Sub Sage200projItem(ByVal _CheckResizeCols As Boolean, ByVal _addToExistingData As Boolean, ByVal _AndFilterUsingRelatedCodes As Boolean, Optional ByVal _DontFilterExisting As Boolean = False)
         importType = zSage200importType.Sage200projItem
-        Field_PrimaryKey = "Title"
+        Field_PrimaryKey = "Code"
         Field_Desc = "Description"
 
         CheckResizeCols = _CheckResizeCols

@@ -1649,28 +1649,18 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class ProjectHierarchyTreeCoordinator
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property PCProjectTree(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Function UpdateExcludingAttachments(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
 End Class
 Public Enum PCProjectItemTypeEnum
     Project = 0
     Group = 1
     ProjectItem = 2
     pcSubProjectTemplate = 3
-    pcProject = 4
+    pcProject = 0
     Department = 5
-    Job = 6
-    ProjectGroup = 7
+    Job = 0
+    ProjectGroup = 1
     GroupingHeader = 8
-    CostItem = 9
+    CostItem = 2
 End Enum
 Public Class PCItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -1875,8 +1865,7 @@ Inherits Sage.ObjectStore.FactoryBase(Of PCCostGroupFactory, Sage.Accounting.Pro
     End Function
 End Class
 Public Class PCProjectCostGroup
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property InstanceID As Object
+Inherits Sage.Accounting.ProjectCosting.PCProjectItem
 End Class
 Public Class PCProjectCostGroupFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectCostGroupFactory, Sage.Accounting.ProjectCosting.PCProjectCostGroup)
@@ -2178,64 +2167,6 @@ Inherits Sage.ObjectStore.FactoryBase(Of PCProjectsFactory, Sage.Accounting.Proj
 End Class
 Public Class PCProjectTree
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property GetAllChildren(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Property RootProjectItemUniqueIdentity As Object
-    Public Function SetCostBudgetOverride(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetCostQuantity(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetCostValue(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetRevenueBudgetOverride(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetRevenueQuantity(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetRevenueValue(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function LoadTree(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property RootProjectItem As Object
-    Public Function RemoveNode(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function AddNode(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property GetImmediateChildren(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Property CopyFromExistingTemplate(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Property PCProjectItem As Sage.Accounting.ProjectCosting.PCProjectItem = New Sage.Accounting.ProjectCosting.PCProjectItem
-    Public Property CopyFromExistingProject(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
 End Class
 End Namespace
 

@@ -21,9 +21,9 @@ Public Class ProjectTests
 
         sh.Range("A5:E6").ClearContents()
         JobRun.Extract("Overite All", "OK", "Yes")
-        ' The extract keys cost items on Title while the import sets Code (see the report), so only the description is compared.
-        Assert.Equal("Fitting", JobRun.Cell(sh, 5, 4))
-        Assert.Equal("", JobRun.Cell(sh, 6, 3))
+        Dim codes = Enumerable.Range(5, 5).Select(Function(r) JobRun.Cell(sh, r, 3)).ToList()
+        Assert.Equal("Fitting", JobRun.Cell(sh, 5 + codes.IndexOf("FIT"), 4))
+        Assert.DoesNotContain("BAD", codes)
     End Sub
 
     ''' <summary>Cost groups, resources and expense items: import refuses them (as written); extract writes the company's cost groups and expense category items, and no resources.</summary>
@@ -39,6 +39,8 @@ Public Class ProjectTests
             g.SetField("Title", "GRP1")
             g.SetField("Description", "Group one")
             g.Update()
+        End If
+        If Not ManufacturingTests.Records(GetType(Sage.Accounting.TimesheetAndExpenses.ExpenseCategoryItem), "Code", "MILES").Any() Then
             Dim x As New Sage.Accounting.TimesheetAndExpenses.ExpenseCategoryItem With {.Code = "MILES", .Description = "Mileage"}
             x.Update()
         End If

@@ -1,0 +1,346 @@
+' Stand-in for the Sage 200 SDK: project costing (project trees built, loaded and saved through the hierarchy coordinator; project views read from the stored items).
+Option Strict Off
+Imports Sage.ObjectStore
+
+Namespace Sage.Accounting.ProjectCosting
+
+    Partial Public Class PCProjectItem
+        ''' <summary>A node of a project tree holds its own analysis field selections.</summary>
+        Public Sub New()
+            AnalysisFieldSelections = New PCAnalysisFieldSelections With {.IsChildList = True}
+        End Sub
+    End Class
+
+    Partial Public Class PCProject
+        ''' <summary>A project is the root of its tree; its billing contracts are the contracts that point at it.</summary>
+        Public Sub New()
+            PCProjectItemTypeID = PCProjectItemTypeEnum.Project
+            BillingContracts = New OwnedRecords(Of Billing.BillingContract)(Me, "Project")
+        End Sub
+    End Class
+
+    Partial Public Class PCProjectTemplate
+        Public Sub New()
+            PCProjectItemTypeID = PCProjectItemTypeEnum.pcSubProjectTemplate
+        End Sub
+    End Class
+
+    Partial Public Class PCProjectCostItem
+        Public Sub New()
+            PCProjectItemTypeID = PCProjectItemTypeEnum.ProjectItem
+        End Sub
+        ''' <summary>The same cost item may sit in many projects: its code is not unique.</summary>
+        Public Overrides Sub Validate()
+        End Sub
+    End Class
+
+    Partial Public Class PCProjectCostGroup
+        Public Sub New()
+            PCProjectItemTypeID = PCProjectItemTypeEnum.Group
+        End Sub
+        Public Overrides Sub Validate()
+        End Sub
+    End Class
+
+    Partial Public Class PCProjectCostItemFactory
+        ''' <summary>A project cost item made from one of the company's cost items (its code, title and budget settings).</summary>
+        Public Overrides Function CreateNew(ParamArray args() As Object) As PCProjectCostItem
+            Dim n = MyBase.CreateNew()
+            Dim src = If(args IsNot Nothing AndAlso args.Length > 0, TryCast(args(0), PCCostItem), Nothing)
+            If src IsNot Nothing Then
+                n.Code = src.Code
+                n.Title = If(src.Title <> "", src.Title, src.Description)
+                n.Description = src.Description
+                n.PCCostItemID = New Sage.Common.Data.DbKey(src.Id)
+                n.ShowCostBudgets = If(src.ShowCostBudgets, True)
+                n.ShowRevenueBudgets = If(src.ShowRevenueBudgets, True)
+                n.ShowCostUnits = If(src.ShowCostUnits, True)
+                n.UnitCost = src.UnitCost
+                n.UpliftRatePercentage = src.UpliftRatePercentage
+                n.CostPCUnitOfMeasureID = src.CostPCUnitOfMeasureID
+                n.ShowDefaultCostNominalCode = If(src.ShowDefaultCostNominalCode, True)
+                n.ShowDefaultRevenueNominalCode = If(src.ShowDefaultRevenueNominalCode, True)
+                n.ShowDefaultWIPNominalCode = If(src.ShowDefaultWIPNominalCode, True)
+            End If
+            Return n
+        End Function
+    End Class
+
+    Partial Public Class PCProjectCostGroupFactory
+        ''' <summary>A project group made from one of the company's cost groups.</summary>
+        Public Overrides Function CreateNew(ParamArray args() As Object) As PCProjectCostGroup
+            Dim n = MyBase.CreateNew()
+            Dim src = If(args IsNot Nothing AndAlso args.Length > 0, TryCast(args(0), PCCostGroup), Nothing)
+            If src IsNot Nothing Then
+                n.Code = src.Code
+                n.Title = src.Title
+                n.Description = src.Description
+                n.ShowCostBudgets = If(src.ShowCostBudgets, True)
+                n.ShowRevenueBudgets = If(src.ShowRevenueBudgets, True)
+            End If
+            Return n
+        End Function
+    End Class
+
+    ''' <summary>The tree of one project: nodes (project, groups, cost items) in their order under each parent.</summary>
+    Partial Public Class PCProjectTree
+        Private Class Node
+            Public Item As PCProjectItem
+            Public Uid As String
+            Public Parent As Node
+            Public ReadOnly Children As New List(Of Node)
+        End Class
+
+        Private root As Node
+        Private ReadOnly removed As New List(Of PCProjectItem)
+        Private Shared lastUid As Long
+
+        Private Function Find(uid As String) As Node
+            Return Walk(root).FirstOrDefault(Function(n) n.Uid = uid)
+        End Function
+
+        Private Shared Function Walk(n As Node) As List(Of Node)
+            Dim l As New List(Of Node)
+            If n Is Nothing Then Return l
+            l.Add(n)
+            For Each c In n.Children
+                l.AddRange(Walk(c))
+            Next
+            Return l
+        End Function
+
+        Private Function View(n As Node) As PCProjectItemInfoView
+            If n Is Nothing Then Return Nothing
+            Dim t = Convert.ToInt64(If(n.Item.PCProjectItemTypeID, 0))
+            Dim v As New PCProjectItemInfoView With {.PCProjectItem = n.Item, .UniqueIdentity = n.Uid, .Title = n.Item.Title, .Code = n.Item.Code, .InstanceID = n.Item.InstanceID}
+            v.PCProjectItemType = If(t = PCProjectItemTypeEnum.ProjectItem OrElse t = PCProjectItemTypeEnum.Group, CType(t, PCProjectItemTypeEnum), PCProjectItemTypeEnum.Project)
+            v.PCProjectItemID = n.Item.Id
+            v.PCProjectItemParentID = If(n.Parent Is Nothing, 0L, n.Parent.Item.Id)
+            v.Sequence = CLng(If(n.Parent Is Nothing, 0, n.Parent.Children.IndexOf(n)))
+            Return v
+        End Function
+
+        ''' <summary>Adds a node under the parent of that identity at the sequence given (no parent: the node becomes the root); returns its identity.</summary>
+        Public Function AddNode(item As Object, parentUid As String, sequence As Integer) As String
+            lastUid += 1
+            Dim n As New Node With {.Item = CType(item, PCProjectItem), .Uid = "N" & lastUid}
+            If n.Item.InstanceID Is Nothing Then n.Item.InstanceID = lastUid
+            If String.IsNullOrEmpty(parentUid) Then
+                root = n
+            Else
+                Dim p = Find(parentUid)
+                If p Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The parent node '" & parentUid & "' is not in the tree.")
+                n.Parent = p
+                p.Children.Insert(Math.Max(0, Math.Min(sequence, p.Children.Count)), n)
+            End If
+            Return n.Uid
+        End Function
+
+        Public Sub RemoveNode(uid As String)
+            Dim n = Find(uid)
+            If n Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The node '" & uid & "' is not in the tree.")
+            If n.Parent Is Nothing Then root = Nothing Else n.Parent.Children.Remove(n)
+            removed.AddRange(Walk(n).Select(Function(x) x.Item).Where(Function(x) Not x.IsNew))
+        End Sub
+
+        Public ReadOnly Property RootProjectItem As PCProjectItemInfoView
+            Get
+                Return View(root)
+            End Get
+        End Property
+
+        Public ReadOnly Property RootProjectItemUniqueIdentity As String
+            Get
+                Return If(root Is Nothing, "", root.Uid)
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(uid As String) As PCProjectItemInfoView
+            Get
+                Return View(Find(uid))
+            End Get
+        End Property
+
+        Public Function GetImmediateChildren(uid As String) As List(Of PCProjectItemInfoView)
+            Dim n = Find(uid)
+            If n Is Nothing Then Return New List(Of PCProjectItemInfoView)
+            Return n.Children.Select(Function(c) View(c)).ToList()
+        End Function
+
+        ''' <summary>Every node below the one of that identity, each parent before its children.</summary>
+        Public Function GetAllChildren(uid As String) As List(Of PCProjectItemInfoView)
+            Dim n = Find(uid)
+            If n Is Nothing Then Return New List(Of PCProjectItemInfoView)
+            Return Walk(n).Skip(1).Select(Function(c) View(c)).ToList()
+        End Function
+
+        ''' <summary>Reads the stored tree under the item of that key.</summary>
+        Public Sub LoadTree(key As Object, Optional applyLock As Boolean = False)
+            Dim id = Store.KeyOf(key)
+            Dim all = Store.Current.Rows(GetType(PCProjectItem))
+            Dim r = all.FirstOrDefault(Function(x) x.Id = id)
+            If r Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("Project item " & id & " not found.")
+            removed.Clear()
+            root = Load(CType(r, PCProjectItem), Nothing, all)
+        End Sub
+
+        Private Function Load(item As PCProjectItem, parent As Node, all As List(Of PersistentObject)) As Node
+            lastUid += 1
+            Dim n As New Node With {.Item = item, .Uid = "N" & lastUid, .Parent = parent}
+            For Each c In all.Where(Function(x) x.Id <> item.Id AndAlso Store.KeyOf(x.GetField("PCProjectItemParentID")) = item.Id).OrderBy(Function(x) CLng(Store.KeyOf(x.GetField("Sequence"))))
+                n.Children.Add(Load(CType(c, PCProjectItem), n, all))
+            Next
+            Return n
+        End Function
+
+        Public Sub SetCostBudgetOverride(line As PCProjectItemInfoView, value As Object)
+            line.PCProjectItem.OverrideSubItemCostBudgets = value
+        End Sub
+        Public Sub SetRevenueBudgetOverride(line As PCProjectItemInfoView, value As Object)
+            line.PCProjectItem.OverrideSubItemRevenueBudgets = value
+        End Sub
+        Public Sub SetBudgetCostQuantity(line As PCProjectItemInfoView, value As Object)
+            line.PCProjectItem.BudgetCostQuantity = CDec(value)
+        End Sub
+        Public Sub SetBudgetCostValue(line As PCProjectItemInfoView, value As Object)
+            line.PCProjectItem.BudgetCostValue = CDec(value)
+        End Sub
+        Public Sub SetBudgetRevenueQuantity(line As PCProjectItemInfoView, value As Object)
+            line.PCProjectItem.BudgetRevenueQuantity = CDec(value)
+        End Sub
+        Public Sub SetBudgetRevenueValue(line As PCProjectItemInfoView, value As Object)
+            line.PCProjectItem.BudgetRevenueValue = CDec(value)
+        End Sub
+
+        ''' <summary>Copies a stored project or template (all its nodes, as new items) under a parent, or as the root; returns the copy's identity.</summary>
+        Public Function CopyFromExistingProject(source As PCProjectItem, parentUid As String, sequence As Integer, Optional applyLock As Boolean = False) As String
+            Dim src As New PCProjectTree
+            src.LoadTree(source.Id)
+            Return CopyNode(src.root, parentUid, sequence)
+        End Function
+        Public Function CopyFromExistingTemplate(source As PCProjectItem, parentUid As String, sequence As Integer, Optional applyLock As Boolean = False) As String
+            Return CopyFromExistingProject(source, parentUid, sequence, applyLock)
+        End Function
+
+        Private Function CopyNode(n As Node, parentUid As String, sequence As Integer) As String
+            Dim copy = CType(Activator.CreateInstance(If(TypeOf n.Item Is PCProjectTemplate, GetType(PCProject), n.Item.GetType())), PCProjectItem)
+            For Each p In Store.Props(n.Item.GetType())
+                If p.CanWrite AndAlso Store.Prop(copy.GetType(), p.Name) IsNot Nothing AndAlso Not Store.IsListType(p.PropertyType) AndAlso
+                    p.Name <> "PCProjectItemID" AndAlso p.Name <> "InstanceID" AndAlso p.Name <> "PCProjectItemTypeID" AndAlso p.Name <> "BillingContracts" Then p.SetValue(copy, p.GetValue(n.Item, Nothing), Nothing)
+            Next
+            If n.Parent Is Nothing Then copy.Code = ""
+            Dim uid = AddNode(copy, parentUid, sequence)
+            For i = 0 To n.Children.Count - 1
+                CopyNode(n.Children(i), uid, i)
+            Next
+            Return uid
+        End Function
+
+        ''' <summary>Stores the tree: a new project gets the company's next project number when it has no code; groups not overriding their budgets take the sum of their children's; removed nodes are deleted.</summary>
+        Friend Sub Save()
+            If root Is Nothing Then Return
+            If String.IsNullOrEmpty(root.Item.Code) Then root.Item.Code = Store.Current.NextNumber("PCProject")
+            RollUp(root)
+            SaveNode(root, 0, 0)
+            For Each r In removed
+                r.Delete()
+            Next
+            removed.Clear()
+            Store.Current.Flush()
+        End Sub
+
+        Private Shared Sub RollUp(n As Node)
+            If n.Children.Count = 0 Then Return
+            For Each c In n.Children
+                RollUp(c)
+            Next
+            If Not CBool(If(n.Item.OverrideSubItemCostBudgets, False)) Then
+                n.Item.BudgetCostQuantity = n.Children.Sum(Function(c) CDec(If(c.Item.BudgetCostQuantity, 0D)))
+                n.Item.BudgetCostValue = n.Children.Sum(Function(c) CDec(If(c.Item.BudgetCostValue, 0D)))
+            End If
+            If Not CBool(If(n.Item.OverrideSubItemRevenueBudgets, False)) Then
+                n.Item.BudgetRevenueQuantity = n.Children.Sum(Function(c) CDec(If(c.Item.BudgetRevenueQuantity, 0D)))
+                n.Item.BudgetRevenueValue = n.Children.Sum(Function(c) CDec(If(c.Item.BudgetRevenueValue, 0D)))
+            End If
+        End Sub
+
+        Private Shared Sub SaveNode(n As Node, parentId As Long, sequence As Integer)
+            Dim item = n.Item
+            item.PCProjectItemParentID = parentId
+            item.SetField("Sequence", CLng(sequence))
+            If item.IsNew Then item.SetField("DateCreated", Date.Now)
+            Dim statusId = Store.KeyOf(item.PCProjectStatusID)
+            If statusId <> 0 AndAlso (item.PCProjectStatus Is Nothing OrElse item.PCProjectStatus.Id <> statusId) Then item.PCProjectStatus = PCProjectStatusFactory.Factory.Fetch(statusId)
+            item.Update()
+            item.PCProjectItemID = New Sage.Common.Data.DbKey(item.Id)
+            For i = 0 To n.Children.Count - 1
+                SaveNode(n.Children(i), item.Id, i)
+            Next
+        End Sub
+    End Class
+
+    Partial Public Class ProjectHierarchyTreeCoordinator
+        ''' <summary>The tree the coordinator was made with (or a new one).</summary>
+        Public ReadOnly Property PCProjectTree As PCProjectTree
+            Get
+                Dim held As Object = Nothing
+                Bag.TryGetValue("Owner", held)
+                Dim t = TryCast(held, PCProjectTree)
+                If t Is Nothing Then
+                    t = New PCProjectTree
+                    Bag("Owner") = t
+                End If
+                Return t
+            End Get
+        End Property
+
+        Public Sub UpdateExcludingAttachments()
+            PCProjectTree.Save()
+        End Sub
+    End Class
+
+    Public Class PCProjectStatusFactory
+        Inherits FactoryBase(Of PCProjectStatusFactory, PCProjectStatus)
+    End Class
+
+    ''' <summary>The project views, computed from the stored project items.</summary>
+    Friend Module ProjectViews
+        Private registered As Boolean
+
+        Friend Sub Register()
+            If registered Then Return
+            registered = True
+            If Store.Derived.Count = 0 Then Posting.RegisterViews()
+            Store.Derived(GetType(Views.PCProjectStatusView)) = Function() StatusViews()
+        End Sub
+
+        ''' <summary>One row per project, template and group: its code, title, type, status (costs and revenue allowed) and creation date.</summary>
+        Private Function StatusViews() As List(Of PersistentObject)
+            Dim l As New List(Of PersistentObject)
+            For Each o In Store.Current.Rows(GetType(PCProjectItem))
+                Dim item = CType(o, PCProjectItem)
+                Dim t = Convert.ToInt64(If(item.PCProjectItemTypeID, 0))
+                If t = PCProjectItemTypeEnum.ProjectItem Then Continue For
+                Dim v As New Views.PCProjectStatusView With {.Id = item.Id, .Code = item.Code, .Title = item.Title, .PCProjectItemID = item.Id, .PCProjectItemTypeID = t}
+                Dim status = item.PCProjectStatus
+                If status IsNot Nothing AndAlso status.IsNew Then status = Nothing
+                v.Bag("PCProjectArchiveStatusID") = CLng(Store.KeyOf(item.GetField("PCProjectArchiveStatusID")))
+                v.Bag("ProjectStatusDbKey") = If(status Is Nothing, 0L, status.Id)
+                v.Bag("AllowCosts") = If(status Is Nothing, True, CBool(If(status.AllowCosts, True)))
+                v.Bag("AllowRevenue") = If(status Is Nothing, True, CBool(If(status.AllowRevenue, True)))
+                v.Bag("DateCreated") = item.GetField("DateCreated")
+                v.Bag("PCProjectItemParentID") = Store.KeyOf(item.PCProjectItemParentID)
+                l.Add(v)
+            Next
+            Return l
+        End Function
+    End Module
+End Namespace
+
+Namespace Sage.Accounting.ProjectCosting.Views
+    Partial Public Class PCProjectStatusViews
+        Shared Sub New()
+            ProjectViews.Register()
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,56 @@
+Imports Xunit
+Imports PostTrans200obj
+Imports Sage.Accounting.ProjectCosting
+
+''' <summary>Project templates: projects with their tree imported and extracted back; timesheets, expenses and adjustments posted to projects.</summary>
+Public Class Project2Tests
+    ''' <summary>The company's cost group GRP1 and cost item INST6 that projects are built from.</summary>
+    Friend Shared Sub CostGroupAndItem()
+        If Not ManufacturingTests.Records(GetType(PCCostGroup), "Code", "GRP1").Any() Then
+            Dim g As New PCCostGroup With {.Code = "GRP1", .Title = "GRP1", .Description = "Group one"}
+            g.Update()
+        End If
+        If Not ManufacturingTests.Records(GetType(PCCostItem), "Code", "INST6").Any() Then
+            Dim i As New PCCostItem With {.Code = "INST6", .Title = "Installing", .Description = "Installing"}
+            i.Update()
+        End If
+    End Sub
+
+    Private Shared Function Key(ByVal o As Object) As Long
+        Return Sage.ObjectStore.Store.KeyOf(o)
+    End Function
+
+    ''' <summary>A project with a group and a cost item is created with its budget; a second project with an unknown cost item stops the import on that row and is not created; the extract writes the first project's tree back.</summary>
+    <Fact>
+    Public Sub ProjectTreeImportAndExtract()
+        Dim sh = JobRun.Template("Sage200 Projects.xls", "Projects", "SAGE200PROJ", "PjPosted", "PjCRC", "PjID", "PjRoot", "PjL1", "PjL2", "PjTitle", "PjCostBudget")
+        CostGroupAndItem()
+        Dim code = "P6" & Date.Now.ToString("HHmmssff")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, Nothing, code, Nothing, Nothing, "Office refit"},
+                    {Nothing, Nothing, Nothing, Nothing, ".GRP1", Nothing, "Phase one"},
+                    {Nothing, Nothing, Nothing, Nothing, Nothing, "INST6", "Installing", 250},
+                    {Nothing, Nothing, Nothing, code & "B", Nothing, Nothing, "Second"},
+                    {Nothing, Nothing, Nothing, Nothing, ".GRP1", Nothing, "Phase"},
+                    {Nothing, Nothing, Nothing, Nothing, Nothing, "NOSUCH", "Wrong item"})
+        Dim seen = JobRun.Import("OK", "Yes", "Proceed", "Post Transaction")
+        Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
+        Assert.Equal("POSTED", JobRun.Cell(sh, 7, 1))
+        Assert.StartsWith("ERROR:", JobRun.Cell(sh, 10, 1))
+        Assert.Contains(seen, Function(m) m.Contains("Failed to add line"))
+        Dim project As PCProject = ManufacturingTests.Records(GetType(PCProject), "Code", code).Single()
+        Assert.Equal("Office refit", project.Title)
+        Assert.Empty(ManufacturingTests.Records(GetType(PCProject), "Code", code & "B"))
+        Dim item As PCProjectCostItem = ManufacturingTests.Records(GetType(PCProjectCostItem), "Title", "Installing").Last()
+        Dim group As PCProjectCostGroup = Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostGroup)).Single(Function(g) Key(g) = Key(item.PCProjectItemParentID))
+        Assert.Equal(Key(project), Key(group.PCProjectItemParentID))
+        Assert.Equal(250D, CDec(item.BudgetCostValue))
+        Assert.Equal("I" & Key(group) & "_" & Key(item), JobRun.Cell(sh, 7, 3))
+
+        sh.Range("A5:H10").ClearContents()
+        JobRun.Extract("Overwrite All", "OK")
+        Dim r = Enumerable.Range(5, 200).First(Function(x) JobRun.Cell(sh, x, 4) = code)
+        Assert.Equal(".GRP1", JobRun.Cell(sh, r + 1, 5))
+        Assert.Equal("INST6", JobRun.Cell(sh, r + 2, 6))
+        Assert.Equal("Installing", JobRun.Cell(sh, r + 2, 7))
+    End Sub
+End Class
