@@ -517,9 +517,12 @@ Public Enum ExpenseReceiptAttachedStatusEnum
     No = 1
 End Enum
 Public Enum TimeRecordStatusEnum
-    Submitted = 0
-    Authorised = 1
-    [Complete] = 2
+    Draft = 0
+    Saved = 1
+    Submitted = 2
+    Authorised = 3
+    Rejected = 4
+    [Complete] = 5
 End Enum
 End Namespace
 
@@ -1319,7 +1322,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property PersonID As Object
     Public Property ChargeRates As Object
     Public Property CostRates As Object
-    Public Property TSHumanResource As Object
 End Class
 Public Class PersonFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PersonFactory, Sage.Accounting.People.Person)
@@ -1359,21 +1361,15 @@ End Class
 Public Class ChargeRates
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.People.ChargeRate)
 End Class
-Public Enum ChargeRate
-    ChargeRateID = 0
-    Code = 1
-    Description = 2
-    RateValue = 3
-End Enum
+Public Partial Class ChargeRate
+Inherits Sage.ObjectStore.PersistentObject
+End Class
 Public Class CostRates
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.People.CostRate)
 End Class
-Public Enum CostRate
-    CostRateID = 0
-    Code = 1
-    Description = 2
-    RateValue = 3
-End Enum
+Public Partial Class CostRate
+Inherits Sage.ObjectStore.PersistentObject
+End Class
 End Namespace
 
 Namespace Sage.Accounting.PriceBook
@@ -4269,9 +4265,6 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class ActivityGroupFactory
 Inherits Sage.ObjectStore.FactoryBase(Of ActivityGroupFactory, Sage.Accounting.TimesheetAndExpenses.ActivityGroup)
-    Public Function FetchTimesheetProject(ParamArray a() As Object) As Sage.Accounting.TimesheetAndExpenses.ActivityGroup
-    Return Fetch()
-    End Function
 End Class
 Public Class ActivityItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -4359,28 +4352,6 @@ Inherits Sage.ObjectStore.FactoryBase(Of TimeRecordFactory, Sage.Accounting.Time
 End Class
 Public Class TimeRecordCoordinator
 Inherits Sage.ObjectStore.PersistentObject
-    Public Shared Property CreateNew(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Function Create(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property HasErrors As Object
-    Public Property Errors As Object
-    Public Property TimesheetNumbers(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Function Amend(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
 End Class
 Public Class TimeAndExpenseUserProfile
 Inherits Sage.ObjectStore.PersistentObject

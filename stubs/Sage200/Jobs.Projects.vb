@@ -19,6 +19,14 @@ Namespace Sage.Accounting.ProjectCosting
         End Sub
     End Class
 
+    Partial Public Class PCCostItem
+        ''' <summary>A new cost item shows cost and revenue budgets.</summary>
+        Public Sub New()
+            ShowCostBudgets = True
+            ShowRevenueBudgets = True
+        End Sub
+    End Class
+
     Partial Public Class PCProjectTemplate
         Public Sub New()
             PCProjectItemTypeID = PCProjectItemTypeEnum.pcSubProjectTemplate
@@ -312,7 +320,25 @@ Namespace Sage.Accounting.ProjectCosting
             registered = True
             If Store.Derived.Count = 0 Then Posting.RegisterViews()
             Store.Derived(GetType(Views.PCProjectStatusView)) = Function() StatusViews()
+            Store.Derived(GetType(Views.PCProjectCostItemView)) = Function() CostItemViews()
         End Sub
+
+        ''' <summary>One row per cost item of a project: its code, title, parent and project.</summary>
+        Private Function CostItemViews() As List(Of PersistentObject)
+            Dim all = Store.Current.Rows(GetType(PCProjectItem)).ToDictionary(Function(x) x.Id)
+            Dim l As New List(Of PersistentObject)
+            For Each o In all.Values.OfType(Of PCProjectCostItem)()
+                Dim root As PersistentObject = o
+                Dim parent As PersistentObject = Nothing
+                While all.TryGetValue(Store.KeyOf(root.GetField("PCProjectItemParentID")), parent) AndAlso parent IsNot root
+                    root = parent
+                End While
+                Dim v As New Views.PCProjectCostItemView With {.Id = o.Id, .Code = o.Code, .Description = o.Title, .PCProjectItemParentID = Store.KeyOf(o.PCProjectItemParentID), .Project = TryCast(root, PCProject)}
+                v.Bag("PCCostItemID") = Store.KeyOf(o.PCCostItemID)
+                l.Add(v)
+            Next
+            Return l
+        End Function
 
         ''' <summary>One row per project, template and group: its code, title, type, status (costs and revenue allowed) and creation date.</summary>
         Private Function StatusViews() As List(Of PersistentObject)
@@ -338,9 +364,192 @@ Namespace Sage.Accounting.ProjectCosting
 End Namespace
 
 Namespace Sage.Accounting.ProjectCosting.Views
+    Partial Public Class PCProjectCostItemView
+        ''' <summary>The project the cost item belongs to (a view made for a project keeps its items).</summary>
+        Public Property Project As Sage.Accounting.ProjectCosting.PCProject
+    End Class
+
+    Partial Public Class PCProjectCostItemViews
+        Shared Sub New()
+            ProjectViews.Register()
+        End Sub
+    End Class
+
     Partial Public Class PCProjectStatusViews
         Shared Sub New()
             ProjectViews.Register()
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.People
+    ''' <summary>A resource's charge rate of one rate type (its code and description are the type's).</summary>
+    Partial Public Class ChargeRate
+        Public Property RateTypeID As Object
+        Public Property RateValue As Decimal
+        Public Property HumanResource As HumanResource
+        Public ReadOnly Property ChargeRateID As Sage.Common.Data.DbKey
+            Get
+                Return New Sage.Common.Data.DbKey(Id)
+            End Get
+        End Property
+        Private ReadOnly Property RateType As ChargeRateType
+            Get
+                Return ChargeRateTypesFactory.Factory.CreateNew().Cast(Of ChargeRateType)().FirstOrDefault(Function(t) t.Id = Store.KeyOf(RateTypeID))
+            End Get
+        End Property
+        Public ReadOnly Property Code As Object
+            Get
+                Return If(RateType Is Nothing, "", RateType.Code)
+            End Get
+        End Property
+        Public ReadOnly Property Description As Object
+            Get
+                Return If(RateType Is Nothing, "", RateType.Description)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A resource's cost rate of one rate type.</summary>
+    Partial Public Class CostRate
+        Public Property RateTypeID As Object
+        Public Property RateValue As Decimal
+        Public Property HumanResource As HumanResource
+        Public ReadOnly Property CostRateID As Sage.Common.Data.DbKey
+            Get
+                Return New Sage.Common.Data.DbKey(Id)
+            End Get
+        End Property
+        Private ReadOnly Property RateType As CostRateType
+            Get
+                Return CostRateTypesFactory.Factory.CreateNew().Cast(Of CostRateType)().FirstOrDefault(Function(t) t.Id = Store.KeyOf(RateTypeID))
+            End Get
+        End Property
+        Public ReadOnly Property Code As Object
+            Get
+                Return If(RateType Is Nothing, "", RateType.Code)
+            End Get
+        End Property
+        Public ReadOnly Property Description As Object
+            Get
+                Return If(RateType Is Nothing, "", RateType.Description)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class ChargeRates
+        Public Sub New()
+        End Sub
+        Public Sub New(owner As HumanResource)
+            MyBase.New({owner})
+        End Sub
+    End Class
+
+    Partial Public Class CostRates
+        Public Sub New()
+        End Sub
+        Public Sub New(owner As HumanResource)
+            MyBase.New({owner})
+        End Sub
+    End Class
+
+    Partial Public Class HumanResource
+        ''' <summary>The resource's rates: the rate records that point at it.</summary>
+        Public Sub New()
+            ChargeRates = New ChargeRates(Me)
+            CostRates = New CostRates(Me)
+        End Sub
+        ''' <summary>The resource as timesheets know it (the same record).</summary>
+        Public ReadOnly Property TSHumanResource As Long
+            Get
+                Return Id
+            End Get
+        End Property
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.TimesheetAndExpenses
+    Partial Public Class ActivityGroupFactory
+        ''' <summary>The timesheet activities of a project: one per cost item of its tree.</summary>
+        Public Function FetchTimesheetProject(projectId As Object, Optional includeChildren As Boolean = True) As ActivityGroup
+            Dim tree As New Sage.Accounting.ProjectCosting.PCProjectTree
+            tree.LoadTree(projectId)
+            Dim g As New ActivityGroup
+            Dim items As New List(Of ActivityComponent)
+            For Each v In tree.GetAllChildren(tree.RootProjectItemUniqueIdentity)
+                Dim ci = TryCast(v.PCProjectItem, Sage.Accounting.ProjectCosting.PCProjectCostItem)
+                If ci IsNot Nothing Then items.Add(New ActivityComponent With {.PCProjectCostItem = ci, .ID = CLng(ci.Id), .Code = ci.Code, .Description = ci.Title})
+            Next
+            g.Children = items
+            g.Bag("PCProjectItemID") = Store.KeyOf(projectId)
+            Return g
+        End Function
+    End Class
+
+    ''' <summary>Posts time records: each is checked (resource, project cost item, rates, hours) and stored with its cost and charge.</summary>
+    Partial Public Class TimeRecordCoordinator
+        Private ReadOnly sheets As New List(Of Sage.Accounting.Contracts.TimesheetsAndExpenses.ITimesheet)
+        Public ReadOnly Property Errors As New List(Of Sage.Common.Faults.ApplicationError)
+        Public ReadOnly Property TimesheetNumbers As New List(Of Long)
+        Public ReadOnly Property HasErrors As Boolean
+            Get
+                Return Errors.Count > 0
+            End Get
+        End Property
+
+        Public Shared Function CreateNew(ParamArray timesheets() As Sage.Accounting.Contracts.TimesheetsAndExpenses.ITimesheet) As TimeRecordCoordinator
+            Dim c As New TimeRecordCoordinator
+            c.sheets.AddRange(timesheets)
+            Return c
+        End Function
+
+        Public Sub Create()
+            Post(False)
+        End Sub
+        ''' <summary>Changes the stored records the timesheets name.</summary>
+        Public Sub Amend()
+            Post(True)
+        End Sub
+
+        Private Sub Post(amend As Boolean)
+            Errors.Clear()
+            TimesheetNumbers.Clear()
+            For Each t In sheets
+                Dim fail = Sub(text As String) Errors.Add(New Sage.Common.Faults.ApplicationError With {.Description = text})
+                Dim rec As TimeRecord = If(amend, TimeRecordFactory.Factory.Fetch(If(t.TimeRecordId, 0L)), New TimeRecord)
+                Dim resource = Sage.Accounting.People.HumanResourcesFactory.Factory.CreateNew().Cast(Of Sage.Accounting.People.HumanResource)().FirstOrDefault(Function(h) h.Id = If(t.HumanResourceId, 0L))
+                Dim item = TryCast(Store.Current.Rows(GetType(Sage.Accounting.ProjectCosting.PCProjectCostItem)).FirstOrDefault(Function(x) x.Id = If(t.ProjectItemId, 0L)), Sage.Accounting.ProjectCosting.PCProjectCostItem)
+                Dim charge = If(resource Is Nothing, Nothing, CType(resource.ChargeRates, IEnumerable).Cast(Of Sage.Accounting.People.ChargeRate)().FirstOrDefault(Function(r) r.Id = If(t.ChargeRateId, 0L)))
+                Dim cost = If(resource Is Nothing, Nothing, CType(resource.CostRates, IEnumerable).Cast(Of Sage.Accounting.People.CostRate)().FirstOrDefault(Function(r) r.Id = If(t.CostRateId, 0L)))
+                If rec Is Nothing Then
+                    fail("The time record " & t.TimeRecordId & " does not exist.")
+                ElseIf resource Is Nothing Then
+                    fail("The resource does not exist.")
+                ElseIf item Is Nothing Then
+                    fail("The project item does not exist.")
+                ElseIf charge Is Nothing OrElse cost Is Nothing Then
+                    fail("The resource has no such charge or cost rate.")
+                ElseIf t.Hours <= 0 OrElse t.Hours > 24 Then
+                    fail("Hours must be more than 0 and at most 24.")
+                Else
+                    Dim chargeValue = If(t.ChargeRateValue, charge.RateValue)
+                    Dim costValue = If(t.CostRateValue, cost.RateValue)
+                    rec.Resource = resource
+                    rec.ActivityItem = item
+                    rec.StartDate = t.Date
+                    rec.SetField("Hours", t.Hours)
+                    rec.ChargeRate = charge
+                    rec.CostRate = cost
+                    rec.SetField("ChargeRateValue", chargeValue)
+                    rec.SetField("CostRateValue", costValue)
+                    rec.TotalCharge = Math.Round(t.Hours * chargeValue, 2)
+                    rec.TotalCost = Math.Round(t.Hours * costValue, 2)
+                    rec.Narrative = If(t.Narrative, "")
+                    rec.SetField("Status", t.Status)
+                    rec.Update()
+                    TimesheetNumbers.Add(rec.Id)
+                End If
+            Next
         End Sub
     End Class
 End Namespace

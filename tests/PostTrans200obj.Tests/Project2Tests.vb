@@ -16,6 +16,55 @@ Public Class Project2Tests
         End If
     End Sub
 
+    ''' <summary>A project P600 (group GRP1 holding cost item INST6) as the tree import leaves it.</summary>
+    Friend Shared Sub Project()
+        CostGroupAndItem()
+        If ManufacturingTests.Records(GetType(PCProject), "Code", "P600").Any() Then Return
+        Dim c = ProjectHierarchyTreeCoordinatorFactory.Factory.CreateNew(PCProjectTreeFactory.Factory.CreateNew())
+        Dim p = PCProjectFactory.Factory.CreateNew()
+        p.Code = "P600"
+        p.Title = "Workshop"
+        Dim root = c.PCProjectTree.AddNode(p, "", 0)
+        Dim g = c.PCProjectTree.AddNode(PCProjectCostGroupFactory.Factory.CreateNew(PCCostGroupFactory.Factory.FetchWithCode("GRP1")), root, 0)
+        c.PCProjectTree.AddNode(PCProjectCostItemFactory.Factory.CreateNew(PCCostItemFactory.Factory.FetchWithCode("INST6")), g, 0)
+        c.UpdateExcludingAttachments()
+    End Sub
+
+    ''' <summary>Employee E600 with standard charge (60) and cost (40) rates.</summary>
+    Friend Shared Sub Resource()
+        If ManufacturingTests.Records(GetType(Sage.Accounting.People.HumanResource), "WorksNumber", "E600").Any() Then Return
+        Dim chargeType As New Sage.Accounting.People.ChargeRateType With {.Code = "STD", .Description = "Standard"}
+        chargeType.Update()
+        Dim costType As New Sage.Accounting.People.CostRateType With {.Code = "STD", .Description = "Standard"}
+        costType.Update()
+        Dim h As New Sage.Accounting.People.HumanResource With {.WorksNumber = "E600", .SurnameForename = "Smith, Jo"}
+        h.Update()
+        Dim charge As New Sage.Accounting.People.ChargeRate With {.RateTypeID = chargeType.ChargeRateTypeID, .RateValue = 60D, .HumanResource = h}
+        charge.Update()
+        Dim cost As New Sage.Accounting.People.CostRate With {.RateTypeID = costType.CostRateTypeID, .RateValue = 40D, .HumanResource = h}
+        cost.Update()
+    End Sub
+
+    ''' <summary>A timesheet of employee E600 on project P600 posts a time record with its cost and charge; a line naming a cost item the project lacks is reported on its row.</summary>
+    <Fact>
+    Public Sub TimesheetPostsTimeRecords()
+        JobRun.Sheet("Sage200 Projects.xls", "Projects")
+        Project()
+        Resource()
+        Dim before = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Count
+        Dim file = TransactionTests.Book("SAGE200PROJTIME", {"PtHProjectCode=P600"}, {"PtHWorksNumber", "PtProjectItem", "PtDate", "PtHours", "PtNarative", "PtChrgeRateType", "PtCostRateType"},
+                                         {"E600", "INST6", TransactionTests.Today(), "7.5", "Site survey", "STD", "STD"},
+                                         {"E600", "NOSUCH", TransactionTests.Today(), "2", "Wrong item", "STD", "STD"})
+        Dim r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.StartsWith("POSTED", JobRun.Cell(r.Sheet, 30, 1))
+        Assert.Equal("ERROR:No match for Project 'P600' and Project Item'NOSUCH'", JobRun.Cell(r.Sheet, 31, 1))
+        Dim rec As Sage.Accounting.TimesheetAndExpenses.TimeRecord = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Last()
+        Assert.Equal(before + 1, Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Count)
+        Assert.Equal(450D, CDec(rec.TotalCharge))
+        Assert.Equal(300D, CDec(rec.TotalCost))
+        Assert.Equal("INST6", CType(rec.ActivityItem, PCProjectCostItem).Code)
+    End Sub
+
     Private Shared Function Key(ByVal o As Object) As Long
         Return Sage.ObjectStore.Store.KeyOf(o)
     End Function
