@@ -4231,12 +4231,7 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class ExpenseSheetCoordinator
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property Claimant As Object
     Public Property ExpenseClaimSheet As Object = New Sage.ObjectStore.DetailObject
-    Public Property ClaimantHumanResource As Object = New Sage.ObjectStore.DetailObject
-    Public Function UpdateExpense(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
     Public Property ClaimantSupplierDetail As Object
     Public Property CashBookEnabled As Object
     Public Property DefaultBank As Object = New Sage.ObjectStore.DetailObject

@@ -553,3 +553,70 @@ Namespace Sage.Accounting.TimesheetAndExpenses
         End Sub
     End Class
 End Namespace
+
+Namespace Sage.Accounting.People
+    Partial Public Class HumanResource
+        ''' <summary>How the resource's expense claims are paid (none unless set).</summary>
+        Public Property PaymentMethod As Object = Sage.Accounting.TimesheetAndExpenses.PaymentMethodEnum.None
+    End Class
+End Namespace
+
+Namespace Sage.Accounting.TimesheetAndExpenses
+    ''' <summary>An expense claim: its claim records, payment details and status; the company numbers it when saved.</summary>
+    Partial Public Class ExpenseSheet
+        Public ReadOnly Property ClaimRecords As PersistentObjectCollection(Of ExpenseRecord) = New PersistentObjectCollection(Of ExpenseRecord) With {.IsChildList = True}
+        Public Property PLSupplierAccountID As Object
+        Public Property CBAccountID As Object
+        Public Property NominalAccountNumber As Object
+        Public Property Claimant As Sage.Accounting.People.Person
+        Public Property Status As Object
+        Public ReadOnly Property CBAccount As Sage.Accounting.CashBook.Bank
+            Get
+                Dim k = Store.KeyOf(CBAccountID)
+                Return CType(Store.Current.Rows(GetType(Sage.Accounting.CashBook.Bank)).FirstOrDefault(Function(b) b.Id = k AndAlso k <> 0), Sage.Accounting.CashBook.Bank)
+            End Get
+        End Property
+        ''' <summary>A claim needs a claimant and at least one record, each with a date and an amount or quantity.</summary>
+        Public Overrides Sub Validate()
+            If Claimant Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The expense claim has no claimant.")
+            If ClaimRecords.Count = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The expense claim has no expense records.")
+            For Each r In ClaimRecords
+                If r.DateIncurred Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("An expense record has no date.")
+                If CDec(If(r.GrossAmount, 0D)) = 0 AndAlso CDec(If(r.Quantity, 0D)) = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("An expense record has no amount.")
+            Next
+        End Sub
+        Public Overrides Sub Update(ParamArray args() As Object)
+            If ClaimNumber Is Nothing OrElse CStr(ClaimNumber) = "" Then ClaimNumber = Store.Current.NextNumber("ExpenseSheet")
+            MyBase.Update(args)
+        End Sub
+    End Class
+
+    ''' <summary>Enters an expense claim for a claimant (a person with a resource record) and saves it as saved or submitted.</summary>
+    Partial Public Class ExpenseSheetCoordinator
+        Private claimantPerson As Sage.Accounting.People.Person
+        Public Sub New()
+            ExpenseClaimSheet = New ExpenseSheet
+        End Sub
+        Public Property Claimant As Sage.Accounting.People.Person
+            Get
+                Return claimantPerson
+            End Get
+            Set(value As Sage.Accounting.People.Person)
+                claimantPerson = value
+                ExpenseClaimSheet.Claimant = value
+            End Set
+        End Property
+        ''' <summary>The claimant's resource record.</summary>
+        Public ReadOnly Property ClaimantHumanResource As Sage.Accounting.People.HumanResource
+            Get
+                If claimantPerson Is Nothing Then Return Nothing
+                Return Sage.Accounting.People.HumanResourcesFactory.Factory.CreateNew().Cast(Of Sage.Accounting.People.HumanResource)().FirstOrDefault(Function(h) Store.KeyOf(h.PersonID) = claimantPerson.Id)
+            End Get
+        End Property
+        Public Sub UpdateExpense(status As ExpenseSheetStatusEnum)
+            Dim sheet = CType(ExpenseClaimSheet, ExpenseSheet)
+            sheet.Status = status
+            sheet.Update()
+        End Sub
+    End Class
+End Namespace

@@ -37,7 +37,9 @@ Public Class Project2Tests
         chargeType.Update()
         Dim costType As New Sage.Accounting.People.CostRateType With {.Code = "STD", .Description = "Standard"}
         costType.Update()
-        Dim h As New Sage.Accounting.People.HumanResource With {.WorksNumber = "E600", .SurnameForename = "Smith, Jo"}
+        Dim person As New Sage.Accounting.People.Person With {.SurnameForename = "Smith, Jo"}
+        person.Update()
+        Dim h As New Sage.Accounting.People.HumanResource With {.WorksNumber = "E600", .SurnameForename = "Smith, Jo", .PersonID = Key(person)}
         h.Update()
         Dim charge As New Sage.Accounting.People.ChargeRate With {.RateTypeID = chargeType.ChargeRateTypeID, .RateValue = 60D, .HumanResource = h}
         charge.Update()
@@ -63,6 +65,38 @@ Public Class Project2Tests
         Assert.Equal(450D, CDec(rec.TotalCharge))
         Assert.Equal(300D, CDec(rec.TotalCost))
         Assert.Equal("INST6", CType(rec.ActivityItem, PCProjectCostItem).Code)
+    End Sub
+
+    ''' <summary>An expense sheet of employee E600 on project P600 is saved as submitted with its mileage record and reference; an unknown expense item stops the sheet with the reason on the sheet.</summary>
+    <Fact>
+    Public Sub ExpenseSheetIsSubmitted()
+        JobRun.Sheet("Sage200 Projects.xls", "Projects")
+        Project()
+        Resource()
+        If Not ManufacturingTests.Records(GetType(Sage.Accounting.TimesheetAndExpenses.ExpenseCategoryGroup), "Code", "TRAVEL6").Any() Then
+            Dim g As New Sage.Accounting.TimesheetAndExpenses.ExpenseCategoryGroup With {.Code = "TRAVEL6", .Description = "Travel"}
+            g.Update()
+            g.CategoryID = Key(g)
+            g.Update()
+            Dim tax As Sage.Accounting.TaxModule.TaxCode = ManufacturingTests.Records(GetType(Sage.Accounting.TaxModule.TaxCode), "Code", "0").Single()
+            Dim x As New Sage.Accounting.TimesheetAndExpenses.ExpenseCategoryItem With {.Code = "MILES6", .Description = "Mileage", .ParentCategoryID = g.CategoryID, .TaxCode = tax, .IsUnitBased = False}
+            x.Update()
+        End If
+        Dim file = TransactionTests.Book("SAGE200PROJEXP", {"PaxProjectCode=P600", "PeHReferance=EXP600", "PeHStatus=2"}, {"PtHWorksNumber", "PeExpDate", "PeExpenseGroup", "PeExpenseItem", "PeNarative", "PeGross", "PeProjectItem"},
+                                         {"E600", TransactionTests.Today(), "TRAVEL6", "MILES6", "Mileage to site", "24", "INST6"})
+        Dim r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.StartsWith("POSTED", JobRun.Cell(r.Sheet, 30, 1))
+        Dim sheet As Sage.Accounting.TimesheetAndExpenses.ExpenseSheet = ManufacturingTests.Records(GetType(Sage.Accounting.TimesheetAndExpenses.ExpenseSheet), "Reference", "EXP600").Last()
+        Assert.Equal(Sage.Accounting.TimesheetAndExpenses.ExpenseSheetStatusEnum.Submitted, sheet.Status)
+        Assert.Equal("Smith, Jo", CStr(sheet.Claimant.SurnameForename))
+        Assert.Equal(24D, CDec(sheet.ClaimRecords.Single().GrossAmount))
+        Assert.Equal(CStr(Val(sheet.ClaimNumber)), JobRun.Cell(r.Sheet, 30, 1).Substring(7))
+
+        file = TransactionTests.Book("SAGE200PROJEXP", {"PaxProjectCode=P600", "PeHReferance=EXP601"}, {"PtHWorksNumber", "PeExpDate", "PeExpenseGroup", "PeExpenseItem", "PeNarative", "PeGross", "PeProjectItem"},
+                                     {"E600", TransactionTests.Today(), "TRAVEL6", "NOSUCH", "Unknown item", "10", "INST6"})
+        r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.StartsWith("ERROR:Expense Category Code is invalid", JobRun.Cell(r.Sheet, 30, 1))
+        Assert.Empty(ManufacturingTests.Records(GetType(Sage.Accounting.TimesheetAndExpenses.ExpenseSheet), "Reference", "EXP601"))
     End Sub
 
     Private Shared Function Key(ByVal o As Object) As Long
