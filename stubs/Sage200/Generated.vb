@@ -1933,7 +1933,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property UseJournalNumber As Object
     Public Property ProjectAdjustmentItems As Object = New Sage.ObjectStore.DetailObject
     Public Property JournalNumber As Object
-    Public Property TotalGoodsValue As Object
 End Class
 Public Class PCProjectCostAdjustmentItems
 Inherits Sage.ObjectStore.PersistentObject
@@ -1988,13 +1987,6 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class PCCostRevenueSummaryViews
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.ProjectCosting.PCCostRevenueSummaryView)
-    Public Shared Property CreateNew(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
 End Class
 Public Enum CostRevenueAnalysisEnum
     Costs = 0

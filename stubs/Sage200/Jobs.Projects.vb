@@ -321,18 +321,40 @@ Namespace Sage.Accounting.ProjectCosting
             If Store.Derived.Count = 0 Then Posting.RegisterViews()
             Store.Derived(GetType(Views.PCProjectStatusView)) = Function() StatusViews()
             Store.Derived(GetType(Views.PCProjectCostItemView)) = Function() CostItemViews()
+            Store.Derived(GetType(PCCostRevenueSummaryView)) = Function() SummaryViews()
         End Sub
 
         ''' <summary>One row per cost item of a project: its code, title, parent and project.</summary>
+        ''' <summary>One row per cost item of a project for the cost and revenue enquiry: the project's code, the parent's title, the item's code.</summary>
+        Private Function SummaryViews() As List(Of PersistentObject)
+            Dim all = Store.Current.Rows(GetType(PCProjectItem)).ToDictionary(Function(x) x.Id)
+            Dim l As New List(Of PersistentObject)
+            For Each o In all.Values.OfType(Of PCProjectCostItem)()
+                Dim parent As PersistentObject = Nothing
+                all.TryGetValue(Store.KeyOf(o.PCProjectItemParentID), parent)
+                Dim v As New PCCostRevenueSummaryView With {.Id = o.Id, .PCProjectItemID = o.Id}
+                v.Bag("ProjectItemCode") = o.Code
+                v.Bag("ParentProjectItemCode") = If(TryCast(RootOf(o, all), PCProjectItem)?.Code, "")
+                v.Bag("ParentProjectItemTitle") = If(TryCast(parent, PCProjectItem)?.Title, "")
+                l.Add(v)
+            Next
+            Return l
+        End Function
+
+        Private Function RootOf(o As PersistentObject, all As Dictionary(Of Long, PersistentObject)) As PersistentObject
+            Dim root = o
+            Dim parent As PersistentObject = Nothing
+            While all.TryGetValue(Store.KeyOf(root.GetField("PCProjectItemParentID")), parent) AndAlso parent IsNot root
+                root = parent
+            End While
+            Return root
+        End Function
+
         Private Function CostItemViews() As List(Of PersistentObject)
             Dim all = Store.Current.Rows(GetType(PCProjectItem)).ToDictionary(Function(x) x.Id)
             Dim l As New List(Of PersistentObject)
             For Each o In all.Values.OfType(Of PCProjectCostItem)()
-                Dim root As PersistentObject = o
-                Dim parent As PersistentObject = Nothing
-                While all.TryGetValue(Store.KeyOf(root.GetField("PCProjectItemParentID")), parent) AndAlso parent IsNot root
-                    root = parent
-                End While
+                Dim root = RootOf(o, all)
                 Dim v As New Views.PCProjectCostItemView With {.Id = o.Id, .Code = o.Code, .Description = o.Title, .PCProjectItemParentID = Store.KeyOf(o.PCProjectItemParentID), .Project = TryCast(root, PCProject)}
                 v.Bag("PCCostItemID") = Store.KeyOf(o.PCCostItemID)
                 l.Add(v)
@@ -361,6 +383,59 @@ Namespace Sage.Accounting.ProjectCosting
             Return l
         End Function
     End Module
+End Namespace
+
+Namespace Sage.Accounting.ProjectCosting
+    Partial Public Class PCCostRevenueSummaryViews
+        Shared Sub New()
+            ProjectViews.Register()
+        End Sub
+        ''' <summary>The cost (or revenue) enquiry of project items.</summary>
+        Public Shared Function CreateNew(analysis As CostRevenueAnalysisEnum, grouping As ProjectEnquiryGroupingEnum) As PCCostRevenueSummaryViews
+            Return New PCCostRevenueSummaryViews
+        End Function
+    End Class
+
+    ''' <summary>A project cost or revenue adjustment (or opening balance): its items post together when they balance, under a journal number.</summary>
+    Partial Public Class PCProjectItemAdjustmentCoordinator
+        Public Sub New()
+            ProjectAdjustmentItems = New PersistentObjectCollection(Of PCProjectAdjustmentItem) With {.IsChildList = True}
+        End Sub
+        Private Function Items() As List(Of PersistentObject)
+            Dim l = TryCast(ProjectAdjustmentItems, IEnumerable)
+            If l Is Nothing Then Return New List(Of PersistentObject)
+            Return l.OfType(Of PersistentObject)().ToList()
+        End Function
+        Public ReadOnly Property TotalGoodsValue As Decimal
+            Get
+                Return Items().Sum(Function(i) CDec(If(i.GetField("GoodsValue"), 0D)))
+            End Get
+        End Property
+        ''' <summary>Each item needs a value and either a project cost item or a nominal account.</summary>
+        Public Overrides Sub Validate()
+            If Items().Count = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The adjustment has no items.")
+            For Each i In Items()
+                If CDec(If(i.GetField("GoodsValue"), 0D)) = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("An adjustment item has no value.")
+                If i.GetField("Project") IsNot Nothing AndAlso i.GetField("ProjectCostItem") Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("An adjustment item has a project but no project item.")
+                If i.GetField("Project") Is Nothing AndAlso i.GetField("NominalSpecification") Is Nothing Then Throw New Sage.Accounting.Exceptions.SageAccountingException("An adjustment item has neither a project item nor a nominal account.")
+            Next
+        End Sub
+        ''' <summary>Stores the posted adjustment (a record of its own, with the items as posted).</summary>
+        Public Overrides Sub Post(ParamArray args() As Object)
+            Validate()
+            JournalNumber = CLng(Store.Current.NextNumber("PCProjectAdjustment"))
+            Dim posted = CType(Activator.CreateInstance(Me.GetType()), PCProjectItemAdjustmentCoordinator)
+            For Each p In Store.Props(Me.GetType())
+                If p.CanWrite AndAlso p.Name <> "ProjectAdjustmentItems" Then p.SetValue(posted, p.GetValue(Me, Nothing), Nothing)
+            Next
+            Dim postedItems As New PersistentObjectCollection(Of PCProjectAdjustmentItem) With {.IsChildList = True}
+            For Each i In Items().OfType(Of PCProjectAdjustmentItem)()
+                postedItems.Add(i)
+            Next
+            posted.ProjectAdjustmentItems = postedItems
+            posted.Update()
+        End Sub
+    End Class
 End Namespace
 
 Namespace Sage.Accounting.ProjectCosting.Views

@@ -99,6 +99,31 @@ Public Class Project2Tests
         Assert.Empty(ManufacturingTests.Records(GetType(Sage.Accounting.TimesheetAndExpenses.ExpenseSheet), "Reference", "EXP601"))
     End Sub
 
+    ''' <summary>A cost adjustment moving 100 from a nominal account onto cost item INST6 of project P600 posts under a journal number; an adjustment naming an item the project lacks is refused on its row.</summary>
+    <Fact>
+    Public Sub CostAdjustmentPostsToTheProjectItem()
+        JobRun.Sheet("Sage200 Projects.xls", "Projects")
+        Project()
+        Dim before = TransactionTests.Entries("7500").Count
+        Dim tags = {"TLProject", "TLProjectItem", "TLNominalCode", "TLDetails", "TLAmountCol"}
+        Dim file = TransactionTests.Book("SAGE200PROJADJ", {"THJournalType=COS", "THDate=" & TransactionTests.Today(), "THRef=ADJ600", "THUpdateNominal=Y"}, tags,
+                                         {"P600", "INST6", "7500", "Materials", "100"}, {"", "", "7510", "Materials", "-100"})
+        Dim r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.StartsWith("POSTED", JobRun.Cell(r.Sheet, 30, 1))
+        Dim adj As PCProjectCostAdjustment = ManufacturingTests.Records(GetType(PCProjectCostAdjustment), "Reference", "ADJ600").Last()
+        Dim items = CType(adj.ProjectAdjustmentItems, IEnumerable).Cast(Of PCProjectAdjustmentItem)().ToList()
+        Assert.Equal("INST6", CType(items(0).ProjectCostItem, PCProjectCostItem).Code)
+        Assert.Equal(100D, CDec(items(0).GoodsValue))
+        Assert.Equal(-100D, CDec(items(1).GoodsValue))
+        Assert.Equal(before + 1, TransactionTests.Entries("7500").Count)
+
+        file = TransactionTests.Book("SAGE200PROJADJ", {"THJournalType=COS", "THDate=" & TransactionTests.Today(), "THRef=ADJ601"}, tags,
+                                     {"P600", "NOSUCH", "7500", "Materials", "50"}, {"", "", "7510", "Materials", "-50"})
+        r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.Equal("ERROR:Cost Item code 'NOSUCH' is INVALID for Project:P600", JobRun.Cell(r.Sheet, 30, 1))
+        Assert.Empty(ManufacturingTests.Records(GetType(PCProjectCostAdjustment), "Reference", "ADJ601"))
+    End Sub
+
     Private Shared Function Key(ByVal o As Object) As Long
         Return Sage.ObjectStore.Store.KeyOf(o)
     End Function
