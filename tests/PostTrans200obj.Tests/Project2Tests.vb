@@ -131,10 +131,10 @@ Public Class Project2Tests
     ''' <summary>A project with a group and a cost item is created with its budget; a second project with an unknown cost item stops the import on that row and is not created; the extract writes the first project's tree back.</summary>
     <Fact>
     Public Sub ProjectTreeImportAndExtract()
-        Dim sh = JobRun.Template("Sage200 Projects.xls", "Projects", "SAGE200PROJ", "PjPosted", "PjCRC", "PjID", "PjRoot", "PjL1", "PjL2", "PjTitle", "PjCostBudget")
+        Dim sh = JobRun.Template("Sage200 Projects.xls", "Projects", "SAGE200PROJ", "PjPosted", "PjCRC", "PjID", "PjRoot", "PjL1", "PjL2", "PjTitle", "PjCostBudget", "PjQuoteCustomer", "PjQuoteQty", "PjQuoteUnitPrice")
         CostGroupAndItem()
         Dim code = "P6" & Date.Now.ToString("HHmmssff")
-        JobRun.Rows(sh, 5, {Nothing, Nothing, Nothing, code, Nothing, Nothing, "Office refit"},
+        JobRun.Rows(sh, 5, {Nothing, Nothing, Nothing, code, Nothing, Nothing, "Office refit", Nothing, "ABC001", 2, 500},
                     {Nothing, Nothing, Nothing, Nothing, ".GRP1", Nothing, "Phase one"},
                     {Nothing, Nothing, Nothing, Nothing, Nothing, "INST6", "Installing", 250},
                     {Nothing, Nothing, Nothing, code & "B", Nothing, Nothing, "Second"},
@@ -153,10 +153,14 @@ Public Class Project2Tests
         Assert.Equal(Key(project), Key(group.PCProjectItemParentID))
         Assert.Equal(250D, CDec(item.BudgetCostValue))
         Assert.Equal("I" & Key(group) & "_" & Key(item), JobRun.Cell(sh, 7, 3))
+        Dim contract As Sage.Accounting.ProjectCosting.Billing.BillingContract = CType(project.BillingContracts, IEnumerable).Cast(Of Sage.Accounting.ProjectCosting.Billing.BillingContract)().Single()
+        Assert.Equal("ABC001", CStr(contract.Customer.Reference))
+        Assert.Equal(1000D, CDec(contract.PriceQuoted))
 
-        sh.Range("A5:H10").ClearContents()
+        sh.Range("A5:K10").ClearContents()
         JobRun.Extract("Overwrite All", "OK")
         Dim r = Enumerable.Range(5, 200).First(Function(x) JobRun.Cell(sh, x, 4) = code)
+        Assert.Equal("ABC001", JobRun.Cell(sh, r, 9))
         Assert.Equal(".GRP1", JobRun.Cell(sh, r + 1, 5))
         Assert.Equal("INST6", JobRun.Cell(sh, r + 2, 6))
         Assert.Equal("Installing", JobRun.Cell(sh, r + 2, 7))
