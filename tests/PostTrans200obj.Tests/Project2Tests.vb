@@ -164,5 +164,15 @@ Public Class Project2Tests
         Assert.Equal(".GRP1", JobRun.Cell(sh, r + 1, 5))
         Assert.Equal("INST6", JobRun.Cell(sh, r + 2, 6))
         Assert.Equal("Installing", JobRun.Cell(sh, r + 2, 7))
+
+        ' The extracted project edited: a cost item's budget changed, another item added under the group.
+        sh.Cells(r + 2, 8).Value = 300
+        JobRun.Rows(sh, r + 3, {Nothing, Nothing, Nothing, Nothing, Nothing, "INST6", "Second fit", 80})
+        seen = JobRun.Import("OK", "Yes", "Proceed", "Post Transaction")
+        Assert.Equal("UPDATED", JobRun.Cell(sh, r + 2, 1))
+        Assert.Equal("POSTED", JobRun.Cell(sh, r + 3, 1))
+        Dim children = Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostItem)).Cast(Of PCProjectCostItem)().Where(Function(c) Key(c.PCProjectItemParentID) = Key(group)).ToList()
+        Assert.Equal({300D, 80D}, children.Select(Function(c) CDec(c.BudgetCostValue)).ToArray())
+        Assert.Equal(380D, CDec(Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostGroup)).Cast(Of PCProjectCostGroup)().Single(Function(g) Key(g) = Key(group)).BudgetCostValue))
     End Sub
 End Class
