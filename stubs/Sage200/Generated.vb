@@ -1935,10 +1935,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property JournalNumber As Object
 End Class
 Public Class PCProjectCostAdjustmentItems
-Inherits Sage.ObjectStore.PersistentObject
-    Public Function Add(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
+Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.ProjectCosting.PCProjectCostAdjustmentItem)
 End Class
 Public Class PCProjectCostAdjustmentItemsFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectCostAdjustmentItemsFactory, Sage.Accounting.ProjectCosting.PCProjectCostAdjustmentItems)
@@ -1950,10 +1947,7 @@ Public Class PCProjectRevenueOpeningBalanceFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectRevenueOpeningBalanceFactory, Sage.Accounting.ProjectCosting.PCProjectRevenueOpeningBalance)
 End Class
 Public Class PCProjectRevenueAdjustmentItems
-Inherits Sage.ObjectStore.PersistentObject
-    Public Function Add(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
+Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.ProjectCosting.PCProjectRevenueAdjustmentItem)
 End Class
 Public Class PCProjectRevenueAdjustmentItemsFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectRevenueAdjustmentItemsFactory, Sage.Accounting.ProjectCosting.PCProjectRevenueAdjustmentItems)

@@ -396,6 +396,18 @@ Namespace Sage.Accounting.ProjectCosting
         End Function
     End Class
 
+    ''' <summary>Opening balance items gathered before they are handed to the adjustment.</summary>
+    Partial Public Class PCProjectCostAdjustmentItems
+        Public Sub New()
+            IsChildList = True
+        End Sub
+    End Class
+    Partial Public Class PCProjectRevenueAdjustmentItems
+        Public Sub New()
+            IsChildList = True
+        End Sub
+    End Class
+
     ''' <summary>A project cost or revenue adjustment (or opening balance): its items post together when they balance, under a journal number.</summary>
     Partial Public Class PCProjectItemAdjustmentCoordinator
         Public Sub New()
@@ -428,8 +440,8 @@ Namespace Sage.Accounting.ProjectCosting
             For Each p In Store.Props(Me.GetType())
                 If p.CanWrite AndAlso p.Name <> "ProjectAdjustmentItems" Then p.SetValue(posted, p.GetValue(Me, Nothing), Nothing)
             Next
-            Dim postedItems As New PersistentObjectCollection(Of PCProjectAdjustmentItem) With {.IsChildList = True}
-            For Each i In Items().OfType(Of PCProjectAdjustmentItem)()
+            Dim postedItems As New PersistentObjectCollection(Of PersistentObject) With {.IsChildList = True}
+            For Each i In Items()
                 postedItems.Add(i)
             Next
             posted.ProjectAdjustmentItems = postedItems

@@ -99,7 +99,7 @@ Public Class Project2Tests
         Assert.Empty(ManufacturingTests.Records(GetType(Sage.Accounting.TimesheetAndExpenses.ExpenseSheet), "Reference", "EXP601"))
     End Sub
 
-    ''' <summary>A cost adjustment moving 100 from a nominal account onto cost item INST6 of project P600 posts under a journal number; an adjustment naming an item the project lacks is refused on its row.</summary>
+    ''' <summary>A cost adjustment moving 100 from a nominal account onto cost item INST6 of project P600 posts under a journal number with its nominal journal; an adjustment naming an item the project lacks is refused on its row; a cost opening balance posts alone.</summary>
     <Fact>
     Public Sub CostAdjustmentPostsToTheProjectItem()
         JobRun.Sheet("Sage200 Projects.xls", "Projects")
@@ -122,6 +122,13 @@ Public Class Project2Tests
         r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
         Assert.Equal("ERROR:Cost Item code 'NOSUCH' is INVALID for Project:P600", JobRun.Cell(r.Sheet, 30, 1))
         Assert.Empty(ManufacturingTests.Records(GetType(PCProjectCostAdjustment), "Reference", "ADJ601"))
+
+        ' A cost opening balance of the item needs no balancing line.
+        file = TransactionTests.Book("SAGE200PROJADJ", {"THJournalType=COP", "THDate=" & TransactionTests.Today(), "THRef=OB600"}, tags, {"P600", "INST6", "7500", "Brought forward", "40"})
+        r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.True(JobRun.Cell(r.Sheet, 30, 1).StartsWith("POSTED"), String.Join(" || ", r.Seen) & " / " & JobRun.Cell(r.Sheet, 30, 1))
+        Dim ob As PCProjectCostOpeningBalance = ManufacturingTests.Records(GetType(PCProjectCostOpeningBalance), "Reference", "OB600").Last()
+        Assert.Equal(40D, CDec(CType(ob.ProjectAdjustmentItems, IEnumerable).Cast(Of PCProjectCostAdjustmentItem)().Single().GoodsValue))
     End Sub
 
     Private Shared Function Key(ByVal o As Object) As Long
