@@ -47,7 +47,7 @@ Public Class Project2Tests
         cost.Update()
     End Sub
 
-    ''' <summary>A timesheet of employee E600 on project P600 posts a time record with its cost and charge; a line naming a cost item the project lacks is reported on its row.</summary>
+    ''' <summary>A timesheet of employee E600 on project P600 posts time records with their cost and charge (the resource's rates, or a charge rate given on the line); a line naming a cost item the project lacks is reported on its row.</summary>
     <Fact>
     Public Sub TimesheetPostsTimeRecords()
         JobRun.Sheet("Sage200 Projects.xls", "Projects")
@@ -60,11 +60,15 @@ Public Class Project2Tests
         Dim r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
         Assert.StartsWith("POSTED", JobRun.Cell(r.Sheet, 30, 1))
         Assert.Equal("ERROR:No match for Project 'P600' and Project Item'NOSUCH'", JobRun.Cell(r.Sheet, 31, 1))
-        Dim rec As Sage.Accounting.TimesheetAndExpenses.TimeRecord = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Last()
-        Assert.Equal(before + 1, Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Count)
-        Assert.Equal(450D, CDec(rec.TotalCharge))
-        Assert.Equal(300D, CDec(rec.TotalCost))
-        Assert.Equal("INST6", CType(rec.ActivityItem, PCProjectCostItem).Code)
+        file = TransactionTests.Book("SAGE200PROJTIME", {"PtHProjectCode=P600"}, {"PtHWorksNumber", "PtProjectItem", "PtDate", "PtHours", "PtNarative", "PtChrgeRateType", "PtCostRateType", "PtChrgeRate"},
+                                     {"E600", "INST6", TransactionTests.Today(), "2", "Overtime", "STD", "STD", "75"})
+        r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Dim recs = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Cast(Of Sage.Accounting.TimesheetAndExpenses.TimeRecord)().Skip(before).ToList()
+        Assert.Equal(2, recs.Count)
+        Assert.Equal(450D, CDec(recs(0).TotalCharge))
+        Assert.Equal(300D, CDec(recs(0).TotalCost))
+        Assert.Equal("INST6", CType(recs(0).ActivityItem, PCProjectCostItem).Code)
+        Assert.Equal(150D, CDec(recs(1).TotalCharge))
     End Sub
 
     ''' <summary>An expense sheet of employee E600 on project P600 is saved as submitted with its mileage record and reference; an unknown expense item stops the sheet with the reason on the sheet.</summary>
