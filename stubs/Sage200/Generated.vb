@@ -518,9 +518,12 @@ Public Enum ExpenseReceiptAttachedStatusEnum
     No = 1
 End Enum
 Public Enum TimeRecordStatusEnum
-    Submitted = 0
-    Authorised = 1
-    [Complete] = 2
+    Draft = 0
+    Saved = 1
+    Submitted = 2
+    Authorised = 3
+    Rejected = 4
+    [Complete] = 5
 End Enum
 End Namespace
 
@@ -1317,7 +1320,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property PersonID As Object
     Public Property ChargeRates As Object
     Public Property CostRates As Object
-    Public Property TSHumanResource As Object
 End Class
 Public Class PersonFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PersonFactory, Sage.Accounting.People.Person)
@@ -1357,21 +1359,15 @@ End Class
 Public Class ChargeRates
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.People.ChargeRate)
 End Class
-Public Enum ChargeRate
-    ChargeRateID = 0
-    Code = 1
-    Description = 2
-    RateValue = 3
-End Enum
+Public Partial Class ChargeRate
+Inherits Sage.ObjectStore.PersistentObject
+End Class
 Public Class CostRates
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.People.CostRate)
 End Class
-Public Enum CostRate
-    CostRateID = 0
-    Code = 1
-    Description = 2
-    RateValue = 3
-End Enum
+Public Partial Class CostRate
+Inherits Sage.ObjectStore.PersistentObject
+End Class
 End Namespace
 
 Namespace Sage.Accounting.PriceBook
@@ -1646,28 +1642,18 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class ProjectHierarchyTreeCoordinator
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property PCProjectTree(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Function UpdateExcludingAttachments(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
 End Class
 Public Enum PCProjectItemTypeEnum
     Project = 0
     Group = 1
     ProjectItem = 2
     pcSubProjectTemplate = 3
-    pcProject = 4
+    pcProject = 0
     Department = 5
-    Job = 6
-    ProjectGroup = 7
+    Job = 0
+    ProjectGroup = 1
     GroupingHeader = 8
-    CostItem = 9
+    CostItem = 2
 End Enum
 Public Class PCItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -1872,8 +1858,7 @@ Inherits Sage.ObjectStore.FactoryBase(Of PCCostGroupFactory, Sage.Accounting.Pro
     End Function
 End Class
 Public Class PCProjectCostGroup
-Inherits Sage.ObjectStore.PersistentObject
-    Public Property InstanceID As Object
+Inherits Sage.Accounting.ProjectCosting.PCProjectItem
 End Class
 Public Class PCProjectCostGroupFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectCostGroupFactory, Sage.Accounting.ProjectCosting.PCProjectCostGroup)
@@ -1945,13 +1930,9 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property UseJournalNumber As Object
     Public Property ProjectAdjustmentItems As Object = New Sage.ObjectStore.DetailObject
     Public Property JournalNumber As Object
-    Public Property TotalGoodsValue As Object
 End Class
 Public Class PCProjectCostAdjustmentItems
-Inherits Sage.ObjectStore.PersistentObject
-    Public Function Add(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
+Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.ProjectCosting.PCProjectCostAdjustmentItem)
 End Class
 Public Class PCProjectCostAdjustmentItemsFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectCostAdjustmentItemsFactory, Sage.Accounting.ProjectCosting.PCProjectCostAdjustmentItems)
@@ -1963,10 +1944,7 @@ Public Class PCProjectRevenueOpeningBalanceFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectRevenueOpeningBalanceFactory, Sage.Accounting.ProjectCosting.PCProjectRevenueOpeningBalance)
 End Class
 Public Class PCProjectRevenueAdjustmentItems
-Inherits Sage.ObjectStore.PersistentObject
-    Public Function Add(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
+Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.ProjectCosting.PCProjectRevenueAdjustmentItem)
 End Class
 Public Class PCProjectRevenueAdjustmentItemsFactory
 Inherits Sage.ObjectStore.FactoryBase(Of PCProjectRevenueAdjustmentItemsFactory, Sage.Accounting.ProjectCosting.PCProjectRevenueAdjustmentItems)
@@ -2000,13 +1978,6 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class PCCostRevenueSummaryViews
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.ProjectCosting.PCCostRevenueSummaryView)
-    Public Shared Property CreateNew(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
 End Class
 Public Enum CostRevenueAnalysisEnum
     Costs = 0
@@ -2175,64 +2146,6 @@ Inherits Sage.ObjectStore.FactoryBase(Of PCProjectsFactory, Sage.Accounting.Proj
 End Class
 Public Class PCProjectTree
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property GetAllChildren(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Property RootProjectItemUniqueIdentity As Object
-    Public Function SetCostBudgetOverride(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetCostQuantity(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetCostValue(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetRevenueBudgetOverride(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetRevenueQuantity(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function SetBudgetRevenueValue(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function LoadTree(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property RootProjectItem As Object
-    Public Function RemoveNode(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Function AddNode(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property GetImmediateChildren(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Property CopyFromExistingTemplate(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Property PCProjectItem As Sage.Accounting.ProjectCosting.PCProjectItem = New Sage.Accounting.ProjectCosting.PCProjectItem
-    Public Property CopyFromExistingProject(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
 End Class
 End Namespace
 
@@ -4298,12 +4211,7 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class ExpenseSheetCoordinator
 Inherits Sage.ObjectStore.PersistentObject
-    Public Property Claimant As Object
     Public Property ExpenseClaimSheet As Object = New Sage.ObjectStore.DetailObject
-    Public Property ClaimantHumanResource As Object = New Sage.ObjectStore.DetailObject
-    Public Function UpdateExpense(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
     Public Property ClaimantSupplierDetail As Object
     Public Property CashBookEnabled As Object
     Public Property DefaultBank As Object = New Sage.ObjectStore.DetailObject
@@ -4332,9 +4240,6 @@ Inherits Sage.ObjectStore.PersistentObject
 End Class
 Public Class ActivityGroupFactory
 Inherits Sage.ObjectStore.FactoryBase(Of ActivityGroupFactory, Sage.Accounting.TimesheetAndExpenses.ActivityGroup)
-    Public Function FetchTimesheetProject(ParamArray a() As Object) As Sage.Accounting.TimesheetAndExpenses.ActivityGroup
-    Return Fetch()
-    End Function
 End Class
 Public Class ActivityItem
 Inherits Sage.ObjectStore.PersistentObject
@@ -4422,28 +4327,6 @@ Inherits Sage.ObjectStore.FactoryBase(Of TimeRecordFactory, Sage.Accounting.Time
 End Class
 Public Class TimeRecordCoordinator
 Inherits Sage.ObjectStore.PersistentObject
-    Public Shared Property CreateNew(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Function Create(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
-    Public Property HasErrors As Object
-    Public Property Errors As Object
-    Public Property TimesheetNumbers(ParamArray a() As Object) As Object
-    Get
-    Return Nothing
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
-    Public Function Amend(ParamArray a() As Object) As Object
-    Return Nothing
-    End Function
 End Class
 Public Class TimeAndExpenseUserProfile
 Inherits Sage.ObjectStore.PersistentObject
