@@ -69,6 +69,8 @@ Public Class Sage200Import_TransReciptsMatcher
         Public lineList As New SortedList(Of String, outStandingTransLine)
 
         Public Function getCriteriaFromSheet() As Boolean
+            ' A sales receipt on a transaction sheet (SR) has no receipts header: its caller sets the criteria.
+            If Not transHeaderMappings.IsHeaderTagIDMapped(20) Then Return True
 
             LastErrorPosition2 = "ImportHeaderValues THBankAccList"
             bankAccountCode_List = transHeaderMappings.GetHeaderCellValueByTagID(20)

@@ -151,9 +151,9 @@ Partial Public Class Sage200postSalePurchTrans
             n += 1
             Dim line As lineClass = kvp.Value
             Dim toProject As Boolean = (line.TLProject <> "")
-            doTaxOnInvoiceLine(TaxList, line)
             If toProject Then addToProjectList(line, ProjectList)
             If Not SIAddLines(PreFix & " line " & n & ": ", objSI, line, n, DataErrorText, TotalNetValue, toProject, setAnaysisValues) Then Return False
+            doTaxOnInvoiceLine(TaxList, line)
         Next
         SICalcTaxAnalysisValues(objSI, TaxList, DataErrorText)
         If DataErrorText <> "" Then Return False
@@ -201,9 +201,9 @@ Partial Public Class Sage200postSalePurchTrans
             n += 1
             Dim line As lineClass = kvp.Value
             Dim toProject As Boolean = (line.TLProject <> "")
-            doTaxOnInvoiceLine(TaxList, line)
             If toProject Then addToProjectList(line, ProjectList)
             If Not PIAddLines(PreFix & " line " & n & ": ", objPI, line, n, DataErrorText, TotalNetValue, toProject, setAnaysisValues) Then Return False
+            doTaxOnInvoiceLine(TaxList, line)
         Next
         PICalcTaxAnalysisValues(objPI, TaxList, DataErrorText)
         If DataErrorText <> "" Then Return False
@@ -229,11 +229,24 @@ Partial Public Class Sage200postSalePurchTrans
     End Function
 
     ''' <summary>
+    ''' SIA/PIA: the stock lines that move out (sales) or in (purchase) as adjustments once the invoice posts.
+    ''' </summary>
+    Private Function AddStockAdjustmentLines(ByRef DataErrorText As String) As Boolean
+        PIA_SIA_PostAdjustmentObj = New Sage200ImportTransPIA_SIA_PostAdjustment
+        For Each kvp As KeyValuePair(Of String, lineClass) In lines
+            PIA_SIA_PostAdjustmentObj.add(kvp.Value, DataErrorText, header.IsCustomer)
+            If DataErrorText <> "" Then Return False
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
     ''' A sales invoice or credit through the Sage 200 invoicing module (SOP invoice/credit note).
     ''' </summary>
     Public Function SI_2017_postIt(ByVal PreFix As String, ByRef DataErrorText As String, ByVal isCredit As Boolean, ByVal isOpeningBalance As Boolean) As Boolean
         Dim siInvoice As Object
         siInvoice = New SOPInvoiceCredit
+        siInvoice.InvoiceCreditType = If(isCredit, SOPInvoiceCreditTypeEnum.Credit, SOPInvoiceCreditTypeEnum.Invoice)
         Dim sopLedger As SOPLedger = Sage.Accounting.SOP.SOPLedger.CreateNew
         LastErrorPosition2 = "SI_2017_postIt " & PreFix & " header"
         If Not SI_2017_SelectCustomerAndHeader(siInvoice, DataErrorText) Then Return False

@@ -57,6 +57,7 @@ Partial Public Class Sage200postSalePurchTrans
             matcher.outStandingTrans.matchByValue = Sage200Import_TransReciptsMatcher.outStandingTransClass.matchByValueEnum.ref
 
             'only get outstanding invoices ...
+            matcher.outStandingTrans.CurrencyIDFilter_List = acc.curDB.customer.getObjByCode(header.THAccCode).SYSCurrencyID & ","
             matcher.GetOutStandingBills(Me.header.THAccCode)
 
             Dim transReceiptsClass As New Sage200Import_TransReceipts

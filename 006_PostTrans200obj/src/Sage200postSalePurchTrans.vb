@@ -100,6 +100,7 @@ Partial Public Class Sage200postSalePurchTrans
             DataErrorText = "Please Set account"
             PostTransaction_ = False
         Else
+            If header.andAdjust AndAlso Not AddStockAdjustmentLines(DataErrorText) Then Return False
 
             Select Case header.transType
 
@@ -165,6 +166,7 @@ Partial Public Class Sage200postSalePurchTrans
                     PostTransaction_ = postIt_PI("POC", DataErrorText, True, True)
 
             End Select
+            If PostTransaction_ AndAlso header.andAdjust Then PIA_SIA_PostAdjustmentObj.PostTransaction(DataErrorText, PostedRef, header.IsCustomer)
             ' Runs after every dispatched post, whether it succeeded or failed, so later
             ' lookups do not reuse cached records.
             acc.curDB.ResetCacheSoft()

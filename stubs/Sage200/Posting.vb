@@ -1088,7 +1088,11 @@ Namespace Sage.Accounting.SOP
         Protected Overrides ReadOnly Property Kind As Integer = 3
     End Class
     Partial Public Class SOPInvoiceCredit
-        Protected Overrides ReadOnly Property Kind As Integer = 8
+        Protected Overrides ReadOnly Property Kind As Integer
+            Get
+                Return If(CInt(If(InvoiceCreditType, SOPInvoiceCreditTypeEnum.Invoice)) = SOPInvoiceCreditTypeEnum.Credit, 9, 8)
+            End Get
+        End Property
     End Class
 
     Partial Public Class SOPLedger
