@@ -1,0 +1,75 @@
+Imports Xunit
+Imports EngineTests.TransactionTests
+
+''' <summary>Further SAGE200TRANS document types and line types, and SAGE200TRANSADJ movements, imported behind the licence check.</summary>
+Public Class Transaction3Tests
+
+    Private Shared Function Stock() As Decimal
+        Return Rows(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) CStr(b.GetField("BinName")) = "Unspecified").Sum(Function(b) CDec(b.GetField("ConfirmedQtyInStock")))
+    End Function
+
+    Private Shared Function Sales() As List(Of Sage.Accounting.SalesLedger.Views.TransactionEnquiryView)
+        Return Rows(Of Sage.Accounting.SalesLedger.Views.TransactionEnquiryView)().Cast(Of Sage.Accounting.SalesLedger.Views.TransactionEnquiryView)().ToList()
+    End Function
+
+    ''' <summary>Sets one of the sheet's A1 settings in a workbook file.</summary>
+    Private Shared Sub Setting(ByVal file As String, ByVal id As Integer, ByVal value As String)
+        Dim x = IO.File.ReadAllText(file)
+        Dim a = x.IndexOf("&lt;settings&gt;") + 16, b = x.IndexOf("&lt;/settings&gt;")
+        Dim parts = x.Substring(a, b - a).Split(","c)
+        parts(id) = value
+        IO.File.WriteAllText(file, x.Substring(0, a) & String.Join(",", parts) & x.Substring(b))
+    End Sub
+
+    ''' <summary>
+    ''' Invoices that adjust stock (SIA, PIA) and invoicing-module invoices and credits (SIM, SCM) post to the ledger with
+    ''' their tax and move the stock lines' quantity; a second transaction with an unknown stock item is refused while the first posts.
+    ''' </summary>
+    <Theory>
+    <InlineData("SIA", "ABC001", -2, False)>
+    <InlineData("PIA", "SUP001", 2, False)>
+    <InlineData("SIM", "ABC001", -2, False)>
+    <InlineData("SCM", "ABC001", 2, False)>
+    <InlineData("SI", "ABC001", -2, True)>
+    Public Sub InvoicesThatMoveStockPost(ByVal type As String, ByVal account As String, ByVal moved As Integer, ByVal invoicingModule As Boolean)
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Dim before = Stock()
+        Dim file = Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & Today()}, {"THCustRef", "THAccCode", "TLStock", "TLDesc", "TLLoc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                            {"T1-" & type, account, "WIDGET01", "Widget", "HOME", "2", "9", "1", "4000"}, {"T1-" & type, account, "", "Carriage", "", "1", "15", "1", "4000"},
+                            {"T2-" & type, "NOBODY", "WIDGET01", "Widget", "HOME", "1", "9", "1", "4000"})
+        If invoicingModule Then Setting(file, 59, "T") ' SI through the invoicing module
+        Dim r = Import(file, "Post Transaction", "Cancel", "OK")
+        Assert.StartsWith("POSTED", Cell(r.Sheet, 30, 1))
+        Assert.StartsWith("POSTED", Cell(r.Sheet, 31, 1))
+        Assert.Equal("ERROR:INVALID Account", Cell(r.Sheet, 32, 1))
+        Assert.Contains(r.Seen, Function(m) m.Contains("Cannot find account 'NOBODY'"))
+        Assert.Equal(before + moved, Stock())
+        Dim gross = If(type = "PIA", CDec(Rows(Of Sage.ObjectStore.PurchaseLedgerEntry)().Cast(Of Sage.ObjectStore.PurchaseLedgerEntry)().Last().DocumentGrossValue), CDec(Sales().Last().DocumentGrossValue))
+        Assert.Equal(If(type = "SCM", -39.6D, 39.6D), gross)
+    End Sub
+    ''' <summary>
+    ''' Sales receipts (SR) naming an invoice by reference in THSpareText1 post to the bank and allocate to it, one naming no outstanding
+    ''' invoice is refused with the code's message; a payment on account (SPOA) posts unallocated.
+    ''' </summary>
+    <Fact>
+    Public Sub ReceiptsAllocateAndPaymentsOnAccountPost()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=INV-A"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                    {"ABC001", "Fitting", "1", "100", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Dim invoice = Sales().Last()
+        Dim bank = Entries("1200").Count
+        Dim rows As New List(Of String)
+        For Each t In {"SR|50|REF~INV-A", "SR|40|REF~INV-NONE", "SPOA|30|"}
+            Dim p = t.Split("|"c)
+            Dim file = Book("SAGE200TRANS", {"THTransactionType=" & p(0), "THTransDate=" & Today(), "THBankAcc=1200", "THPayAmt=" & p(1), "THPayRef=BACS-" & p(1), "THSpareText1=" & p(2)}, {"THAccCode", "TLDesc"}, {"ABC001", "Receipt"})
+            IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("REF~", "REF="))
+            Dim r = Import(file, "Post Transaction", "Cancel", "OK")
+            rows.Add(Cell(r.Sheet, 30, 1))
+            If p(1) = "40" Then Assert.Contains(r.Seen, Function(m) m.Contains("Cannot match '40' is it outstanding?"))
+        Next
+        Assert.StartsWith("POSTED:SR", rows(0))
+        Assert.DoesNotContain("POSTED", rows(1))
+        Assert.StartsWith("POSTED:RC:", rows(2))
+        Assert.Equal(70D, CDec(invoice.DocumentOutstandingValue))
+        Assert.Equal(New Decimal() {50D, 30D}, Entries("1200").Skip(bank).Select(Function(e) CDec(e.GoodsValueInBaseCurrency)).ToArray())
+    End Sub
+End Class
