@@ -72,4 +72,38 @@ Public Class Transaction3Tests
         Assert.Equal(70D, CDec(invoice.DocumentOutstandingValue))
         Assert.Equal(New Decimal() {50D, 30D}, Entries("1200").Skip(bank).Select(Function(e) CDec(e.GoodsValueInBaseCurrency)).ToArray())
     End Sub
+    ''' <summary>An additional charge "CARR" on each side (the purchase list is keyed by name, its look-up by code).</summary>
+    Private Shared Sub Charges()
+        If Rows(Of Sage.Accounting.SOP.SOPAdditionalCharge)().Count > 0 Then Return
+        Dim tax = New Sage.Accounting.TaxModule.TaxCodes().Cast(Of Sage.Accounting.TaxModule.TaxCode)().First(Function(t) CStr(t.Code) = "1")
+        Dim nom = New Sage.Accounting.NominalLedger.NominalCodes().Cast(Of Sage.Accounting.NominalLedger.NominalCode)().First(Function(n) n.Reference = "4010").NLNominalAccount
+        Call New Sage.Accounting.SOP.SOPAdditionalCharge With {.Code = "CARR", .Name = "Carriage", .TaxCode = tax, .NominalCodeDbKey = nom}.Update()
+        Dim p As New Sage.Accounting.POP.POPAdditionalCharge With {.Name = "CARR", .TaxCode = tax, .NominalCodeDbKey = nom}
+        p.SetField("Code", "CARR")
+        p.Update()
+    End Sub
+
+    ''' <summary>
+    ''' Sales and purchase orders keep stock, priced free-text, comment and additional-charge lines (from a line and from the header)
+    ''' as lines of their kind; an unknown charge type is refused with the code's message.
+    ''' </summary>
+    <Theory>
+    <InlineData("SO", "ABC001", "SOPStandardItemLine SOPFreeTextLine SOPCommentLine SOPAdditionalChargeLine SOPAdditionalChargeLine")>
+    <InlineData("PO", "SUP001", "POPStandardItemLine POPFreeTextLine POPCommentLine POPAdditionalChargeLine POPAdditionalChargeLine")>
+    Public Sub DocumentLinesKeepTheirKind(ByVal type As String, ByVal account As String, ByVal kinds As String)
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Charges()
+        Dim sheet = Function(charge As String) Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & Today(), "THAddChType1=CARR", "THAddChNet1=7"},
+                                                    {"THAccCode", "TLStock", "TLDesc", "TLLoc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "TLLineType", "TLAddChType"},
+                                                    {account, "WIDGET01", "Widget", "HOME", "2", "9", "1", "4000", "", ""}, {account, "", "Fitting", "", "1", "20", "1", "4010", "FS", ""},
+                                                    {account, "", "Deliver to rear door", "", "", "", "", "", "", ""}, {account, "", "Carriage", "", "1", "12", "", "", "", charge})
+        Dim r = Import(sheet("CARR"), "Post Transaction", "Cancel", "OK")
+        Dim doc As Object = If(type = "SO", Rows(Of Sage.Accounting.SOP.SOPOrder)(), Rows(Of Sage.Accounting.POP.POPOrder)()).Last()
+        Assert.Equal("POSTED:" & CStr(doc.DocumentNo) & "_3", Cell(r.Sheet, 32, 1))
+        Assert.Equal(kinds, String.Join(" ", CType(doc.Lines, IEnumerable).Cast(Of Object)().Select(Function(l) l.GetType().Name)))
+        Assert.Equal(57D, CDec(doc.TotalNetValue))
+        r = Import(sheet("NOPE"), "Post Transaction", "Cancel", "OK")
+        Assert.Contains(r.Seen, Function(m) m.Contains("Additional Charge is invalid (Records must have a CODE+NAME).  Valid codes are:CARR in cell K33"))
+        Assert.DoesNotContain("POSTED", Cell(r.Sheet, 30, 1))
+    End Sub
 End Class
