@@ -570,25 +570,28 @@ Namespace Sage.Accounting
         ''' <summary>Adds a bin to the item's holding in a warehouse (binName, warehouse[, default]).</summary>
         Public Function AddLocation(ParamArray a() As Object) As Object
             pendingBins.Add(a)
-            If Not IsNew Then SavePending()
+            If Not IsNew Then Return SavePending()
             Return Nothing
         End Function
         Public Overrides Sub Update(ParamArray args() As Object)
             MyBase.Update(args)
             SavePending()
         End Sub
-        Private Sub SavePending()
+        ''' <summary>Saves the holdings and bins added while new; returns the last bin added.</summary>
+        Private Function SavePending() As Object
             For Each w In pendingWarehouses
                 If w.IsNew Then w.Update()
             Next
             pendingWarehouses.Clear()
+            Dim added As Object = Nothing
             For Each b In pendingBins
                 Dim wh = Store.KeyOf(b(1))
                 Dim wi = Warehouses.FirstOrDefault(Function(x) Store.KeyOf(x.Warehouse) = wh)
-                If wi IsNot Nothing Then wi.AddBin(b(0))
+                If wi IsNot Nothing Then added = wi.AddBin(b(0))
             Next
             pendingBins.Clear()
-        End Sub
+            Return added
+        End Function
     End Class
 End Namespace
 

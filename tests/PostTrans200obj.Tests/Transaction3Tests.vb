@@ -106,4 +106,36 @@ Public Class Transaction3Tests
         Assert.Contains(r.Seen, Function(m) m.Contains("Additional Charge is invalid (Records must have a CODE+NAME).  Valid codes are:CARR in cell K33"))
         Assert.DoesNotContain("POSTED", Cell(r.Sheet, 30, 1))
     End Sub
+    Private Shared Function Bin(ByVal warehouse As String, ByVal name As String) As Decimal
+        Return Rows(Of Sage.Accounting.Stock.BinItem)().Cast(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) b.Warehouse IsNot Nothing AndAlso b.Warehouse.Name = warehouse AndAlso CStr(b.BinName) = name).Sum(Function(b) b.ConfirmedQtyInStock)
+    End Function
+
+    ''' <summary>
+    ''' Movements with a contra location transfer stock between warehouses and bins; with the sheet's switches on, the holding in a
+    ''' new warehouse and a new bin are created as the stock arrives; a transfer from a bin the item does not have is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub TransfersBetweenWarehousesAndBins()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Dim yard As New Sage.Accounting.Stock.Warehouses
+        If yard("YARD") Is Nothing Then Call New Sage.Accounting.Stock.Warehouse With {.Name = "YARD", .Description = "Yard"}.Update()
+        Dim home = Bin("HOME", "Unspecified"), yardBefore = Bin("YARD", "Unspecified"), b2 = Bin("HOME", "B2")
+        Dim rows As New List(Of String)
+        For Each t In {"AI|YARD|Unspecified|HOME|Unspecified|4", "AI|HOME|B2|HOME|Unspecified|3", "AO|HOME|B2|YARD|Unspecified|1", "AO|HOME|B7|YARD|Unspecified|1"}
+            Dim p = t.Split("|"c)
+            Dim file = Book("SAGE200TRANSADJ", {"THAdjType=" & p(0), "THTranRef=MOVE"}, {"TLStock", "TLDesc", "TLLoc", "TLBin", "TLContraLoc", "TLContraBin", "TLQty"}, {"WIDGET01", "Widget", p(1), p(2), p(3), p(4), p(5)})
+            Setting(file, 61, "T") ' create bins if need be
+            Setting(file, 71, "T") ' create the item's warehouse holding if need be
+            Dim r = Import(file, "Post Transaction", "Cancel", "OK", "Proceed")
+            rows.Add(Cell(r.Sheet, 30, 1))
+            If p(2) = "B7" Then Assert.Contains(r.Seen, Function(m) m.Contains("Invalid item Location 'HOME' and Bin 'B7'"))
+        Next
+        Assert.StartsWith("POSTED", rows(0))
+        Assert.StartsWith("POSTED", rows(1))
+        Assert.StartsWith("POSTED", rows(2))
+        Assert.DoesNotContain("POSTED", rows(3))
+        Assert.Equal(home - 7, Bin("HOME", "Unspecified"))
+        Assert.Equal(b2 + 2, Bin("HOME", "B2"))
+        Assert.Equal(yardBefore + 5, Bin("YARD", "Unspecified"))
+    End Sub
 End Class
