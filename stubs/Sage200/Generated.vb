@@ -3719,7 +3719,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Sub New(ParamArray args() As Object)
     Bag("Args") = args
     End Sub
-    Public Property STKTraceItemBatchAttributes As Object
+    Public Property STKTraceItemBatchAttributes As Object = New List(Of Sage.Accounting.Stock.STKTraceItemBatchAttribute)
     Public Property ProductGroup As Sage.Accounting.Stock.ProductGroup = New Sage.Accounting.Stock.ProductGroup
 End Class
 Public Class STKTraceItemBatchAttribute

@@ -666,7 +666,14 @@ Namespace Sage.Accounting.Stock
         Public Property StockNominalCode As Object
         Public Property PLNominalCode As Object
         Public Property DefaultNarrative As Object
-        Public ReadOnly Property TraceableAdjustment As New TraceableGoodsInAdjustment
+        Private ReadOnly traceable As New TraceableGoodsInAdjustment
+        ''' <summary>The serial/batch numbers of this movement (they know the movement, whose item Populate lists).</summary>
+        Public ReadOnly Property TraceableAdjustment As TraceableGoodsInAdjustment
+            Get
+                traceable.Bag("Activity") = Me
+                Return traceable
+            End Get
+        End Property
         Public Property AnalysisCode1 As String = ""
         Public Property AnalysisCode2 As String = ""
         Public Property AnalysisCode3 As String = ""
@@ -708,7 +715,14 @@ Namespace Sage.Accounting.Stock
 
     ''' <summary>Moves a quantity from one bin to another.</summary>
     Partial Public Class LocationMovementTransfer
-        Public ReadOnly Property TraceableAdjustment As New TraceableGoodsInAdjustment
+        Private ReadOnly traceable As New TraceableGoodsInAdjustment
+        ''' <summary>The serial/batch numbers of this movement (they know the movement, whose item Populate lists).</summary>
+        Public ReadOnly Property TraceableAdjustment As TraceableGoodsInAdjustment
+            Get
+                traceable.Bag("Activity") = Me
+                Return traceable
+            End Get
+        End Property
         Public Overrides Sub Post(ParamArray args() As Object)
             Dim qty = Posting.Num(TransferQuantity)
             If qty <= 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The quantity must be greater than zero.")

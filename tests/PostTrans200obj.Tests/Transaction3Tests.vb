@@ -57,18 +57,18 @@ Public Class Transaction3Tests
                     {"ABC001", "Fitting", "1", "100", "1", "4000"}), "Post Transaction", "Cancel", "OK")
         Dim invoice = Sales().Last()
         Dim bank = Entries("1200").Count
-        Dim rows As New List(Of String)
+        Dim status As New List(Of String)
         For Each t In {"SR|50|REF~INV-A", "SR|40|REF~INV-NONE", "SPOA|30|"}
             Dim p = t.Split("|"c)
             Dim file = Book("SAGE200TRANS", {"THTransactionType=" & p(0), "THTransDate=" & Today(), "THBankAcc=1200", "THPayAmt=" & p(1), "THPayRef=BACS-" & p(1), "THSpareText1=" & p(2)}, {"THAccCode", "TLDesc"}, {"ABC001", "Receipt"})
             IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("REF~", "REF="))
             Dim r = Import(file, "Post Transaction", "Cancel", "OK")
-            rows.Add(Cell(r.Sheet, 30, 1))
+            status.Add(Cell(r.Sheet, 30, 1))
             If p(1) = "40" Then Assert.Contains(r.Seen, Function(m) m.Contains("Cannot match '40' is it outstanding?"))
         Next
-        Assert.StartsWith("POSTED:SR", rows(0))
-        Assert.DoesNotContain("POSTED", rows(1))
-        Assert.StartsWith("POSTED:RC:", rows(2))
+        Assert.StartsWith("POSTED:SR", status(0))
+        Assert.DoesNotContain("POSTED", status(1))
+        Assert.StartsWith("POSTED:RC:", status(2))
         Assert.Equal(70D, CDec(invoice.DocumentOutstandingValue))
         Assert.Equal(New Decimal() {50D, 30D}, Entries("1200").Skip(bank).Select(Function(e) CDec(e.GoodsValueInBaseCurrency)).ToArray())
     End Sub
@@ -120,22 +120,64 @@ Public Class Transaction3Tests
         Dim yard As New Sage.Accounting.Stock.Warehouses
         If yard("YARD") Is Nothing Then Call New Sage.Accounting.Stock.Warehouse With {.Name = "YARD", .Description = "Yard"}.Update()
         Dim home = Bin("HOME", "Unspecified"), yardBefore = Bin("YARD", "Unspecified"), b2 = Bin("HOME", "B2")
-        Dim rows As New List(Of String)
+        Dim status As New List(Of String)
         For Each t In {"AI|YARD|Unspecified|HOME|Unspecified|4", "AI|HOME|B2|HOME|Unspecified|3", "AO|HOME|B2|YARD|Unspecified|1", "AO|HOME|B7|YARD|Unspecified|1"}
             Dim p = t.Split("|"c)
             Dim file = Book("SAGE200TRANSADJ", {"THAdjType=" & p(0), "THTranRef=MOVE"}, {"TLStock", "TLDesc", "TLLoc", "TLBin", "TLContraLoc", "TLContraBin", "TLQty"}, {"WIDGET01", "Widget", p(1), p(2), p(3), p(4), p(5)})
             Setting(file, 61, "T") ' create bins if need be
             Setting(file, 71, "T") ' create the item's warehouse holding if need be
             Dim r = Import(file, "Post Transaction", "Cancel", "OK", "Proceed")
-            rows.Add(Cell(r.Sheet, 30, 1))
+            status.Add(Cell(r.Sheet, 30, 1))
             If p(2) = "B7" Then Assert.Contains(r.Seen, Function(m) m.Contains("Invalid item Location 'HOME' and Bin 'B7'"))
         Next
-        Assert.StartsWith("POSTED", rows(0))
-        Assert.StartsWith("POSTED", rows(1))
-        Assert.StartsWith("POSTED", rows(2))
-        Assert.DoesNotContain("POSTED", rows(3))
+        Assert.StartsWith("POSTED", status(0))
+        Assert.StartsWith("POSTED", status(1))
+        Assert.StartsWith("POSTED", status(2))
+        Assert.DoesNotContain("POSTED", status(3))
         Assert.Equal(home - 7, Bin("HOME", "Unspecified"))
         Assert.Equal(b2 + 2, Bin("HOME", "B2"))
         Assert.Equal(yardBefore + 5, Bin("YARD", "Unspecified"))
+    End Sub
+    ''' <summary>A traceable stock item (batch 3, serial 4) held in HOME, made once.</summary>
+    Private Shared Function Traceable(ByVal code As String, ByVal kind As Integer) As Sage.Accounting.Stock.StockItem
+        Dim items As New Sage.Accounting.Stock.StockItems
+        Dim s = items.Cast(Of Sage.Accounting.Stock.StockItem)().FirstOrDefault(Function(i) i.Code = code)
+        If s IsNot Nothing Then Return s
+        Dim widget = items.Cast(Of Sage.Accounting.Stock.StockItem)().First(Function(i) i.Code = "WIDGET01")
+        s = New Sage.Accounting.Stock.StockItem With {.Code = code, .Name = code}
+        For Each f In {"ProductGroup", "TaxCode"}
+            s.SetField(f, widget.GetField(f))
+        Next
+        s.SetField("TraceableType", kind)
+        s.Update()
+        Dim warehouses As New Sage.Accounting.Stock.Warehouses
+        Dim holding = s.Warehouses.AddNew()
+        holding.Item = s
+        holding.Warehouse = warehouses("HOME")
+        holding.Update()
+        Return s
+    End Function
+
+    ''' <summary>
+    ''' Batch and serial items come in with their numbers and go out by them, the bin and the numbers' free stock following;
+    ''' a movement out naming a number the item does not have is refused with the code's message.
+    ''' </summary>
+    <Theory>
+    <InlineData("BATCH01", 3, "B100", 10, "B100", 4, "B999", "ERROR:Cannot find Batch No B999")>
+    <InlineData("SERIAL01", 4, "S1,S2,S3", 3, "S2", 1, "S9", "ERROR:Cannot find Serial no:S9")>
+    Public Sub TraceableItemsMoveByTheirNumbers(ByVal code As String, ByVal kind As Integer, ByVal numbersIn As String, ByVal qtyIn As Integer, ByVal numberOut As String, ByVal qtyOut As Integer, ByVal unknown As String, ByVal refused As String)
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Dim item = Traceable(code, kind)
+        Dim status As New List(Of String)
+        For Each t In {"AI|" & numbersIn & "|" & qtyIn, "AO|" & numberOut & "|" & qtyOut, "AO|" & unknown & "|1"}
+            Dim p = t.Split("|"c)
+            Dim r = Import(Book("SAGE200TRANSADJ", {"THAdjType=" & p(0), "THTranRef=TRACE"}, {"TLStock", "TLDesc", "TLLoc", "TLQty", "TLCost", "TLBatSerial"}, {code, code, "HOME", p(2), "2", p(1)}), "Post Transaction", "Cancel", "OK")
+            status.Add(Cell(r.Sheet, 30, 1))
+        Next
+        Assert.Equal({"POSTED:TRACE", "POSTED:TRACE", refused}, status.ToArray())
+        Dim numbers = Rows(Of Sage.Accounting.Stock.TraceableItem)().Cast(Of Sage.Accounting.Stock.TraceableItem)().Where(Function(n) Sage.ObjectStore.Store.KeyOf(n.StockItem) = Sage.ObjectStore.Store.KeyOf(item)).ToList()
+        Assert.Equal(numbersIn.Split(","c), numbers.Select(Function(n) CStr(n.IdentificationNo)).ToArray())
+        Assert.Equal(CDec(qtyIn - qtyOut), numbers.Sum(Function(n) CDec(n.FreeStockAvailable)))
+        Assert.Equal(CDec(qtyIn - qtyOut), item.Warehouses.Cast(Of Sage.Accounting.Stock.PersistentWarehouseItem)().Sum(Function(w) w.ConfirmedQtyInStock))
     End Sub
 End Class
