@@ -194,13 +194,13 @@ Public Class TransactionTests
         Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=INV-R"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                     {"ABC001", "Fitting", "1", "77", "1", "4000"}), "Post Transaction", "Cancel", "OK")
         Dim receipt = Function() Book("SAGE200TRANSRECEIPT", {"THMatchMode=VALUE", "THBankAccList=GBP,1200", "THTolerance=1"}, {"TLAccount", "TLPayDate", "TLRef", "TLNet", "TLDetails", "TLMatchURN"},
-                           {"ABC001", Today(), "BACS1", "77", "Receipt", "77"})
+                           {"ABC001", Today(), "BACS1", "92.4", "Receipt", "92.4"}) ' the invoice's gross: 77 and 20% tax
         Dim r = Import(receipt(), "Post Transaction", "OK")
         Assert.StartsWith("POSTED RcURN:", Cell(r.Sheet, 30, 1))
         Dim debtors = Path.Combine(EngineHost.WorkingDirectory, "DebtorsList.csv")
         If IO.File.Exists(debtors) Then IO.File.Delete(debtors)
         r = Import(receipt(), "Post Transaction", "OK", "Yes")
-        Assert.Equal("ERROR:Cannot match: '77' is it outstanding?", Cell(r.Sheet, 30, 1))
+        Assert.Equal("ERROR:Cannot match: '92' is it outstanding?", Cell(r.Sheet, 30, 1))
         Assert.Contains(r.Seen, Function(s) s.Contains("Matching errors occured."))
         Assert.StartsWith("""EntryType""", IO.File.ReadAllText(debtors))
         Assert.DoesNotContain("INV-R", IO.File.ReadAllText(debtors)) ' allocated, so no longer outstanding
@@ -215,7 +215,7 @@ Public Class TransactionTests
             Dim row = 30 + refs.IndexOf("INV-X")
             Assert.True(row >= 30, "invoice extracted")
             Assert.StartsWith("ABC001", Cell(ws, row, 2))
-            Assert.Equal("33", Cell(ws, row, 4))
+            Assert.Equal("39.6", Cell(ws, row, 4))
         End Using
     End Sub
     ''' <summary>The Extract button: a nominal journal sheet says extract is not possible.</summary>
