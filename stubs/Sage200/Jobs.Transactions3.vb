@@ -13,3 +13,21 @@ Namespace Sage.Accounting.Stock
         End Property
     End Class
 End Namespace
+
+Namespace Sage.ObjectStore
+    Partial Public Module Posting
+        ''' <summary>Units of the document's currency that one unit of base currency buys: its currency coordinator's defined rate, 1 when none is set.</summary>
+        Public Function DocumentRate(instr As Object) As Decimal
+            Dim r = Num(Member(Member(instr, "CurrencyCoordinator"), "DefinedCurrencyFromRate"))
+            Return If(r <= 0, 1D, r)
+        End Function
+
+        ''' <summary>Journal lines (spec, value, narrative) turned from the document's currency into base currency.</summary>
+        Public Function ToBase(lines As List(Of Object()), rate As Decimal) As List(Of Object())
+            For Each l In lines
+                l(1) = Math.Round(CDec(l(1)) / rate, 2)
+            Next
+            Return lines
+        End Function
+    End Module
+End Namespace

@@ -405,7 +405,7 @@ Namespace Sage.Accounting.SalesLedger
             Dim net = Posting.Num(Posting.Member(instr, "NetValue"))
             Dim urn = Posting.NextUrn()
             Dim v = Posting.SalesEntry(Posting.Member(instr, "Customer"), 1, CStr(Posting.Member(instr, "InstrumentNo")), CStr(Posting.Member(instr, "SecondReferenceNo")),
-                                       Posting.Member(instr, "InstrumentDate"), Nothing, -net, 0, 1D, urn, {New Object() {bankSpec, net, "Receipt"}})
+                                       Posting.Member(instr, "InstrumentDate"), Nothing, -net, 0, Posting.DocumentRate(instr), urn, Posting.ToBase(New List(Of Object()) From {New Object() {bankSpec, net, "Receipt"}}, Posting.DocumentRate(instr)))
             Posting.Member(instr, "PostingReference").URN = urn
             instr.SetField("ActualPostedAccountEntryID", v.Id.ToString(CultureInfo.InvariantCulture))
             Store.Current.Save(instr)
@@ -917,8 +917,8 @@ Namespace Sage.Accounting.SalesLedger
             Dim tax = Posting.Num(TaxValue)
             If tax <> 0 Then lines.Add(New Object() {Posting.ControlNominal(Sage.Accounting.ControlNominalCodeTypeEnum.OutputTaxAccount), sign * tax, "Tax"})
             If lines.Count = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The invoice has no value.")
-            Dim urn = Posting.NextUrn()
-            Posting.SalesEntry(Customer, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, -sign * Posting.Num(NetValue), -sign * tax, 1D, urn, lines)
+            Dim urn = Posting.NextUrn(), rate = Posting.DocumentRate(Me)
+            Posting.SalesEntry(Customer, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, -sign * Posting.Num(NetValue), -sign * tax, rate, urn, Posting.ToBase(lines, rate))
             PostingReference.URN = urn
             Store.Current.Save(Me)
         End Sub
@@ -954,7 +954,7 @@ Namespace Sage.Accounting.PurchaseLedger
             If tax <> 0 Then lines.Add(New Object() {Posting.ControlNominal(Sage.Accounting.ControlNominalCodeTypeEnum.InputTaxAccount), sign * tax, "Tax"})
             If lines.Count = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The invoice has no value.")
             Dim urn = Posting.NextUrn()
-            Posting.PurchaseEntry(Supplier, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, sign * Posting.Num(NetValue), sign * tax, urn, lines)
+            Posting.PurchaseEntry(Supplier, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, sign * Posting.Num(NetValue), sign * tax, urn, Posting.ToBase(lines, Posting.DocumentRate(Me)))
             PostingReference.URN = urn
             Store.Current.Save(Me)
         End Sub

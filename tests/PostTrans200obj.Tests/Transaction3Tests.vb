@@ -180,4 +180,30 @@ Public Class Transaction3Tests
         Assert.Equal(CDec(qtyIn - qtyOut), numbers.Sum(Function(n) CDec(n.FreeStockAvailable)))
         Assert.Equal(CDec(qtyIn - qtyOut), item.Warehouses.Cast(Of Sage.Accounting.Stock.PersistentWarehouseItem)().Sum(Function(w) w.ConfirmedQtyInStock))
     End Sub
+    ''' <summary>
+    ''' An invoice to a customer trading in euros keeps its euro values on the account and posts the nominal ledger in base
+    ''' currency at the company's rate (1.15 euros to the pound).
+    ''' </summary>
+    <Fact>
+    Public Sub ForeignCurrencyInvoicePostsAtTheRate()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Dim customers As New Sage.Accounting.SalesLedger.Customers
+        If customers.Cast(Of Sage.Accounting.SalesLedger.Customer)().All(Function(c) c.Reference <> "EUR001") Then
+            Dim abc = customers.Cast(Of Sage.Accounting.SalesLedger.Customer)().First(Function(c) c.Reference = "ABC001")
+            Dim euro As New Sage.Accounting.SalesLedger.Customer With {.Reference = "EUR001", .Name = "Quai Menuiserie SARL"}
+            For Each f In {"CountryCode", "DefaultTaxCode", "CreditLimit"}
+                euro.SetField(f, abc.GetField(f))
+            Next
+            euro.SetField("SYSCurrencyID", 3L) ' the euro
+            euro.Update()
+        End If
+        Dim before = Entries("4010").Count
+        Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=EU-1"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                            {"EUR001", "Fitting", "1", "115", "1", "4010"}), "Post Transaction", "Cancel", "OK")
+        Assert.Equal("POSTED:EU-1_1", Cell(r.Sheet, 30, 1))
+        Dim invoice = Sales().Last()
+        Assert.Equal(138D, CDec(invoice.DocumentGrossValue))
+        Assert.Equal(1.15D, CDec(invoice.DocumentToBaseCurrencyRate))
+        Assert.Equal(-100D, CDec(Entries("4010").Skip(before).Single().GoodsValueInBaseCurrency))
+    End Sub
 End Class
