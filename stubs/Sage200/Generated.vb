@@ -31,7 +31,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property CountryOfOrigin As Object
     Public Property NominalCodes(ParamArray a() As Object) As Object
     Get
-    Return Nothing
+    Return If(a Is Nothing OrElse a.Length = 0, Nothing, Sage.ObjectStore.Posting.UsageNominal(Me, a(0)))
     End Get
     Set(v As Object)
     End Set

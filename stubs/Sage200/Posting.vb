@@ -517,6 +517,7 @@ Namespace Sage.ObjectStore
                     v.Bag("UseForSalesTrading") = True
                 End Sub)
             RegisterPeriods()
+            RegisterProjectViews()
         End Sub
 
         ''' <summary>One view row per stored record of a kind, carrying the record's columns and what the view adds.</summary>

@@ -206,4 +206,42 @@ Public Class Transaction3Tests
         Assert.Equal(1.15D, CDec(invoice.DocumentToBaseCurrencyRate))
         Assert.Equal(-100D, CDec(Entries("4010").Skip(before).Single().GoodsValueInBaseCurrency))
     End Sub
+    ''' <summary>
+    ''' A project issue (PI) takes stock out of its bin against a project's cost item and records the movement on it; an issue to a
+    ''' cost item the project does not have is refused on its row.
+    ''' </summary>
+    <Fact>
+    Public Sub IssueToProject()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        If Rows(Of Sage.Accounting.ProjectCosting.PCProject)().Count = 0 Then
+            Dim config = Sage.Accounting.TimesheetAndExpenses.TimesheetsConfigFactory.Factory.Fetch()
+            config.AllowTimesheetUserEntry = True
+            config.Update()
+            Dim project As New Sage.Accounting.ProjectCosting.PCProject With {.Code = "P100", .Title = "Harbour shopfit"}
+            project.Update()
+            Dim materials As New Sage.Accounting.ProjectCosting.PCProjectCostItem With {.Code = "MAT", .Title = "Materials", .PCProjectItemParentID = project.PrimaryKey.GetDbKey()}
+            materials.SetField("Description", "Materials")
+            materials.Update()
+            Dim widget = New Sage.Accounting.Stock.StockItems().Cast(Of Sage.Accounting.Stock.StockItem)().First(Function(i) i.Code = "WIDGET01")
+            For Each usage In {"0|1100", "3|5000"}
+                Dim u = usage.Split("|"c)
+                Dim n As New Sage.Accounting.Stock.StockItemNominalCode With {.NominalUsageType = CInt(u(0))}
+                n.SetField("StockItem", widget)
+                n.NominalCode = New Sage.Accounting.NominalLedger.NominalCodes().Cast(Of Sage.Accounting.NominalLedger.NominalCode)().First(Function(x) x.Reference = u(1))
+                n.Update()
+            Next
+        End If
+        Dim before = Bin("HOME", "Unspecified")
+        Dim status As New List(Of String)
+        For Each item In {"MAT", "LAB"}
+            Dim r = Import(Book("SAGE200TRANSADJ", {"THAdjType=PI", "THTranRef=JOB-" & item}, {"TLStock", "TLDesc", "TLLoc", "TLQty", "TLProject", "TLProjectItem"}, {"WIDGET01", "Widget", "HOME", "6", "P100", item}), "Post Transaction", "Cancel", "OK")
+            status.Add(Cell(r.Sheet, 30, 1))
+        Next
+        Assert.StartsWith("POSTED", status(0))
+        Assert.StartsWith("ERROR:ProjectItem is invalid.  Valid codes are:P100/MAT", status(1))
+        Assert.Equal(before - 6, Bin("HOME", "Unspecified"))
+        Dim movement = Rows(Of Sage.Accounting.ProjectCosting.PCProjectStockMovement)().Last()
+        Assert.Equal("MAT", CStr(Sage.ObjectStore.Posting.Member(movement.GetField("CostItem"), "Code")))
+        Assert.Equal(6D, CDec(movement.GetField("Quantity")))
+    End Sub
 End Class
