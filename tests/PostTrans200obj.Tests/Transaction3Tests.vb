@@ -4,8 +4,14 @@ Imports EngineTests.TransactionTests
 ''' <summary>Further SAGE200TRANS document types and line types, and SAGE200TRANSADJ movements, imported behind the licence check.</summary>
 Public Class Transaction3Tests
 
-    Private Shared Function Stock() As Decimal
-        Return Rows(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) CStr(b.GetField("BinName")) = "Unspecified").Sum(Function(b) CDec(b.GetField("ConfirmedQtyInStock")))
+    ''' <summary>Opens the company as an import does (a run cancelled on its summary), so that records can be made before the runs.</summary>
+    Private Shared Sub Connect()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+    End Sub
+
+    ''' <summary>The stock held in a warehouse's bin (all items).</summary>
+    Private Shared Function Bin(ByVal warehouse As String, ByVal name As String) As Decimal
+        Return Rows(Of Sage.Accounting.Stock.BinItem)().Cast(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) b.Warehouse IsNot Nothing AndAlso b.Warehouse.Name = warehouse AndAlso CStr(b.BinName) = name).Sum(Function(b) b.ConfirmedQtyInStock)
     End Function
 
     Private Shared Function Sales() As List(Of Sage.Accounting.SalesLedger.Views.TransactionEnquiryView)
@@ -23,7 +29,8 @@ Public Class Transaction3Tests
 
     ''' <summary>
     ''' Invoices that adjust stock (SIA, PIA) and invoicing-module invoices and credits (SIM, SCM) post to the ledger with
-    ''' their tax and move the stock lines' quantity; a second transaction with an unknown stock item is refused while the first posts.
+    ''' their tax and move the stock lines' quantity (SI too when the sheet routes it through the invoicing module); a second
+    ''' transaction for an unknown account is refused with the code's message while the first posts.
     ''' </summary>
     <Theory>
     <InlineData("SIA", "ABC001", -2, False)>
@@ -32,8 +39,8 @@ Public Class Transaction3Tests
     <InlineData("SCM", "ABC001", 2, False)>
     <InlineData("SI", "ABC001", -2, True)>
     Public Sub InvoicesThatMoveStockPost(ByVal type As String, ByVal account As String, ByVal moved As Integer, ByVal invoicingModule As Boolean)
-        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
-        Dim before = Stock()
+        Connect()
+        Dim before = Bin("HOME", "Unspecified")
         Dim file = Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & Today()}, {"THCustRef", "THAccCode", "TLStock", "TLDesc", "TLLoc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                             {"T1-" & type, account, "WIDGET01", "Widget", "HOME", "2", "9", "1", "4000"}, {"T1-" & type, account, "", "Carriage", "", "1", "15", "1", "4000"},
                             {"T2-" & type, "NOBODY", "WIDGET01", "Widget", "HOME", "1", "9", "1", "4000"})
@@ -43,10 +50,11 @@ Public Class Transaction3Tests
         Assert.StartsWith("POSTED", Cell(r.Sheet, 31, 1))
         Assert.Equal("ERROR:INVALID Account", Cell(r.Sheet, 32, 1))
         Assert.Contains(r.Seen, Function(m) m.Contains("Cannot find account 'NOBODY'"))
-        Assert.Equal(before + moved, Stock())
+        Assert.Equal(before + moved, Bin("HOME", "Unspecified"))
         Dim gross = If(type = "PIA", CDec(Rows(Of Sage.ObjectStore.PurchaseLedgerEntry)().Cast(Of Sage.ObjectStore.PurchaseLedgerEntry)().Last().DocumentGrossValue), CDec(Sales().Last().DocumentGrossValue))
         Assert.Equal(If(type = "SCM", -39.6D, 39.6D), gross)
     End Sub
+
     ''' <summary>
     ''' Sales receipts (SR) naming an invoice by reference in THSpareText1 post to the bank and allocate to it, one naming no outstanding
     ''' invoice is refused with the code's message; a payment on account (SPOA) posts unallocated.
@@ -72,6 +80,7 @@ Public Class Transaction3Tests
         Assert.Equal(70D, CDec(invoice.DocumentOutstandingValue))
         Assert.Equal(New Decimal() {50D, 30D}, Entries("1200").Skip(bank).Select(Function(e) CDec(e.GoodsValueInBaseCurrency)).ToArray())
     End Sub
+
     ''' <summary>An additional charge "CARR" on each side (the purchase list is keyed by name, its look-up by code).</summary>
     Private Shared Sub Charges()
         If Rows(Of Sage.Accounting.SOP.SOPAdditionalCharge)().Count > 0 Then Return
@@ -91,7 +100,7 @@ Public Class Transaction3Tests
     <InlineData("SO", "ABC001", "SOPStandardItemLine SOPFreeTextLine SOPCommentLine SOPAdditionalChargeLine SOPAdditionalChargeLine")>
     <InlineData("PO", "SUP001", "POPStandardItemLine POPFreeTextLine POPCommentLine POPAdditionalChargeLine POPAdditionalChargeLine")>
     Public Sub DocumentLinesKeepTheirKind(ByVal type As String, ByVal account As String, ByVal kinds As String)
-        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Connect()
         Charges()
         Dim sheet = Function(charge As String) Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & Today(), "THAddChType1=CARR", "THAddChNet1=7"},
                                                     {"THAccCode", "TLStock", "TLDesc", "TLLoc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "TLLineType", "TLAddChType"},
@@ -106,17 +115,13 @@ Public Class Transaction3Tests
         Assert.Contains(r.Seen, Function(m) m.Contains("Additional Charge is invalid (Records must have a CODE+NAME).  Valid codes are:CARR in cell K33"))
         Assert.DoesNotContain("POSTED", Cell(r.Sheet, 30, 1))
     End Sub
-    Private Shared Function Bin(ByVal warehouse As String, ByVal name As String) As Decimal
-        Return Rows(Of Sage.Accounting.Stock.BinItem)().Cast(Of Sage.Accounting.Stock.BinItem)().Where(Function(b) b.Warehouse IsNot Nothing AndAlso b.Warehouse.Name = warehouse AndAlso CStr(b.BinName) = name).Sum(Function(b) b.ConfirmedQtyInStock)
-    End Function
-
     ''' <summary>
     ''' Movements with a contra location transfer stock between warehouses and bins; with the sheet's switches on, the holding in a
     ''' new warehouse and a new bin are created as the stock arrives; a transfer from a bin the item does not have is refused.
     ''' </summary>
     <Fact>
     Public Sub TransfersBetweenWarehousesAndBins()
-        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Connect()
         Dim yard As New Sage.Accounting.Stock.Warehouses
         If yard("YARD") Is Nothing Then Call New Sage.Accounting.Stock.Warehouse With {.Name = "YARD", .Description = "Yard"}.Update()
         Dim home = Bin("HOME", "Unspecified"), yardBefore = Bin("YARD", "Unspecified"), b2 = Bin("HOME", "B2")
@@ -166,7 +171,7 @@ Public Class Transaction3Tests
     <InlineData("BATCH01", 3, "B100", 10, "B100", 4, "B999", "ERROR:Cannot find Batch No B999")>
     <InlineData("SERIAL01", 4, "S1,S2,S3", 3, "S2", 1, "S9", "ERROR:Cannot find Serial no:S9")>
     Public Sub TraceableItemsMoveByTheirNumbers(ByVal code As String, ByVal kind As Integer, ByVal numbersIn As String, ByVal qtyIn As Integer, ByVal numberOut As String, ByVal qtyOut As Integer, ByVal unknown As String, ByVal refused As String)
-        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Connect()
         Dim item = Traceable(code, kind)
         Dim status As New List(Of String)
         For Each t In {"AI|" & numbersIn & "|" & qtyIn, "AO|" & numberOut & "|" & qtyOut, "AO|" & unknown & "|1"}
@@ -186,7 +191,7 @@ Public Class Transaction3Tests
     ''' </summary>
     <Fact>
     Public Sub ForeignCurrencyInvoicePostsAtTheRate()
-        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Connect()
         Dim customers As New Sage.Accounting.SalesLedger.Customers
         If customers.Cast(Of Sage.Accounting.SalesLedger.Customer)().All(Function(c) c.Reference <> "EUR001") Then
             Dim abc = customers.Cast(Of Sage.Accounting.SalesLedger.Customer)().First(Function(c) c.Reference = "ABC001")
@@ -212,7 +217,7 @@ Public Class Transaction3Tests
     ''' </summary>
     <Fact>
     Public Sub IssueToProject()
-        Import(Book("SAGE200TRANS", {"THTransactionType=SI"}, {"THAccCode", "TLDesc"}, {"ABC001", "connect"}), "Cancel", "OK")
+        Connect()
         If Rows(Of Sage.Accounting.ProjectCosting.PCProject)().Count = 0 Then
             Dim config = Sage.Accounting.TimesheetAndExpenses.TimesheetsConfigFactory.Factory.Fetch()
             config.AllowTimesheetUserEntry = True
