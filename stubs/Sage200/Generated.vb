@@ -31,7 +31,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property CountryOfOrigin As Object
     Public Property NominalCodes(ParamArray a() As Object) As Object
     Get
-    Return Nothing
+    Return If(a Is Nothing OrElse a.Length = 0, Nothing, Sage.ObjectStore.Posting.UsageNominal(Me, a(0)))
     End Get
     Set(v As Object)
     End Set
@@ -3626,7 +3626,7 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Sub New(ParamArray args() As Object)
     Bag("Args") = args
     End Sub
-    Public Property STKTraceItemBatchAttributes As Object
+    Public Property STKTraceItemBatchAttributes As Object = New List(Of Sage.Accounting.Stock.STKTraceItemBatchAttribute)
     Public Property ProductGroup As Sage.Accounting.Stock.ProductGroup = New Sage.Accounting.Stock.ProductGroup
 End Class
 Public Class STKTraceItemBatchAttribute

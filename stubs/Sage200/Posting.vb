@@ -405,7 +405,7 @@ Namespace Sage.Accounting.SalesLedger
             Dim net = Posting.Num(Posting.Member(instr, "NetValue"))
             Dim urn = Posting.NextUrn()
             Dim v = Posting.SalesEntry(Posting.Member(instr, "Customer"), 1, CStr(Posting.Member(instr, "InstrumentNo")), CStr(Posting.Member(instr, "SecondReferenceNo")),
-                                       Posting.Member(instr, "InstrumentDate"), Nothing, -net, 0, 1D, urn, {New Object() {bankSpec, net, "Receipt"}})
+                                       Posting.Member(instr, "InstrumentDate"), Nothing, -net, 0, Posting.DocumentRate(instr), urn, Posting.ToBase(New List(Of Object()) From {New Object() {bankSpec, net, "Receipt"}}, Posting.DocumentRate(instr)))
             Posting.Member(instr, "PostingReference").URN = urn
             instr.SetField("ActualPostedAccountEntryID", v.Id.ToString(CultureInfo.InvariantCulture))
             Store.Current.Save(instr)
@@ -517,6 +517,7 @@ Namespace Sage.ObjectStore
                     v.Bag("UseForSalesTrading") = True
                 End Sub)
             RegisterPeriods()
+            RegisterProjectViews()
         End Sub
 
         ''' <summary>One view row per stored record of a kind, carrying the record's columns and what the view adds.</summary>
@@ -570,25 +571,28 @@ Namespace Sage.Accounting
         ''' <summary>Adds a bin to the item's holding in a warehouse (binName, warehouse[, default]).</summary>
         Public Function AddLocation(ParamArray a() As Object) As Object
             pendingBins.Add(a)
-            If Not IsNew Then SavePending()
+            If Not IsNew Then Return SavePending()
             Return Nothing
         End Function
         Public Overrides Sub Update(ParamArray args() As Object)
             MyBase.Update(args)
             SavePending()
         End Sub
-        Private Sub SavePending()
+        ''' <summary>Saves the holdings and bins added while new; returns the last bin added.</summary>
+        Private Function SavePending() As Object
             For Each w In pendingWarehouses
                 If w.IsNew Then w.Update()
             Next
             pendingWarehouses.Clear()
+            Dim added As Object = Nothing
             For Each b In pendingBins
                 Dim wh = Store.KeyOf(b(1))
                 Dim wi = Warehouses.FirstOrDefault(Function(x) Store.KeyOf(x.Warehouse) = wh)
-                If wi IsNot Nothing Then wi.AddBin(b(0))
+                If wi IsNot Nothing Then added = wi.AddBin(b(0))
             Next
             pendingBins.Clear()
-        End Sub
+            Return added
+        End Function
     End Class
 End Namespace
 
@@ -663,7 +667,14 @@ Namespace Sage.Accounting.Stock
         Public Property StockNominalCode As Object
         Public Property PLNominalCode As Object
         Public Property DefaultNarrative As Object
-        Public ReadOnly Property TraceableAdjustment As New TraceableGoodsInAdjustment
+        Private ReadOnly traceable As New TraceableGoodsInAdjustment
+        ''' <summary>The serial/batch numbers of this movement (they know the movement, whose item Populate lists).</summary>
+        Public ReadOnly Property TraceableAdjustment As TraceableGoodsInAdjustment
+            Get
+                traceable.Bag("Activity") = Me
+                Return traceable
+            End Get
+        End Property
         Public Property AnalysisCode1 As String = ""
         Public Property AnalysisCode2 As String = ""
         Public Property AnalysisCode3 As String = ""
@@ -705,7 +716,14 @@ Namespace Sage.Accounting.Stock
 
     ''' <summary>Moves a quantity from one bin to another.</summary>
     Partial Public Class LocationMovementTransfer
-        Public ReadOnly Property TraceableAdjustment As New TraceableGoodsInAdjustment
+        Private ReadOnly traceable As New TraceableGoodsInAdjustment
+        ''' <summary>The serial/batch numbers of this movement (they know the movement, whose item Populate lists).</summary>
+        Public ReadOnly Property TraceableAdjustment As TraceableGoodsInAdjustment
+            Get
+                traceable.Bag("Activity") = Me
+                Return traceable
+            End Get
+        End Property
         Public Overrides Sub Post(ParamArray args() As Object)
             Dim qty = Posting.Num(TransferQuantity)
             If qty <= 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The quantity must be greater than zero.")
@@ -900,8 +918,8 @@ Namespace Sage.Accounting.SalesLedger
             Dim tax = Posting.Num(TaxValue)
             If tax <> 0 Then lines.Add(New Object() {Posting.ControlNominal(Sage.Accounting.ControlNominalCodeTypeEnum.OutputTaxAccount), sign * tax, "Tax"})
             If lines.Count = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The invoice has no value.")
-            Dim urn = Posting.NextUrn()
-            Posting.SalesEntry(Customer, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, -sign * Posting.Num(NetValue), -sign * tax, 1D, urn, lines)
+            Dim urn = Posting.NextUrn(), rate = Posting.DocumentRate(Me)
+            Posting.SalesEntry(Customer, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, -sign * Posting.Num(NetValue), -sign * tax, rate, urn, Posting.ToBase(lines, rate))
             PostingReference.URN = urn
             Store.Current.Save(Me)
         End Sub
@@ -937,7 +955,7 @@ Namespace Sage.Accounting.PurchaseLedger
             If tax <> 0 Then lines.Add(New Object() {Posting.ControlNominal(Sage.Accounting.ControlNominalCodeTypeEnum.InputTaxAccount), sign * tax, "Tax"})
             If lines.Count = 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The invoice has no value.")
             Dim urn = Posting.NextUrn()
-            Posting.PurchaseEntry(Supplier, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, sign * Posting.Num(NetValue), sign * tax, urn, lines)
+            Posting.PurchaseEntry(Supplier, If(IsCredit, 9, 8), InstrumentNo, SecondReferenceNo, InstrumentDate, DueDate, sign * Posting.Num(NetValue), sign * tax, urn, Posting.ToBase(lines, Posting.DocumentRate(Me)))
             PostingReference.URN = urn
             Store.Current.Save(Me)
         End Sub
@@ -1089,7 +1107,11 @@ Namespace Sage.Accounting.SOP
         Protected Overrides ReadOnly Property Kind As Integer = 3
     End Class
     Partial Public Class SOPInvoiceCredit
-        Protected Overrides ReadOnly Property Kind As Integer = 8
+        Protected Overrides ReadOnly Property Kind As Integer
+            Get
+                Return If(CInt(If(InvoiceCreditType, SOPInvoiceCreditTypeEnum.Invoice)) = SOPInvoiceCreditTypeEnum.Credit, 9, 8)
+            End Get
+        End Property
     End Class
 
     Partial Public Class SOPLedger
