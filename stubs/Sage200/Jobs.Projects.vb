@@ -371,6 +371,8 @@ Namespace Sage.Accounting.ProjectCosting
                 If t = PCProjectItemTypeEnum.ProjectItem Then Continue For
                 Dim v As New Views.PCProjectStatusView With {.Id = item.Id, .Code = item.Code, .Title = item.Title, .PCProjectItemID = item.Id, .PCProjectItemTypeID = t}
                 Dim status = item.PCProjectStatus
+                Dim statusId = Store.KeyOf(item.PCProjectStatusID)
+                If statusId <> 0 AndAlso (status Is Nothing OrElse status.Id <> statusId) Then status = PCProjectStatusFactory.Factory.Fetch(statusId)
                 If status IsNot Nothing AndAlso status.IsNew Then status = Nothing
                 v.Bag("PCProjectArchiveStatusID") = CLng(Store.KeyOf(item.GetField("PCProjectArchiveStatusID")))
                 v.Bag("ProjectStatusDbKey") = If(status Is Nothing, 0L, status.Id)

@@ -34,43 +34,13 @@ End Namespace
 
 Namespace Sage.ObjectStore
     Partial Public Module Posting
-        ''' <summary>The project views computed from the stored projects and their cost items.</summary>
-        Friend Sub RegisterProjectViews()
-            Store.Derived(GetType(Sage.Accounting.ProjectCosting.Views.PCProjectStatusView)) = Function() ViewOf(GetType(Sage.Accounting.ProjectCosting.PCProject), GetType(Sage.Accounting.ProjectCosting.Views.PCProjectStatusView),
-                Sub(src, v)
-                    v.Bag("PCProjectItemID") = src.Id
-                    v.Bag("PCProjectItemTypeID") = Sage.Accounting.ProjectCosting.PCProjectItemTypeEnum.Project
-                    v.Bag("AllowCosts") = True
-                    v.Bag("PCProjectArchiveStatusID") = Sage.Accounting.ProjectCosting.PCProjectArchiveStatusEnum.Active
-                End Sub)
-            Store.Derived(GetType(Sage.Accounting.ProjectCosting.Views.PCProjectCostItemView)) = Function() ViewOf(GetType(Sage.Accounting.ProjectCosting.PCProjectCostItem), GetType(Sage.Accounting.ProjectCosting.Views.PCProjectCostItemView),
-                Sub(src, v) v.Bag("Project") = ProjectOf(src))
-        End Sub
-
         ''' <summary>A stock item's nominal account of one usage (a NominalUsageTypeEnum), Nothing when it has none.</summary>
         Public Function UsageNominal(item As PersistentObject, usage As Object) As Object
             Dim c As New Sage.Accounting.Stock.StockItemNominalCodes
             c.Query.Filters.Add(New Filter("StockItem", Sage.Common.Data.FilterOperator.Equal, item))
             Return c.FirstOrDefault(Function(n) Num(n.NominalUsageType) = CInt(usage))
         End Function
-
-        ''' <summary>The project a project item sits under (following its parents).</summary>
-        Private Function ProjectOf(item As PersistentObject) As PersistentObject
-            Dim seen As New HashSet(Of Long)
-            While item IsNot Nothing AndAlso Not TypeOf item Is Sage.Accounting.ProjectCosting.PCProject AndAlso seen.Add(item.Id)
-                Dim parent = Store.KeyOf(item.GetField("PCProjectItemParentID"))
-                item = Store.Current.Rows(GetType(Sage.Accounting.ProjectCosting.PCProject)).Concat(Store.Current.Rows(GetType(Sage.Accounting.ProjectCosting.PCProjectCostItem))).FirstOrDefault(Function(x) x.Id = parent)
-            End While
-            Return item
-        End Function
     End Module
-End Namespace
-
-Namespace Sage.Accounting.ProjectCosting.Views
-    Partial Public Class PCProjectCostItemView
-        ''' <summary>The project the cost item belongs to (a view built for a project keeps its own items).</summary>
-        Public Property Project As Sage.Accounting.ProjectCosting.PCProject
-    End Class
 End Namespace
 
 Namespace Sage.Accounting.ProjectCosting.Integration

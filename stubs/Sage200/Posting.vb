@@ -517,7 +517,7 @@ Namespace Sage.ObjectStore
                     v.Bag("UseForSalesTrading") = True
                 End Sub)
             RegisterPeriods()
-            RegisterProjectViews()
+            Sage.Accounting.ProjectCosting.ProjectViews.Register()
         End Sub
 
         ''' <summary>One view row per stored record of a kind, carrying the record's columns and what the view adds.</summary>
