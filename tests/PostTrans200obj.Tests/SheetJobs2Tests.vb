@@ -4,10 +4,6 @@ Imports Xunit
 
 ''' <summary>The add-in's Setup window pieces, Support/Unlock/Find and the sheet events, as AddinModule reaches them.</summary>
 Public Class SheetJobs2Tests
-    Private Shared Function Cell(ByVal wb As Excel.Workbook, ByVal sheet As String, ByVal address As String) As String
-        Return CStr(CType(wb.Sheets(sheet), Excel.Worksheet).Range(address).Text)
-    End Function
-
     Private Shared Sub Pump(Optional ByVal ticks As Integer = 10)
         For i = 1 To ticks
             Application.DoEvents()
@@ -39,8 +35,8 @@ Public Class SheetJobs2Tests
             Raise(Ctl(Of Button)(w, "Button3"), "Click")
             Assert.Contains("HARB01", p.Rows)
             Assert.Equal("Harbour Joinery Ltd", Ctl(Of Label)(w, "txtA1").Text)
-            Assert.Equal("HARB01", Cell(wb, "PostTransSettings", "A14"))
-            Assert.Equal("Harbour Joinery Ltd", Cell(wb, "PostTransSettings", "A1"))
+            Assert.Equal("HARB01", SheetJobsTests.Cell(wb, "PostTransSettings", "A14"))
+            Assert.Equal("Harbour Joinery Ltd", SheetJobsTests.Cell(wb, "PostTransSettings", "A1"))
             Menu(w, "ClearCachedDataToolStripMenuItem")
             Assert.Contains(d.Seen, Function(s) s.Contains("Cached Data cleared."))
             Const tips As String = "HKEY_CURRENT_USER\Software\PostTran200\Settings\tip"
@@ -66,7 +62,7 @@ Public Class SheetJobs2Tests
                 Assert.True(a.AdxRibbonButton3.Visible And a.AdxRibbonGetFile.Visible)
                 Assert.Equal("&Unlock Design", Ctl(Of ToolStripMenuItem)(w, "LockDesignToolStripMenuItem").Text)
                 Assert.True(a.ClickControl("Unlock"))
-                Assert.Equal("FALSE", Cell(wb, "PostTransSettings", "A3"))
+                Assert.Equal("FALSE", SheetJobsTests.Cell(wb, "PostTransSettings", "A3"))
                 Assert.False(a.AdxRibbonButtonSetup.Visible)
                 Menu(w, "LockDesignToolStripMenuItem")
                 Assert.Contains(d.Seen, Function(s) s.Contains("Unlock setup button"))
@@ -171,7 +167,7 @@ Public Class SheetJobs2Tests
         Dim acc = PostTrans200obj.Globals.acc
         Using d As New DialogAnswers("Yes"), p As New PickRow("HARB01")
             Dim w = Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Name = "frmSageSetupWindow" AndAlso f.Visible)
-            Using t = WhenShown("frmSage50CompanyLogIn", Sub(f)
+            Using t = SheetJobsTests.WhenShown("frmSage50CompanyLogIn", Sub(f)
                                                              Ctl(Of TextBox)(f, "txtUser").Text = "sa"
                                                              Ctl(Of TextBox)(f, "txtPassword").Text = "secret"
                                                              answers = New DialogAnswers("OK")
@@ -246,11 +242,11 @@ Public Class SheetJobs2Tests
         ws.Range("C7").Value = "MAST01" : ws.Range("D7").Value = "Mast"
         Threading.Thread.Sleep(150)
         EngineHost.App.DoubleClickCell("C4")
-        Assert.Equal({"AXLE01", "MAST01", "WIDGET01"}, {Cell(wb, "Stock", "C5"), Cell(wb, "Stock", "C6"), Cell(wb, "Stock", "C7")})
-        Assert.Equal("Axle", Cell(wb, "Stock", "D5"))
+        Assert.Equal({"AXLE01", "MAST01", "WIDGET01"}, {SheetJobsTests.Cell(wb, "Stock", "C5"), SheetJobsTests.Cell(wb, "Stock", "C6"), SheetJobsTests.Cell(wb, "Stock", "C7")})
+        Assert.Equal("Axle", SheetJobsTests.Cell(wb, "Stock", "D5"))
         Threading.Thread.Sleep(150)
         EngineHost.App.DoubleClickCell("C4")
-        Assert.Equal({"WIDGET01", "MAST01", "AXLE01"}, {Cell(wb, "Stock", "C5"), Cell(wb, "Stock", "C6"), Cell(wb, "Stock", "C7")})
+        Assert.Equal({"WIDGET01", "MAST01", "AXLE01"}, {SheetJobsTests.Cell(wb, "Stock", "C5"), SheetJobsTests.Cell(wb, "Stock", "C6"), SheetJobsTests.Cell(wb, "Stock", "C7")})
         wb.Close(False)
     End Sub
 
@@ -263,8 +259,8 @@ Public Class SheetJobs2Tests
             Threading.Thread.Sleep(150)
             EngineHost.App.DragCell("C5", "J28")
             Pump(20)
-            Assert.Equal("THCustRef", Cell(wb, "Invoice", "J28"))
-            Assert.Equal("THCustRef", Cell(wb, "Invoice", "J29"))
+            Assert.Equal("THCustRef", SheetJobsTests.Cell(wb, "Invoice", "J28"))
+            Assert.Equal("THCustRef", SheetJobsTests.Cell(wb, "Invoice", "J29"))
             Threading.Thread.Sleep(150)
             EngineHost.App.DragCell("B28", "F10")
             Pump(20)
@@ -276,7 +272,7 @@ Public Class SheetJobs2Tests
     ''' <summary>Inserting columns left of the transaction heading column (A1 setting 37) into a transaction template warns that the heading references need correcting; right of it, nothing is said.</summary>
     <Fact>
     Public Sub InsertingColumnsIntoATransactionTemplateWarns()
-        Dim wb = EngineHost.Open(WithSettings("Sage200 Transactions.xls", 37, "3"))
+        Dim wb = EngineHost.Open(SheetJobsTests.WithSettings("Sage200 Transactions.xls", 37, "3"))
         Using d As New DialogAnswers("OK")
             EngineHost.App.SelectCell("E30")
             Threading.Thread.Sleep(150)
@@ -312,7 +308,7 @@ Public Class SheetJobs2Tests
         Dim wb = EngineHost.Open("Sage200 Stock.xls")
         Assert.False(EngineHost.Addin.ClickControl("Find"))
         Dim rows As Integer = 0
-        Using d As New DialogAnswers("OK"), t = WhenShown("frmFindWindow", Sub(f)
+        Using d As New DialogAnswers("OK"), t = SheetJobsTests.WhenShown("frmFindWindow", Sub(f)
                                                                             Ctl(Of Button)(f, "Button1").PerformClick()
                                                                             Dim list = Ctl(Of ListView)(f, "ListViewBox")
                                                                             rows = list.Items.Count
@@ -334,14 +330,14 @@ Public Class SheetJobs2Tests
         Application.DoEvents()
         Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
         Using d As New DialogAnswers("Yes", "OK")
-            Using t = WhenShown("frmNoTagsInCellA1", Sub(f)
+            Using t = SheetJobsTests.WhenShown("frmNoTagsInCellA1", Sub(f)
                                                          Dim list = Ctl(Of ListView)(f, "ListViewBox")
                                                          Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
                                                          Application.DoEvents()
                                                          list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200SUPP").Index)
                                                          CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
                                                      End Sub),
-                  t2 = WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
+                  t2 = SheetJobsTests.WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
                 EngineHost.Addin.ClickControl("Clear")
                 Dim until = DateTime.Now.AddSeconds(15)
                 While CStr(ws.Range("B1").Text) = "" AndAlso DateTime.Now < until
@@ -361,32 +357,5 @@ Public Class SheetJobs2Tests
         Assert.True(EngineHost.Addin.ClickControl("Setup"))
         Pump()
         Return Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Name = "frmSageSetupWindow" AndAlso f.Visible)
-    End Function
-
-    ''' <summary>Runs act once on the named window when the code shows it (a modal window blocks the caller meanwhile).</summary>
-    Private Shared Function WhenShown(ByVal name As String, ByVal act As Action(Of Form)) As Timer
-        Dim t As New Timer With {.Interval = 300}
-        AddHandler t.Tick, Sub()
-                               Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Name = name AndAlso x.Visible)
-                               If f Is Nothing Then Return
-                               t.Stop()
-                               act(f)
-                           End Sub
-        t.Start()
-        Return t
-    End Function
-
-    ''' <summary>A copy of an example workbook whose first sheet's A1 settings take these values.</summary>
-    Private Shared Function WithSettings(ByVal example As String, ByVal ParamArray idValue As Object()) As String
-        Dim text As String = File.ReadAllText(Path.Combine(EngineHost.WorkingDirectory, "Examples", example))
-        Dim a As Integer = text.IndexOf("&lt;settings&gt;") + "&lt;settings&gt;".Length
-        Dim b As Integer = text.IndexOf("&lt;/settings&gt;", a)
-        Dim values = text.Substring(a, b - a).Split(","c)
-        For i As Integer = 0 To idValue.Length - 1 Step 2
-            values(CInt(idValue(i))) = CStr(idValue(i + 1))
-        Next
-        Dim target As String = Path.Combine(Path.GetTempPath(), "j11b." & Guid.NewGuid().ToString("N") & ".xls")
-        File.WriteAllText(target, text.Substring(0, a) & String.Join(",", values) & text.Substring(b))
-        Return target
     End Function
 End Class

@@ -3,7 +3,7 @@ Imports Xunit
 
 ''' <summary>The add-in's sheet jobs (start-up buttons, Clear, File, Tags, Examples/Help, new template, Setup, sheet events) as AddinModule reaches them.</summary>
 Public Class SheetJobsTests
-    Private Shared Function Cell(ByVal wb As Excel.Workbook, ByVal sheet As String, ByVal address As String) As String
+    Friend Shared Function Cell(ByVal wb As Excel.Workbook, ByVal sheet As String, ByVal address As String) As String
         Return CStr(CType(wb.Sheets(sheet), Excel.Worksheet).Range(address).Text)
     End Function
 
@@ -145,7 +145,7 @@ Public Class SheetJobsTests
     End Sub
 
     ''' <summary>Runs act once on the named window when the code shows it (a modal window blocks the caller meanwhile).</summary>
-    Private Shared Function WhenShown(ByVal name As String, ByVal act As Action(Of Form)) As Timer
+    Friend Shared Function WhenShown(ByVal name As String, ByVal act As Action(Of Form)) As Timer
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()
                                Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Name = name AndAlso x.Visible)
@@ -186,7 +186,7 @@ Public Class SheetJobsTests
     End Sub
 
     ''' <summary>A copy of an example workbook whose first sheet's A1 settings (comma list in its comment) take these values.</summary>
-    Private Shared Function WithSettings(ByVal example As String, ByVal ParamArray idValue As Object()) As String
+    Friend Shared Function WithSettings(ByVal example As String, ByVal ParamArray idValue As Object()) As String
         Dim text As String = File.ReadAllText(Path.Combine(EngineHost.WorkingDirectory, "Examples", example))
         Dim a As Integer = text.IndexOf("&lt;settings&gt;") + "&lt;settings&gt;".Length
         Dim b As Integer = text.IndexOf("&lt;/settings&gt;", a)
