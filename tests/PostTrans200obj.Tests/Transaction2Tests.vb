@@ -190,4 +190,13 @@ Public Class Transaction2Tests
         Assert.Contains(seen, Function(s) s.Contains("written 1 records"))
         Assert.Equal({"|GEN, General|||", "|WIDGET01|Widget||4.5"}, Enumerable.Range(30, 2).Select(Function(r) String.Join("|", Enumerable.Range(1, 5).Select(Function(c) TransactionTests.Cell(ws, r, c)))).ToArray())
     End Sub
+
+    ''' <summary>On a stock adjustment sheet the extract writes the items held in the sheet's default warehouse, with their bin and free stock.</summary>
+    <Fact>
+    Public Sub ExtractStockHoldingsToAnAdjustmentSheet()
+        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANSADJ", {"THAdjType=IN", "THDefaultLoc=HOME"}, {"TLStock", "TLDesc", "TLLoc", "TLBin", "TLFree"}))
+        MasterDataTests.Extract("Yes", "Overwrite All", "OK")
+        Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
+        Assert.Equal("WIDGET01|Widget|HOME|Unspecified|100", String.Join("|", Enumerable.Range(2, 5).Select(Function(c) TransactionTests.Cell(ws, 30, c))))
+    End Sub
 End Class
