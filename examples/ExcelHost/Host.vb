@@ -9,7 +9,8 @@ Imports Microsoft.Win32
 ''' Actions run in order: /click:&lt;caption&gt; (ribbon button), /type:&lt;cell&gt;=&lt;value&gt;, /select:&lt;cell&gt;,
 ''' /dblclick:&lt;cell&gt;, /sheet:&lt;name&gt;, /save:&lt;file&gt; (XML Spreadsheet 2003, or CSV for *.csv).
 ''' /answer:&lt;button&gt;[,&lt;button&gt;...] plays the user at the add-in's message boxes and dialogs: in each modal
-''' window the first of these buttons it shows is pressed (the window's title and text are printed).
+''' window the first of these buttons it shows is pressed (the window's title and text are printed), after picking the
+''' first row of a list in it where none is chosen.
 ''' The add-in is the one registered for Excel (HKCU\Software\Microsoft\Office\Excel\Addins, LoadBehavior 3,
 ''' as adxregistrator /install records it); /addin names the dll when none is registered.
 ''' Exit code 0, or 1 for a bad command line / no add-in, 2 when a button was not shown, 3 when an action raised an error.
@@ -80,11 +81,24 @@ Module Host
                         Dim b As System.Windows.Forms.Button = FindButton(f, a.Trim())
                         If b Is Nothing Then Continue For
                         Console.WriteLine("Answered " & a.Trim() & " to: " & f.Text & ": " & AllText(f).Trim())
-                        f.BeginInvoke(New Action(AddressOf b.PerformClick))
+                        Dim window As System.Windows.Forms.Form = f
+                        f.BeginInvoke(New Action(Sub()
+                                                     PickFirstRow(window)
+                                                     b.PerformClick()
+                                                 End Sub))
                         Exit For
                     Next
                 Next
             End Sub, Nothing, 500, 500)
+    End Sub
+
+    ''' <summary>In a list with rows and none chosen (such as the company list), the user picks the first row before answering.</summary>
+    Private Sub PickFirstRow(ByVal c As System.Windows.Forms.Control)
+        For Each child As System.Windows.Forms.Control In c.Controls
+            Dim list = TryCast(child, System.Windows.Forms.ListView)
+            If list IsNot Nothing AndAlso list.Items.Count > 0 AndAlso list.SelectedItems.Count = 0 Then list.Items(0).Selected = True
+            PickFirstRow(child)
+        Next
     End Sub
 
     Private Function FindButton(ByVal c As System.Windows.Forms.Control, ByVal text As String) As System.Windows.Forms.Button
