@@ -57,24 +57,54 @@ Public NotInheritable Class EngineHost
 End Class
 
 ''' <summary>
+''' Plays the user at the windows the code shows while it is alive: a timer calls Answer on each tick
+''' (on the test's thread, as the windows' message loop runs).
+''' </summary>
+Public MustInherit Class WindowAnswerer
+    Implements IDisposable
+    Private ReadOnly timer As New Timer
+
+    Protected Sub New(ByVal interval As Integer)
+        timer.Interval = interval
+        AddHandler timer.Tick, Sub(sender, e) Answer()
+        timer.Start()
+    End Sub
+
+    Protected MustOverride Sub Answer()
+
+    ''' <summary>Every control in a window, each before those inside it.</summary>
+    Protected Shared Iterator Function All(ByVal c As Control) As IEnumerable(Of Control)
+        For Each child As Control In c.Controls
+            Yield child
+            For Each inner In All(child)
+                Yield inner
+            Next
+        Next
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Stop()
+        timer.Dispose()
+    End Sub
+End Class
+
+''' <summary>
 ''' Answers the modal windows (message boxes, dialogs) the code shows while it is alive: on each tick
 ''' it presses, in the newest open window other than the add-in's status windows, the first button
 ''' whose text is one of the answers, and records the window's title and text.
 ''' </summary>
 Public NotInheritable Class DialogAnswers
-    Implements IDisposable
-    Private ReadOnly timer As New Timer With {.Interval = 200}
+    Inherits WindowAnswerer
     Private ReadOnly answers As String()
     Public ReadOnly Seen As New List(Of String)
     Private ReadOnly pressed As New HashSet(Of Form)
 
     Public Sub New(ByVal ParamArray answers As String())
+        MyBase.New(200)
         Me.answers = answers
-        AddHandler timer.Tick, AddressOf Answer
-        timer.Start()
     End Sub
 
-    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Overrides Sub Answer()
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
             If Not f.Modal OrElse pressed.Contains(f) Then Continue For
@@ -91,12 +121,7 @@ Public NotInheritable Class DialogAnswers
     End Sub
 
     Private Shared Function FindButton(ByVal c As Control, ByVal text As String) As Button
-        For Each child As Control In c.Controls
-            If TypeOf child Is Button AndAlso child.Visible AndAlso child.Enabled AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, Button)
-            Dim inner = FindButton(child, text)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
+        Return All(c).OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso b.Enabled AndAlso String.Equals(b.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Private Shared Function AllText(ByVal c As Control) As String
@@ -109,9 +134,4 @@ Public NotInheritable Class DialogAnswers
         Next
         Return s
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        timer.Stop()
-        timer.Dispose()
-    End Sub
 End Class

@@ -398,19 +398,17 @@ End Class
 ''' whose code is given (else the first row when none is selected) and presses OK.
 ''' </summary>
 Public NotInheritable Class PickRow
-    Implements IDisposable
-    Private ReadOnly timer As New Timer With {.Interval = 150}
+    Inherits WindowAnswerer
     Private ReadOnly code As String
     Public Rows As New List(Of String)
     Public Title As String = Nothing
 
     Public Sub New(Optional ByVal code As String = Nothing)
+        MyBase.New(150)
         Me.code = code
-        AddHandler timer.Tick, AddressOf Answer
-        timer.Start()
     End Sub
 
-    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Overrides Sub Answer()
         For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
             Dim f As Form = Application.OpenForms(i)
             If Not f.Modal OrElse Not f.Visible Then Continue For
@@ -433,36 +431,24 @@ Public NotInheritable Class PickRow
     End Sub
 
     Private Shared Function Find(Of T As Control)(ByVal c As Control, ByVal text As String) As T
-        For Each child As Control In c.Controls
-            If TypeOf child Is T AndAlso (text Is Nothing OrElse child.Text.Replace("&", "") = text) Then Return CType(child, T)
-            Dim inner As T = Find(Of T)(child, text)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
+        Return All(c).OfType(Of T)().FirstOrDefault(Function(x) text Is Nothing OrElse x.Text.Replace("&", "") = text)
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        timer.Stop()
-        timer.Dispose()
-    End Sub
 End Class
 
 ''' <summary>Reads a window the code shows (by its class name) once it has filled: the rows of its lists and its texts, then closes it.</summary>
 Public NotInheritable Class WindowReader
-    Implements IDisposable
-    Private ReadOnly timer As New Timer With {.Interval = 300}
+    Inherits WindowAnswerer
     Private ReadOnly typeName As String
     Private ticks As Integer = 0
     Public Rows As New List(Of String)
     Public Seen As Boolean = False
 
     Public Sub New(ByVal typeName As String)
+        MyBase.New(300)
         Me.typeName = typeName
-        AddHandler timer.Tick, AddressOf Read
-        timer.Start()
     End Sub
 
-    Private Sub Read(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Overrides Sub Answer()
         For Each f As Form In Application.OpenForms
             If f.GetType().Name <> typeName OrElse Not f.Visible Then Continue For
             ticks += 1
@@ -490,27 +476,20 @@ Public NotInheritable Class WindowReader
             Collect(child)
         Next
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        timer.Stop()
-        timer.Dispose()
-    End Sub
 End Class
 
 ''' <summary>Answers the print options window (frmPrint): ticks "Print to printer" (given an e-mail address: types it and ticks "Email to") and presses Print/Send.</summary>
 Public NotInheritable Class PrintOptionsAnswer
-    Implements IDisposable
-    Private ReadOnly timer As New Timer With {.Interval = 200}
+    Inherits WindowAnswerer
     Private ReadOnly address As String
     Public Title As String = Nothing
 
     Public Sub New(Optional ByVal address As String = Nothing)
+        MyBase.New(200)
         Me.address = address
-        AddHandler timer.Tick, AddressOf Answer
-        timer.Start()
     End Sub
 
-    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Overrides Sub Answer()
         For Each f As Form In Application.OpenForms
             If f.GetType().Name <> "frmPrint" OrElse Not f.Visible Then Continue For
             Title = f.Text
@@ -520,19 +499,5 @@ Public NotInheritable Class PrintOptionsAnswer
             CType(controls.First(Function(c) TypeOf c Is Button AndAlso c.Text = "Print/Send"), Button).PerformClick()
             Return
         Next
-    End Sub
-
-    Private Shared Iterator Function All(ByVal c As Control) As IEnumerable(Of Control)
-        For Each child As Control In c.Controls
-            Yield child
-            For Each inner In All(child)
-                Yield inner
-            Next
-        Next
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        timer.Stop()
-        timer.Dispose()
     End Sub
 End Class
