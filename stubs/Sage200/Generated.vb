@@ -1360,13 +1360,13 @@ Public Class ChargeRates
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.People.ChargeRate)
 End Class
 Public Partial Class ChargeRate
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.People.ResourceRate
 End Class
 Public Class CostRates
 Inherits Sage.ObjectStore.PersistentObjectCollection(Of Sage.Accounting.People.CostRate)
 End Class
 Public Partial Class CostRate
-Inherits Sage.ObjectStore.PersistentObject
+Inherits Sage.Accounting.People.ResourceRate
 End Class
 End Namespace
 

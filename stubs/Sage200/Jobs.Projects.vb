@@ -472,19 +472,17 @@ Namespace Sage.Accounting.ProjectCosting.Views
 End Namespace
 
 Namespace Sage.Accounting.People
-    ''' <summary>A resource's charge rate of one rate type (its code and description are the type's).</summary>
-    Partial Public Class ChargeRate
+    ''' <summary>A resource's rate of one rate type (its code and description are the type's).</summary>
+    Public MustInherit Class ResourceRate
+        Inherits Sage.ObjectStore.PersistentObject
         Public Property RateTypeID As Object
         Public Property RateValue As Decimal
         Public Property HumanResource As HumanResource
-        Public ReadOnly Property ChargeRateID As Sage.Common.Data.DbKey
+        ''' <summary>The rate types of this kind of rate.</summary>
+        Protected MustOverride Function RateTypes() As IEnumerable
+        Private ReadOnly Property RateType As Object
             Get
-                Return New Sage.Common.Data.DbKey(Id)
-            End Get
-        End Property
-        Private ReadOnly Property RateType As ChargeRateType
-            Get
-                Return ChargeRateTypesFactory.Factory.CreateNew().Cast(Of ChargeRateType)().FirstOrDefault(Function(t) t.Id = Store.KeyOf(RateTypeID))
+                Return RateTypes().Cast(Of PersistentObject)().FirstOrDefault(Function(t) t.Id = Store.KeyOf(RateTypeID))
             End Get
         End Property
         Public ReadOnly Property Code As Object
@@ -499,31 +497,26 @@ Namespace Sage.Accounting.People
         End Property
     End Class
 
-    ''' <summary>A resource's cost rate of one rate type.</summary>
+    Partial Public Class ChargeRate
+        Public ReadOnly Property ChargeRateID As Sage.Common.Data.DbKey
+            Get
+                Return New Sage.Common.Data.DbKey(Id)
+            End Get
+        End Property
+        Protected Overrides Function RateTypes() As IEnumerable
+            Return ChargeRateTypesFactory.Factory.CreateNew()
+        End Function
+    End Class
+
     Partial Public Class CostRate
-        Public Property RateTypeID As Object
-        Public Property RateValue As Decimal
-        Public Property HumanResource As HumanResource
         Public ReadOnly Property CostRateID As Sage.Common.Data.DbKey
             Get
                 Return New Sage.Common.Data.DbKey(Id)
             End Get
         End Property
-        Private ReadOnly Property RateType As CostRateType
-            Get
-                Return CostRateTypesFactory.Factory.CreateNew().Cast(Of CostRateType)().FirstOrDefault(Function(t) t.Id = Store.KeyOf(RateTypeID))
-            End Get
-        End Property
-        Public ReadOnly Property Code As Object
-            Get
-                Return If(RateType Is Nothing, "", RateType.Code)
-            End Get
-        End Property
-        Public ReadOnly Property Description As Object
-            Get
-                Return If(RateType Is Nothing, "", RateType.Description)
-            End Get
-        End Property
+        Protected Overrides Function RateTypes() As IEnumerable
+            Return CostRateTypesFactory.Factory.CreateNew()
+        End Function
     End Class
 
     Partial Public Class ChargeRates
