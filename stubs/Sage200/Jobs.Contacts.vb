@@ -77,6 +77,28 @@ Namespace Sage.ObjectStore
             Return Stored().Concat(added).ToList().GetEnumerator()
         End Function
     End Class
+
+    ''' <summary>What customer and supplier contacts share: their roles and values, held and saved the same way.</summary>
+    Friend Module ContactParts
+        ''' <summary>A contact holds its roles and its telephone, fax, e-mail, website and mobile values (records pointing at it through keyName).</summary>
+        Sub Hold(Of TRole As {PersistentObject, New}, TValue As {PersistentObject, New})(contact As Object, keyName As String)
+            contact.ContactRoles = New OwnedRecords(Of TRole)(contact, keyName)
+            contact.Telephones = New OwnedRecords(Of TValue)(contact, keyName, "SYSContactTypeID", 0L)
+            contact.Faxes = New OwnedRecords(Of TValue)(contact, keyName, "SYSContactTypeID", 1L)
+            contact.Emails = New OwnedRecords(Of TValue)(contact, keyName, "SYSContactTypeID", 2L)
+            contact.Websites = New OwnedRecords(Of TValue)(contact, keyName, "SYSContactTypeID", 3L)
+            contact.Mobiles = New OwnedRecords(Of TValue)(contact, keyName, "SYSContactTypeID", 5L)
+        End Sub
+
+        ''' <summary>A saved contact's defaults become its preferred values, and its roles and values are stored.</summary>
+        Sub Save(contact As Object)
+            contact.Telephones.TakeDefault(contact.DefaultTelephone) : contact.Faxes.TakeDefault(contact.DefaultFax) : contact.Emails.TakeDefault(contact.DefaultEmail)
+            contact.Websites.TakeDefault(contact.DefaultWebsite) : contact.Mobiles.TakeDefault(contact.DefaultMobile)
+            For Each l In {contact.ContactRoles, contact.Telephones, contact.Faxes, contact.Emails, contact.Websites, contact.Mobiles}
+                l.SaveAll()
+            Next
+        End Sub
+    End Module
 End Namespace
 
 Namespace Sage.Accounting.SalesLedger
@@ -92,21 +114,12 @@ Namespace Sage.Accounting.SalesLedger
     Partial Public Class CustomerContact
         ''' <summary>A contact holds its roles and its telephone, fax, e-mail, website and mobile values.</summary>
         Public Sub New()
-            ContactRoles = New Sage.ObjectStore.OwnedRecords(Of CustomerContactRole)(Me, "SLCustomerContactDbKey")
-            Telephones = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 0L)
-            Faxes = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 1L)
-            Emails = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 2L)
-            Websites = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 3L)
-            Mobiles = New Sage.ObjectStore.OwnedRecords(Of CustomerContactValue)(Me, "SLCustomerContactDbKey", "SYSContactTypeID", 5L)
+            Sage.ObjectStore.ContactParts.Hold(Of CustomerContactRole, CustomerContactValue)(Me, "SLCustomerContactDbKey")
         End Sub
         ''' <summary>A contact is saved with its roles and values.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
             MyBase.Update(args)
-            Telephones.TakeDefault(DefaultTelephone) : Faxes.TakeDefault(DefaultFax) : Emails.TakeDefault(DefaultEmail)
-            Websites.TakeDefault(DefaultWebsite) : Mobiles.TakeDefault(DefaultMobile)
-            For Each l In {ContactRoles, Telephones, Faxes, Emails, Websites, Mobiles}
-                l.SaveAll()
-            Next
+            Sage.ObjectStore.ContactParts.Save(Me)
         End Sub
     End Class
 End Namespace
@@ -128,21 +141,12 @@ Namespace Sage.Accounting.PurchaseLedger
     Partial Public Class SupplierContact
         ''' <summary>A contact holds its roles and its telephone, fax, e-mail, website and mobile values.</summary>
         Public Sub New()
-            ContactRoles = New Sage.ObjectStore.OwnedRecords(Of SupplierContactRole)(Me, "PLSupplierContactDbKey")
-            Telephones = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 0L)
-            Faxes = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 1L)
-            Emails = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 2L)
-            Websites = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 3L)
-            Mobiles = New Sage.ObjectStore.OwnedRecords(Of SupplierContactValue)(Me, "PLSupplierContactDbKey", "SYSContactTypeID", 5L)
+            Sage.ObjectStore.ContactParts.Hold(Of SupplierContactRole, SupplierContactValue)(Me, "PLSupplierContactDbKey")
         End Sub
         ''' <summary>A contact is saved with its roles and values.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
             MyBase.Update(args)
-            Telephones.TakeDefault(DefaultTelephone) : Faxes.TakeDefault(DefaultFax) : Emails.TakeDefault(DefaultEmail)
-            Websites.TakeDefault(DefaultWebsite) : Mobiles.TakeDefault(DefaultMobile)
-            For Each l In {ContactRoles, Telephones, Faxes, Emails, Websites, Mobiles}
-                l.SaveAll()
-            Next
+            Sage.ObjectStore.ContactParts.Save(Me)
         End Sub
     End Class
 End Namespace
