@@ -667,14 +667,8 @@ Namespace Sage.Accounting.Stock
         Public Property StockNominalCode As Object
         Public Property PLNominalCode As Object
         Public Property DefaultNarrative As Object
-        Private ReadOnly traceable As New TraceableGoodsInAdjustment
         ''' <summary>The serial/batch numbers of this movement (they know the movement, whose item Populate lists).</summary>
-        Public ReadOnly Property TraceableAdjustment As TraceableGoodsInAdjustment
-            Get
-                traceable.Bag("Activity") = Me
-                Return traceable
-            End Get
-        End Property
+        Public ReadOnly Property TraceableAdjustment As New TraceableGoodsInAdjustment(Me)
         Public Property AnalysisCode1 As String = ""
         Public Property AnalysisCode2 As String = ""
         Public Property AnalysisCode3 As String = ""
@@ -716,14 +710,8 @@ Namespace Sage.Accounting.Stock
 
     ''' <summary>Moves a quantity from one bin to another.</summary>
     Partial Public Class LocationMovementTransfer
-        Private ReadOnly traceable As New TraceableGoodsInAdjustment
         ''' <summary>The serial/batch numbers of this movement (they know the movement, whose item Populate lists).</summary>
-        Public ReadOnly Property TraceableAdjustment As TraceableGoodsInAdjustment
-            Get
-                traceable.Bag("Activity") = Me
-                Return traceable
-            End Get
-        End Property
+        Public ReadOnly Property TraceableAdjustment As New TraceableGoodsInAdjustment(Me)
         Public Overrides Sub Post(ParamArray args() As Object)
             Dim qty = Posting.Num(TransferQuantity)
             If qty <= 0 Then Throw New Sage.Accounting.Exceptions.SageAccountingException("The quantity must be greater than zero.")
@@ -749,6 +737,12 @@ Namespace Sage.Accounting.Stock
     ''' <summary>The serial/batch numbers a movement brings in (AdjustmentItems added) or takes out (Populate, then IsSelected).</summary>
     Partial Public Class TraceableGoodsInAdjustment
         Public ReadOnly Property AdjustmentItems As New TraceableAdjustmentItems
+        Public Sub New()
+        End Sub
+        ''' <summary>The numbers of one movement.</summary>
+        Public Sub New(activity As PersistentObject)
+            Bag("Activity") = activity
+        End Sub
         Public Property ActivityQuantity As Object
         Private stock As Object
         Public Sub Populate()
