@@ -1,38 +1,34 @@
 Partial Public Class frmSageSetupWindow
 
     ''' <summary>
-    ''' 0 fills the window from the sheet, -1 (any other value) saves it. txtA&lt;n&gt; controls map to the
-    ''' settings sheet cell A&lt;n&gt; (mapSetting), A&lt;n&gt; controls to A1 setting n, and the switch lists to
-    ''' their A1 settings (mapA1CheckedList), the cursor paths (txtA66, txtA67) to the A1 comment. Labels
+    ''' 0 fills the window from the sheet, -1 (any other value) saves it. txtA&lt;n&gt; and A&lt;n&gt; controls
+    ''' map to the settings sheet cell A&lt;n&gt; (mapSetting); the Import File tab's boxes and its mode to
+    ''' the A1 settings 41-53 that zfileImport reads (MapA1Controls); the switch lists to their A1
+    ''' settings (mapA1CheckedList); the cursor paths (txtA66, txtA67) to the A1 comment. Labels
     ''' (company, path, database) are shown, not saved.
     ''' </summary>
     Public Sub SaveLoadSettings(ByVal Flg As Integer)
         SaveFlg = (Flg <> 0)
         For Each ctrl As Control In AllControls(Me)
             Dim name As String = ctrl.Name
-            If TypeOf ctrl Is Label Or ctrl Is txtA66 Or ctrl Is txtA67 Then Continue For
-            If name Like "txtA#*" AndAlso IsNumeric(name.Substring(4)) Then
+            If TypeOf ctrl Is Label Or ctrl Is txtA66 Or ctrl Is txtA67 Or ParentTab(ctrl) Is TabImport Then Continue For
+            Dim n As String = If(name Like "txtA#*", name.Substring(4), If(name Like "A#*", name.Substring(1), ""))
+            If IsNumeric(n) Then
                 Dim Text As Object = ControlValue(ctrl)
                 Dim dt As zSheetSettings.dataType = If(TypeOf ctrl Is CheckBox, zSheetSettings.dataType.CheckBox, zSheetSettings.dataType.Text)
-                mapSetting("A" & name.Substring(4), name, If(TypeOf ctrl Is CheckBox, "False", ""), Text, dt, ParentTab(ctrl))
+                mapSetting("A" & n, name, If(TypeOf ctrl Is CheckBox, "False", ""), Text, dt, ParentTab(ctrl))
                 If Not SaveFlg Then SetControlValue(ctrl, Text)
-            ElseIf name Like "A#*" AndAlso IsNumeric(name.Substring(1)) Then
-                Dim ID As Long = CLng(name.Substring(1))
-                If TypeOf ctrl Is CheckBox Then
-                    If SaveFlg Then
-                        a1SheetSettings.SetSettingA1(ID, CType(ctrl, CheckBox).Checked, zA1SheetSettings.a1DataTypes.a1boolean, False)
-                    Else
-                        CType(ctrl, CheckBox).Checked = CBool(a1SheetSettings.GetSettingA1(ID, zA1SheetSettings.a1DataTypes.a1boolean, False))
-                    End If
-                Else
-                    If SaveFlg Then
-                        a1SheetSettings.SetSettingA1(ID, ctrl.Text, zA1SheetSettings.a1DataTypes.a1String, False)
-                    Else
-                        ctrl.Text = CStr(a1SheetSettings.GetSettingA1(ID, zA1SheetSettings.a1DataTypes.a1String, False))
-                    End If
-                End If
             End If
         Next
+
+        ' The Import File tab, by the A1 setting ids zfileImport reads (the fixed length spec keeps its commas).
+        MapA1Controls(New Object() {41, txtA27, 42, txtA28, 43, txtA29, 44, txtA30, 45, txtA31, 46, txtA32, 47, txtA33, 48, txtA34, 49, txtA35, 51, txtA37})
+        MapA1Controls(New Object() {50, txtA36}, True)
+        If SaveFlg Then
+            a1SheetSettings.SetSettingA1(53, Strings.Left(txtModeNoCombo.Text, 1), zA1SheetSettings.a1DataTypes.a1String, False)
+        Else
+            Call New zfileImportMode().loadAndSetOption(txtModeNoCombo, a1SheetSettings.GetSettingA1(53, zA1SheetSettings.a1DataTypes.a1String, False))
+        End If
 
         ' The switches, by the A1 setting ids the importers read.
         MapSwitches(CheckedListBoxConformation, New Object() {14, "Display confirmation summary before posting"})
@@ -56,6 +52,18 @@ Partial Public Class frmSageSetupWindow
         Dim Index As Long = 0
         For i As Integer = 0 To idsAndDescs.Length - 1 Step 2
             mapA1CheckedList(CLng(idsAndDescs(i)), CStr(idsAndDescs(i + 1)), list, Index)
+        Next
+    End Sub
+
+    Private Sub MapA1Controls(idsAndControls() As Object, Optional CommaDelimited As Boolean = False)
+        For i As Integer = 0 To idsAndControls.Length - 1 Step 2
+            Dim ctrl As Control = CType(idsAndControls(i + 1), Control)
+            Dim dt As zA1SheetSettings.a1DataTypes = If(TypeOf ctrl Is CheckBox, zA1SheetSettings.a1DataTypes.a1boolean, zA1SheetSettings.a1DataTypes.a1String)
+            If SaveFlg Then
+                a1SheetSettings.SetSettingA1(CLng(idsAndControls(i)), ControlValue(ctrl), dt, CommaDelimited)
+            Else
+                SetControlValue(ctrl, a1SheetSettings.GetSettingA1(CLng(idsAndControls(i)), dt, CommaDelimited))
+            End If
         Next
     End Sub
 
