@@ -12,12 +12,12 @@ Public Class SheetJobs2Tests
     End Sub
 
     ''' <summary>A control of the window by name, also one on a tab the window took away (the Misc tab without Ctrl held).</summary>
-    Private Shared Function Ctl(Of T As Class)(ByVal f As Form, ByVal name As String) As T
+    Friend Shared Function Ctl(Of T As Class)(ByVal f As Form, ByVal name As String) As T
         Return CType(f.GetType().GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(f), T)
     End Function
 
     ''' <summary>As the user's click, tab change or leaving a box (On&lt;event&gt; of the control).</summary>
-    Private Shared Sub Raise(ByVal c As Object, ByVal ev As String)
+    Friend Shared Sub Raise(ByVal c As Object, ByVal ev As String)
         c.GetType().GetMethod("On" & ev, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {GetType(EventArgs)}, Nothing).Invoke(c, {EventArgs.Empty})
     End Sub
 
@@ -353,7 +353,7 @@ Public Class SheetJobs2Tests
     End Sub
 
     ''' <summary>Presses Setup and returns the window it shows.</summary>
-    Private Shared Function OpenSetup() As Form
+    Friend Shared Function OpenSetup() As Form
         Assert.True(EngineHost.Addin.ClickControl("Setup"))
         Pump()
         Return Application.OpenForms.Cast(Of Form)().Last(Function(f) f.Name = "frmSageSetupWindow" AndAlso f.Visible)

@@ -116,18 +116,17 @@ Public Class SheetJobsTests
         End Using
         wb.Close(False)
     End Sub
-    Private Shared Sub PumpUntil(ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 15)
+    Friend Shared Sub PumpUntil(ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 15)
         Dim until = DateTime.Now.AddSeconds(seconds)
         While Not done() AndAlso DateTime.Now < until
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         End While
     End Sub
-    ''' <summary>Setup: the window loads the sheet's settings, OK saves them into the A1 comment, and opening it again reads them back.</summary>
+    ''' <summary>Setup: the window loads the sheet's settings, OK saves them on the settings sheet, and opening it again reads them back.</summary>
     <Fact>
     Public Sub SetupSavesTheSheetSettingsAndLoadsThemAgain()
         Dim wb = EngineHost.Open("Sage200 Stock.xls")
-        Dim ws = CType(wb.Sheets("Stock"), Excel.Worksheet)
         Using d As New DialogAnswers("OK", "No")
             Assert.True(EngineHost.Addin.ClickControl("Setup"))
             Dim w = OpenForm("frmSageSetupWindow")
@@ -135,7 +134,7 @@ Public Class SheetJobsTests
             Ctl(Of TextBox)(w, "A45").Text = "C"
             Ctl(Of Button)(w, "Button1").PerformClick()
             Assert.False(w.Visible)
-            Assert.Contains(",C,", ws.Range("A1").Comment.Text())
+            Assert.Equal("C", Cell(wb, "PostTransSettings", "A45"))
             EngineHost.Addin.ClickControl("Setup")
             w = OpenForm("frmSageSetupWindow")
             Assert.Equal("C", Ctl(Of TextBox)(w, "A45").Text)
@@ -199,7 +198,7 @@ Public Class SheetJobsTests
         Return target
     End Function
 
-    Private Shared Function ImportFolder(ByVal name As String, ByVal content As String) As String
+    Friend Shared Function ImportFolder(ByVal name As String, ByVal content As String) As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "j11.import." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         File.WriteAllText(Path.Combine(dir, name), content)
