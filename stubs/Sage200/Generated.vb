@@ -935,8 +935,6 @@ Namespace Sage.Accounting.NominalLedger
 Public Partial Class NominalCode
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Reference As String = ""
-    Public Property CostCentre As Object
-    Public Property Department As Object
     Public Property NominalAccountType As Object
     Public Property BatchTotalsOnly As Object
     Public Property NominalCategory As Object
@@ -955,8 +953,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowNominalCodeBalance As Object
     Public Property PeriodsToKeepTransactions As Object
     Public Property NominalLedger As Object = New Sage.ObjectStore.DetailObject
-    Public Property CostCentreCode As Object
-    Public Property DepartmentCode As Object
     Public Property NLAccountReportCategoryID As Object
 End Class
 Public Class NominalCodeFactory

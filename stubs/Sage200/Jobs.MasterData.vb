@@ -20,6 +20,36 @@ Namespace Sage.Accounting.NominalLedger
     End Class
 
     Partial Public Class NominalCode
+        Private costCentreText As String = "", departmentText As String = ""
+        ''' <summary>The cost centre column holds its code (as the seed and the extract read it); a cost centre given is kept as its code.</summary>
+        Public Property CostCentre As Object
+            Get
+                Return costCentreText
+            End Get
+            Set(v As Object)
+                costCentreText = Sage.ObjectStore.Posting.CodeText(v)
+            End Set
+        End Property
+        ''' <summary>The department column holds its code; a department given is kept as its code.</summary>
+        Public Property Department As Object
+            Get
+                Return departmentText
+            End Get
+            Set(v As Object)
+                departmentText = Sage.ObjectStore.Posting.CodeText(v)
+            End Set
+        End Property
+        Public ReadOnly Property CostCentreCode As String
+            Get
+                Return costCentreText
+            End Get
+        End Property
+        Public ReadOnly Property DepartmentCode As String
+            Get
+                Return departmentText
+            End Get
+        End Property
+
         ''' <summary>An account is unique by reference, cost centre and department together.</summary>
         Public Overrides Sub Validate()
             If Reference.Trim() = "" Then Throw New Sage.Accounting.Exceptions.SageAccountingException("NominalCode: Reference is required.")
