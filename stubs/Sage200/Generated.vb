@@ -3471,10 +3471,11 @@ Public Enum NominalUsageTypeEnum
     IssuesExpense = 1
     SalesGoodsIncomeRevenue = 2
     StockAndWorkInProgress = 3
-    StockReceived = 4
-    StockIssue = 5
-    SalesRevenue = 6
-    StockAdjustment = 7
+    ' a product group's four usages by the names its import gives them: the same as NominalUsage* below
+    StockReceived = 8
+    StockIssue = 9
+    SalesRevenue = 10
+    StockAdjustment = 11
     NominalUsageAccruedReceipts = 8
     NominalUsageIssues = 9
     NominalUsageSales = 10
@@ -3558,7 +3559,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Code As String = ""
     Public Property StockItemType As Object
     Public Property CostingMethod As Object
-    Public Property NominalCodes As Object
     Public Property ProductGroupBatchAttributes As Object
     Public Property Description As String = ""
     Public ReadOnly Property ProductGroup As Sage.Common.Data.DbKey
