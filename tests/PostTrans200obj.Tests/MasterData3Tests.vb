@@ -192,26 +192,11 @@ Public Class MasterData3Tests
         seen = MasterDataTests.ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records"))
     End Sub
-    ''' <summary>Account 0030 made a balance sheet account: given a reporting category of that type (the seed's accounts have none), the add-in's nominal list read again.</summary>
-    Private Shared Sub BalanceSheetAccount()
-        Dim cat = New Sage.Accounting.NominalLedger.NominalCategories().FirstOrDefault(Function(c) c.Code = "FA")
-        If cat Is Nothing Then
-            cat = Sage.Accounting.NominalLedger.NominalCategoryFactory.Factory.CreateNew()
-            cat.Code = "FA" : cat.Description = "Fixed assets" : cat.NominalReportingType = 1
-            cat.Update()
-        End If
-        Dim account = New Sage.Accounting.NominalLedger.NominalCodes().AsEnumerable().First(Function(n) n.Reference = "0030")
-        account.NLAccountReportCategoryID = cat.NLAccountReportCategory
-        account.Update()
-        acc.curDB.gl.ResetAllCache()
-    End Sub
-
     Private Const AssetTags = "AsPosted,AsCRC,AsNumber,AsDescription,AsInitialValue,AsAcquiredDate,AsDepreciationType,AsExpectedLife,AsBalNominal,AsPLNominal"
 
     Private Shared Function AssetSheet() As Excel.Worksheet
         Dim ws = MasterData2Tests.TemplateSheet("SAGE200ASSET", AssetTags)
         CType(ws.Range("I5:J8"), Excel.Range).NumberFormat = "@"
-        BalanceSheetAccount()
         Return ws
     End Function
 
