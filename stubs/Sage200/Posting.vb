@@ -1183,7 +1183,10 @@ Namespace Sage.Accounting.POP
         End Sub
     End Class
     Partial Public Class POPOrderReturnLine
+        ''' <summary>A stock line given no tax code takes its supplier's default tax code, else its item's.</summary>
         Public Overrides Sub Post(ParamArray args() As Object)
+            Dim given = If(TryCast(Posting.Member(Posting.Member(POPOrderReturn, "Supplier"), "DefaultTaxCode"), Sage.Accounting.TaxModule.TaxCode), TryCast(Posting.Member(Item, "TaxCode"), Sage.Accounting.TaxModule.TaxCode))
+            If TypeOf Me Is POPStandardItemLine AndAlso Store.KeyOf(TaxCodeDbKey) = 0 AndAlso given IsNot Nothing Then TaxCode = given
             Posting.PostLine(Me, POPOrderReturn)
         End Sub
         Public Overrides Sub Update(ParamArray args() As Object)
