@@ -935,8 +935,6 @@ Namespace Sage.Accounting.NominalLedger
 Public Partial Class NominalCode
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Reference As String = ""
-    Public Property CostCentre As Object
-    Public Property Department As Object
     Public Property NominalAccountType As Object
     Public Property BatchTotalsOnly As Object
     Public Property NominalCategory As Object
@@ -955,8 +953,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property ShowNominalCodeBalance As Object
     Public Property PeriodsToKeepTransactions As Object
     Public Property NominalLedger As Object = New Sage.ObjectStore.DetailObject
-    Public Property CostCentreCode As Object
-    Public Property DepartmentCode As Object
     Public Property NLAccountReportCategoryID As Object
 End Class
 Public Class NominalCodeFactory
@@ -3475,10 +3471,11 @@ Public Enum NominalUsageTypeEnum
     IssuesExpense = 1
     SalesGoodsIncomeRevenue = 2
     StockAndWorkInProgress = 3
-    StockReceived = 4
-    StockIssue = 5
-    SalesRevenue = 6
-    StockAdjustment = 7
+    ' a product group's four usages by the names its import gives them: the same as NominalUsage* below
+    StockReceived = 8
+    StockIssue = 9
+    SalesRevenue = 10
+    StockAdjustment = 11
     NominalUsageAccruedReceipts = 8
     NominalUsageIssues = 9
     NominalUsageSales = 10
@@ -3562,7 +3559,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property Code As String = ""
     Public Property StockItemType As Object
     Public Property CostingMethod As Object
-    Public Property NominalCodes As Object
     Public Property ProductGroupBatchAttributes As Object
     Public Property Description As String = ""
     Public ReadOnly Property ProductGroup As Sage.Common.Data.DbKey
