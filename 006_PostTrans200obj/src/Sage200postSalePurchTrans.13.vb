@@ -8,7 +8,8 @@ Imports Sage.Accounting.PurchaseLedger
 
 ' The posting entry points PostTransaction dispatches to: each builds the Sage document from the
 ' header and lines with the header, line and analysis routines of the other pieces, saves it and
-' leaves its number in PostedRef/PostedNo. DataErrorText is set and False returned on a failure.
+' leaves its number in PostedNo and, behind the two-letter type the print reads (SQ, SP, SO, SI, SC,
+' PO, PI, PC), in PostedRef. DataErrorText is set and False returned on a failure.
 Partial Public Class Sage200postSalePurchTrans
 
     ''' <summary>
@@ -58,7 +59,7 @@ Partial Public Class Sage200postSalePurchTrans
             If DataErrorText = "" Then DataErrorText = ex.Message
             Return False
         End Try
-        PostedRef = sopOrder.DocumentNo
+        PostedRef = PreFix & sopOrder.DocumentNo
         PostedNo = sopOrder.DocumentNo
         Return True
     End Function
@@ -122,7 +123,7 @@ Partial Public Class Sage200postSalePurchTrans
             If DataErrorText = "" Then DataErrorText = ex.Message
             Return False
         End Try
-        PostedRef = popOrder.DocumentNo
+        PostedRef = PreFix & popOrder.DocumentNo
         PostedNo = popOrder.DocumentNo
         Return True
     End Function
@@ -173,7 +174,7 @@ Partial Public Class Sage200postSalePurchTrans
                 SISet_Project_Analysis_Values(objSI, ProjectList, DataErrorText, setAnaysisValues)
             End If
         End If
-        PostedRef = objSI.InstrumentNo
+        PostedRef = If(isCredit, "SC", "SI") & objSI.InstrumentNo
         PostedNo = objSI.InstrumentNo
         Return DataErrorText = ""
     End Function
@@ -223,7 +224,7 @@ Partial Public Class Sage200postSalePurchTrans
                 PISet_Project_Analysis_Values(objPI, ProjectList, DataErrorText, setAnaysisValues)
             End If
         End If
-        PostedRef = objPI.InstrumentNo
+        PostedRef = If(isCredit, "PC", "PI") & objPI.InstrumentNo
         PostedNo = objPI.InstrumentNo
         Return DataErrorText = ""
     End Function
@@ -277,7 +278,7 @@ Partial Public Class Sage200postSalePurchTrans
             If DataErrorText = "" Then DataErrorText = ex.Message
             Return False
         End Try
-        PostedRef = siInvoice.DocumentNo
+        PostedRef = PreFix & siInvoice.DocumentNo
         PostedNo = siInvoice.DocumentNo
         Return True
     End Function

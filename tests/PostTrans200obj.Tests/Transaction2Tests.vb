@@ -107,7 +107,7 @@ Public Class Transaction2Tests
             Dim r = TransactionTests.Import(file, "Post Transaction", "Cancel", "OK")
             Dim copy As Object = Docs(type).Last()
             Assert.NotEqual(docNo, CStr(copy.DocumentNo))
-            Assert.Equal("POSTED:" & CStr(copy.DocumentNo) & "_1", TransactionTests.Cell(r.Sheet, 30, 1))
+            Assert.Equal("POSTED:" & type & CStr(copy.DocumentNo) & "_1", TransactionTests.Cell(r.Sheet, 30, 1))
             Assert.Equal(Lines(Doc(type, docNo)), Lines(copy))
         Next
     End Sub

@@ -108,7 +108,7 @@ Public Class Transaction3Tests
                                                     {account, "", "Deliver to rear door", "", "", "", "", "", "", ""}, {account, "", "Carriage", "", "1", "12", "", "", "", charge})
         Dim r = Import(sheet("CARR"), "Post Transaction", "Cancel", "OK")
         Dim doc As Object = If(type = "SO", Rows(Of Sage.Accounting.SOP.SOPOrder)(), Rows(Of Sage.Accounting.POP.POPOrder)()).Last()
-        Assert.Equal("POSTED:" & CStr(doc.DocumentNo) & "_3", Cell(r.Sheet, 32, 1))
+        Assert.Equal("POSTED:" & type & CStr(doc.DocumentNo) & "_3", Cell(r.Sheet, 32, 1))
         Assert.Equal(kinds, String.Join(" ", CType(doc.Lines, IEnumerable).Cast(Of Object)().Select(Function(l) l.GetType().Name)))
         Assert.Equal(57D, CDec(doc.TotalNetValue))
         r = Import(sheet("NOPE"), "Post Transaction", "Cancel", "OK")

@@ -136,7 +136,7 @@ Public Class TransactionTests
         Assert.Equal("", Cell(r.Sheet, 30, 1))
     End Sub
 
-    ''' <summary>Sales and purchase invoices and credits (SI, SC, PI, PC) with a stock line and a free-text charge post into the ledgers, the reference written back to the rows; the print window the sheet asks for is shown after posting.</summary>
+    ''' <summary>Sales and purchase invoices and credits (SI, SC, PI, PC) with a stock line and a free-text charge post into the ledgers, the reference written back to the rows behind the document type; the print window the sheet asks for is shown after posting.</summary>
     <Fact>
     Public Sub SalesAndPurchaseInvoicesAndCreditsPost()
         For Each t In {"SI|ABC001|-", "SC|ABC001|+", "PI|SUP001|+", "PC|SUP001|-"}
@@ -144,8 +144,8 @@ Public Class TransactionTests
             Dim before = Entries("4000").Count
             Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=" & p(0), "THTransDate=" & Today(), "THCustRef=R-" & p(0)}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                             {p(1), "WIDGET01", "Widget", "1", "9", "1", "4000"}, {p(1), "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
-            Assert.Equal("POSTED:R-" & p(0) & "_1", Cell(r.Sheet, 30, 1))
-            Assert.Equal("POSTED:R-" & p(0) & "_2", Cell(r.Sheet, 31, 1))
+            Assert.Equal("POSTED:" & p(0) & "R-" & p(0) & "_1", Cell(r.Sheet, 30, 1))
+            Assert.Equal("POSTED:" & p(0) & "R-" & p(0) & "_2", Cell(r.Sheet, 31, 1))
             Assert.Contains(r.Seen, Function(s) s.Contains("Posted 1 transaction"))
             Dim posted = Entries("4000").Skip(before).Sum(Function(e) CDec(e.GoodsValueInBaseCurrency))
             Assert.Equal(If(p(2) = "-", -24D, 24D), posted)
@@ -153,7 +153,7 @@ Public Class TransactionTests
     End Sub
 
 
-    ''' <summary>Sales orders and quotes and purchase orders (postIt_SO, postIt_SQ, postIt_PO) are saved as documents with their lines, the document number written back to the rows.</summary>
+    ''' <summary>Sales orders and quotes and purchase orders (postIt_SO, postIt_SQ, postIt_PO) are saved as documents with their lines, the document number written back to the rows behind the document type.</summary>
     <Fact>
     Public Sub OrdersAndQuotesSaveAsDocuments()
         For Each t In {"SO|ABC001", "SQ|ABC001", "SP|ABC001", "PO|SUP001"}
@@ -162,7 +162,7 @@ Public Class TransactionTests
                             {p(1), "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {p(1), "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
             Dim docs = If(p(0) = "PO", Rows(Of Sage.Accounting.POP.POPOrder)(), If(p(0) = "SO", Rows(Of Sage.Accounting.SOP.SOPOrder)(), If(p(0) = "SQ", Rows(Of Sage.Accounting.SOP.SOPQuote)(), Rows(Of Sage.Accounting.SOP.SOPProforma)())))
             Dim doc As Object = docs.Last()
-            Assert.Equal("POSTED:" & CStr(doc.DocumentNo) & "_1", Cell(r.Sheet, 30, 1))
+            Assert.Equal("POSTED:" & p(0) & CStr(doc.DocumentNo) & "_1", Cell(r.Sheet, 30, 1))
             Assert.Equal(24D, CDec(doc.TotalNetValue))
             Assert.Equal(2, CInt(doc.Lines.Count))
         Next
