@@ -205,7 +205,7 @@ Public Class Transaction3Tests
         Dim before = Entries("4010").Count
         Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=EU-1"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                             {"EUR001", "Fitting", "1", "115", "1", "4010"}), "Post Transaction", "Cancel", "OK")
-        Assert.Equal("POSTED:EU-1_1", Cell(r.Sheet, 30, 1))
+        Assert.Equal("POSTED:SIEU-1_1", Cell(r.Sheet, 30, 1))
         Dim invoice = Sales().Last()
         Assert.Equal(138D, CDec(invoice.DocumentGrossValue))
         Assert.Equal(1.15D, CDec(invoice.DocumentToBaseCurrencyRate))
