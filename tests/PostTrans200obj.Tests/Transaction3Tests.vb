@@ -108,7 +108,7 @@ Public Class Transaction3Tests
                                                     {account, "", "Deliver to rear door", "", "", "", "", "", "", ""}, {account, "", "Carriage", "", "1", "12", "", "", "", charge})
         Dim r = Import(sheet("CARR"), "Post Transaction", "Cancel", "OK")
         Dim doc As Object = If(type = "SO", Rows(Of Sage.Accounting.SOP.SOPOrder)(), Rows(Of Sage.Accounting.POP.POPOrder)()).Last()
-        Assert.Equal("POSTED:" & CStr(doc.DocumentNo) & "_3", Cell(r.Sheet, 32, 1))
+        Assert.Equal("POSTED:" & type & CStr(doc.DocumentNo) & "_3", Cell(r.Sheet, 32, 1))
         Assert.Equal(kinds, String.Join(" ", CType(doc.Lines, IEnumerable).Cast(Of Object)().Select(Function(l) l.GetType().Name)))
         Assert.Equal(57D, CDec(doc.TotalNetValue))
         r = Import(sheet("NOPE"), "Post Transaction", "Cancel", "OK")
@@ -205,7 +205,7 @@ Public Class Transaction3Tests
         Dim before = Entries("4010").Count
         Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=EU-1"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                             {"EUR001", "Fitting", "1", "115", "1", "4010"}), "Post Transaction", "Cancel", "OK")
-        Assert.Equal("POSTED:EU-1_1", Cell(r.Sheet, 30, 1))
+        Assert.Equal("POSTED:SIEU-1_1", Cell(r.Sheet, 30, 1))
         Dim invoice = Sales().Last()
         Assert.Equal(138D, CDec(invoice.DocumentGrossValue))
         Assert.Equal(1.15D, CDec(invoice.DocumentToBaseCurrencyRate))
