@@ -462,7 +462,11 @@ End Class
 Public Class Salutation
 Inherits Sage.ObjectStore.PersistentObject
     Public Property Code As String = ""
-    Public Property SalutationDBKey As Object
+    Public ReadOnly Property SalutationDBKey As Sage.Common.Data.DbKey
+    Get
+    Return New Sage.Common.Data.DbKey(Id)
+    End Get
+    End Property
     Public Property Description As String = ""
     Public Property IsDefault As Object
 End Class
@@ -2280,6 +2284,8 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DefaultMobile As Object = New Sage.ObjectStore.DetailObject
     Public Property DefaultEmail As Object = New Sage.ObjectStore.DetailObject
     Public Property DefaultWebsite As Object = New Sage.ObjectStore.DetailObject
+    Public Property ContactName As Object
+    Public Property ContactAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property ContactRoles As Object = New Sage.ObjectStore.DetailObject
     Public Property Telephones As Object = New Sage.ObjectStore.DetailObject
     Public Property Mobiles As Object = New Sage.ObjectStore.DetailObject
@@ -3118,7 +3124,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property MainWebSite As Object
     Public Property DefaultNominalCode As Object
     Public Property DocumentTypes As Object
-    Public Property DefaultContact As Object = New Sage.ObjectStore.DetailObject
     Public Property UseTaxCodeAsDefault As Object
     Public Property DefaultNominalCostCentre As Object
     Public Property DefaultNominalDepartment As Object
@@ -3288,6 +3293,8 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property DefaultMobile As Object = New Sage.ObjectStore.DetailObject
     Public Property DefaultEmail As Object = New Sage.ObjectStore.DetailObject
     Public Property DefaultWebsite As Object = New Sage.ObjectStore.DetailObject
+    Public Property ContactName As Object
+    Public Property ContactAddress As Object = New Sage.ObjectStore.DetailObject
     Public Property ContactRoles As Object = New Sage.ObjectStore.DetailObject
     Public Property Telephones As Object = New Sage.ObjectStore.DetailObject
     Public Property Mobiles As Object = New Sage.ObjectStore.DetailObject
@@ -4415,7 +4422,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property MainWebSite As Object
     Public Property DefaultNominalCode As Object
     Public Property DocumentTypes As Object
-    Public Property DefaultContact As Object = New Sage.ObjectStore.DetailObject
     Public Property Contacts As Object = New Sage.ObjectStore.DetailObject
     Public Property IsDirty As Object
     Public Property DefaultNominalCostCentre As Object

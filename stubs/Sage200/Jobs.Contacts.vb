@@ -1,4 +1,4 @@
-' Stand-in for the Sage 200 SDK: contacts of customers and suppliers (a list per account, with their roles and values), saved with the account.
+' Stand-in for the Sage 200 SDK: contacts of customers and suppliers (a list per account, with their roles and values, one of them the account's default contact), saved with the account.
 Option Strict Off
 
 Namespace Sage.ObjectStore
@@ -98,16 +98,42 @@ Namespace Sage.ObjectStore
                 l.SaveAll()
             Next
         End Sub
+
+        ''' <summary>The account's default contact: the one marked so, else a new one preferred for the company's default role, kept with the account's contacts until the account is saved.</summary>
+        Function DefaultOf(contacts As Object) As Object
+            For Each c As PersistentObject In contacts
+                If CBool(If(c.GetField("IsDefaultContact"), False)) Then Return c
+            Next
+            Dim d = contacts.AddNew()
+            d.IsDefaultContact = True
+            Dim role = Store.Current.Rows(GetType(Sage.Accounting.SystemManager.SYSTraderContactRole)).FirstOrDefault(Function(r) CBool(If(r.GetField("IsDefaultRole"), False)))
+            If role IsNot Nothing Then d.ContactRoles.AddNew(d, role, True)
+            Return d
+        End Function
+
+        ''' <summary>The company's country, which a new account takes when given none.</summary>
+        Function CompanyCountry() As Sage.Accounting.SystemManager.CountryCode
+            Return TryCast(Sage.Accounting.SystemManager.CompanyDetailFactory.Factory.Fetch().ContactDetail.CountryCode, Sage.Accounting.SystemManager.CountryCode)
+        End Function
     End Module
 End Namespace
 
 Namespace Sage.Accounting.SalesLedger
     Partial Public Class Customer
-        ''' <summary>A customer is saved with its contacts.</summary>
+        Public ReadOnly Property DefaultContact As Object
+            Get
+                Return Sage.ObjectStore.ContactParts.DefaultOf(Contacts)
+            End Get
+        End Property
+        ''' <summary>A customer is saved with its contacts, its default one among them; a new one takes the company's country when given none.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
+            If CountryCode Is Nothing Then CountryCode = Sage.ObjectStore.ContactParts.CompanyCountry()
             MyBase.Update(args)
             Dim l = TryCast(Contacts, Sage.ObjectStore.OwnedRecords(Of CustomerContact))
-            If l IsNot Nothing Then l.SaveAll()
+            If l IsNot Nothing Then
+                Sage.ObjectStore.ContactParts.DefaultOf(l)
+                l.SaveAll()
+            End If
         End Sub
     End Class
 
@@ -130,11 +156,20 @@ Namespace Sage.Accounting.PurchaseLedger
         Public Sub New()
             Contacts = New Sage.ObjectStore.OwnedRecords(Of SupplierContact)(Me, "PLSupplierAccountDbKey")
         End Sub
-        ''' <summary>A supplier is saved with its contacts.</summary>
+        Public ReadOnly Property DefaultContact As Object
+            Get
+                Return Sage.ObjectStore.ContactParts.DefaultOf(Contacts)
+            End Get
+        End Property
+        ''' <summary>A supplier is saved with its contacts, its default one among them; a new one takes the company's country when given none.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
+            If CountryCode Is Nothing Then CountryCode = Sage.ObjectStore.ContactParts.CompanyCountry()
             MyBase.Update(args)
             Dim l = TryCast(Contacts, Sage.ObjectStore.OwnedRecords(Of SupplierContact))
-            If l IsNot Nothing Then l.SaveAll()
+            If l IsNot Nothing Then
+                Sage.ObjectStore.ContactParts.DefaultOf(l)
+                l.SaveAll()
+            End If
         End Sub
     End Class
 

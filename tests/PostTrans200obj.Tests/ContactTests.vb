@@ -38,7 +38,7 @@ Public Class ContactTests
         Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
     End Sub
 
-    ''' <summary>Customer contact extract (Extract button, customer criteria answered Extract): the contacts written with their checksums, so importing the unchanged sheet changes nothing.</summary>
+    ''' <summary>Customer contact extract (Extract button, customer criteria answered Extract): the contacts written with their salutations and checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub CustomerContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
         Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
@@ -47,14 +47,14 @@ Public Class ContactTests
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
         Dim seen = MasterDataTests.Extract("Extract", "OK")
         Dim rows = Enumerable.Range(5, 20).Where(Function(r) MasterDataTests.Cell(ws, r, 3) <> "").ToList()
-        Assert.Contains("Cara|Hill|cara@abc.example", rows.Select(Function(r) String.Join("|", Enumerable.Range(5, 3).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.Contains("Ms|Cara|Hill|cara@abc.example", rows.Select(Function(r) String.Join("|", Enumerable.Range(4, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
         Assert.All(rows, Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
 
         seen = MasterDataTests.ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
 
-    ''' <summary>Supplier contact extract (Extract button, supplier criteria answered Extract): the contacts written with their checksums, so importing the unchanged sheet changes nothing.</summary>
+    ''' <summary>Supplier contact extract (Extract button, supplier criteria answered Extract): the contacts written with their salutations and checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub SupplierContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
         Dim ws = MasterData2Tests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
@@ -63,7 +63,7 @@ Public Class ContactTests
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
         Dim seen = MasterDataTests.Extract("Extract", "OK")
         Dim rows = Enumerable.Range(5, 20).Where(Function(r) MasterDataTests.Cell(ws, r, 3) <> "").ToList()
-        Assert.Contains("Dan|Stone|0113 000111", rows.Select(Function(r) String.Join("|", Enumerable.Range(5, 3).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.Contains("Mr|Dan|Stone|0113 000111", rows.Select(Function(r) String.Join("|", Enumerable.Range(4, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
         Assert.All(rows, Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
 
         seen = MasterDataTests.ImportSheet("OK", "No")
