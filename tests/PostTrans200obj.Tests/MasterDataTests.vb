@@ -197,7 +197,7 @@ Public Class MasterDataTests
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
 
-    ''' <summary>The Customers or Suppliers sheet of the test example (customer contact columns left out: the company's contact lists are not held).</summary>
+    ''' <summary>The Customers or Suppliers sheet of the test example (customer contact columns left out: AccountContactTests imports and extracts them).</summary>
     Private Shared Function AccountSheet(sheet As String) As Excel.Worksheet
         Dim ws = OpenSheet("Sage200 A TestSheet.xls", sheet)
         CType(ws.Range("I1:L6"), Excel.Range).ClearContents()
