@@ -136,7 +136,7 @@ Friend Module WorkbookFile
                     If ce.GetAttribute("Formula", SS) <> "" Then cell.Formula = FromR1C1(ce.GetAttribute("Formula", SS), r, c)
                     If ce.GetAttribute("HRef", SS) <> "" Then cell.Hyperlink = ce.GetAttribute("HRef", SS)
                     Dim cm As XmlNode = ce.SelectSingleNode("ss:Comment/ss:Data", ns)
-                    If cm IsNot Nothing Then cell.Comment = cm.InnerText.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
+                    If cm IsNot Nothing Then cell.Comment = cm.InnerText
                     Dim across As String = ce.GetAttribute("MergeAcross", SS)
                     If across <> "" Then c += CInt(across)
                 Next
@@ -171,7 +171,7 @@ Friend Module WorkbookFile
                 styleOf(cell)
             Next
         Next
-        Dim settings As New XmlWriterSettings With {.Indent = True, .Encoding = New UTF8Encoding(False)}
+        Dim settings As New XmlWriterSettings With {.Indent = True, .Encoding = New UTF8Encoding(False), .NewLineHandling = NewLineHandling.Entitize}
         Using w As XmlWriter = XmlWriter.Create(fileName, settings)
             w.WriteStartDocument()
             w.WriteProcessingInstruction("mso-application", "progid=""Excel.Sheet""")
