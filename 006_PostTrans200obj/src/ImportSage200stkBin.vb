@@ -106,8 +106,9 @@ Public Class ImportSage200stkBin
         With templateStructControl
             If windowManager.frmSummaryDisplay(.GetCurrentAlCell, True, Heading, errorInfo, SDOC) = "OK" Then
                 ' ImportRow only groups adjacent rows with the same stock code, so the sort must
-                ' happen before importing.
+                ' happen before importing, and the rows read before it are read again.
                 templateStructure.sortByTagID(16, 0, 0, 1, 1, 1) 'by stock code
+                .LoadStructure(zStructureControl.loadTypes.actionOnImportButton)
 
                 Import_Static_TopLevel()
             End If

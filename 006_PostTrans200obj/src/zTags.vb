@@ -352,8 +352,10 @@ Public Class zTags
                         ' set the before-import keys. Codes -1 to -3 set the after-extract key
                         ' with sort order 2. For example, -2 gives sortColumnAfterExtract2 = this
                         ' TagID and sortColumn2SortOrder = 2. Any other value is ignored, and a
-                        ' later tag with the same code overwrites an earlier one.
-                        Dim lineCellSort As Long = Val(nodeElement.SelectSingleNode("ColumnsSOrt").InnerText)
+                        ' later tag with the same code overwrites an earlier one. A tag without
+                        ' ColumnsSOrt has code 0, not the code of the tag read before it.
+                        Dim lineCellSort As Long = 0
+                        lineCellSort = Val(nodeElement.SelectSingleNode("ColumnsSOrt").InnerText)
                         If lineCellSort > 0 Then
                             If lineCellSort = 1 Then sortColumnAfterExtract1 = lineTagNo
                             If lineCellSort = 2 Then sortColumnAfterExtract2 = lineTagNo
