@@ -58,7 +58,7 @@ Public Class SheetJobsTests
         Return Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Name = name AndAlso f.Visible)
     End Function
 
-    Private Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal name As String) As T
+    Friend Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal name As String) As T
         Return CType(f.Controls.Find(name, True)(0), T)
     End Function
 
@@ -116,7 +116,7 @@ Public Class SheetJobsTests
         End Using
         wb.Close(False)
     End Sub
-    Private Shared Sub PumpUntil(ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 15)
+    Friend Shared Sub PumpUntil(ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 15)
         Dim until = DateTime.Now.AddSeconds(seconds)
         While Not done() AndAlso DateTime.Now < until
             Application.DoEvents()
@@ -158,7 +158,7 @@ Public Class SheetJobsTests
     End Function
 
     ''' <summary>As the user's double-click on a list.</summary>
-    Private Shared Sub DoubleClick(ByVal c As Control)
+    Friend Shared Sub DoubleClick(ByVal c As Control)
         GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
     End Sub
 
