@@ -58,7 +58,7 @@ Public Class SheetJobsTests
         Return Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Name = name AndAlso f.Visible)
     End Function
 
-    Private Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal name As String) As T
+    Friend Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal name As String) As T
         Return CType(f.Controls.Find(name, True)(0), T)
     End Function
 
@@ -157,7 +157,7 @@ Public Class SheetJobsTests
     End Function
 
     ''' <summary>As the user's double-click on a list.</summary>
-    Private Shared Sub DoubleClick(ByVal c As Control)
+    Friend Shared Sub DoubleClick(ByVal c As Control)
         GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
     End Sub
 
