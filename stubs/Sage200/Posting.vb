@@ -1055,7 +1055,7 @@ Namespace Sage.Accounting.SOP
         Public Property TotalTaxValue As Decimal
         Public Property TotalGrossValue As Decimal
         ''' <summary>The lines (a list of SOPOrderReturnLine; invoice lines read as SOPInvoiceCreditLine too).</summary>
-        Public ReadOnly Property Lines As Object = New SOPOrderReturnLines With {.IsChildList = True}
+        Public ReadOnly Property Lines As New SOPOrderReturnLines With {.IsChildList = True}
         Protected Overridable ReadOnly Property Kind As Integer
             Get
                 Return 0

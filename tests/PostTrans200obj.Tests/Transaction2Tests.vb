@@ -8,10 +8,10 @@ Imports Xunit
 ''' sheet and the stand-in company.
 ''' </summary>
 Public Class Transaction2Tests
-    Shared ReadOnly EditTags As String() = {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "THTransDate", "TLEdCommand"}
+    Friend Shared ReadOnly EditTags As String() = {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "THTransDate", "TLEdCommand"}
 
     ''' <summary>Saves a sales or purchase order through the import and gives its document number.</summary>
-    Private Shared Function NewOrder(ByVal type As String, ByVal account As String) As String
+    Friend Shared Function NewOrder(ByVal type As String, ByVal account As String) As String
         TransactionTests.Import(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THTransDate=" & TransactionTests.Today()}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
                                 {account, "WIDGET01", "Widget", "2", "4.5", "1", "4000"}, {account, "", "Carriage", "1", "15", "1", "4000"}), "Post Transaction", "Cancel", "OK")
         Return CStr(CType(Docs(type).Last(), Object).DocumentNo)
@@ -64,7 +64,7 @@ Public Class Transaction2Tests
         Return (wb, CType(wb.Worksheets(1), Excel.Worksheet), docNo, seen)
     End Function
 
-    Private Shared Function Row(ByVal ws As Excel.Worksheet, ByVal r As Integer) As String
+    Friend Shared Function Row(ByVal ws As Excel.Worksheet, ByVal r As Integer) As String
         Return String.Join("|", Enumerable.Range(1, 11).Select(Function(c) TransactionTests.Cell(ws, r, c)))
     End Function
 
@@ -72,11 +72,11 @@ Public Class Transaction2Tests
         Return If(type = "PO", TransactionTests.Rows(Of Sage.Accounting.POP.POPOrder)(), If(type = "SQ", TransactionTests.Rows(Of Sage.Accounting.SOP.SOPQuote)(), TransactionTests.Rows(Of Sage.Accounting.SOP.SOPOrder)()))
     End Function
 
-    Private Shared Function Doc(ByVal type As String, ByVal docNo As String) As Object
+    Friend Shared Function Doc(ByVal type As String, ByVal docNo As String) As Object
         Return Docs(type).Cast(Of Object).First(Function(o) o.DocumentNo = docNo)
     End Function
 
-    Private Shared Function Lines(ByVal doc As Object) As String
+    Friend Shared Function Lines(ByVal doc As Object) As String
         Return String.Join(";", CType(doc.Lines, IEnumerable).Cast(Of Object).Select(Function(l) l.ItemDescription & "/" & CDec(l.LineQuantity).ToString("0.##")))
     End Function
 
