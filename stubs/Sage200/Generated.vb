@@ -1743,7 +1743,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property UnitCost As Object
     Public Property UpliftRatePercentage As Object
     Public Property AnalysisFieldSelections As Object
+    Private _PCCostItemTypeID As Object
     Public Property PCCostItemTypeID As Object
+    Get
+    Return KeyOr(_PCCostItemTypeID, "PCCostItemTypeBO")
+    End Get
+    Set(v As Object)
+    _PCCostItemTypeID = v
+    End Set
+    End Property
     Public Property CostPCUnitOfMeasureID As Object
 End Class
 Public Class PCProject

@@ -23,6 +23,7 @@ Public Class ProjectTests
         JobRun.Extract("Overite All", "OK", "Yes")
         Dim codes = Enumerable.Range(5, 5).Select(Function(r) JobRun.Cell(sh, r, 3)).ToList()
         Assert.Equal("Fitting", JobRun.Cell(sh, 5 + codes.IndexOf("FIT"), 4))
+        Assert.Equal("LABOUR", JobRun.Cell(sh, 5 + codes.IndexOf("FIT"), 5))
         Assert.DoesNotContain("BAD", codes)
     End Sub
 
