@@ -3433,7 +3433,7 @@ Public Enum BOMItemTypeEnum
     Built = 6
     Phantom = 7
     Bought = 8
-    BuiltInHouse = 9
+    BuiltInHouse = 6 ' another name of Built
     Purchased = 10
     BoughtComponent = 11
     BuiltAsAComponent = 12
