@@ -42,4 +42,18 @@ Public Class ReadBackTests
         JobRun.Extract("Overwrite All", "OK", "Yes")
         Assert.Contains("ASSY22", Enumerable.Range(5, 8).Select(Function(r) JobRun.Cell(bills, r, 4)))
     End Sub
+
+    ''' <summary>A stock item imported with a warehouse (StLoc1 HOME) is held there, so the products extract to a transaction sheet writes it with its price.</summary>
+    <Fact>
+    Public Sub StockItemImportedWithAWarehouseIsAmongTheProductsExtracted()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        MasterDataTests.SetRow(ws, 1, 8, "StLoc1")
+        MasterDataTests.SetRow(ws, 5, 3, "GADGET02", "Gadget two", "GEN", "12.50", "SUP001", "HOME")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("POSTED", MasterDataTests.Cell(ws, 5, 1))
+        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SI", "THAccCode=ABC001"}, {"TLStock", "TLDesc", "TLQty", "TLUnitPrice"}))
+        MasterDataTests.Extract("Yes", "Overwrite All", "OK")
+        Dim sh = CType(wb.Worksheets(1), Excel.Worksheet)
+        Assert.Contains("|GADGET02|Gadget two||12.5", Enumerable.Range(30, 4).Select(Function(r) String.Join("|", Enumerable.Range(1, 5).Select(Function(c) TransactionTests.Cell(sh, r, c)))))
+    End Sub
 End Class
