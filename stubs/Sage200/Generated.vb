@@ -1743,7 +1743,15 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property UnitCost As Object
     Public Property UpliftRatePercentage As Object
     Public Property AnalysisFieldSelections As Object
+    Private _PCCostItemTypeID As Object
     Public Property PCCostItemTypeID As Object
+    Get
+    Return KeyOr(_PCCostItemTypeID, "PCCostItemTypeBO")
+    End Get
+    Set(v As Object)
+    _PCCostItemTypeID = v
+    End Set
+    End Property
     Public Property CostPCUnitOfMeasureID As Object
 End Class
 Public Class PCProject
@@ -3428,7 +3436,7 @@ Public Enum BOMItemTypeEnum
     Built = 6
     Phantom = 7
     Bought = 8
-    BuiltInHouse = 9
+    BuiltInHouse = 6 ' another name of Built
     Purchased = 10
     BoughtComponent = 11
     BuiltAsAComponent = 12
