@@ -1752,7 +1752,15 @@ Inherits Sage.ObjectStore.PersistentObject
     _PCCostItemTypeID = v
     End Set
     End Property
+    Private _CostPCUnitOfMeasureID As Object
     Public Property CostPCUnitOfMeasureID As Object
+    Get
+    Return KeyOr(_CostPCUnitOfMeasureID, "CostPCUnitOfMeasureBO")
+    End Get
+    Set(v As Object)
+    _CostPCUnitOfMeasureID = v
+    End Set
+    End Property
 End Class
 Public Class PCProject
 Inherits Sage.Accounting.ProjectCosting.PCProjectItem
@@ -3437,7 +3445,7 @@ Public Enum BOMItemTypeEnum
     Phantom = 7
     Bought = 8
     BuiltInHouse = 6 ' another name of Built
-    Purchased = 10
+    Purchased = 8 ' another name of Bought
     BoughtComponent = 11
     BuiltAsAComponent = 12
 End Enum

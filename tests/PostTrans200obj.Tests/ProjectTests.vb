@@ -6,12 +6,12 @@ Public Class ProjectTests
     ''' <summary>Cost items import into the company (a wrong cost item type reported on its row while the others go through) and extract back.</summary>
     <Fact>
     Public Sub ProjectItemImportAndExtract()
-        Dim sh = JobRun.Template("Sage200 Projects.xls", "Projects", "SAGE200PROJITEM", "PiPosted", "PiCRC", "PiCode", "PiDescription", "PiType")
+        Dim sh = JobRun.Template("Sage200 Projects.xls", "Projects", "SAGE200PROJITEM", "PiPosted", "PiCRC", "PiCode", "PiDescription", "PiType", "PiUOM")
         If Not ManufacturingTests.Records(GetType(Sage.Accounting.ProjectCosting.PCCostItemType), "Title", "LABOUR").Any() Then
             Dim itemType As New Sage.Accounting.ProjectCosting.PCCostItemType With {.Title = "LABOUR"}
             itemType.Update()
         End If
-        JobRun.Rows(sh, 5, {Nothing, Nothing, "FIT", "Fitting", "LABOUR"}, {Nothing, Nothing, "BAD", "Wrong type", "NOSUCH"})
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "FIT", "Fitting", "LABOUR", "Hour"}, {Nothing, Nothing, "BAD", "Wrong type", "NOSUCH", "Hour"})
         JobRun.Import()
         Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
         Assert.StartsWith("ERROR:", JobRun.Cell(sh, 6, 1))
@@ -19,11 +19,12 @@ Public Class ProjectTests
         Assert.Equal("Fitting", CStr(item.GetField("Description")))
         Assert.Empty(ManufacturingTests.Records(GetType(Sage.Accounting.ProjectCosting.PCCostItem), "Code", "BAD"))
 
-        sh.Range("A5:E6").ClearContents()
+        sh.Range("A5:F6").ClearContents()
         JobRun.Extract("Overite All", "OK", "Yes")
         Dim codes = Enumerable.Range(5, 5).Select(Function(r) JobRun.Cell(sh, r, 3)).ToList()
         Assert.Equal("Fitting", JobRun.Cell(sh, 5 + codes.IndexOf("FIT"), 4))
         Assert.Equal("LABOUR", JobRun.Cell(sh, 5 + codes.IndexOf("FIT"), 5))
+        Assert.Equal("Hour", JobRun.Cell(sh, 5 + codes.IndexOf("FIT"), 6))
         Assert.DoesNotContain("BAD", codes)
     End Sub
 
