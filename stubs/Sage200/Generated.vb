@@ -29,13 +29,6 @@ Inherits Sage.ObjectStore.PersistentObject
     Public Property SOPOrderFulfilmentMethod As Object
     Public Property ShelfLifeType As Object
     Public Property CountryOfOrigin As Object
-    Public Property NominalCodes(ParamArray a() As Object) As Object
-    Get
-    Return If(a Is Nothing OrElse a.Length = 0, Nothing, Sage.ObjectStore.Posting.UsageNominal(Me, a(0)))
-    End Get
-    Set(v As Object)
-    End Set
-    End Property
     Private _TaxCodeDbKey As Object
     Public Property TaxCodeDbKey As Object
     Get
@@ -3490,10 +3483,11 @@ Public Class StockItemNominalCode
 Inherits Sage.Accounting.PersistentStockItemNominalCode
 End Class
 Public Enum NominalUsageTypeEnum
-    AccountsReceivableControl = 0
-    IssuesExpense = 1
-    SalesGoodsIncomeRevenue = 2
-    StockAndWorkInProgress = 3
+    ' a stock item's four usages by the names its import gives them: the same as NominalUsage* below
+    AccountsReceivableControl = 8
+    IssuesExpense = 9
+    SalesGoodsIncomeRevenue = 10
+    StockAndWorkInProgress = 11
     ' a product group's four usages by the names its import gives them: the same as NominalUsage* below
     StockReceived = 8
     StockIssue = 9
@@ -3503,10 +3497,11 @@ Public Enum NominalUsageTypeEnum
     NominalUsageIssues = 9
     NominalUsageSales = 10
     NominalUsageStockValue = 11
-    StockAsset = 12
-    Revenue = 13
-    CostOfSales = 14
-    AccruedReceipts = 15
+    ' and by the names the stock look-up reads
+    StockAsset = 11
+    Revenue = 10
+    CostOfSales = 9
+    AccruedReceipts = 8
 End Enum
 Public Class WarehouseItem
 Inherits Sage.Accounting.Stock.PersistentWarehouseItem

@@ -1,52 +1,70 @@
-' Stand-in for the Sage 200 SDK: a product group's nominal accounts, one of each usage, kept for the group.
+' Stand-in for the Sage 200 SDK: a product group's and a stock item's nominal accounts, one of each usage, kept for the group or item.
 Option Strict Off
 Imports Sage.ObjectStore
 
-Namespace Sage.Accounting.Stock
-    Partial Public Class ProductGroup
-        Private ReadOnly unstoredCodes As New List(Of ProductGroupNominalCode)
-
+Namespace Sage.ObjectStore
+    Partial Public Module Posting
         ''' <summary>
-        ''' The group's nominal account of each usage (accrued receipts, issues, sales, stock value): those stored for
-        ''' it, and for a usage it has none of, a new one without an account, stored by its Update (a new group's with the
-        ''' group). A method, so that the company file does not walk it when it saves the group.
+        ''' A product group's or stock item's nominal account of each usage (accrued receipts, issues, sales, stock value), in c:
+        ''' those stored for the owner, and for a usage it has none of, a new one without an account (kept in unstored), stored by
+        ''' its Update (a new owner's by the owner's, StoreUsageCodes). Given by a method, so that the company file does not walk
+        ''' it when it saves the owner.
         ''' </summary>
-        Public Function NominalCodes() As ProductGroupNominalCodes
-            Dim c As New ProductGroupNominalCodes
-            c.Query.Filters.Add(New Filter("ProductGroup", Sage.Common.Data.FilterOperator.Equal, Me))
+        Friend Function UsageCodes(Of T As {PersistentObject, New})(c As PersistentObjectCollection(Of T), owner As PersistentObject, ownerField As String, usageField As String, unstored As List(Of T)) As PersistentObjectCollection(Of T)
+            c.Query.Filters.Add(New Filter(ownerField, Sage.Common.Data.FilterOperator.Equal, owner))
             c.Find()
-            For Each usage In {NominalUsageTypeEnum.NominalUsageAccruedReceipts, NominalUsageTypeEnum.NominalUsageIssues, NominalUsageTypeEnum.NominalUsageSales, NominalUsageTypeEnum.NominalUsageStockValue}
-                If c.Any(Function(n) Posting.Num(n.NominalUsage) = usage) Then Continue For
-                Dim entry = unstoredCodes.FirstOrDefault(Function(n) Posting.Num(n.NominalUsage) = usage)
+            For Each usage In {Sage.Accounting.Stock.NominalUsageTypeEnum.NominalUsageAccruedReceipts, Sage.Accounting.Stock.NominalUsageTypeEnum.NominalUsageIssues, Sage.Accounting.Stock.NominalUsageTypeEnum.NominalUsageSales, Sage.Accounting.Stock.NominalUsageTypeEnum.NominalUsageStockValue}
+                If c.Any(Function(n) Num(n.GetField(usageField)) = usage) Then Continue For
+                Dim entry = unstored.FirstOrDefault(Function(n) Num(n.GetField(usageField)) = usage)
                 If entry Is Nothing Then
-                    entry = New ProductGroupNominalCode With {.NominalUsage = usage}
-                    entry.SetField("ProductGroup", Me)
-                    unstoredCodes.Add(entry)
+                    entry = New T
+                    entry.SetField(usageField, usage)
+                    entry.SetField(ownerField, owner)
+                    unstored.Add(entry)
                 End If
                 c.Add(entry)
             Next
             Return c
         End Function
 
+        ''' <summary>Stores the entries UsageCodes gave for an owner just stored.</summary>
+        Friend Sub StoreUsageCodes(Of T As PersistentObject)(unstored As List(Of T))
+            For Each entry In unstored.ToList()
+                If entry.IsNew Then entry.Update()
+            Next
+            unstored.Clear()
+        End Sub
+    End Module
+End Namespace
+
+Namespace Sage.Accounting.Stock
+    Partial Public Class ProductGroup
+        Private ReadOnly unstoredCodes As New List(Of ProductGroupNominalCode)
+
+        ''' <summary>The group's nominal account of each usage (Posting.UsageCodes).</summary>
+        Public Function NominalCodes() As ProductGroupNominalCodes
+            Return Posting.UsageCodes(New ProductGroupNominalCodes, Me, "ProductGroup", "NominalUsage", unstoredCodes)
+        End Function
+
         Public Overrides Sub Update(ParamArray args() As Object)
             MyBase.Update(args)
-            For Each entry In unstoredCodes.ToList()
-                entry.Update()
-            Next
-        End Sub
-
-        Friend Sub Stored(entry As ProductGroupNominalCode)
-            unstoredCodes.Remove(entry)
+            Posting.StoreUsageCodes(unstoredCodes)
         End Sub
     End Class
 
     Partial Public Class ProductGroupNominalCode
         ''' <summary>Stored for its group; a new group's are stored when the group is.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
-            Dim group = TryCast(GetField("ProductGroup"), ProductGroup)
-            If group IsNot Nothing AndAlso group.IsNew Then Return
-            MyBase.Update(args)
-            If group IsNot Nothing Then group.Stored(Me)
+            Dim group = TryCast(GetField("ProductGroup"), PersistentObject)
+            If group Is Nothing OrElse Not group.IsNew Then MyBase.Update(args)
+        End Sub
+    End Class
+
+    Partial Public Class StockItemNominalCode
+        ''' <summary>Stored for its item; a new item's are stored when the item is.</summary>
+        Public Overrides Sub Update(ParamArray args() As Object)
+            Dim item = TryCast(GetField("StockItem"), PersistentObject)
+            If item Is Nothing OrElse Not item.IsNew Then MyBase.Update(args)
         End Sub
     End Class
 End Namespace

@@ -59,14 +59,12 @@ End Namespace
 
 Namespace Sage.Accounting
     Partial Public Class PersistentStockItem
-        ''' <summary>The item's nominal accounts by usage (stock, revenue, cost of sales, accrued receipts) the company holds for it.</summary>
-        Public ReadOnly Property NominalCodes As Sage.Accounting.Stock.StockItemNominalCodes
-            Get
-                Dim c As New Sage.Accounting.Stock.StockItemNominalCodes
-                c.Query.Filters.Add(New Sage.ObjectStore.Filter("StockItem", Sage.Common.Data.FilterOperator.Equal, Me))
-                Return c
-            End Get
-        End Property
+        Private ReadOnly unstoredCodes As New List(Of Sage.Accounting.Stock.StockItemNominalCode)
+        ''' <summary>The item's nominal account of each usage (stock, revenue, cost of sales, accrued receipts: Posting.UsageCodes); given a usage, the one stored of it (Posting.UsageNominal).</summary>
+        Public Function NominalCodes(ParamArray usage() As Object) As Object
+            If usage.Length > 0 Then Return Sage.ObjectStore.Posting.UsageNominal(Me, usage(0))
+            Return Sage.ObjectStore.Posting.UsageCodes(New Sage.Accounting.Stock.StockItemNominalCodes, Me, "StockItem", "NominalUsageType", unstoredCodes)
+        End Function
     End Class
 End Namespace
 

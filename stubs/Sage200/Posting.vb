@@ -574,11 +574,12 @@ Namespace Sage.Accounting
             If Not IsNew Then Return SavePending()
             Return Nothing
         End Function
-        ''' <summary>Saves the item; a new one left with no holding is held in the company's first (home) warehouse, as where multiple locations are not used.</summary>
+        ''' <summary>Saves the item with the nominal accounts NominalCodes gave for it not yet stored; a new one left with no holding is held in the company's first (home) warehouse, as where multiple locations are not used.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
             Dim created = IsNew
             MyBase.Update(args)
             SavePending()
+            Posting.StoreUsageCodes(unstoredCodes)
             Dim home = Store.Current.Rows(GetType(Sage.Accounting.Stock.Warehouse)).FirstOrDefault()
             If created AndAlso home IsNot Nothing AndAlso Warehouses.Count = 0 Then AddWarehouse(home)
         End Sub

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Records the jobs make read back by the next job: a nominal account with its cost centre and department, a product group's nominal accounts, a purchase order's stock line tax.</summary>
+''' <summary>Records the jobs make read back by the next job: a nominal account with its cost centre and department, a product group's and a stock item's nominal accounts, a purchase order's stock line tax.</summary>
 Public Class MasterData4Tests
     ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
     Shared Sub New()
@@ -37,6 +37,21 @@ Public Class MasterData4Tests
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
         Dim seen = MasterDataTests.Extract("Overite All", "OK")
         Assert.Contains("TOOLS|Tools|4010|5000", Rows(ws, seen, 3, 4))
+    End Sub
+
+    ''' <summary>Stock import of a new item with its stock, revenue, accrued receipts and issues nominal accounts, then the stock extract: the item written back with them.</summary>
+    <Fact>
+    Public Sub StockItemImportKeepsItsNominalAccountsForTheExtract()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        MasterDataTests.SetRow(ws, 1, 8, "StStock", "StRev", "StAccRecpt", "StIssue")
+        CType(ws.Range("H5:K8"), Excel.Range).NumberFormat = "@"
+        MasterDataTests.SetRow(ws, 5, 3, "SPANNER1", "Spanner", "GEN", "3", "SUP001", "0030", "4000", "0030", "5000")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("POSTED", MasterDataTests.Cell(ws, 5, 1))
+
+        CType(ws.Range("A5:K8"), Excel.Range).ClearContents()
+        Dim seen = MasterDataTests.Extract("Overwrite All", "OK")
+        Assert.Contains(Rows(ws, seen, 3, 9), Function(r) r.StartsWith("SPANNER1|") AndAlso r.EndsWith("|0030|4000|0030|5000"))
     End Sub
 
     ''' <summary>A purchase order with a stock line and a free-text line at standard rate: the stock line taxed as well, and the order's edit extract gives its tax code.</summary>
