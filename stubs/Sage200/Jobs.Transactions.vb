@@ -63,7 +63,15 @@ Namespace Sage.Accounting
         ''' <summary>The item's nominal account of each usage (stock, revenue, cost of sales, accrued receipts: Posting.UsageCodes); given a usage, the one stored of it (Posting.UsageNominal).</summary>
         Public Function NominalCodes(ParamArray usage() As Object) As Object
             If usage.Length > 0 Then Return Sage.ObjectStore.Posting.UsageNominal(Me, usage(0))
-            Return Sage.ObjectStore.Posting.UsageCodes(New Sage.Accounting.Stock.StockItemNominalCodes, Me, "StockItem", "NominalUsageType", unstoredCodes)
+            Dim c = Sage.ObjectStore.Posting.UsageCodes(New Sage.Accounting.Stock.StockItemNominalCodes, Me, "StockItem", "NominalUsageType", unstoredCodes)
+            ' an account not given for the item is its product group's of the same usage
+            Dim groupCodes As New Sage.Accounting.Stock.ProductGroupNominalCodes
+            groupCodes.Query.Filters.Add(New Sage.ObjectStore.Filter("ProductGroup", Sage.Common.Data.FilterOperator.Equal, GetField("ProductGroup")))
+            groupCodes.Find()
+            For Each n In unstoredCodes.Where(Function(u) u.NominalCode Is Nothing)
+                n.NominalCode = groupCodes.Where(Function(g) Sage.ObjectStore.Posting.Num(g.NominalUsage) = Sage.ObjectStore.Posting.Num(n.NominalUsageType)).Select(Function(g) g.NominalCode).FirstOrDefault()
+            Next
+            Return c
         End Function
     End Class
 End Namespace

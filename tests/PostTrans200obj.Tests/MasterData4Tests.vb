@@ -39,7 +39,7 @@ Public Class MasterData4Tests
         Assert.Contains("TOOLS|Tools|4010|5000", Rows(ws, seen, 3, 4))
     End Sub
 
-    ''' <summary>Stock import of a new item with its stock, revenue, accrued receipts and issues nominal accounts, then the stock extract: the item written back with them.</summary>
+    ''' <summary>Stock import of a new item with its stock, revenue, accrued receipts and issues nominal accounts, then the stock extract: the item written back with them, and an item given none with its product group's.</summary>
     <Fact>
     Public Sub StockItemImportKeepsItsNominalAccountsForTheExtract()
         Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
@@ -51,7 +51,9 @@ Public Class MasterData4Tests
 
         CType(ws.Range("A5:K8"), Excel.Range).ClearContents()
         Dim seen = MasterDataTests.Extract("Overwrite All", "OK")
-        Assert.Contains(Rows(ws, seen, 3, 9), Function(r) r.StartsWith("SPANNER1|") AndAlso r.EndsWith("|0030|4000|0030|5000"))
+        Dim extracted = Rows(ws, seen, 3, 9)
+        Assert.Contains(extracted, Function(r) r.StartsWith("SPANNER1|") AndAlso r.EndsWith("|0030|4000|0030|5000"))
+        Assert.Contains(extracted, Function(r) r.StartsWith("WIDGET01|") AndAlso r.EndsWith("|1300|4000|2109|5000")) ' its product group's
     End Sub
 
     ''' <summary>A purchase order with a stock line and a free-text line at standard rate: the stock line taxed as well, and the order's edit extract gives its tax code.</summary>
