@@ -9,8 +9,8 @@ Imports Microsoft.Win32
 ''' Actions run in order: /click:&lt;caption&gt; (ribbon button), /type:&lt;cell&gt;=&lt;value&gt;, /select:&lt;cell&gt;,
 ''' /dblclick:&lt;cell&gt;, /sheet:&lt;name&gt;, /save:&lt;file&gt; (XML Spreadsheet 2003, or CSV for *.csv).
 ''' /answer:&lt;button&gt;[,&lt;button&gt;...] plays the user at the add-in's message boxes and dialogs: in each modal
-''' window the first of these buttons it shows is pressed (the window's title and text are printed), after picking the
-''' first row of a list in it where none is chosen.
+''' window the first of these buttons it shows, visible and enabled, is pressed (the window's title and text are printed), after
+''' picking the first row of a list in it where none is chosen (which may enable the button).
 ''' The add-in is the one registered for Excel (HKCU\Software\Microsoft\Office\Excel\Addins, LoadBehavior 3,
 ''' as adxregistrator /install records it); /addin names the dll when none is registered.
 ''' Exit code 0, or 1 for a bad command line / no add-in, 2 when a button was not shown, 3 when an action raised an error.
@@ -71,23 +71,23 @@ Module Host
 
     Private answering As System.Threading.Timer
 
-    ''' <summary>Every half second presses, in each open modal window, the first of the answers among its buttons (on the window's own thread).</summary>
+    ''' <summary>Every half second, in each open modal window that shows one of the answers, picks a list row and presses the first answer among its visible, enabled buttons (on the window's own thread).</summary>
     Private Sub StartAnswering(ByVal answers As String())
         answering = New System.Threading.Timer(
             Sub(state)
                 For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToArray()
-                    If Not f.Modal OrElse Not f.IsHandleCreated Then Continue For
-                    For Each a As String In answers
-                        Dim b As System.Windows.Forms.Button = FindButton(f, a.Trim())
-                        If b Is Nothing Then Continue For
-                        Console.WriteLine("Answered " & a.Trim() & " to: " & f.Text & ": " & AllText(f).Trim())
-                        Dim window As System.Windows.Forms.Form = f
-                        f.BeginInvoke(New Action(Sub()
-                                                     PickFirstRow(window)
+                    If Not f.Modal OrElse Not f.IsHandleCreated OrElse Not answers.Any(Function(a) FindButton(f, a.Trim(), False) IsNot Nothing) Then Continue For
+                    Dim window As System.Windows.Forms.Form = f
+                    f.BeginInvoke(New Action(Sub()
+                                                 PickFirstRow(window)
+                                                 For Each a As String In answers
+                                                     Dim b As System.Windows.Forms.Button = FindButton(window, a.Trim(), True)
+                                                     If b Is Nothing Then Continue For
+                                                     Console.WriteLine("Answered " & a.Trim() & " to: " & window.Text & ": " & AllText(window).Trim())
                                                      b.PerformClick()
-                                                 End Sub))
-                        Exit For
-                    Next
+                                                     Exit For
+                                                 Next
+                                             End Sub))
                 Next
             End Sub, Nothing, 500, 500)
     End Sub
@@ -101,10 +101,11 @@ Module Host
         Next
     End Sub
 
-    Private Function FindButton(ByVal c As System.Windows.Forms.Control, ByVal text As String) As System.Windows.Forms.Button
+    ''' <summary>The visible button with this caption (an enabled one only, when enabledOnly).</summary>
+    Private Function FindButton(ByVal c As System.Windows.Forms.Control, ByVal text As String, ByVal enabledOnly As Boolean) As System.Windows.Forms.Button
         For Each child As System.Windows.Forms.Control In c.Controls
-            If TypeOf child Is System.Windows.Forms.Button AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, System.Windows.Forms.Button)
-            Dim inner As System.Windows.Forms.Button = FindButton(child, text)
+            If TypeOf child Is System.Windows.Forms.Button AndAlso child.Visible AndAlso (child.Enabled OrElse Not enabledOnly) AndAlso String.Equals(child.Text.Replace("&", ""), text, StringComparison.OrdinalIgnoreCase) Then Return CType(child, System.Windows.Forms.Button)
+            Dim inner As System.Windows.Forms.Button = FindButton(child, text, enabledOnly)
             If inner IsNot Nothing Then Return inner
         Next
         Return Nothing
