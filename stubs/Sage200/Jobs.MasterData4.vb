@@ -34,6 +34,12 @@ Namespace Sage.ObjectStore
             Next
             unstored.Clear()
         End Sub
+
+        ''' <summary>Whether an entry is stored by its own Update: not while its owner (ownerField) is new, whose Update stores it.</summary>
+        Friend Function OwnerStored(entry As PersistentObject, ownerField As String) As Boolean
+            Dim owner = TryCast(entry.GetField(ownerField), PersistentObject)
+            Return owner Is Nothing OrElse Not owner.IsNew
+        End Function
     End Module
 End Namespace
 
@@ -55,16 +61,14 @@ Namespace Sage.Accounting.Stock
     Partial Public Class ProductGroupNominalCode
         ''' <summary>Stored for its group; a new group's are stored when the group is.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
-            Dim group = TryCast(GetField("ProductGroup"), PersistentObject)
-            If group Is Nothing OrElse Not group.IsNew Then MyBase.Update(args)
+            If Posting.OwnerStored(Me, "ProductGroup") Then MyBase.Update(args)
         End Sub
     End Class
 
     Partial Public Class StockItemNominalCode
         ''' <summary>Stored for its item; a new item's are stored when the item is.</summary>
         Public Overrides Sub Update(ParamArray args() As Object)
-            Dim item = TryCast(GetField("StockItem"), PersistentObject)
-            If item Is Nothing OrElse Not item.IsNew Then MyBase.Update(args)
+            If Posting.OwnerStored(Me, "StockItem") Then MyBase.Update(args)
         End Sub
     End Class
 End Namespace
