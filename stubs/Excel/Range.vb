@@ -278,6 +278,7 @@ Public Class Range
         For Each p In AllCells()
             Sheet.SetCell(p(0), p(1), Nothing)
         Next
+        If WholeColumns Then Sheet.ColFmts.Keys.Where(Function(c) c >= C1 AndAlso c <= C2).ToList().ForEach(Sub(c) Sheet.ColFmts.Remove(c))
     End Sub
     ''' <summary>SpecialCells(xlCellTypeConstants): the cells holding typed values (no formulas); none raises, as in Excel.</summary>
     Public Function SpecialCells(ByVal Type As Object, Optional ByVal Value As Object = Nothing) As Range
@@ -331,9 +332,9 @@ Public Class Range
             Sheet.CellMap(kv.Key) = kv.Value
         Next
         If dr <> 0 AndAlso WholeRows Then ShiftSizes(Sheet.RowHeights, R1, R2, dr)
-        If dc <> 0 AndAlso WholeColumns Then ShiftSizes(Sheet.ColWidths, C1, C2, dc)
+        If dc <> 0 AndAlso WholeColumns Then ShiftSizes(Sheet.ColWidths, C1, C2, dc) : ShiftSizes(Sheet.ColFmts, C1, C2, dc)
     End Sub
-    Private Shared Sub ShiftSizes(ByVal sizes As Dictionary(Of Integer, Double), ByVal a As Integer, ByVal b As Integer, ByVal d As Integer)
+    Private Shared Sub ShiftSizes(Of T)(ByVal sizes As Dictionary(Of Integer, T), ByVal a As Integer, ByVal b As Integer, ByVal d As Integer)
         Dim old = sizes.ToList()
         sizes.Clear()
         For Each kv In old
@@ -505,10 +506,18 @@ Public Class Range
     ' ---- formats (kept per cell as plain properties) ----
     Friend Function GetFmt(ByVal key As String, ByVal dflt As Object) As Object
         Dim c As Cell = Sheet.GetCell(R1, C1)
+        Dim colFmt As Dictionary(Of String, Object) = Nothing
+        If c Is Nothing AndAlso Sheet.ColFmts.TryGetValue(C1, colFmt) AndAlso colFmt.ContainsKey(key) Then Return colFmt(key)
         If c Is Nothing OrElse Not c.Fmt.ContainsKey(key) Then Return dflt
         Return c.Fmt(key)
     End Function
     Friend Sub SetFmt(ByVal key As String, ByVal v As Object)
+        If WholeColumns AndAlso Not WholeRows Then
+            For c As Integer = C1 To C2
+                If Not Sheet.ColFmts.ContainsKey(c) Then Sheet.ColFmts(c) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                Sheet.ColFmts(c)(key) = v
+            Next
+        End If
         For Each p In AllCells()
             Sheet.GetCell(p(0), p(1), True).Fmt(key) = v
         Next

@@ -115,6 +115,8 @@ Friend Module WorkbookFile
                 col = If(ce.GetAttribute("Index", SS) <> "", CInt(ce.GetAttribute("Index", SS)), col + 1)
                 If ce.GetAttribute("Width", SS) <> "" Then ws.ColWidths(col) = Double.Parse(ce.GetAttribute("Width", SS), CultureInfo.InvariantCulture) / 5.6
                 If ce.GetAttribute("Hidden", SS) = "1" Then ws.ColWidths(col) = 0
+                Dim colSt As Dictionary(Of String, Object) = Nothing
+                If styles.TryGetValue(ce.GetAttribute("StyleID", SS), colSt) Then ws.ColFmts(col) = New Dictionary(Of String, Object)(colSt, StringComparer.OrdinalIgnoreCase)
             Next
             Dim r As Integer = 0
             For Each re As XmlElement In wsEl.SelectNodes("ss:Table/ss:Row", ns)
@@ -157,18 +159,18 @@ Friend Module WorkbookFile
 
     Private Sub SaveXml(ByVal wb As Workbook, ByVal fileName As String)
         Dim styleIds As New Dictionary(Of String, String)
-        Dim styleOf = Function(cell As Cell) As String
-                          Dim bold As Boolean = cell.Fmt.ContainsKey("Font.Bold") AndAlso CBool(cell.Fmt("Font.Bold"))
-                          Dim nf As String = If(cell.Fmt.ContainsKey("NumberFormat"), CStr(cell.Fmt("NumberFormat")), "General")
-                          Dim color As String = If(cell.Fmt.ContainsKey("Interior.Color"), "#" & CInt(cell.Fmt("Interior.Color")).ToString("X6"), "")
+        Dim styleOf = Function(fmt As Dictionary(Of String, Object)) As String
+                          Dim bold As Boolean = fmt.ContainsKey("Font.Bold") AndAlso CBool(fmt("Font.Bold"))
+                          Dim nf As String = If(fmt.ContainsKey("NumberFormat"), CStr(fmt("NumberFormat")), "General")
+                          Dim color As String = If(fmt.ContainsKey("Interior.Color"), "#" & CInt(fmt("Interior.Color")).ToString("X6"), "")
                           If Not bold AndAlso nf = "General" AndAlso color = "" Then Return ""
                           Dim k As String = bold & "|" & nf & "|" & color
                           If Not styleIds.ContainsKey(k) Then styleIds(k) = "s" & (21 + styleIds.Count)
                           Return styleIds(k)
                       End Function
         For Each ws As Worksheet In wb.Worksheets.List
-            For Each cell In ws.CellMap.Values
-                styleOf(cell)
+            For Each fmt In ws.CellMap.Values.Select(Function(cell) cell.Fmt).Concat(ws.ColFmts.Values)
+                styleOf(fmt)
             Next
         Next
         Dim settings As New XmlWriterSettings With {.Indent = True, .Encoding = New UTF8Encoding(False), .NewLineHandling = NewLineHandling.Entitize}
@@ -194,9 +196,13 @@ Friend Module WorkbookFile
             For Each ws As Worksheet In wb.Worksheets.List
                 w.WriteStartElement("Worksheet", SS) : w.WriteAttributeString("Name", SS, ws.Name)
                 w.WriteStartElement("Table", SS)
-                For Each kv In ws.ColWidths.OrderBy(Function(x) x.Key)
-                    w.WriteStartElement("Column", SS) : w.WriteAttributeString("Index", SS, CStr(kv.Key))
-                    If kv.Value = 0 Then w.WriteAttributeString("Hidden", SS, "1") Else w.WriteAttributeString("Width", SS, (kv.Value * 5.6).ToString(CultureInfo.InvariantCulture))
+                For Each col In ws.ColWidths.Keys.Union(ws.ColFmts.Keys).OrderBy(Function(x) x)
+                    w.WriteStartElement("Column", SS) : w.WriteAttributeString("Index", SS, CStr(col))
+                    If ws.ColFmts.ContainsKey(col) AndAlso styleOf(ws.ColFmts(col)) <> "" Then w.WriteAttributeString("StyleID", SS, styleOf(ws.ColFmts(col)))
+                    Dim width As Double
+                    If ws.ColWidths.TryGetValue(col, width) Then
+                        If width = 0 Then w.WriteAttributeString("Hidden", SS, "1") Else w.WriteAttributeString("Width", SS, (width * 5.6).ToString(CultureInfo.InvariantCulture))
+                    End If
                     w.WriteEndElement()
                 Next
                 Dim rows = ws.CellMap.Keys.Select(Function(k) CInt(k >> 15)).Union(ws.RowHeights.Keys).Distinct().OrderBy(Function(x) x)
@@ -209,9 +215,9 @@ Friend Module WorkbookFile
                     Dim rr As Integer = r
                     For Each k In ws.CellMap.Keys.Where(Function(x) CInt(x >> 15) = rr).OrderBy(Function(x) x)
                         Dim c As Integer = CInt(k And 32767), cell As Cell = ws.CellMap(k)
-                        If Not cell.HasContent AndAlso cell.Hyperlink Is Nothing AndAlso styleOf(cell) = "" Then Continue For
+                        If Not cell.HasContent AndAlso cell.Hyperlink Is Nothing AndAlso styleOf(cell.Fmt) = "" Then Continue For
                         w.WriteStartElement("Cell", SS) : w.WriteAttributeString("Index", SS, CStr(c))
-                        Dim sid As String = styleOf(cell)
+                        Dim sid As String = styleOf(cell.Fmt)
                         If sid <> "" Then w.WriteAttributeString("StyleID", SS, sid)
                         If cell.Formula IsNot Nothing Then w.WriteAttributeString("Formula", SS, ToR1C1(cell.Formula, r, c))
                         If cell.Hyperlink IsNot Nothing Then w.WriteAttributeString("HRef", SS, cell.Hyperlink)

@@ -32,6 +32,8 @@ Public Class _Worksheet
     Friend ReadOnly CellMap As New Dictionary(Of Long, Cell)
     Friend ReadOnly RowHeights As New Dictionary(Of Integer, Double)
     Friend ReadOnly ColWidths As New Dictionary(Of Integer, Double)
+    ''' <summary>Formats given to whole columns: the column's cells made later take them, as in Excel.</summary>
+    Friend ReadOnly ColFmts As New Dictionary(Of Integer, Dictionary(Of String, Object))
     Friend SelectionRange As Range
     Friend ActiveCellRange As Range
     Public Visible As Object = XlSheetVisibility.xlSheetVisible
@@ -53,6 +55,12 @@ Public Class _Worksheet
         Dim cell As Cell = Nothing
         If Not CellMap.TryGetValue(Key(r, c), cell) AndAlso create Then
             cell = New Cell
+            Dim colFmt As Dictionary(Of String, Object) = Nothing
+            If ColFmts.TryGetValue(c, colFmt) Then
+                For Each kv In colFmt
+                    cell.Fmt(kv.Key) = kv.Value
+                Next
+            End If
             CellMap(Key(r, c)) = cell
         End If
         Return cell

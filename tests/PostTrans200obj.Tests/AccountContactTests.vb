@@ -42,22 +42,22 @@ Public Class AccountContactTests
     End Sub
 
     ''' <summary>
-    ''' J16 on a customer the test imports with its contact and two delivery addresses: a double-click on a
+    ''' J16 on a customer the test imports with its contact and two named delivery addresses: a double-click on a
     ''' delivery cell stops at the look-up's licence check; behind it the account step finds the customer with
     ''' the company's country, and the delivery pick (as the header fill after the account look-up runs it, A1
     ''' settings 20 and 21) lists the invoice address and both delivery addresses and writes the chosen one into
-    ''' the Del* cells, with the default contact's name and telephone in the account cells.
+    ''' the Del* cells and its name in THPostalName (tag 229, where this fill writes the address's PostalName), with the default contact's name and telephone in the account cells.
     ''' </summary>
     <Fact>
     Public Sub ChosenDeliveryAddressOfAnImportedCustomerIsWrittenToTheHeader()
         Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUST", "CuPosted,CuCRC,CuCode,CuName,CuFirstName,CuLastName,CuPhone1")
         MasterDataTests.SetRow(ws, 5, 3, "DOC001", "Dockside Ltd", "Ola", "Reed", "01482 222333")
         MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
-        ws = MasterData2Tests.TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdAdd1,CuDelPostcode")
-        MasterDataTests.SetRow(ws, 5, 3, "DOC001", "7 Dock Lane", "HU7 7DL")
-        MasterDataTests.SetRow(ws, 6, 3, "DOC001", "9 Basin Row", "HU9 9BR")
+        ws = MasterData2Tests.TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CuDelPostcode")
+        MasterDataTests.SetRow(ws, 5, 3, "DOC001", "Yard", "7 Dock Lane", "HU7 7DL")
+        MasterDataTests.SetRow(ws, 6, 3, "DOC001", "Shop", "9 Basin Row", "HU9 9BR")
         MasterDataTests.ImportSheet("OK", "Yes")
-        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=DOC001", "THAccContact=", "THAccPhone=", "THDelAdd1=", "THDelPostcode=", "|TLStock^"))
+        Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=DOC001", "THAccContact=", "THAccPhone=", "THPostalName=", "THDelAdd1=", "THDelPostcode=", "|TLStock^"))
         Try
             Using d As New DialogAnswers("OK"), p As New PickRow()
                 EngineHost.App.DoubleClickCell("C7")
@@ -77,7 +77,7 @@ Public Class AccountContactTests
                 Assert.Equal(3, p.Rows.Count)
             End Using
             Dim sheet = wb.ActiveSheet
-            Assert.Equal({"Ola Reed", "01482 222333", "9 Basin Row", "HU9 9BR"}, {sheet.Range("C5").Text, Trim(sheet.Range("C6").Text), sheet.Range("C7").Text, sheet.Range("C8").Text})
+            Assert.Equal({"Ola Reed", "01482 222333", "Shop", "9 Basin Row", "HU9 9BR"}, {sheet.Range("C5").Text, Trim(sheet.Range("C6").Text), sheet.Range("C7").Text, sheet.Range("C8").Text, sheet.Range("C9").Text})
         Finally
             wb.Close(False)
         End Try

@@ -105,11 +105,46 @@ Public Class MasterDataTests
         Dim count = CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
         Assert.True(count >= 13)
         Assert.Equal("Debtors Control Account", Cell(ws, 6, 6))
+        Assert.Contains("0030", Enumerable.Range(5, count).Select(Function(r) Cell(ws, r, 3)))
         Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", Cell(ws, r, 2)))
         Assert.Equal("", Cell(ws, 5 + count, 3))
 
         seen = ImportSheet("OK", "No")
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
+    End Sub
+
+    ''' <summary>
+    ''' Nominal extract into a template the add-in makes (Clear on a blank sheet, Nominal chosen) and the user saves
+    ''' and opens again: the code column, a text tag's, keeps the seeded code 0030 as text.
+    ''' </summary>
+    <Fact>
+    Public Sub NominalExtractIntoANewSavedTemplateKeepsLeadingZeros()
+        Dim wb = EngineHost.App.Workbooks.Add()
+        Application.DoEvents()
+        Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
+        Using d As New DialogAnswers("Yes", "OK"),
+              t = SheetJobsTests.WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                                    Dim list = SheetJobsTests.Ctl(Of ListView)(f, "ListViewBox")
+                                                                    SheetJobsTests.Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
+                                                                    Application.DoEvents()
+                                                                    list.SelectedIndices.Clear()
+                                                                    list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200NOM").Index)
+                                                                    CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
+                                                                End Sub),
+              t2 = SheetJobsTests.WhenShown("frmNoTagsInCellA1end", Sub(f) SheetJobsTests.Ctl(Of Button)(f, "Button2").PerformClick())
+            EngineHost.Addin.ClickControl("Clear")
+            SheetJobsTests.PumpUntil(Function() CStr(ws.Range("B1").Text) <> "")
+        End Using
+        Dim name = ws.Name, file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xls")
+        CType(CType(wb.Sheets("PostTransSettings"), Excel.Worksheet).Range("A14"), Excel.Range).Value = "HARB01"
+        wb.SaveAs(file)
+        wb.Close(False)
+        ws = EngineHost.Open(file).Sheets(name)
+        ws.Activate()
+        Dim col = Enumerable.Range(1, 20).First(Function(c) Cell(ws, 1, c) = "NmCode")
+        Extract("OK")
+        Assert.Contains("0030", Enumerable.Range(5, 40).Select(Function(r) Cell(ws, r, col)))
+        ws.Parent.Close(False)
     End Sub
 
     ''' <summary>The Cost Centres sheet of the nominal example made a template of the type: its A1 type and the type's status, checksum, key and description tags.</summary>
