@@ -198,7 +198,8 @@ Friend Module WorkbookFile
                 w.WriteStartElement("Table", SS)
                 For Each col In ws.ColWidths.Keys.Union(ws.ColFmts.Keys).OrderBy(Function(x) x)
                     w.WriteStartElement("Column", SS) : w.WriteAttributeString("Index", SS, CStr(col))
-                    If ws.ColFmts.ContainsKey(col) AndAlso styleOf(ws.ColFmts(col)) <> "" Then w.WriteAttributeString("StyleID", SS, styleOf(ws.ColFmts(col)))
+                    Dim colSid As String = If(ws.ColFmts.ContainsKey(col), styleOf(ws.ColFmts(col)), "")
+                    If colSid <> "" Then w.WriteAttributeString("StyleID", SS, colSid)
                     Dim width As Double
                     If ws.ColWidths.TryGetValue(col, width) Then
                         If width = 0 Then w.WriteAttributeString("Hidden", SS, "1") Else w.WriteAttributeString("Width", SS, (width * 5.6).ToString(CultureInfo.InvariantCulture))

@@ -1,13 +1,19 @@
 Imports Xunit
 
 Public Class BomItemTests
+    ''' <summary>A BOM item sheet with one component line of parent (both stock items made first), imported.</summary>
+    Friend Shared Function ImportComponentLine(ByVal parent As String, ByVal component As String, ByVal qty As Integer) As Excel.Worksheet
+        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiType", "SiCode", "SiQty")
+        ManufacturingTests.StockItems(parent, component)
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", parent, "CO", component, qty})
+        JobRun.Import()
+        Return sh
+    End Function
+
     ''' <summary>A component line imports into the bill of its parent stock code (created with it) and is marked posted.</summary>
     <Fact>
     Public Sub ComponentLineImports()
-        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiType", "SiCode", "SiQty")
-        ManufacturingTests.StockItems("ASSY20", "COMP20")
-        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY20", "CO", "COMP20", 2})
-        JobRun.Import()
+        Dim sh = ImportComponentLine("ASSY20", "COMP20", 2)
         Assert.Equal("POSTED", JobRun.Cell(sh, 5, 1))
         Dim bom As Object = ManufacturingTests.Records(GetType(Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord), "Reference", "ASSY20").Single()
         Dim lines As New List(Of Object)

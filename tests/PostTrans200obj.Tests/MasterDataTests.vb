@@ -119,22 +119,8 @@ Public Class MasterDataTests
     ''' </summary>
     <Fact>
     Public Sub NominalExtractIntoANewSavedTemplateKeepsLeadingZeros()
-        Dim wb = EngineHost.App.Workbooks.Add()
-        Application.DoEvents()
-        Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
-        Using d As New DialogAnswers("Yes", "OK"),
-              t = SheetJobsTests.WhenShown("frmNoTagsInCellA1", Sub(f)
-                                                                    Dim list = SheetJobsTests.Ctl(Of ListView)(f, "ListViewBox")
-                                                                    SheetJobsTests.Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
-                                                                    Application.DoEvents()
-                                                                    list.SelectedIndices.Clear()
-                                                                    list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200NOM").Index)
-                                                                    CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
-                                                                End Sub),
-              t2 = SheetJobsTests.WhenShown("frmNoTagsInCellA1end", Sub(f) SheetJobsTests.Ctl(Of Button)(f, "Button2").PerformClick())
-            EngineHost.Addin.ClickControl("Clear")
-            SheetJobsTests.PumpUntil(Function() CStr(ws.Range("B1").Text) <> "")
-        End Using
+        Dim ws = SheetJobsTests.NewTemplate("SAGE200NOM")
+        Dim wb = CType(ws.Parent, Excel.Workbook)
         Dim name = ws.Name, file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xls")
         CType(CType(wb.Sheets("PostTransSettings"), Excel.Worksheet).Range("A14"), Excel.Range).Value = "HARB01"
         wb.SaveAs(file)

@@ -29,10 +29,7 @@ Public Class ReadBackTests
     ''' <summary>A built item's component line imported (its bill made with it): the BOM extract writes the bill and the BOM item extract its line, the "Include Built" box ticked in both.</summary>
     <Fact>
     Public Sub BuiltItemGivesBothItsBillAndItsLines()
-        Dim sh = JobRun.Template("Sage200 Manufacturing.xls", "BOM", "SAGE200MANBOMITEM", "SiPosted", "SiCRC", "SiCommand", "SiParent", "SiType", "SiCode", "SiQty")
-        ManufacturingTests.StockItems("ASSY22", "COMP22")
-        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY22", "CO", "COMP22", 3})
-        JobRun.Import()
+        Dim sh = BomItemTests.ImportComponentLine("ASSY22", "COMP22", 3)
         sh.Range("A5:G5").ClearContents()
         JobRun.Extract("Overwrite All", "OK", "Yes")
         Assert.Contains("ASSY22,Item ASSY22|CO,Component|COMP22|3", Enumerable.Range(5, 8).Select(Function(r) String.Join("|", Enumerable.Range(4, 4).Select(Function(c) JobRun.Cell(sh, r, c)))))

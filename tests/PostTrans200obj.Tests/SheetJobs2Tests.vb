@@ -326,25 +326,8 @@ Public Class SheetJobs2Tests
     ''' <summary>New template: the first recommended tag goes into A1, and A1's comment still names the template type with its settings, so the new sheet reads as that template.</summary>
     <Fact>
     Public Sub ANewStaticTemplateKeepsItsTypeInTheA1Comment()
-        Dim wb = EngineHost.App.Workbooks.Add()
-        Application.DoEvents()
-        Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
-        Using d As New DialogAnswers("Yes", "OK")
-            Using t = SheetJobsTests.WhenShown("frmNoTagsInCellA1", Sub(f)
-                                                         Dim list = Ctl(Of ListView)(f, "ListViewBox")
-                                                         Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
-                                                         Application.DoEvents()
-                                                         list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200SUPP").Index)
-                                                         CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
-                                                     End Sub),
-                  t2 = SheetJobsTests.WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
-                EngineHost.Addin.ClickControl("Clear")
-                Dim until = DateTime.Now.AddSeconds(15)
-                While CStr(ws.Range("B1").Text) = "" AndAlso DateTime.Now < until
-                    Pump(1)
-                End While
-            End Using
-        End Using
+        Dim ws = SheetJobsTests.NewTemplate("SAGE200SUPP")
+        Dim wb = CType(ws.Parent, Excel.Workbook)
         Assert.Equal("SuPosted", CStr(ws.Range("A1").Text))
         Assert.StartsWith("SAGE200SUPP" & vbCrLf, ws.Range("A1").Comment.Text())
         Assert.Contains("<settings>", ws.Range("A1").Comment.Text())

@@ -242,27 +242,32 @@ Public Class SheetJobsTests
         wb.Close(False)
     End Sub
 
-    ''' <summary>New template: Clear on a sheet without a template type offers a new one; choosing Customers builds the sheet (recommended tags, labels, settings sheet).</summary>
-    <Fact>
-    Public Sub ClearOnAPlainSheetMakesANewTemplateOfTheChosenType()
+    ''' <summary>Clear on a blank sheet of a new workbook, answered as the user makes a new template of the type (template list tab, type chosen, closing window passed); returns the sheet.</summary>
+    Friend Shared Function NewTemplate(ByVal typeCode As String) As Excel.Worksheet
         Dim wb = EngineHost.App.Workbooks.Add()
         Application.DoEvents()
         Dim ws = CType(wb.ActiveSheet, Excel.Worksheet)
-        Using d As New DialogAnswers("Yes", "OK")
-            Using t = WhenShown("frmNoTagsInCellA1", Sub(f)
-                                                         Dim list = Ctl(Of ListView)(f, "ListViewBox")
-                                                         Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
-                                                         Application.DoEvents()
-                                                         list.SelectedIndices.Clear()
-                                                         list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "SAGE200CUST").Index)
-                                                         CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
-                                                     End Sub)
-                Using t2 = WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
-                EngineHost.Addin.ClickControl("Clear")
-                PumpUntil(Function() CStr(ws.Range("B1").Text) <> "")
-                End Using
-            End Using
+        Using d As New DialogAnswers("Yes", "OK"),
+              t = WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                     Dim list = Ctl(Of ListView)(f, "ListViewBox")
+                                                     Ctl(Of TabControl)(f, "TabControl1").SelectedTab = CType(list.Parent.Parent, TabPage)
+                                                     Application.DoEvents()
+                                                     list.SelectedIndices.Clear()
+                                                     list.SelectedIndices.Add(list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = typeCode).Index)
+                                                     CType(f, PostTrans200obj.frmNoTagsInCellA1).Selected()
+                                                 End Sub),
+              t2 = WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
+            EngineHost.Addin.ClickControl("Clear")
+            PumpUntil(Function() CStr(ws.Range("B1").Text) <> "")
         End Using
+        Return ws
+    End Function
+
+    ''' <summary>New template: Clear on a sheet without a template type offers a new one; choosing Customers builds the sheet (recommended tags, labels, settings sheet).</summary>
+    <Fact>
+    Public Sub ClearOnAPlainSheetMakesANewTemplateOfTheChosenType()
+        Dim ws = NewTemplate("SAGE200CUST")
+        Dim wb = CType(ws.Parent, Excel.Workbook)
         ' the recommended tags of Tags\SAGE200CUST.xml with their labels, and the hidden settings sheet
         Assert.Equal("CuCRC", CStr(ws.Range("B1").Text))
         Assert.Equal("CuName", CStr(ws.Range("D4").Text))
