@@ -76,7 +76,7 @@ namespace CheckForUpgrade.AppCode
                         {
                             string destinationPath = Path.Combine(targetDirectory, entry.FullName);
                             string fullTarget = Path.GetFullPath(destinationPath);
-                            string fullBase = Path.GetFullPath(targetDirectory);
+                            string fullBase = Path.GetFullPath(targetDirectory).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
 
                             if (!fullTarget.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase))
                                 throw new Exception("Invalid zip path: " + entry.FullName);
