@@ -76,6 +76,11 @@ namespace CheckForUpgrade.AppCode
                 // Sage 200
                 if (GetFromRegistry("PostTran200")) appGivenCode = "POSTTRAN200";
             }
+            else
+            {
+                // Provided > find its install folder (registry key names are case-insensitive)
+                GetFromRegistry(appGivenCode);
+            }
 
 
             switch (appGivenCode)

@@ -120,17 +120,34 @@ namespace ZalteNo.Tests
         [Fact]
         public void ProductFromExeName_UsesExeFolder_VersionTxtWritten()
         {
-            File.Copy(exe, Path.Combine(inst, "ZalteNo_POSTTRAN50.exe"));
             File.Copy(exe, Path.Combine(inst, "PostTrans.dll"));
-            string version = Path.Combine(inst, "Version.txt");
+            Assert.Equal(" V1.0.0", RunExeNamedPostTran50(inst, inst));
+        }
+
+        [Fact]
+        public void ProductFromExeName_RunElsewhere_UsesItsRegistryFolder()
+        {
+            string downloads = Path.Combine(dir, "downloads");
+            Directory.CreateDirectory(downloads);
+            SetKey("PostTran50", "WorkingDirectory", inst);
+            File.Copy(exe, Path.Combine(inst, "PostTrans.dll"));
+            Assert.Equal(" V1.0.0", RunExeNamedPostTran50(downloads, inst));
+            Assert.False(File.Exists(Path.Combine(downloads, "Version.txt")));
+        }
+
+        // Runs ZalteNo_POSTTRAN50.exe from exeFolder; gives the Version.txt written in versionFolder
+        string RunExeNamedPostTran50(string exeFolder, string versionFolder)
+        {
+            File.Copy(exe, Path.Combine(exeFolder, "ZalteNo_POSTTRAN50.exe"));
+            string version = Path.Combine(versionFolder, "Version.txt");
 
             var p = Process.Start(new ProcessStartInfo("mono", "ZalteNo_POSTTRAN50.exe /fromInstall")
-            { WorkingDirectory = inst, UseShellExecute = false });
+            { WorkingDirectory = exeFolder, UseShellExecute = false });
             try
             {
                 for (int i = 0; i < 300 && !File.Exists(version); i++) System.Threading.Thread.Sleep(100);
                 System.Threading.Thread.Sleep(200);
-                Assert.Equal(" V1.0.0", File.ReadAllText(version));
+                return File.ReadAllText(version);
             }
             finally { if (!p.HasExited) p.Kill(); }
         }
