@@ -41,7 +41,7 @@ namespace CheckForUpgrade
             // From the add-in: check by itself when the last check is 3 days old or more
             Shown += (s, e) =>
             {
-                if (productFound && fromPT && SinceLastBackup.RegistryHelper.DoWeNeedToDoBackup()) RunUpgrade(false);
+                if (productFound && fromPT && SinceLastUpdateCheck.RegistryHelper.DoWeNeedToCheckForUpdate()) RunUpgrade(false);
             };
         }
 
@@ -53,7 +53,7 @@ namespace CheckForUpgrade
             Refresh();
 
             string html = new CodeUpgrader().DoUpgrade(beta, globalVars).GetAwaiter().GetResult();
-            SinceLastBackup.RegistryHelper.SaveBackupDate();
+            SinceLastUpdateCheck.RegistryHelper.SaveUpdateCheckDate();
 
             txtResult.Text = WebUtility.HtmlDecode(Regex.Replace(html, @"<br>\s*", Environment.NewLine))
                 + Environment.NewLine + Environment.NewLine + globalVars.finishTxt;

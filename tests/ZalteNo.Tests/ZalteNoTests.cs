@@ -178,7 +178,7 @@ namespace ZalteNo.Tests
             }
             Assert.Equal("<tags/>", File.ReadAllText(Path.Combine(inst, "Tags", "ATemplateType.xml")));
             Assert.Equal("full", File.ReadAllText(Path.Combine(inst, "Readme.txt")));
-            Assert.False(SinceLastBackupIsDue());
+            Assert.False(UpdateCheckIsDue());
         }
 
         [Fact]
@@ -236,13 +236,13 @@ namespace ZalteNo.Tests
 
                 using (var f = ShowForm("/fromPT")) Assert.StartsWith("Update completed successfully.", f.txtResult.Text);
                 Assert.Single(server.Requests);
-                Assert.False(SinceLastBackupIsDue());
+                Assert.False(UpdateCheckIsDue());
             }
         }
 
-        static bool SinceLastBackupIsDue()
+        static bool UpdateCheckIsDue()
         {
-            return CheckForUpgrade.AppCode.SinceLastBackup.RegistryHelper.DoWeNeedToDoBackup();
+            return CheckForUpgrade.AppCode.SinceLastUpdateCheck.RegistryHelper.DoWeNeedToCheckForUpdate();
         }
     }
 }

@@ -3,13 +3,13 @@ using System;
 
 namespace CheckForUpgrade.AppCode
 {
-    class SinceLastBackup
+    class SinceLastUpdateCheck
     {
-        // Check whether backup is needed by comparing last backup date + days with today's date
+        // Check whether an update check is due by comparing the last check date + days with today's date
         public static class RegistryHelper
         {
-            // ------------------ BACKUP CHECK ------------------
-            public static bool DoWeNeedToDoBackup()
+            // ------------------ UPDATE CHECK ------------------
+            public static bool DoWeNeedToCheckForUpdate()
             {
                 if (IsRegistryDateOlderThan(
                         @"Software\ZalteNo\Settings",
@@ -19,7 +19,7 @@ namespace CheckForUpgrade.AppCode
             }
 
             // ------------------ SAVE DATE ------------------
-            public static void SaveBackupDate()
+            public static void SaveUpdateCheckDate()
             {
                 SaveRegistryDate(
                     @"Software\ZalteNo\Settings",
