@@ -18,7 +18,7 @@ namespace CheckForUpgrade.AppCode
                 Directory.CreateDirectory(folder); // Ensure directory exists
 
                 string path = Path.Combine(folder, "Version.txt");
-                File.WriteAllText(path, version.ToString());
+                File.WriteAllText(path, version);
                 return true;
             }
             catch (Exception ex)
