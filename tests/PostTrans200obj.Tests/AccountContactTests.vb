@@ -42,7 +42,7 @@ Public Class AccountContactTests
     End Sub
 
     ''' <summary>
-    ''' J16 on a customer the test imports with its contact and two named delivery addresses: a double-click on a
+    ''' The delivery-address pick on a customer the test imports with its contact and two named delivery addresses: a double-click on a
     ''' delivery cell stops at the look-up's licence check; behind it the account step finds the customer with
     ''' the company's country, and the delivery pick (as the header fill after the account look-up runs it, A1
     ''' settings 20 and 21) lists the invoice address and both delivery addresses and writes the chosen one into
