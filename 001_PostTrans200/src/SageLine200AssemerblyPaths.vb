@@ -52,6 +52,7 @@ Partial Public Class SageLine200AssemerblyPaths
                     ' is then treated like a missing path.
                     installPath = TryCast(keyValue, String)
                 End If
+                subKey.Close()
             End If
             LogToDocs_AddinExpress("pointToAssembly: " & installPath & " - from registery Software\Sage\MMS\ClientInstallLocation")
             Try
@@ -75,7 +76,8 @@ Partial Public Class SageLine200AssemerblyPaths
                             LogToDocs_AddinExpress("pointToAssembly2: DONE OK " & installPath)
                             pointToAssembly = True
                         End If
-                    Catch
+                    Catch ex As Exception
+                        LogToDocs_AddinExpress("pointToAssembly2: direct route FAILED " & ex.Message)
                     End Try
 
                     ' check if we had a  problem
