@@ -35,13 +35,14 @@ Public Class zWindowManager
 
 
     ''' <summary>
-    ''' Hides the form rather than closing it. Clearing the reference means the next frmStatusShow
+    ''' Disposes the form so its handles are released. Clearing the reference means the next frmStatusShow
     ''' builds a fresh form.
     ''' </summary>
     Public Sub frmStatusClose()
         On Error Resume Next
         If IsNothing(frmStatus) = False Then
             frmStatus.Hide()
+            frmStatus.Dispose()
         End If
 
 

@@ -540,7 +540,7 @@ Public Class zWindowManager
         On Error Resume Next
         If Not IsNothing(frmStatus) Then
             frmStatus.Hide()
-
+            frmStatus.Dispose()
         End If
         ' Cleared even if hiding failed, so later calls see no status window.
         frmStatus = Nothing
