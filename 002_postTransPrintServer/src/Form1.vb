@@ -210,6 +210,12 @@ Public Class Form1
     Public Function OpenDatabase(ByVal CompanyNo As Int64) As Boolean
         OpenDatabase = False
 
+        If sageApp IsNot Nothing Then
+            Dim previousApp As Sage.Accounting.Application = sageApp
+            sageApp = Nothing
+            previousApp.Disconnect()
+        End If
+
         Try
             sageApp = New Sage.Accounting.Application
 
@@ -235,9 +241,9 @@ Public Class Form1
         ' 2000 ms afterwards.
         Timer1.Enabled = False
         Dim di As New IO.DirectoryInfo(settings.PrintSemephoreDir & "\")
-        ' Every file in the folder is treated as a request, whatever its extension. The folder
-        ' must exist.
-        Dim aryFi As IO.FileInfo() = di.GetFiles()
+        ' Every file in the folder is treated as a request, whatever its extension. A missing
+        ' folder is treated as empty.
+        Dim aryFi As IO.FileInfo() = If(di.Exists, di.GetFiles(), New IO.FileInfo() {})
         Dim fi As IO.FileInfo
 
         For Each fi In aryFi

@@ -152,4 +152,18 @@ Public Class PrintServerTests
         Assert.False(IO.File.Exists(file))
         Assert.Contains("DocumentNo = " & docNo, IO.File.ReadAllText(Path.Combine(work, "SalesOrder_" & docNo & ".pdf")))
     End Sub
+
+    ''' <summary>Started before the add-in has made the request folder, the program scans it as empty and ends, as no Excel runs.</summary>
+    <Fact>
+    Public Sub TheProgramWithoutTheRequestFolderEndsWhenNoExcelRuns()
+        Directory.Delete(requests)
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(bin, "postTransPrintServer.exe") & """")
+        info.UseShellExecute = False
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.RedirectStandardError = True
+        Using p As Process = Process.Start(info)
+            If Not p.WaitForExit(40000) Then p.Kill()
+            Assert.True(p.HasExited AndAlso p.ExitCode = 0, p.StandardError.ReadToEnd())
+        End Using
+    End Sub
 End Class
