@@ -52,6 +52,7 @@ Public Class SageLine200AssemerblyPaths
                     ' rejects.
                     s1 = TryCast(regKeyValue, String)
                 End If
+                subKey.Close()
             End If
 
             LogToDocs_AddinExpress("pointToAssembly: " & s1)
