@@ -26,6 +26,7 @@ Public Class zPrinterClass
             wShell = CreateObject("WScript.Network")
 
             wShell.SetDefaultPrinter(PrinterName)
+            tempSetPrinterTo = True
         Catch ex As Exception
             MsgBox("Exception when setting default printer using WScript.Network object")
 

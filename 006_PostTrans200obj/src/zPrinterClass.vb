@@ -19,6 +19,7 @@ Public Class zPrinterClass
             Dim objNetwork As Object
             objNetwork = CreateObject("WScript.Network") 'Create a COM object
             objNetwork.SetDefaultPrinter(PrinterName)
+            tempSetPrinterTo = True
         Catch err As Exception
             MsgBox("Exception when setting default printer using WScript.Network object")
         End Try
