@@ -13,6 +13,7 @@ Public Class Form1
 
     Dim AccountsName As String = "Sage Line 200"
     Dim OpenOnOK As String = ""
+    Dim RunCommand As String = ""
     Private Declare Function BringWindowToTop Lib "user32" (ByVal hwnd As Long) As Long
     Private Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Long
 
@@ -266,6 +267,7 @@ Public Class Form1
             debugLogToAddinExpressFolder(errmessage, "", "", "", "", "", "", "", "", "", "", 1024000)
             MsgBox(errmessage, MsgBoxStyle.Critical, ApplicationName)
         End Try
+        RunCommand = cmds
         ' The label stays empty when the branch that ran did not set txt.
         txtRegistration.Text = txt
     End Sub
@@ -281,7 +283,7 @@ Public Class Form1
 
         'Get the files to copy from the Source directory.
         Dim FilesInFolder As String() = _
-                Directory.GetFiles(Source & "\*.*")
+                Directory.GetFiles(Source, "*.*")
 
         'Loop through each file and copy to the destination
         For Each strFile In FilesInFolder
@@ -354,9 +356,9 @@ Public Class Form1
                 Tools.logs.debugPrintLine("Donkey", "No open file set", "", "", "", "", "", "", "", "", "", 1024000)
             End If
 
-            ' This reads the original command line, not cmds, so a command picked in the option
-            ' dialog matches none of these cases.
-            Select Case Command()
+            ' This reads the command that Form1_Load ran, including one picked in the option
+            ' dialog.
+            Select Case RunCommand
                 Case "/ON", "/upgrade", "/install"
                     Dim wrkDir As String = System.IO.Path.GetDirectoryName(Application.ExecutablePath)
                     wrkDir = wrkDir.Replace("\Examples", "")

@@ -274,6 +274,16 @@ Public Class DonkeyTests
         Assert.Equal("3", Value(Addin, "LoadBehavior"))
     End Sub
 
+    <Fact>
+    Public Sub InstallAndUninstallPickedInTheOptionDialogFinishAsTheirSwitchesDo()
+        FakeProgram(Path.Combine(product, "ZalteNo.exe"), Path.Combine(root, "zalteno.txt"))
+        Run("", "pick:/install")
+        Assert.Equal(product & "|/fromInstall", WaitForFile(Path.Combine(root, "zalteno.txt")))
+
+        Run("", "pick:/uninstall")
+        Assert.False(Values().Keys.Any(Function(k) k.StartsWith("software\posttran200")))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(root, True)
     End Sub
