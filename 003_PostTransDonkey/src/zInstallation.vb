@@ -317,12 +317,9 @@ Public Class zInstallation
                     'files exits compare
                     If .GetFileInfo(source & "\" & filename).LastWriteTime > .GetFileInfo(Destination & "\" & filename).LastWriteTime Then
                         If andIfNewerCopy = True Then
-                            If .FileExists(Destination & "\" & filename) Then
-                                ' CopyFile without the overwrite argument throws when the
-                                ' destination exists, so the old file is deleted first.
-                                My.Computer.FileSystem.DeleteFile(Destination & "\" & filename)
-                            End If
-                            .CopyFile(source & "\" & filename, Destination & "\" & filename)
+                            ' CopyFile with overwrite replaces the old file only once the copy can
+                            ' be made, so a failed copy leaves the destination in place.
+                            .CopyFile(source & "\" & filename, Destination & "\" & filename, True)
                             debugLogToAddinExpressFolder("Copied newer " & source & "\" & filename & " to " & Destination & "\" & filename)
                         End If
                         retVal = True

@@ -276,12 +276,8 @@ Public Class zInstallation
                 If .FileExists(Destination & "\" & filename) And .FileExists(source & "\" & filename) Then
                     If .GetFileInfo(source & "\" & filename).LastWriteTime > .GetFileInfo(Destination & "\" & filename).LastWriteTime Then
                         If andIfNewerCopy = True Then
-                            ' CopyFile without overwrite throws if the target exists, hence the
-                            ' delete first.
-                            If .FileExists(Destination & "\" & filename) Then
-                                My.Computer.FileSystem.DeleteFile(Destination & "\" & filename)
-                            End If
-                            .CopyFile(source & "\" & filename, Destination & "\" & filename)
+                            ' Overwriting leaves the old file in place when the copy fails.
+                            .CopyFile(source & "\" & filename, Destination & "\" & filename, True)
                             debugLogToAddinExpressFolder("Copied newer " & source & "\" & filename & " to " & Destination & "\" & filename)
                         End If
                         res = True

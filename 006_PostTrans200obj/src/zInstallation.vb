@@ -229,10 +229,7 @@ Public Class zInstallation
                     If .GetFileInfo(source & "\" & filename).LastWriteTime > .GetFileInfo(Destination & "\" & filename).LastWriteTime Then
                         'The Repository version is newer, update localDisk
                         If andCopy Then
-                            If .FileExists(Destination & "\" & filename) Then
-                                My.Computer.FileSystem.DeleteFile(Destination & "\" & filename)
-                            End If
-                            .CopyFile(source & "\" & filename, Destination & "\" & filename)
+                            .CopyFile(source & "\" & filename, Destination & "\" & filename, True)
 
                             debugLogToAddinExpressFolder("Copied " & source & "\" & filename & " to " & Destination & "\" & filename)
                         End If
