@@ -353,7 +353,7 @@ Public Class ImportSage200manMachine
             Type2 = "Update Labour rec " & Reference
         End If
         Dim Type3 As String = "Sage.Manufacturing.BusinessObjects.Machines.MachineResource"
-        acc.exceptionHandler.AddAllowables(rec, Type)
+        acc.exceptionHandler.AddAllowables(rec, Type3)
 
 
         ' Update is retried while HandleException returns non-zero. A zero result with Cancel set
@@ -628,7 +628,7 @@ Public Class ImportSage200manOpReg
             Type2 = "Update Labour rec " & Reference
         End If
         Dim Type3 As String = "Sage.Manufacturing.BusinessObjects.Operations.Operation"
-        acc.exceptionHandler.AddAllowables(rec, Type)
+        acc.exceptionHandler.AddAllowables(rec, Type3)
 
 
         ' Update is retried while HandleException returns non-zero. A zero result with Cancel set
