@@ -143,9 +143,9 @@ Public Class SageLine50_CommonSearch1
                     If SearchAllCols Then DoAdd = True
                     If Not DoAdd Then
                         If DoNameSearch Then
-                            ' A name search here matches anywhere in the code (the key),
-                            ' case-insensitively. The name column is not searched.
-                            If InStr(UCase(recListKV.Key), TyedSoFarUCase, CompareMethod.Text) > 0 Then
+                            ' A name search here matches anywhere in the code (the key) or in the
+                            ' name, case-insensitively.
+                            If InStr(UCase(recListKV.Key), TyedSoFarUCase, CompareMethod.Text) > 0 Or InStr(UCase(col2), TyedSoFarUCase, CompareMethod.Text) > 0 Then
                                 DoAdd = True
                             End If
                         Else
@@ -195,6 +195,7 @@ Public Class SageLine50_CommonSearch1
                         Exit While
                     End If
                     ResetAllCache()
+                    objListView.Dispose()
 
                 Else
                     Exit While
@@ -203,6 +204,7 @@ Public Class SageLine50_CommonSearch1
 
             End While
 
+            If objListView IsNot Nothing Then objListView.Dispose()
             objListView = Nothing
 
         End If
@@ -422,12 +424,6 @@ Public Class SageLine50_CommonSearch2
                         ListViewItem2.SubItems.Add(col2)
                         objListView.ListViewBox.Items.Add(ListViewItem2)
                         numMatched = numMatched + 1
-                    Else
-                        If numMatched > 0 Then
-                            ' Only the first run of consecutive matches, in enumeration order, is
-                            ' listed. Matches that come after a gap are dropped.
-                            Exit For ' We have gone past the node were the objts wre 
-                        End If
                     End If
                 Next recListKV
                 If numMatched = 1 Then
@@ -457,6 +453,7 @@ Public Class SageLine50_CommonSearch2
                         Exit While
                     End If
                     ResetAllCache()
+                    objListView.Dispose()
 
                 Else
                     Exit While
@@ -465,6 +462,7 @@ Public Class SageLine50_CommonSearch2
 
             End While
 
+            If objListView IsNot Nothing Then objListView.Dispose()
             objListView = Nothing
 
         End If
