@@ -184,6 +184,7 @@ Public Class editTransToList
         Dim mgrSOPcoordinator As New Sage.Accounting.SOP.SOPManageOrdersCoordinator
         Try
             Dim singleTransactionPass As Boolean = False
+            Dim orderNoTo As String = ""
 
             '   Create Select Parameters
             mgrSOPcoordinator.ShowCompleted = criteria.InpCompletedChk
@@ -211,8 +212,9 @@ Public Class editTransToList
                     ' Forced on so a looked-up order number is found even when that order is
                     ' complete.
                     mgrSOPcoordinator.ShowCompleted = True
-                    ' Both branches set only the lower bound. The dash only decides whether the
-                    ' loop keeps one row (single number) or keeps reading.
+                    ' The coordinator takes only the lower bound; the loops skip rows above
+                    ' orderNoTo, which for a single number is that number.
+                    orderNoTo = processToAndFrom(Code, True)
                     If Code.Contains("-") Then
                         mgrSOPcoordinator.OrderReturnNoFrom = processToAndFrom(Code, False)
                     Else
@@ -235,13 +237,14 @@ Public Class editTransToList
 
             If mgrSOPcoordinator.DoArchived = False Then
                 For Each [single] As Sage.Accounting.SOP.SOPOrderItem In mgrSOPcoordinator.OrderItems
+                    If aboveOrderNoTo([single], orderNoTo) Then Continue For
                     SOP_AddLine(list1, [single], True)
                     count = count + 1
                     If criteria.InpLimitChk AndAlso count > criteria.InpLimit Then
                         Exit For
                     End If
                     ' For a single document number only the first row returned is kept. That is
-                    ' the first order at or above the requested number.
+                    ' the order with the requested number.
                     If singleTransactionPass Then
                         Exit For
                     End If
@@ -256,6 +259,7 @@ Public Class editTransToList
                 Next
             Else
                 For Each [single] As Sage.Accounting.SOP.SOPOrderItem In mgrSOPcoordinator.ArchivedOrderItems
+                    If aboveOrderNoTo([single], orderNoTo) Then Continue For
                     SOP_AddLine(list1, [single], True)
                     count = count + 1
                     If criteria.InpLimitChk AndAlso count > criteria.InpLimit Then
@@ -443,12 +447,12 @@ Public Class editTransToList
                     ' The bounds are compared as 10-digit padded strings. Input "123" gives
                     ' "0000000123" for both, so the list switches to single-selection mode.
                     If mgrSOPcoordinator.DocumentNoFrom = mgrSOPcoordinator.DocumentNoTo Then singleTransactionPass = True
-                    ' Appends Complete to whatever status filter was built above.
-                    mgrSOPcoordinator.DocumentStatusFilter.Add(Sage.Accounting.OrderProcessing.DocumentStatusEnum.Complete)
+                    ' Appends Complete to the status filter built above, when one was built.
+                    If Not criteria.InpCompletedChk Then mgrSOPcoordinator.DocumentStatusFilter.Add(Sage.Accounting.OrderProcessing.DocumentStatusEnum.Complete)
 
                 Case queryCriteriaEnum.byCustRefNo
                     mgrSOPcoordinator.CustomerDocumentNo = Code
-                    mgrSOPcoordinator.DocumentStatusFilter.Add(Sage.Accounting.OrderProcessing.DocumentStatusEnum.Complete)
+                    If Not criteria.InpCompletedChk Then mgrSOPcoordinator.DocumentStatusFilter.Add(Sage.Accounting.OrderProcessing.DocumentStatusEnum.Complete)
 
             End Select
 
@@ -838,20 +842,22 @@ Public Class editTransToList
                     End If
                 Next
             Else
-                ' Archived rows are not filtered by document type here, unlike the live loop
+                ' Archived rows are filtered by document type here, like the live loop
                 ' above.
                 For Each [single] As Sage.Accounting.POP.POPOrderReturnItem In mgrPOPcoordinator.ArchivedOrderReturnItems
-                    If criteria.InpCompletedChk Then
-                        POP_AddLine(list1, [single], StkCode)
-                        count = count + 1
-                    Else
-                        If Not ([single].DocumentStatus = DocumentStatusEnum.Complete) Then
+                    If [single].DocumentType = Sage.Accounting.POP.POPDocumentTypeEnum.Order Then
+                        If criteria.InpCompletedChk Then
                             POP_AddLine(list1, [single], StkCode)
                             count = count + 1
+                        Else
+                            If Not ([single].DocumentStatus = DocumentStatusEnum.Complete) Then
+                                POP_AddLine(list1, [single], StkCode)
+                                count = count + 1
+                            End If
                         End If
-                    End If
-                    If criteria.InpLimitChk AndAlso count > criteria.InpLimit Then
-                        Exit For
+                        If criteria.InpLimitChk AndAlso count > criteria.InpLimit Then
+                            Exit For
+                        End If
                     End If
                     StopCount = StopCount + 1
                     If StopCount > checkForStop Then
@@ -875,14 +881,15 @@ Public Class editTransToList
     ''' Lists purchase orders for all documents, one supplier or a document number.
     ''' </summary>
     Sub POP_by_Supplier(ByVal list1 As ListView, ByVal Code As String, ByVal queryType As queryCriteriaEnum, criteria As criteraRec)
-        ' This method does not set LastErrorPosition2, so an error message shows whatever position
-        ' was stored last.
+        ' This method sets LastErrorPosition2 first, so an error message names this method.
+        Globals.LastErrorPosition2 = "POP_by_Supplier sage 1"
         Dim mgrPOPcoordinator As New Sage.Accounting.POP.POPManageOrdersCoordinator
         Try
             '   Create Select Parameters
             mgrPOPcoordinator.ShowCompleted = criteria.InpCompletedChk
             mgrPOPcoordinator.DoArchived = criteria.InpArchivedChk
             Dim singleTransactionPass As Boolean = False
+            Dim orderNoTo As String = ""
 
             Select Case queryType
                 Case queryCriteriaEnum.all 'list all
@@ -906,6 +913,8 @@ Public Class editTransToList
                 Case queryCriteriaEnum.byRefNo
                     ' Forced on so a looked-up order number is found even when it is complete.
                     mgrPOPcoordinator.ShowCompleted = True
+                    ' The loops skip rows above orderNoTo, the single number or the range end.
+                    orderNoTo = processToAndFrom(Code, True)
                     If Code.Contains("-") Then
                         mgrPOPcoordinator.OrderReturnNoFrom = processToAndFrom(Code, False)
                     Else
@@ -921,6 +930,7 @@ Public Class editTransToList
             Dim StopCount As Long = 0
             If mgrPOPcoordinator.DoArchived = False Then
                 For Each [single] As Sage.Accounting.POP.POPOrderItem In mgrPOPcoordinator.Items
+                    If aboveOrderNoTo([single], orderNoTo) Then Continue For
                     POP_AddLine(list1, [single])
                     count = count + 1
                     If criteria.InpLimitChk AndAlso count > criteria.InpLimit Then
@@ -937,6 +947,7 @@ Public Class editTransToList
                 Next
             Else
                 For Each [single] As Sage.Accounting.POP.Views.POPArchivedOrderItemView In mgrPOPcoordinator.ArchivedItems
+                    If aboveOrderNoTo([single], orderNoTo) Then Continue For
                     POP_AddLine(list1, [single])
                     count = count + 1
                     If criteria.InpLimitChk AndAlso count > criteria.InpLimit Then
@@ -1049,6 +1060,13 @@ Public Class editTransToList
         list1.Columns.Add("Value", col_DocumentValue, HorizontalAlignment.Left)
     End Sub
 
+    ''' <summary>
+    ''' True when an upper order number is set and the item's number (late-bound, as in the
+    ''' AddLine routines) lies above it.
+    ''' </summary>
+    Function aboveOrderNoTo(ByVal item As Object, ByVal orderNoTo As String) As Boolean
+        Return orderNoTo <> "" AndAlso Val(item.DocumentNo) > Val(orderNoTo)
+    End Function
     ''' <summary>
     ''' Returns a 10-digit zero-padded document number for the coordinator's range filters. Val
     ''' reads leading digits only: "123" gives "0000000123", "12a" gives "0000000012", and "abc"
