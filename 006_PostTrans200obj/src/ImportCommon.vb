@@ -185,14 +185,14 @@ Public Class ImportCommon
                             End Select
                             If ty_ok = False Then
                                 DataErrorText = "Invalid Resource Type '" & Microsoft.VisualBasic.Strings.Left(mnupcode, 1) & "'"
-                                templateStructure.extractStopOnAndReportAnyErrors(DataErrorText, 12)
-                                Exit Sub
+                                If templateStructure.extractStopOnAndReportAnyErrors(DataErrorText, 12) Then Exit While
+                                LineEnd(DataErrorText, False)
                             End If
 
 
                             ' A False result ends the whole import. Control jumps past the loop,
                             ' the summary and the row deletions, straight to usage posting.
-                            If Not ImportRow() Then GoTo line_finished
+                            If ty_ok AndAlso Not ImportRow() Then GoTo line_finished
                         Case Else
                             If Not ImportRow() Then GoTo line_finished
                     End Select
@@ -401,6 +401,10 @@ line_finished:
                 Case zSage200importType.Sage200tooResGroup
                     record = Sage.Manufacturing.BusinessObjects.Tools.Factories.ToolResourceGroupFactory.Factory.CreateNew()
                     record.GroupReference = rawMnupCode
+
+                Case zSage200importType.Sage200ProCostItem
+                    record = Sage.Accounting.ProjectCosting.PCCostItemFactory.Factory.CreateNew()
+                    record.Code = rawMnupCode
 
                 Case Else
 
