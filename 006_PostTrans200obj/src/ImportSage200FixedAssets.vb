@@ -289,10 +289,10 @@ Public Class ImportSage200asset
 
 
         setLastPos(ProcName & " : Final Validation", "X")
-        ' These checks only set FAerr and do not jump to LineEnd. Update below still runs, and
-        ' FAerr is reported by LineEnd afterwards.
+        ' These checks set FAerr and jump to LineEnd, which reports it. Update below does not run.
         If (FixedAsset.DepreciationType = 0) Then
             FAerr = "No Depreciation Type"
+            GoTo LineEnd
         End If
 
         ' Types 1 and 2 need a nonzero ExpectedLife. No manual case sets it, so it arrives through
@@ -301,11 +301,13 @@ Public Class ImportSage200asset
             Case Is = 1
                 If FixedAsset.ExpectedLife = 0 Then
                     FAerr = "Asset life span should be specified"
+                    GoTo LineEnd
                 End If
             Case Is = 2
 
                 If FixedAsset.ExpectedLife = 0 Then
                     FAerr = "Asset life span should be specified"
+                    GoTo LineEnd
                 End If
 
         End Select
