@@ -360,14 +360,15 @@ Public Class ImportSage200OrdVal : Inherits ImportCommon
 				Exit Do
 			Catch ex As Sage.Accounting.Exceptions.SageAccountingException
 				Dim ExceptionHandled As Boolean = False
-				' Retry repeats Update. A handled exception skips the row. An unhandled one leaves
-				' the loop and continues to the breaks.
+				' Retry repeats Update. A handled exception skips the row. An unhandled one goes
+				' to LineEnd with retBool False, and the breaks are not processed.
 				If acc.exceptionHandler.HandleException(Discount, strNewScreenName, AuditTitle, ex, strErrorMsg, ExceptionHandled, "") = eExceptionHandlerReturn.Retry Then
 				ElseIf ExceptionHandled Then
 					retBool = False
 					GoTo LineEndDontImport
 				Else
-					Exit Do
+					retBool = False
+					GoTo LineEnd
 				End If
 			Catch ex As Exception
 				' Any other failure goes to LineEnd with this message, and retBool stays False.
