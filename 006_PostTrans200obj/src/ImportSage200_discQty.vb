@@ -367,14 +367,14 @@ Public Class ImportSage200_discQty
 
     End Function
 
-    Public Function OrderValueDiscount_ImportProcess(OvID As String, OvName As String, ordValRec As OrderValueDiscount, ByRef DataErrorText As String, StopAllFlg As Boolean) As Boolean
+    Public Function OrderValueDiscount_ImportProcess(OvID As String, OvName As String, ordValRec As OrderValueDiscount, ByRef DataErrorText As String, ByRef StopAllFlg As Boolean) As Boolean
 
         OrderValueDiscount_ImportProcess = False
 
         If haveAReasonToPRocess = False Then
             ' do nothing
         Else
-            OrderValueDiscount_LoadQtyBreaks(ordValRec, StopAllFlg)
+            If OrderValueDiscount_LoadQtyBreaks(ordValRec, StopAllFlg) = False Then Exit Function
 
             Dim ord200qty As Sage200ord
             Dim existingDbKeys As New ArrayList
@@ -422,7 +422,6 @@ Public Class ImportSage200_discQty
                     'delete
                     existingDbKeys.Add(ordValRow.ValueDiscountBreak)
                 End If
-                i += 1
             Next
 
             'add new
@@ -520,7 +519,7 @@ Public Class ImportSage200_discQty
     ''' Deletes every customer assignment of the given stock item discount. It queries the
     ''' assignments by key, clears them, then saves.
     ''' </summary>
-    Public Sub StockItemDiscount_DeleteAllInGroup(StockItemDiscountDbKey As Long, DsName As String, DataErrorText As String)
+    Public Sub StockItemDiscount_DeleteAllInGroup(StockItemDiscountDbKey As Long, DsName As String, ByRef DataErrorText As String)
         '-------------------------------------
         'Create Query
         Dim toDeletelist As New Sage.Accounting.PriceBook.CustStockItemDiscounts
@@ -644,7 +643,7 @@ Public Class ImportSage200_discQty
 
     End Function
 
-    Public Function StockItemDiscount_ImportProcessAfterUpdate(OvID As String, OvName As String, discRec As StockItemDiscount, ByRef DataErrorText As String, StopAllFlg As Boolean) As Boolean
+    Public Function StockItemDiscount_ImportProcessAfterUpdate(OvID As String, OvName As String, discRec As StockItemDiscount, ByRef DataErrorText As String, ByRef StopAllFlg As Boolean) As Boolean
 
         StockItemDiscount_ImportProcessAfterUpdate = False
 
@@ -818,6 +817,7 @@ Public Class ImportSage200_discQty
         If discRec.Name <> OVname Then
             OVname = discRec.Name
             currentList.Clear()
+            FlatRate = 0
 
             Dim TotalCount As Long = 1
             Dim RowCount As Long = 0
@@ -837,7 +837,7 @@ Public Class ImportSage200_discQty
                     StopFlg = True
                     Exit Function
                 End If
-                ' FlatRate is not reset by this loader. It is set only when the record uses a flat
+                ' FlatRate is reset above. It is set only when the record uses a flat
                 ' rate, from the last break read.
                 If ThisIsFlatRate Then
                     If IsPercentage Then
@@ -863,11 +863,12 @@ Public Class ImportSage200_discQty
 
                             If IsPercentage Then
                                 .DiscValue = persRec.DiscountPercentValue
+                                If persRec.DiscountOrSurchargeType = DiscountOrSurchargeTypeEnum.Surcharge AndAlso .DiscValue > 0 Then .DiscValue = -.DiscValue
                             Else
                                 .DiscValue = persRec.DiscountValue
 
-                                ' Only amount-type surcharges are turned negative here. Percentage
-                                ' values are listed as stored.
+                                ' Surcharges are turned negative here, for both amount and
+                                ' percentage values.
                                 If persRec.DiscountOrSurchargeType = DiscountOrSurchargeTypeEnum.Surcharge Then
                                     If .DiscValue > 0 Then
                                         .DiscValue = -.DiscValue
@@ -960,7 +961,7 @@ Public Class ImportSage200_discQty
 
     End Function
 
-    Public Function ProductGroupDiscounts_ImportProcessAfterUpdate(OvID As String, OvName As String, discRec As ProductGroupDiscount, ByRef DataErrorText As String, StopAllFlg As Boolean) As Boolean
+    Public Function ProductGroupDiscounts_ImportProcessAfterUpdate(OvID As String, OvName As String, discRec As ProductGroupDiscount, ByRef DataErrorText As String, ByRef StopAllFlg As Boolean) As Boolean
         ProductGroupDiscounts_ImportProcessAfterUpdate = False
 
         If haveAReasonToPRocess = False Then
@@ -1107,7 +1108,7 @@ Public Class ImportSage200_discQty
     ''' <summary>
     ''' Deletes every customer assignment of the given product group discount in the same way.
     ''' </summary>
-    Public Sub ProductGroupDiscounts_DeleteAllInGroup(StockGroupItemDiscountDbKey As Long, DsName As String, DataErrorText As String)
+    Public Sub ProductGroupDiscounts_DeleteAllInGroup(StockGroupItemDiscountDbKey As Long, DsName As String, ByRef DataErrorText As String)
 
         '-------------------------------------
         'Create Query
