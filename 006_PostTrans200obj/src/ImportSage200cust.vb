@@ -690,6 +690,8 @@ Public Class ImportSage200cust : Inherits ImportCommon
                 Exit Do
             Loop
 
+            If Not ImportRow Then GoTo NextRow
+
             Dim blAbortRow As Boolean = False
 
             ' Address and contact are processed after the save. They run for every new customer
