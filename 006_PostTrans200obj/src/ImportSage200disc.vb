@@ -291,7 +291,7 @@ Public Class ImportSage200disc
         End If
         Dim tblName As String = "Sage.Accounting.PriceBook.CustomerDiscountGroup"
 
-        acc.exceptionHandler.AddAllowables(custDiscGroup, entityName)
+        acc.exceptionHandler.AddAllowables(custDiscGroup, tblName)
         While True                      'used to repeatedly provide this catch block in the event of more than 1 exception
             Try
 
