@@ -271,7 +271,7 @@ Public Class ImportSage200discGrp
 
                                             windowManager.frmStatusTempHide()
                                             resp2 = acc.exceptionHandler.AskAboutException("Product Group is being changed for Group Discount from '" & CustomerGroup & "' to '" & val,
-                                                                                           "You may be overwriting an existing record due to copying the ID's in DgID column " & templateStructure.tagDefinitions.GetTagColumnLetterByID(6) & ", if so they should be deleted in the new copied rows." & vbCrLf &
+                                                                                           "You may be overwriting an existing record due to copying the ID's in DgID column " & templateStructure.tagDefinitions.GetTagColumnLetterByID(5) & ", if so they should be deleted in the new copied rows." & vbCrLf &
                                                        "Do you want to continue?",
                                                                             "Edit Validation",
                                                                             True)
