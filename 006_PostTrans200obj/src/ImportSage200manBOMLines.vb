@@ -611,11 +611,11 @@ LineExit:
                             End If
                         Case TagID.unitOfMeasure 'not required for operation line
                         Case TagID.Qty 'Quantity Per Run
-                            ' This and the other CType(rec.BomOperationObject...) lines need
-                            ' BomOperationObject to be set. For a new line that only happens when
+                            ' This and the other CType(rec.BomOperationObject...) lines only apply
+                            ' when BomOperationObject is set. For a new line that only happens when
                             ' the type column is OP and the operation code column was read earlier
                             ' in tagList.
-                            CType(rec.BomOperationObject, Operations.Operation).QuantityPerRun = newValue 'over write the default number of 1'
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).QuantityPerRun = newValue 'over write the default number of 1'
                         Case TagID.routingID 'ROUT_ID 'Worker Group/Rate
                         Case TagID.rec_wc 'Resource No.
                         Case TagID.OPER_NO
@@ -624,7 +624,7 @@ LineExit:
                         Case TagID.Instructions
                         Case TagID.costPrice
                         Case TagID.notes
-                            CType(rec.BomOperationObject, Operations.Operation).Notes = newValue 'overwrite default description'
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).Notes = newValue 'overwrite default description'
                         Case TagID.saveCRCfromImport 'remove CRC from spreadsheet (cell A)
                             '--------------------------
                         Case TagID.docRecord 'Drawing Reference 
@@ -632,28 +632,28 @@ LineExit:
                             rec.DocumentFile = newValue
                         Case TagID.opt_W_sub 'is_subcontract
                             '--------------------------
-                            CType(rec.BomOperationObject, Operations.Operation).Subcontract = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).Subcontract = newValue
                         Case TagID.prompt_for_start_qty 'non-printing
                             '--------------------------
-                            CType(rec.BomOperationObject, Operations.Operation).Nonprinting = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).Nonprinting = newValue
                         Case TagID.opt_overlap_qty 'Overlap Quatity
-                            CType(rec.BomOperationObject, Operations.Operation).OverlapQuantity = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).OverlapQuantity = newValue
                         Case TagID.shrinkageRate 'shrinkage percentage value
-                            CType(rec.BomOperationObject, Operations.Operation).Shrinkage = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).Shrinkage = newValue
                         Case TagID.opt_overlap_qty_percent 'Overlap Percentage
-                            CType(rec.BomOperationObject, Operations.Operation).OverlapPercentage = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).OverlapPercentage = newValue
                         Case TagID.opt_runtime_hrs_def 'Run Time Hours
-                            CType(rec.BomOperationObject, Operations.Operation).DefaultRunTimeHours = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).DefaultRunTimeHours = newValue
                         Case TagID.opt_runtime_min_def 'Run Time Minutes
-                            CType(rec.BomOperationObject, Operations.Operation).DefaultRunTimeMinutes = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).DefaultRunTimeMinutes = newValue
                         Case TagID.opt_runtime_sec_def 'Run Time Seconds
-                            CType(rec.BomOperationObject, Operations.Operation).DefaultRunTimeSeconds = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).DefaultRunTimeSeconds = newValue
                         Case TagID.opt_delay_hrs_def 'Delay Hours
-                            CType(rec.BomOperationObject, Operations.Operation).DelayHours = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).DelayHours = newValue
                         Case TagID.opt_delay_min_def 'Delay Minutes
-                            CType(rec.BomOperationObject, Operations.Operation).DelayMinutes = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).DelayMinutes = newValue
                         Case TagID.opt_delay_sec_def 'Delay Seconds
-                            CType(rec.BomOperationObject, Operations.Operation).DelaySeconds = newValue
+                            If rec.BomOperationObject IsNot Nothing Then CType(rec.BomOperationObject, Operations.Operation).DelaySeconds = newValue
                         Case Else
 
                     End Select

@@ -270,4 +270,16 @@ Public Class Manufacturing2Tests
             VersionControl(False)
         End Try
     End Sub
+
+    ''' <summary>A comment row (OC, no operation behind it) with a blank quantity imports as a comment line of the bill's operations, next to a component row.</summary>
+    <Fact>
+    Public Sub BomItemCommentLineImports()
+        Dim sh = ItemSheet()
+        ManufacturingTests.StockItems("ASSY1380", "COMP1380")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1380", 10, "CO", "COMP1380", 1}, {Nothing, Nothing, "", "ASSY1380", 20, "OC", "Check the hinges", ""})
+        JobRun.Import()
+        Assert.DoesNotContain("ERROR", JobRun.Cell(sh, 6, 1))
+        Dim op As BomOperationLine = CType(Package("ASSY1380").BomOperationLineCollection, IEnumerable).Cast(Of BomOperationLine)().Single()
+        Assert.Equal("Check the hinges", op.CommentText)
+    End Sub
 End Class
