@@ -197,7 +197,7 @@ Public Class ImportSage200manBOMitem
                 ' A different BOM code ends the group. Stepping back one row leaves the caller on
                 ' the row that starts the next BOM, which is why rows must arrive in BOM code
                 ' order.
-                If tagcSSSBOM <> EOFColText Then
+                If tagcSSSBOM <> EOFColText OrElse (useBomVersioning AndAlso tagVersion <> templateStructure.TagRowImportGetString(templateStructure.tagDefinitions.GetTagByID(28), True, False)) Then
                     templateStructure.RowCurrent = templateStructure.RowCurrent - 1
                     Exit Do
                 End If
@@ -215,7 +215,7 @@ Public Class ImportSage200manBOMitem
                         tagCommand = templateStructure.TagRowImportGetString(templateStructure.tagDefinitions.GetTagByID(10), True, True)
 
                         ' This mirrors the dispatch above, so keep both in step. An unmatched
-                        ' command here leaves ImportRow as the previous row set it.
+                        ' command here fails the row.
                         Select Case UCase(tagCommand)
 
                             Case "CO"  'Create New component for BOM
@@ -251,6 +251,9 @@ Public Class ImportSage200manBOMitem
 
                             Case "D"
                                 ImportRow = ImportRowDrawing(bomRec, tagcSSSBOM, tagVersion, IsBomNewRecord, bomcommand)
+
+                            Case Else
+                                ImportRow = False
 
                         End Select
 
