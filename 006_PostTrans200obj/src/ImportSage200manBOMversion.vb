@@ -68,7 +68,7 @@ Friend Class ImportSage200manBOMversion
                                SbCommand As String, deleteRow As ImportCommon.deleteRowClass,
                                ByRef BOMrec As Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord, recID As String,
                                SiVersion As String, useBomVersioning As Boolean, ProcName As String,
-                               ByRef Count_Delete As Long, ByRef Count_Error As Long, extraOnEndOfPosted As String, calledFromBOMitems As Boolean) As Boolean
+                               ByRef Count_Delete As Long, ByRef Count_Error As Long, ByRef extraOnEndOfPosted As String, calledFromBOMitems As Boolean) As Boolean
 
         Dim objWithError As String = ""
         Dim ErrExtract As String = ""
@@ -163,7 +163,6 @@ Friend Class ImportSage200manBOMversion
                             ' cells for tags 27, 3 and 24.
                             If calledFromBOMitems = True Then
                                 writeToAllSameRows.writeVersionNo(recID, SiVersion, "", "", "Set Retired", False, False)
-                                extraOnEndOfPosted += ":ACTIVE" & ExtraDescription
                             Else
                                 templateStructure.RowCurrent_SetCellValueByTagID(27, "R,Retired")
                                 templateStructure.RowCurrent_SetCellValueByTagID(3, "")
@@ -174,6 +173,7 @@ Friend Class ImportSage200manBOMversion
 
                         Catch Ex As Sage.Accounting.Exceptions.SageAccountingException
                             Dim stopProcessing As Boolean = False
+                            acc.exceptionHandler.HandleException(BOMrec, objWithError, "Retire Record", Ex, ErrExtract, stopProcessing, "")
                             Count_Error += 1
                             templateStructure.RowExtractTagSet(1, "ERROR:COMMAND:" & ErrExtract, True)
                             If stopProcessing = True Then
@@ -208,7 +208,6 @@ Friend Class ImportSage200manBOMversion
                             ExtraDescription = acc.curDB.manufacturing.bom.bomCodeVersion.getBOMversionString(BOMrec)
                             If calledFromBOMitems = True Then
                                 writeToAllSameRows.writeVersionNo(recID, SiVersion, "", "", "Set ACTIVE", True, False)
-                                extraOnEndOfPosted += ":ACTIVE" & ExtraDescription
                             Else
                                 templateStructure.RowCurrent_SetCellValueByTagID(27, "A,Active")
                                 templateStructure.RowCurrent_SetCellValueByTagID(3, "")
@@ -219,6 +218,7 @@ Friend Class ImportSage200manBOMversion
 
                         Catch Ex As Sage.Accounting.Exceptions.SageAccountingException
                             Dim stopProcessing As Boolean = False
+                            acc.exceptionHandler.HandleException(BOMrec, objWithError, "Activate Record", Ex, ErrExtract, stopProcessing, "")
                             Count_Error += 1
                             templateStructure.RowExtractTagSet(1, "ERROR:COMMAND:" & ErrExtract, True)
                             If stopProcessing = True Then
@@ -275,6 +275,7 @@ Friend Class ImportSage200manBOMversion
 
                         Catch Ex As Sage.Accounting.Exceptions.SageAccountingException
                             Dim stopProcessing As Boolean = False
+                            acc.exceptionHandler.HandleException(BOMrec, objWithError, "Create New Version", Ex, ErrExtract, stopProcessing, "")
                             Count_Error += 1
                             templateStructure.RowExtractTagSet(1, "ERROR:COMMAND:" & ErrExtract, True)
                             If stopProcessing = True Then
@@ -342,8 +343,10 @@ Friend Class ImportSage200manBOMversion
                     templateStructure.RowExtractTagSet(1, "Set ACTIVE", True)
                 End If
                 extraOnEndOfPosted += ":ACTIVE" & vers
+                makeActive = True
             Catch Ex As Sage.Accounting.Exceptions.SageAccountingException
                 Dim stopProcessing As Boolean = False
+                acc.exceptionHandler.HandleException(Rec, objWithError, "Make Active", Ex, ErrExtract, stopProcessing, "")
                 Count_Error += 1
                 templateStructure.RowExtractTagSet(1, "ERROR:COMMAND:" & ErrExtract, True)
                 If stopProcessing = True Then

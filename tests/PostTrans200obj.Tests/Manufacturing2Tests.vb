@@ -282,4 +282,24 @@ Public Class Manufacturing2Tests
         Dim op As BomOperationLine = CType(Package("ASSY1380").BomOperationLineCollection, IEnumerable).Cast(Of BomOperationLine)().Single()
         Assert.Equal("Check the hinges", op.CommentText)
     End Sub
+
+    ''' <summary>With version control on, a row whose SbCommand C made and activated a new version goes on to the next row: its bill is imported too.</summary>
+    <Fact>
+    Public Sub BomNewVersionRowLetsTheNextRowImport()
+        Dim sh = JobRun.Sheet("Sage200 Manufacturing.xls", "BOM")
+        ManufacturingTests.StockItems("ASSY1390", "ASSY1391")
+        VersionControl(True)
+        Try
+            JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY1390", "Frame", ""})
+            JobRun.Import()
+            sh.Cells(5, 3).Value = "C"
+            JobRun.Rows(sh, 6, {Nothing, Nothing, "", "ASSY1391", "Panel", ""})
+            JobRun.Import()
+            Assert.Equal("None,Active", Statuses("ASSY1390"))
+            Assert.StartsWith("POSTED", JobRun.Cell(sh, 6, 1))
+            Assert.Single(Bills("ASSY1391"))
+        Finally
+            VersionControl(False)
+        End Try
+    End Sub
 End Class
