@@ -246,9 +246,9 @@ UPDATETOSAGE:
                             ' Only the first character of the cell decides the phase: 0 Setup, 1
                             ' Process, 2 Finish. For example, "2 Finish" gives Finish.
                             Select Case Left(tagdataValue, 1)
-                                Case 0 : opRecRes.OperationPhase = OperationPhase.Setup
-                                Case 1 : opRecRes.OperationPhase = OperationPhase.Process
-                                Case 2 : opRecRes.OperationPhase = OperationPhase.Finish
+                                Case "0" : opRecRes.OperationPhase = OperationPhase.Setup
+                                Case "1" : opRecRes.OperationPhase = OperationPhase.Process
+                                Case "2" : opRecRes.OperationPhase = OperationPhase.Finish
                                 Case Else
                                     ErrorText = "Invalid Resource Phase '" & Left(tagdataValue, 1) & "'"
                             End Select
@@ -257,12 +257,12 @@ UPDATETOSAGE:
                             ' Only the first character decides the type: 0 Labour, 1 Labour Group,
                             ' 2 Machine, 3 Machine Group, 4 Tool, 5 Tools Group.
                             Select Case Left(tagdataValue, 1)
-                                Case 0 : opRecRes.ResourceType = OperationResourceType.Labour
-                                Case 1 : opRecRes.ResourceType = OperationResourceType.LabourGroup
-                                Case 2 : opRecRes.ResourceType = OperationResourceType.Machine
-                                Case 3 : opRecRes.ResourceType = OperationResourceType.MachineGroup
-                                Case 4 : opRecRes.ResourceType = OperationResourceType.Tool
-                                Case 5 : opRecRes.ResourceType = OperationResourceType.ToolsGroup
+                                Case "0" : opRecRes.ResourceType = OperationResourceType.Labour
+                                Case "1" : opRecRes.ResourceType = OperationResourceType.LabourGroup
+                                Case "2" : opRecRes.ResourceType = OperationResourceType.Machine
+                                Case "3" : opRecRes.ResourceType = OperationResourceType.MachineGroup
+                                Case "4" : opRecRes.ResourceType = OperationResourceType.Tool
+                                Case "5" : opRecRes.ResourceType = OperationResourceType.ToolsGroup
                                 Case Else
                                     ErrorText = "Invalid Resource Type '" & Left(tagdataValue, 1) & "'"
                             End Select
