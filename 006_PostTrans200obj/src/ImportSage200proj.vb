@@ -320,6 +320,7 @@ Public Class ImportSage200proj
                         If UCase(PjRoot) = "X" Or UCase(PjRoot).StartsWith("NEW_") Or NewProject Then
                             PostingNewProject = True 'Set this
                             projectTree.Clear()
+                            revenueProjectItemCount = 0
                             ' New projects have no root item ID yet, so level-0 lookups return 0
                             ' until the project is saved.
                             RootPCProjectItemID = 0
@@ -679,7 +680,7 @@ PjPostingAbandoned:
         If lookInLevel = 0 Then
             'Parent is root
             GetCurrentLine_ParentPCProjectItemID = RootPCProjectItemID
-        ElseIf lookInLevel < 11 Then
+        ElseIf lookInLevel > 0 And lookInLevel < 11 Then
             'Looking up PjL? cell in can be up to 10 previous lines
             Dim CellValue As String = ""
             'Search Level 1..10
