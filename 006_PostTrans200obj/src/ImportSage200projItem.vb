@@ -333,15 +333,15 @@ Public Class ImportSage200projItem
 
             End If
         End If
-        If Not bHadCostExp Then
-            ' This also runs on updates. An existing item's expense account is replaced by the
-            ' cost item type's default when the row gives no expense nominal, or when the item
-            ' does not show that field.
+        If Not bHadCostExp And (newRecord Or Not bo.ShowDefaultCostNominalCode) Then
+            ' A new item gets the cost item type's default expense account when the row gives no
+            ' expense nominal. Any item that does not show that field also takes the type's
+            ' default; an existing item that shows it keeps its own account.
             bo.DefaultExpenseNominalCode = bo.PCCostItemTypeBO.DefaultExpenseNominalCode
         End If
-        If Not bHadCostRev Then
+        If Not bHadCostRev And (newRecord Or Not bo.ShowDefaultRevenueNominalCode) Then
             ' Revenue follows the same rule: the row's account is used only if given and shown,
-            ' otherwise the type's default is copied.
+            ' otherwise the type's default is copied, except for an existing item that shows it.
             bo.DefaultRevenueNominalCode = bo.PCCostItemTypeBO.DefaultRevenueNominalCode
         End If
 
@@ -360,8 +360,12 @@ Public Class ImportSage200projItem
                 bHadCostWip = True
             End If
         End If
-        If Not bHadCostWip Then
+        If Not bHadCostWip And (newRecord Or Not bo.ShowDefaultWIPNominalCode) Then
             bo.DefaultWIPNominalCode = bo.PCCostItemTypeBO.DefaultWIPNominalCode
+        End If
+
+        If costItemCostItemType = "" Then
+            costItemCostItemType = bo.PCCostItemTypeBO.Title
         End If
 
         If newRecord And Not bHadUOM Then
