@@ -1024,7 +1024,7 @@ Public Class ImportSage200stk
                         If hasDefLoc4 Then acc.curDB.stock.StockLocBins.deleteUnspecified_Bin(stocklit4)
                         If hasDefLoc5 Then acc.curDB.stock.StockLocBins.deleteUnspecified_Bin(stocklit5)
 
-                        If stock.BOMItemType <> BOMItemTypeEnum.None Then
+                        If stock.BOMItemType <> BOMItemTypeEnum.None And (createOversize Or RecManuWarehouse <> 0) Then
                             Dim ManuWarehouse As Long = RecManuWarehouse
                             Dim ManuWarehouseStr As String = RecManuWarehouseStr
                             ' Uses the warehouse from the row if one was given, otherwise the
