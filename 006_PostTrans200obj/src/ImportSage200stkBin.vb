@@ -720,12 +720,12 @@ checkLocation:
                                 If .SbID_WarehouseID = 0 Then .SbID_WarehouseID = WarehouseOBJ.Warehouse.PrimaryKey.DbValue
                                 If .SbID_LocationID = 0 Then .SbID_LocationID = CType(WarehouseOBJ, PersistentWarehouseItem).WarehouseItem()
 
-                                ' An existing location is saved only when min, max and reorder
-                                ' were all given. Otherwise its keys are still filled in for SbID,
+                                ' An existing location is saved when min, max or reorder was
+                                ' given. Otherwise its keys are still filled in for SbID,
                                 ' but nothing is saved and the row is not marked UPDATED.
                                 If .fieldSetFlg(0) _
-                                And .fieldSetFlg(1) _
-                                And .fieldSetFlg(2) Then
+                                Or .fieldSetFlg(1) _
+                                Or .fieldSetFlg(2) Then
                                     WarehouseOBJ.Update()
                                     .excelUPDATED = True
                                     .setExtraPostedDesc("Warehouse")
@@ -1158,7 +1158,7 @@ reloop:
                     setLastPos("", "processINandOUTs:Stage 20 " & kvp.Value.excelRow)
                     ' A row with -1 (from 'X') counts the whole IN total as its OUT quantity.
                     If .SbMovOut = -1 Then
-                        .qtyOUTcalc = 0
+                        .qtyOUTcalc = totQtyToStockIN
                         .qtyOUT = totQtyToStockIN
                         If .qtyOUT > highestOUT Then highestOUT = .qtyOUT
                     Else

@@ -273,6 +273,18 @@ Public Class MasterData3Tests
         Assert.Equal({before - 5D, 5D}, {BinQty("Unspecified"), BinQty("SHELF1")})
     End Sub
 
+    ''' <summary>Stock movement with an X in SbMovOut: the IN quantity is taken out of the X bin into the new bin.</summary>
+    <Fact>
+    Public Sub StockBinMovementTakesTheInQuantityOutOfTheXBin()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Bins")
+        MasterDataTests.SetRow(ws, 1, 8, "SbMovIn", "SbMovOut")
+        Dim before = BinQty("Unspecified")
+        MasterDataTests.SetRow(ws, 5, 8, "", "X")
+        MasterDataTests.SetRow(ws, 6, 3, "WIDGET01", "HOME", "SHELF2", "", "", "4", "")
+        ImportStockChange()
+        Assert.Equal({before - 4D, 4D}, {BinQty("Unspecified"), BinQty("SHELF2")})
+    End Sub
+
     ''' <summary>Stock take on the bins sheet (SbNewInStk): the extracted bins given their counted stock, the difference written off (the company's one write-off category) once confirmed.</summary>
     <Fact>
     Public Sub StockTakeWritesOffTheCountedDifference()
