@@ -138,6 +138,9 @@ Public Class ImportSage200stkPrdGrp
                             Case 12
                                 record.CostingMethod = CostingMethodTypeEnum.Averaged
                                 WriteValue = False
+                            Case 23
+                                GL_BS_StockCode = importvalue
+                                WriteValue = False
                             Case 24
                                 GL_PL_StockCode = importvalue
                                 WriteValue = False
