@@ -176,7 +176,7 @@ Retry:
         Else
             setLastPos(ProcName & " : Create new Supplier ", "Try creating a Supplier manually with code ZZZZZ01, import then delete it,OR reboot Excel.   All very ODD!")
             NewAccount = True
-            ' Only IBAN values of exactly 34 characters are accepted.
+            ' IBAN values longer than 34 characters are rejected.
             cust = Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.CreateNew()
             ' With auto-generation on, no reference is set here, so the row's code is not used
             ' for the new account.
@@ -444,8 +444,8 @@ Retry:
                                 cust.PrimaryBank.PaymentReference = val1
                             Case 154
                                 If val1 <> "" Then
-                                    If Len(val1) <> 34 Then
-                                        Msg = "IBAN Number 34 chars long"
+                                    If Len(val1) > 34 Then
+                                        Msg = "IBAN Number cannot be longer than 34 chars"
                                     Else
                                         cust.PrimaryBank.IBANNumber = CStr(val1)
 
