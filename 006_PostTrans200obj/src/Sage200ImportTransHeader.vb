@@ -258,6 +258,7 @@ Public Class Sage200ImportTransHeader
             End Select
         End If
 
+        IsOrder = False
         Select Case SalePurchTrans.header.transType
             Case Sage200postSalePurchTrans.Sage200SalePurchType.SO, Sage200postSalePurchTrans.Sage200SalePurchType.PO
                 IsOrder = True
@@ -485,7 +486,6 @@ Public Class Sage200ImportTransHeader
         If Not IsNothing(tag1) Then
             If tag1.ExcelColumnNo > 0 Then
                 wskdStr = excelHelper.ActiveSheetGetCellTextByRef(row, tag1.ExcelColumnNo)
-                THAccCodeLastRef = excelHelper.FuncGetColumnLetterFromNumber(tag1.ExcelColumnNo) & row
                 PostTrans200obj.Tools.Text.ExtractCodeIfNeedBe(wskdStr, ",")
                 THWarehouse = wskdStr 'needed for lookups - like tax
 
