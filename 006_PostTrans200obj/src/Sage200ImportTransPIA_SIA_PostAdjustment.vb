@@ -120,9 +120,9 @@ Public Class Sage200ImportTransPIA_SIA_PostAdjustment
 
             'POST TRANSACTION >>>>
             LastErrorPosition2 = "SIA_PIA_PostTransaction stage 30 line " & line.RowNumber
-            ' transPosted is overwritten for every row, so the value returned is that of the last
-            ' row posted, or True when no rows were added.
-            transPosted = newADJHead.PostTransaction(DataErrorText)
+            ' transPosted stays False once any row fails, so the value returned is True only when
+            ' every row posted, or when no rows were added.
+            transPosted = newADJHead.PostTransaction(DataErrorText) And transPosted
             'POST TRANSACTION <<<<
             newADJHead = Nothing
 
