@@ -85,7 +85,8 @@ Partial Public Class Sage200Import_Tran_Top
 
         ' A failed sheet check or header-tag check ends the import before any row is read.
         If transFunctions.CheckSheetValidation() = False Then
-            Exit Sub
+            windowManager.frmStatusClose()
+            GoTo ExitCleanUp
         End If
 
 
@@ -95,7 +96,10 @@ Partial Public Class Sage200Import_Tran_Top
 
         LastErrorPosition2 = "Import_Transaction stage 15"
 
-        If transHeaderMappings.validateHeaderTags() = False Then Exit Sub
+        If transHeaderMappings.validateHeaderTags() = False Then
+            windowManager.frmStatusClose()
+            GoTo ExitCleanUp
+        End If
 
         LastErrorPosition2 = "Import_Transaction stage 20"
 
@@ -138,7 +142,8 @@ Partial Public Class Sage200Import_Tran_Top
                     MsgBox("Tag line must include either " &
                            "TLDebit and TLCredit, or a TLAmount tag " &
                            "to specify the credits/Debits.", MsgBoxStyle.Critical, ApplicationName)
-                    GoTo Exitt
+                    windowManager.frmStatusClose()
+                    GoTo ExitCleanUp
                 End If
 
                 If (Nominal1TagNumberCol <> 0 And Nominal2TagNumberCol = 0) Or
@@ -146,12 +151,14 @@ Partial Public Class Sage200Import_Tran_Top
                     MsgBox("Tag line must include both " &
                            "TLDebit and TLCredit, if one of " &
                            "them is specified.", MsgBoxStyle.Critical, ApplicationName)
-                    GoTo Exitt
+                    windowManager.frmStatusClose()
+                    GoTo ExitCleanUp
                 End If
 
                 If (NominalAmountColumn <> 0) And Not (Nominal1TagNumberCol = 0 Or Nominal2TagNumberCol = 0) Then
                     MsgBox("if you specify TLAmountCol Tag in Rag line you should not include TLDebit or TLCredit.", MsgBoxStyle.Critical, ApplicationName)
-                    GoTo Exitt
+                    windowManager.frmStatusClose()
+                    GoTo ExitCleanUp
                 End If
                 evaluingMax = 3
 
@@ -177,7 +184,8 @@ Partial Public Class Sage200Import_Tran_Top
                     MsgBox("Tag line must include either " &
                            "TLDebit and TLCredit, or a TLAmount tag " &
                            "to specify the credits/Debits.", MsgBoxStyle.Critical, ApplicationName)
-                    GoTo Exitt
+                    windowManager.frmStatusClose()
+                    GoTo ExitCleanUp
                 End If
 
                 If (Nominal1TagNumberCol <> 0 And Nominal2TagNumberCol = 0) Or
@@ -185,12 +193,14 @@ Partial Public Class Sage200Import_Tran_Top
                     MsgBox("Tag line must include both " &
                            "TLDebit and TLCredit, if one of " &
                            "them is specified.", MsgBoxStyle.Critical, ApplicationName)
-                    GoTo Exitt
+                    windowManager.frmStatusClose()
+                    GoTo ExitCleanUp
                 End If
 
                 If (NominalAmountColumn <> 0) And Not (Nominal1TagNumberCol = 0 Or Nominal2TagNumberCol = 0) Then
                     MsgBox("if you specify TLAmountCol Tag in Rag line you should not include TLDebit or TLCredit.", MsgBoxStyle.Critical, ApplicationName)
-                    GoTo Exitt
+                    windowManager.frmStatusClose()
+                    GoTo ExitCleanUp
                 End If
                 evaluingMax = 3
                 Sage200ProjectsTrans.SW_NominalColumnIsMapped = False
@@ -728,7 +738,13 @@ Partial Public Class Sage200Import_Tran_Top
 
                             TestRawLine = templateStructure.TagRowImportGet(1)
                             If Not templateStructure.RowImportNext() Then
-                                GoTo Exitt
+                                If Left(TestRawLine, 6) = "POSTED" Or (Reference = "" And Net = 0) Then
+                                    GoTo Exitt
+                                End If
+                                ' The sheet's last row holds a receipt: step back onto it so the
+                                ' outer loop imports it.
+                                templateStructure.RowCurrent -= 1
+                                Exit Do
                             End If
 
                             'rowNotPosted

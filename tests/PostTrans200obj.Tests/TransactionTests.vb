@@ -218,6 +218,23 @@ Public Class TransactionTests
             Assert.Equal("39.6", Cell(ws, row, 4))
         End Using
     End Sub
+    ''' <summary>Two receipts on a sheet, each matching an invoice, both post: the sheet's last row is read like the first.</summary>
+    <Fact>
+    Public Sub ReceiptsPostUpToTheLastRow()
+        For Each v In {"11", "22"}
+            Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=INV-L" & v}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                        {"ABC001", "Fitting", "1", v, "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Next
+        Try
+            ' Yes rereads the debtors list where an earlier receipts import of the process has read it
+            Dim r = Import(Book("SAGE200TRANSRECEIPT", {"THMatchMode=VALUE", "THBankAccList=GBP,1200", "THTolerance=1"}, {"TLAccount", "TLPayDate", "TLRef", "TLNet", "TLDetails", "TLMatchURN"},
+                                {"ABC001", Today(), "BACS-L1", "13.2", "Receipt", "13.2"}, {"ABC001", Today(), "BACS-L2", "26.4", "Receipt", "26.4"}), "Post Transaction", "Yes", "OK")
+            Assert.StartsWith("POSTED RcURN:", Cell(r.Sheet, 30, 1))
+            Assert.StartsWith("POSTED RcURN:", Cell(r.Sheet, 31, 1))
+        Finally
+            Globals.Sage200receiptsMatcher = Nothing ' the next receipts import reads the list afresh, as the first of a process does
+        End Try
+    End Sub
     ''' <summary>The Extract button: a nominal journal sheet says extract is not possible.</summary>
     <Fact>
     Public Sub ExtractOnTransactionSheets()
