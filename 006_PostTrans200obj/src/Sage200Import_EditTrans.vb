@@ -1995,13 +1995,13 @@ Partial Public Class Sage200Import_EditTrans
             ' NextMonth adds one calendar month. For example, 15 Jan gives 15 Feb, and DateAdd
             ' clamps 31 Jan to the last day of February.
             Return DateAdd(DateInterval.Month, 1, THTransDate)
-         Case 1   'DayInFollowingMonth -> First Day of Month Plus the days to add (if more than 1 then -1 as it goes to day 2...)
+         Case 1   'DayInFollowingMonth -> First Day of Month Plus the days to add (if 1 or more then -1 as it goes to day 2...)
             Dim FirstOfThisMonth As Date
             FirstOfThisMonth = DateSerial(Year(THTransDate), Month(THTransDate), 1)
             Dim DaysToAdd As Long = 0
             ' For example, with 7 days: 1 Jan + 6 = 7 Jan. With 0 days the date stays on the
             ' 1st.
-            If transHeader.AccPaymentDaysAdd > 1 Then
+            If transHeader.AccPaymentDaysAdd >= 1 Then
                DaysToAdd = transHeader.AccPaymentDaysAdd - 1
             Else
                DaysToAdd = transHeader.AccPaymentDaysAdd
@@ -2021,7 +2021,7 @@ Partial Public Class Sage200Import_EditTrans
             ' For example, trans 15 Jan gives 1 Feb. With 10 days the result is 1 Feb + 9 = 10
             ' Feb, and with 0 days it is 1 Feb.
             FirstOfNextMonth = DateAdd(DateInterval.Month, 1, DateSerial(Year(THTransDate), Month(THTransDate), 1))
-            If transHeader.AccPaymentDaysAdd > 1 Then
+            If transHeader.AccPaymentDaysAdd >= 1 Then
                Return DateAdd(DateInterval.Day, transHeader.AccPaymentDaysAdd - 1, FirstOfNextMonth)
             Else
                Return DateAdd(DateInterval.Day, transHeader.AccPaymentDaysAdd, FirstOfNextMonth)

@@ -31,7 +31,7 @@ Partial Public Class Sage200Import_Trans
 
                 Dim numDays As Long = 0
 
-                If PaymentDaysAdd > 1 Then
+                If PaymentDaysAdd >= 1 Then
                     ' Day N is the 1st plus N-1 days. Days 0 and 1 both give the 1st, and a day
                     ' past month end spills into the next month.
                     numDays = PaymentDaysAdd - 1
@@ -53,7 +53,7 @@ Partial Public Class Sage200Import_Trans
 
                 calcDate = DateAdd(DateInterval.Month, 1, calcDate)
 
-                If PaymentDaysAdd > 1 Then
+                If PaymentDaysAdd >= 1 Then
                     getInvoiceDate = DateAdd(DateInterval.Day, PaymentDaysAdd - 1, calcDate)
                 Else
                     getInvoiceDate = DateAdd(DateInterval.Day, PaymentDaysAdd, calcDate)
