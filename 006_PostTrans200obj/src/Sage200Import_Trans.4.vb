@@ -1005,10 +1005,13 @@ Partial Public Class Sage200Import_Trans
 
                     Case 234
                         's/se SetBinAllocatePriorty
-                        If TagValue < 1 Or TagValue > 9 Then
-                            AddErrorToRow(d, "TLBinSetAllocP = 1 to 9")
-                        Else
-                            d.TLBinSetAllocP = CLng(TagValue)
+                        ' An empty cell reads as 0, so the cell's text decides whether a value is given.
+                        If templateStructure.LastCellContentsRead <> "" Then
+                            If TagValue < 1 Or TagValue > 9 Then
+                                AddErrorToRow(d, "TLBinSetAllocP = 1 to 9")
+                            Else
+                                d.TLBinSetAllocP = CLng(TagValue)
+                            End If
                         End If
 
 

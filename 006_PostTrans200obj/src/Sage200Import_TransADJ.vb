@@ -532,11 +532,13 @@ Public Class Sage200Import_TransADJ
 
                         Case 69         'Bin allocation priority
                             ' The allocation priority must be 1 to 9. For example, 0 or 10 gives a
-                            ' row error and TLBinSetAllocP stays 0.
-                            If tmpVal < 1 Or tmpVal > 9 Then
-                                AddErrorToRow(line, "TLBinSetAllocP = 1 to 9")
-                            Else
-                                line.TLBinSetAllocP = tmpVal
+                            ' row error and TLBinSetAllocP stays 0; an empty cell leaves it 0.
+                            If templateStructure.LastCellContentsRead <> "" Then
+                                If tmpVal < 1 Or tmpVal > 9 Then
+                                    AddErrorToRow(line, "TLBinSetAllocP = 1 to 9")
+                                Else
+                                    line.TLBinSetAllocP = tmpVal
+                                End If
                             End If
                         Case 9          'Project item
                             If tmpVal <> "" Then
