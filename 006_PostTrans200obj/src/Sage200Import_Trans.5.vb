@@ -163,7 +163,7 @@ Partial Public Class Sage200Import_Trans
                 IndividualLineDiscount = line.TLUnitPrice
 
                 If line.TLDiscPerc <> 0 Then
-                    IndividualLineDiscount = line.TLUnitPrice * (line.TLDiscPerc / 100)
+                    IndividualLineDiscount = line.TLUnitPrice * (1 - (line.TLDiscPerc / 100))
                 End If
 
                 'need to add the stock quantity into the calculation as line documents code is not triggered, (for value only types of lines)
