@@ -198,7 +198,7 @@ Partial Public Class Sage200Import_Trans
       If IsNothing(unit) Then
 
         templateStructure.RowCurrent_MoveToCellbyTagID(210)
-        MsgBox("Sales price in cell " & templateStructure.TagRowImportGet_LastRef & " is zero.", MsgBoxStyle.RetryCancel, ApplicationName)
+        MsgBox("Unit of measure '" & line.TLUOM & "' in cell " & templateStructure.TagRowImportGet_LastRef & " is unknown for stock '" & line.TLStock & "'.", MsgBoxStyle.RetryCancel, ApplicationName)
         Return False
 
       End If
