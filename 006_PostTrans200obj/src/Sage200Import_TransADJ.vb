@@ -673,7 +673,7 @@ Public Class Sage200Import_TransADJ
                     Else
                         'mark the column not the row
                         templateStructure.RowCurrent_MoveToCellbyTagID(39)
-                        MsgBox("Invalid TLContraLoc/TLContraBin - location '" & line.TLLoc & "' and Bin '" & line.TLBin & "' for Stock item '" & line.TLStock & "'", MsgBoxStyle.Critical, ApplicationName)
+                        MsgBox("Invalid TLContraLoc/TLContraBin - location '" & line.TLContraLoc & "' and Bin '" & line.TLContraBin & "' for Stock item '" & line.TLStock & "'", MsgBoxStyle.Critical, ApplicationName)
                         Success = False
                         GoTo errHandler
                     End If
@@ -684,7 +684,7 @@ Public Class Sage200Import_TransADJ
                 If postAdj.header.IsOutMovement() = False Then
                     If line.TLQty > QtyFree Then
                         If SW_ignoreInsufficientFreeStockException = False Then
-                            AddErrorToRow(line, "Free stock for " & line.TLStock & " -  location '" & line.TLLoc & "' and Bin '" & line.TLBin & "' Free=" & QtyFree)
+                            AddErrorToRow(line, "Free stock for " & line.TLStock & " -  location '" & line.TLContraLoc & "' and Bin '" & line.TLContraBin & "' Free=" & QtyFree)
                         End If
                     End If
                 End If
