@@ -474,7 +474,7 @@ Public Class Sage200Import_TransCash
         End If
 
         If line.SP_TAX_CODE = "" Then
-            line.TaxRate = transHeader.THTaxRate
+            line.TaxRate = transHeader.THTaxRate / 100
             line.SP_TAX_CODE = transHeader.THTaxCode
         End If
 
@@ -504,7 +504,7 @@ Public Class Sage200Import_TransCash
             LastErrState = "SaveTransaction stage 2"
             'check if transDate set
 
-            If IsNothing(transHeader.transDate) Then
+            If transHeader.transDate = Nothing Then
                 MsgBox("Transaction Date has not been specified!", vbCritical, ApplicationName)
                 validateAndConfirm = False
                 Exit Function
