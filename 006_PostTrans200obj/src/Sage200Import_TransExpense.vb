@@ -140,9 +140,9 @@ Public Class Sage200Import_TransExpense
             End If
         End If
         '       
-        ProjectCodeCol = templateStructure.tagDefinitions.GetTagColumnByID(zTagFixedCode.tg_PtHWorksNumber)
+        ProjectCodeCol = templateStructure.tagDefinitions.GetTagColumnByID(zTagFixedCode.tg_PaxProjectCode)
         If ProjectCodeCol = 0 Then
-            Dim PeHProjectCodeCellRef As String = transHeaderMappings.GetHeaderCellRefByTagID(zTagFixedCode.tg_PtHWorksNumber)
+            Dim PeHProjectCodeCellRef As String = transHeaderMappings.GetHeaderCellRefByTagID(zTagFixedCode.tg_PaxProjectCode)
             If PeHProjectCodeCellRef = "" Then 'Not Project valuë AT header level
                 MsgBox("PtHProjectCode must be specified in Header or Lines.", MsgBoxStyle.Critical, ApplicationName)
                 RetVal = False
@@ -447,7 +447,7 @@ nextstage:
 
         'default qty to 1 if not provided
         'converting error tries to post narative line.
-        If line.PeQty < 1 Then line.PeQty = 1
+        If line.PeQty = 0 Then line.PeQty = 1
 
 
         ' Line keys start at 1 and follow the order of the rows.
