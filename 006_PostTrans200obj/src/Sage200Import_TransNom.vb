@@ -1512,9 +1512,10 @@ Public Class Sage200Import_TransNom
                     Dim CellDate As DateTime = excelHelper.ActiveSheetGetCellTextByRef(RowMoving, ColNo)
 
                     ' THRecDatesIndex is shared by all twelve THRecDates tags, so later lists
-                    ' continue after earlier ones. Once it passes MaxNumberOfDates, no more dates
+                    ' continue after earlier ones. Once it reaches MaxNumberOfDates, no more dates
                     ' are stored and False is returned.
-                    If .THRecDatesIndex > MaxNumberOfDates Then
+                    If .THRecDatesIndex >= MaxNumberOfDates Then
+                        MsgBox("The maximum number of the Recurring dates is " & MaxNumberOfDates, MsgBoxStyle.Critical, ApplicationName)
                         ReadTHRecDates = False
                         Exit For
                     End If
