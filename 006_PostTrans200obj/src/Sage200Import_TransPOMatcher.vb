@@ -65,6 +65,8 @@ Partial Public Class Sage200Import_TransPOMatcher
                         TLSYSCurrencyID = .SYSCurrencyID
                         LineSkipped = False
                     End With
+                Else
+                    LineSkipped = True
                 End If
                 LastSalesID = salesTran.SupplierDbKey
             End If
@@ -148,11 +150,11 @@ Partial Public Class Sage200Import_TransPOMatcher
 
                     End With
 
-                    ' The key is the document number followed by the line's print sequence.
-                    ' For example, document "PO12" with sequence 3 gives "PO123". The list
-                    ' sorts these as strings, so sequence 10 ("PO1210") comes before sequence
-                    ' 2 ("PO122").
-                    Dim key As String = CType(salesTran, Sage.Accounting.POP.POPOrderReturn).DocumentNo & CInt(CType(line, Sage.Accounting.PersistentPOPOrderReturnLine).PrintSequenceNumber)
+                    ' The key is the document number, a "|" and the line's print sequence.
+                    ' For example, document "PO12" with sequence 3 gives "PO12|3". The list
+                    ' sorts these as strings, so sequence 10 ("PO12|10") comes before sequence
+                    ' 2 ("PO12|2").
+                    Dim key As String = CType(salesTran, Sage.Accounting.POP.POPOrderReturn).DocumentNo & "|" & CInt(CType(line, Sage.Accounting.PersistentPOPOrderReturnLine).PrintSequenceNumber)
                     outStandingTrans.addItem(key, ln)
 
                     outStandingPoLineCount += 1
@@ -204,9 +206,13 @@ SkipNext:
             ' and sequence.
             For Each line In lineList
                 Dim l As outStandingPOTransLine = line.Value
-                sb.AppendLine("""" & l.POPOrderReturnID & """,""" & l.DocumentNo & """,""" & l.AcCodeAndName & """,""" & l.SupplierDocumentNo & """,""" & l.TLPOPOrderReturnLineID & """,""" & l.TLQtyOrd & """,""" & l.TLQtyDel & """,""" & l.TLStkCode & """,""" & l.CurrencyCode & """,""" & l.TLUnitPrice & """,""" & l.TLDeliveryDirectFromSupplier & """,""" & l.TLAuthorised & """,""" & l.TLLineType & """,""" & l.TLDesc & """")
+                sb.AppendLine("""" & l.POPOrderReturnID & """,""" & CsvText(l.DocumentNo) & """,""" & CsvText(l.AcCodeAndName) & """,""" & CsvText(l.SupplierDocumentNo) & """,""" & l.TLPOPOrderReturnLineID & """,""" & l.TLQtyOrd & """,""" & l.TLQtyDel & """,""" & CsvText(l.TLStkCode) & """,""" & l.CurrencyCode & """,""" & l.TLUnitPrice & """,""" & l.TLDeliveryDirectFromSupplier & """,""" & l.TLAuthorised & """,""" & l.TLLineType & """,""" & CsvText(l.TLDesc) & """")
             Next
             Return sb.ToString
+        End Function
+        Private Shared Function CsvText(s As String) As String
+            If s Is Nothing Then Return s
+            Return s.Replace("""", """""")
         End Function
         ''' <summary>
         ''' SortedList.Add throws ArgumentException when the key is already present, so a
