@@ -163,10 +163,10 @@ Public Class Sage200Import_TransReceipts
                                 '---------------------
 
                             Case 6
-                                If UCase(tempvar) <> "X" Then
+                                If UCase(tempvar) <> "X" And tempvar <> "" Then
                                     Last_TLRcRef = tempvar
                                     textFound = True
-                                Else
+                                ElseIf UCase(tempvar) = "X" Then
                                     If Last_TLRcRef = "" Then
                                         isValid = False
                                         logMsg = "First Line cannot have ref 'X' "
@@ -174,8 +174,9 @@ Public Class Sage200Import_TransReceipts
                                 End If
                                 ' An "X" row inherits the reference of the last non-X row, which
                                 ' groups it into the same receipt. Because of this carry-over, the
-                                ' first row of a run cannot be "X".
-                                thisLine.TLRef = Last_TLRcRef
+                                ' first row of a run cannot be "X". An empty cell keeps the receipt's
+                                ' reference but gives the line none, so a payment on it still needs a Ref or "X".
+                                thisLine.TLRef = If(tempvar = "", "", Last_TLRcRef)
                             Case 7
                                 thisLine.SP_INTERNAL_REF = tempvar
                                 ' textFound is only set when tag 6 on this same row held a new
@@ -436,7 +437,7 @@ Public Class Sage200Import_TransReceipts
                         ' The line could not be matched. The error is written into the posted
                         ' column and counted, and the function returns True, but nothing from this
                         ' receipt is posted.
-                        Dim cellRefError = excelHelper.FuncGetColumnLetterFromNumber(templateStructure.tagDefinitions.GetTagByID(13).ExcelColumnNo) & templateStructure.RowCurrent
+                        Dim cellRefError = excelHelper.FuncGetColumnLetterFromNumber(templateStructure.tagDefinitions.GetTagByID(13).ExcelColumnNo) & If(thisLine.Value.RowNumber > 0, thisLine.Value.RowNumber, templateStructure.RowCurrent)
                         excelHelper.ActiveSheetSelectCellRange(cellRefError)
                         'only go back to correct invoice if value > 0
                         If thisLine.Value.RowNumber > 0 Then excelHelper.ActiveSheetSetCellTextRef(thisLine.Value.RowNumber, templateStructure.MainColumnPOSTEDNo, "ERROR:Cannot match: '" & thisLine.Value.TLMatch & "' is it outstanding?")
@@ -452,6 +453,11 @@ Public Class Sage200Import_TransReceipts
             Next
 
             '-------------------
+
+            If TotalAmountLeft > 0 And SW_MatchCodeMustToleranceMustBeExact Then
+                MsgBox("Allocation cannot be Partial, row " & RowNumber, MsgBoxStyle.Critical, ApplicationName)
+                Exit Function
+            End If
 
             'IF SHOULD DISPLAY 
             If SW_displaySummary And (Not windowManager.frmSummaryDisplayIsDonShowAgain(templateStructControl.GetCurrentAlCell)) Then
