@@ -685,6 +685,7 @@ Public Class Sage200Import_TransTimeSheet
                 ' Day2=7.5 give 7.5 hours.
                 If ThisLine.PtDay(i) > 0 Then
                     ThisLine.PtHours = ThisLine.PtDay(i)
+                    ThisLine.PtDate = DateAdd(DateInterval.Day, i - 1, transHeader.PtHFirstDayDate)
                     Exit For
                 End If
             Next
@@ -757,9 +758,8 @@ Public Class Sage200Import_TransTimeSheet
 
         LastErrorPosition2 = "SaveTransaction stage 10"
 
-        ' ErrorCount is only reset by StartTransaction. One bad row therefore sets errMsg for
-        ' every later row in the same transaction.
-        If transHeader.ErrorCount > 0 Then
+        ' Only errors recorded on the current row set errMsg.
+        If line.RowHasError = True Then
             errMsg = "Errors, see PtPosted column for more details..."
         End If
 
@@ -941,6 +941,7 @@ Public Class Sage200Import_TransTimeSheet
                             ' and goes through stage 1 and stage 2.
                             Dim DayPostLine As SageLine200projectTimesheetPostLine = New SageLine200projectTimesheetPostLine
                             Call putLineInTimesheetPostLine(DayPostLine, .PtDay(i))
+                            DayPostLine.PtDate = _date
 
                             If DayPostLine.PostLineStage1(ErrorText) = False Then
                                 LineHasErrors = True

@@ -71,6 +71,22 @@ Public Class Project2Tests
         Assert.Equal(150D, CDec(recs(1).TotalCharge))
     End Sub
 
+    ''' <summary>A week timesheet (Day1-7 columns) posts each day's hours on the week's start plus the day's offset.</summary>
+    <Fact>
+    Public Sub TimesheetWeekDaysPostOnTheirOwnDates()
+        JobRun.Sheet("Sage200 Projects.xls", "Projects")
+        Project()
+        Resource()
+        Dim start As Date = Date.Today.AddDays(-10)
+        Dim before = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Count
+        Dim file = TransactionTests.Book("SAGE200PROJTIME", {"PtHProjectCode=P600", "PtHWeekStartDay=" & start.ToString("yyyy-MM-dd")}, {"PtHWorksNumber", "PtProjectItem", "PtNarative", "PtChrgeRateType", "PtCostRateType", "Day1", "Day2", "Day3", "Day4", "Day5", "Day6", "Day7"},
+                                         {"E600", "INST6", "Week", "STD", "STD", "3", "", "4", "", "", "", ""})
+        Dim r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.StartsWith("POSTED", JobRun.Cell(r.Sheet, 30, 1))
+        Dim recs = Sage.ObjectStore.Store.Current.Rows(GetType(Sage.Accounting.TimesheetAndExpenses.TimeRecord)).Cast(Of Sage.Accounting.TimesheetAndExpenses.TimeRecord)().Skip(before).ToList()
+        Assert.Equal({start, start.AddDays(2)}, recs.Select(Function(x) CDate(x.StartDate).Date).ToArray())
+    End Sub
+
     ''' <summary>An expense sheet of employee E600 on project P600 is saved as submitted with its mileage record and reference; an unknown expense item stops the sheet with the reason on the sheet.</summary>
     <Fact>
     Public Sub ExpenseSheetIsSubmitted()
