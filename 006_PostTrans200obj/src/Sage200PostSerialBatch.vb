@@ -23,7 +23,7 @@ Public Class Sage200PostSerialBatch
             result = TLBatSerial.Split(separator, System.StringSplitOptions.RemoveEmptyEntries)
         Else
             ' used if carriage return delimited
-            Dim separator = {vbLf}
+            Dim separator = {vbCrLf, vbLf}
             result = TLBatSerial.Split(separator, System.StringSplitOptions.RemoveEmptyEntries)
         End If
     End Sub
@@ -46,6 +46,8 @@ Public Class Sage200PostSerialBatch
         Next
 
         Dim tla As TraceableSOPAllocationAdjustment
+        ' Loaded as in the batch path, so the line's serial items are there to match.
+        sopStandardItemLine.TraceableAllocationAdjustment.Populate()
         tla = sopStandardItemLine.TraceableAllocationAdjustment
         Dim ti As TraceableAdjustmentItems
         ti = tla.AdjustmentItems
@@ -120,7 +122,7 @@ Public Class Sage200PostSerialBatch
 
         Dim SerialNos As String()
         SerailNosPutInArray(SerialNos, TLBatSerial)
-        ' Stops here when no serials are given, so the attribute step after the loop is never
+        ' Stops here when no serials are given, so the attribute step is never
         ' handed an empty item.
         If SerialNos.Length = 0 Then Exit Sub
 
@@ -143,11 +145,11 @@ Public Class Sage200PostSerialBatch
                 assignSupplierOrDefault(traceableAdjustmentItem, stkCode, TLSupplier)
 
                 traceableAdjustmentItem.AddGoodsInItem(attachToLink, attachToBatch, showAttributeDlg)
+                ' Runs for each item right after it is added.
+                AddTraceableAttributes(traceableAdjustmentItem.TraceableItemObject)
 
             End With
         Next
-        ' Runs once, after the loop, on the last item added.
-        AddTraceableAttributes(traceableAdjustmentItem.TraceableItemObject)
     End Sub
     Private Sub ADJ_AddBatchItems(stkCode As String, activity As Object, TLQty As Double, ByRef DataErrorText As String)
         Dim traceableGoodsInAdjustment As TraceableGoodsInAdjustment = activity.TraceableAdjustment
