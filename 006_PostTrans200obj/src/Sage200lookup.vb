@@ -281,9 +281,9 @@ Public Class Sage200lookup
             LoadRecsIfNeedBe()
             Dim compValue As String = UCase(CellValue)
             ' Names are compared without regard to case. The first entry in list order with a
-            ' matching name wins, whatever its type.
+            ' matching name and the requested type wins.
             For Each rec In list
-                If compValue = UCase(rec.Value.Name) Then
+                If compValue = UCase(rec.Value.Name) And rec.Value.docType = docType Then
                     ret = True
                     lastDbKeyValidated = rec.Value.dbKey
                     Exit For
@@ -414,6 +414,7 @@ getAgain:
                 ' Refresh clears the layout cache and jumps back to reload and rebuild the list,
                 ' then shows the dialog again.
                 If items.retRefresh Then
+                    items.Dispose()
                     ResetAllCache()
                     GoTo getAgain
                 End If
@@ -423,6 +424,7 @@ getAgain:
                     ret = GetName(ret)
                 End If
             End If
+            items.Dispose()
             items = Nothing
             Return ret
         End Function
@@ -518,15 +520,16 @@ getAgain:
                 '==========================================
                 '         Now try to compare by country name
                 '=========================================
+                Dim bestLen As Integer = 0
                 For Each ent In recList
                     ' This tests whether the typed text contains a whole country name, not the
                     ' reverse. A longer entry that includes a full name therefore matches, and the
-                    ' first country in recList order that fits wins.
-                    If InStr(CellValue, UCase(ent.Value), vbTextCompare) > 0 Then
+                    ' longest country name that fits wins.
+                    If Len(ent.Value) > bestLen AndAlso InStr(CellValue, UCase(ent.Value), vbTextCompare) > 0 Then
                         ret = True
                         CountryCode = ent.Key
                         CountryName = ent.Value
-                        Exit For
+                        bestLen = Len(ent.Value)
                     End If
 
                 Next
