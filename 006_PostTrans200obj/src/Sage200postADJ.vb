@@ -330,6 +330,8 @@ Partial Public Class Sage200postADJ
                     End If
 
                 End With
+            Case Sage200ADJType.adjStkAdj
+                DataErrorText = "Invalid Stock Adjustment Type:" & header.GetListOfTypes
         End Select
         ' Success is judged only by DataErrorText being empty, not by what the post helpers
         ' return. Each helper must leave it empty on success and fill it on failure.
@@ -360,9 +362,10 @@ Partial Public Class Sage200postADJ
                     Return False
                 End If
 
-                Dim CostPrice As Decimal = stockItem.PreferredSupplier.CataloguePrice
+                Dim CostPrice As Decimal = 0
+                If Not IsNothing(stockItem.PreferredSupplier) Then CostPrice = stockItem.PreferredSupplier.CataloguePrice
 
-                If DebugProblem_Flg Then logDebugProblem_Flg(" CostPrice = stockItem.PreferredSupplier.CataloguePrice " & stockItem.PreferredSupplier.CataloguePrice)
+                If DebugProblem_Flg Then logDebugProblem_Flg(" CostPrice = stockItem.PreferredSupplier.CataloguePrice " & CostPrice)
 
                 Dim bLocQty As Double = 0
                 Dim bLocAllocatedQty As Double = 0
@@ -517,24 +520,38 @@ Partial Public Class Sage200postADJ
                         Sage.Accounting.Application.AllowableWarnings.Add(mvTransfer, GetType(Sage.Accounting.Exceptions.StockItemHoldingExceedsMaximumException))
                         retry = True
                     Catch ex As Sage.Accounting.Exceptions.StockItemHoldingInsufficientDUPEException
+                        DataErrorText = "Sage200:" & ex.Message
                         retry = False
                     Catch ex As Sage.Accounting.Exceptions.InsufficientFreeStockDUPEException
                         'The system is trying to deduce Free Stock by the total transfer quantity but only has ... in stock
                         Sage.Accounting.Application.AllowableWarnings.Add(mvTransfer, GetType(Sage.Accounting.Exceptions.InsufficientFreeStockDUPEException))
+                        retry = True
                     Catch ex As Sage.Accounting.Exceptions.Ex20591Exception
                         'This OrderQty would result in Free Stocks below zero
                         Sage.Accounting.Application.AllowableWarnings.Add(mvTransfer, GetType(Sage.Accounting.Exceptions.Ex20591Exception))
+                        retry = True
                     Catch ex As Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException
-                        Sage.Accounting.Application.AllowableWarnings.Add(mvTransfer, GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException))
+                        ' Raised again once allowed, e.g. for a bin moved into itself, it is an error.
+                        If Sage.Accounting.Application.AllowableWarnings.IsAllowed(mvTransfer, GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException)) Then
+                            DataErrorText = "Sage200:" & ex.Message
+                            retry = False
+                        Else
+                            Sage.Accounting.Application.AllowableWarnings.Add(mvTransfer, GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException))
+                            retry = True
+                        End If
                     Catch ex As Sage.Accounting.Exceptions.NoItemsReturnedForRepairException
+                        DataErrorText = "Sage200:" & ex.Message
                         retry = False
                     Catch ex As Sage.Accounting.Exceptions.Ex20258Exception
+                        DataErrorText = "Sage200:" & ex.Message
                         retry = False
                     Catch ex As Sage.Accounting.Exceptions.Ex20257Exception
+                        DataErrorText = "Sage200:" & ex.Message
                         retry = False
                     Catch ex As Exception
                         If DebugProblem_Flg Then logDebugProblem_Flg(" EXCEPTION  Mess:" & ex.Message)
                         DataErrorText = "Sage200:" & ex.Message
+                        retry = False
                     End Try
                 Loop While retry
             End With
@@ -628,8 +645,8 @@ Partial Public Class Sage200postADJ
                         End Select
                     End If
                     ' Setting the quantity has its own handler. Minimum and reorder warnings here
-                    ' are ignored, and other failures only go to debug output, so the issue
-                    ' carries on.
+                    ' are ignored, and other failures go to debug output and are passed on to the
+                    ' handlers below.
                     Try
                         'Set the Quantity
                         recipientMoveAct.Quantity = TLQty
@@ -639,6 +656,7 @@ Partial Public Class Sage200postADJ
                     Catch objEx3 As Sage.Accounting.Exceptions.StockItemHoldingBelowReorderLevelException
                     Catch objEx2 As Exception
                         System.Diagnostics.Debug.WriteLine(objEx2.Message)
+                        Throw
                     End Try
                     '###Project Cost Item###
                     Dim acc As Sage.Accounting.ProjectCosting.PCProject
@@ -680,6 +698,7 @@ Partial Public Class Sage200postADJ
                             If PC_CostItem.PCProjectItemParentID = PC_CostItemsPhaseGroup Then
                                 Exit For
                             End If
+                            PC_CostItem = Nothing
                         Else
                             Exit For
 
@@ -710,13 +729,18 @@ Partial Public Class Sage200postADJ
                             .DefaultNarrative = Left(line.TLDetails, 10)
 
                         End With
-                        ' The coordinator update and its commit run in one transaction. Any
+                        ' The coordinator update and its commit run in one transaction. Stock
+                        ' below zero and free stock warnings go to the handlers below; any other
                         ' failure is returned as the exception message.
                         Using trans As New Sage.ObjectStore.PersistentObjectTransaction
                             Try
                                 '###Update activity###
                                 jobIssueCoord.Update()
                                 trans.Commit()
+                            Catch ex As Sage.Accounting.Exceptions.StockLevelBelowZeroException
+                                Throw
+                            Catch ex As Sage.Accounting.Exceptions.InsufficientFreeStockException
+                                Throw
                             Catch ex As Exception
                                 DataErrorText = ex.Message
 
@@ -781,23 +805,29 @@ Partial Public Class Sage200postADJ
                 Sage.Accounting.Application.AllowableWarnings.Add(recipientMoveAct, GetType(Sage.Accounting.Exceptions.StockItemHoldingExceedsMaximumException))
                 RePeat = True
             Catch objEx6 As Sage.Accounting.Exceptions.StockItemHoldingInsufficientDUPEException
+                DataErrorText = "Sage200:" & objEx6.Message
                 RePeat = False
 
             Catch objEx7 As Sage.Accounting.Exceptions.InsufficientFreeStockDUPEException
                 'The system is trying to deduce Free Stock by the total transfer quantity but only has ... in stock
                 Sage.Accounting.Application.AllowableWarnings.Add(recipientMoveAct, GetType(Sage.Accounting.Exceptions.InsufficientFreeStockDUPEException))
+                RePeat = True
             Catch objEx8 As Sage.Accounting.Exceptions.Ex20591Exception
                 'This OrderQty would result in Free Stocks below zero
                 Sage.Accounting.Application.AllowableWarnings.Add(recipientMoveAct, GetType(Sage.Accounting.Exceptions.Ex20591Exception))
+                RePeat = True
             Catch objEx9 As Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException
                 Sage.Accounting.Application.AllowableWarnings.Add(recipientMoveAct, GetType(Sage.Accounting.Exceptions.IdenticalCreditDebitCodesException))
+                RePeat = True
 
             Catch objEx10 As Sage.Accounting.Exceptions.NoItemsReturnedForRepairException
-
+                DataErrorText = "Sage200:" & objEx10.Message
                 RePeat = False
             Catch objEx11 As Sage.Accounting.Exceptions.Ex20258Exception
+                DataErrorText = "Sage200:" & objEx11.Message
                 RePeat = False
             Catch objEx14 As Sage.Accounting.Exceptions.Ex20257Exception
+                DataErrorText = "Sage200:" & objEx14.Message
                 RePeat = False
 
             Catch ex As Exception

@@ -117,7 +117,7 @@ Public Class Transaction3Tests
     End Sub
     ''' <summary>
     ''' Movements with a contra location transfer stock between warehouses and bins; with the sheet's switches on, the holding in a
-    ''' new warehouse and a new bin are created as the stock arrives; a transfer from a bin the item does not have is refused.
+    ''' new warehouse and a new bin are created as the stock arrives; a transfer from a bin the item does not have, or into the bin it leaves, is refused.
     ''' </summary>
     <Fact>
     Public Sub TransfersBetweenWarehousesAndBins()
@@ -126,7 +126,7 @@ Public Class Transaction3Tests
         If yard("YARD") Is Nothing Then Call New Sage.Accounting.Stock.Warehouse With {.Name = "YARD", .Description = "Yard"}.Update()
         Dim home = Bin("HOME", "Unspecified"), yardBefore = Bin("YARD", "Unspecified"), b2 = Bin("HOME", "B2")
         Dim status As New List(Of String)
-        For Each t In {"AI|YARD|Unspecified|HOME|Unspecified|4", "AI|HOME|B2|HOME|Unspecified|3", "AO|HOME|B2|YARD|Unspecified|1", "AO|HOME|B7|YARD|Unspecified|1"}
+        For Each t In {"AI|YARD|Unspecified|HOME|Unspecified|4", "AI|HOME|B2|HOME|Unspecified|3", "AO|HOME|B2|YARD|Unspecified|1", "AO|HOME|B7|YARD|Unspecified|1", "AO|HOME|B2|HOME|B2|1"}
             Dim p = t.Split("|"c)
             Dim file = Book("SAGE200TRANSADJ", {"THAdjType=" & p(0), "THTranRef=MOVE"}, {"TLStock", "TLDesc", "TLLoc", "TLBin", "TLContraLoc", "TLContraBin", "TLQty"}, {"WIDGET01", "Widget", p(1), p(2), p(3), p(4), p(5)})
             Setting(file, 61, "T") ' create bins if need be
@@ -139,6 +139,7 @@ Public Class Transaction3Tests
         Assert.StartsWith("POSTED", status(1))
         Assert.StartsWith("POSTED", status(2))
         Assert.DoesNotContain("POSTED", status(3))
+        Assert.Equal("ERROR:Sage200:The bins are the same.", status(4))
         Assert.Equal(home - 7, Bin("HOME", "Unspecified"))
         Assert.Equal(b2 + 2, Bin("HOME", "B2"))
         Assert.Equal(yardBefore + 5, Bin("YARD", "Unspecified"))
