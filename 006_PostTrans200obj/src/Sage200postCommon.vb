@@ -20,8 +20,11 @@ Public Class Sage200postCommon
 
         number = nextNumberSage.NextInvoiceNumber
         nextNumberSage.NextInvoiceNumber += 1
-        nextNumberSage.Update()
-        nextNumberSage.Dispose()
+        Try
+            nextNumberSage.Update()
+        Finally
+            nextNumberSage.Dispose()
+        End Try
         nextNumberSage = Nothing
         Debug.WriteLine(number)
         Return number
