@@ -65,6 +65,8 @@ Public Class Sage200postSalePayment
                 Else
                     ErrorTxt = "Bank account list, for each currency, should be specified in settings e.g. GBP,1,EUR,2,USD,3"
                 End If
+            Else
+                ErrorTxt = "Payment on account needs the cash book enabled and nominal posting not forced"
             End If
         Else
             If (Sage.Accounting.CashBook.CashBookModuleFactory.Factory.Fetch().Enabled And forceNominalPosting = False) Then
@@ -446,29 +448,34 @@ Public Class Sage200postSalePayment
         salesAllocation.ResetDebitAllocationHandler(salesAllocation.DebitEntries)
         Dim allocateAmountArray As String() = amountToAllocate_List.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
         Dim x As Long = 0
-        ' Amounts pair with the debit entries by position, in the order Find returns them, not by
-        ' ID. The amount list therefore needs at least one item for each entry found. Math.Abs
-        ' makes a negative amount allocate as a positive one.
-        For Each invoice As SalesAllocationEntryView In salesAllocation.DebitEntries
-            invoice.AllocateThisTime = Math.Abs(CDbl(allocateAmountArray(x)))
-            x = x + 1
-        Next
+        Try
+            ' Amounts pair with the debit entries by position, in the order Find returns them, not by
+            ' ID. The amount list therefore needs at least one item for each entry found. Math.Abs
+            ' makes a negative amount allocate as a positive one.
+            For Each invoice As SalesAllocationEntryView In salesAllocation.DebitEntries
+                invoice.AllocateThisTime = Math.Abs(CDbl(allocateAmountArray(x)))
+                x = x + 1
+            Next
 
-        'Add Credits after debits
-        Dim bankAccountCodesArray As String() = Receipt_SLPostedCustomerTranID_List.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
-        iFilter = Sage.ObjectStore.InFilter.CreateNew("SLPostedCustomerTranID", Sage.Common.Expressions.InOperator.In, bankAccountCodesArray)
-        salesAllocation.CreditEntries.Query.Filters.Add(iFilter)
-        salesAllocation.CreditEntries.Find()
-        salesAllocation.ResetCreditAllocationHandler(salesAllocation.CreditEntries)
+            'Add Credits after debits
+            Dim bankAccountCodesArray As String() = Receipt_SLPostedCustomerTranID_List.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
+            iFilter = Sage.ObjectStore.InFilter.CreateNew("SLPostedCustomerTranID", Sage.Common.Expressions.InOperator.In, bankAccountCodesArray)
+            salesAllocation.CreditEntries.Query.Filters.Add(iFilter)
+            salesAllocation.CreditEntries.Find()
+            salesAllocation.ResetCreditAllocationHandler(salesAllocation.CreditEntries)
 
-        For Each credit As SalesAllocationEntryView In salesAllocation.CreditEntries
-            ' Every credit entry found gets the full receipt total, whatever the split across the
-            ' invoices.
-            credit.AllocateThisTime = Math.Abs(allocationTotal)
-        Next
-        ' Validate raises warnings through SalesAllocation_Warnings before Allocate commits.
-        salesAllocation.Validate()
-        salesAllocation.Allocate()
+            For Each credit As SalesAllocationEntryView In salesAllocation.CreditEntries
+                ' Every credit entry found gets the full receipt total, whatever the split across the
+                ' invoices.
+                credit.AllocateThisTime = Math.Abs(allocationTotal)
+            Next
+            ' Validate raises warnings through SalesAllocation_Warnings before Allocate commits.
+            salesAllocation.Validate()
+            salesAllocation.Allocate()
+        Catch ex As Exception
+            ErrorTxt = ex.Message
+            Return False
+        End Try
 
         Return True
     End Function
