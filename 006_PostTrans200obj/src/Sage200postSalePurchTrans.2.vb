@@ -44,6 +44,7 @@ Partial Public Class Sage200postSalePurchTrans
         solineStandard.SOPOrderReturn = sopOrder
 
         Dim nameOfFunction As String = "Add So line " & prefixError
+        Dim lineAdded As Boolean = False
         Dim qualifiedClassname As String = "Sage.Accounting.SOP.SOPStandardItemLine" ' can NOT be type of object'???
         ' Registers this line object for the exception handler before any property is set. The
         ' same object and class name are passed to HandleException in the Catch.
@@ -137,6 +138,11 @@ mytry:
                 ' LineTotalValue is then set to the sheet total so the line does not become
                 ' quantity times a rounded unit price. For example, 10.00 over 3 gives 3.3333…,
                 ' and 3 × 3.33 would be 9.99.
+                If line.TLQty = 0 Then
+                    DataErrorText = prefixError & "Quantity must not be zero for an inclusive tax line"
+                    SOAddStandardItemLine = False
+                    Exit Function
+                End If
                 solineStandard.UnitSellingPrice = line.TLTotIncluOfTax / line.TLQty 'round at line level
                 solineStandard.LineTotalValue = line.TLTotIncluOfTax 'do not alter amount
                 'It is not possible to change the Unit Selling Price directly on the Single Line Inclusive Price tab. However, it is possible through the Set > Default line values option.
@@ -280,7 +286,10 @@ mytry:
             End If
 
             LastErrorPosition2 = "SOAddStandardItemLine Stage 12 " & prefixError
-            sopOrder.Lines.Add(solineStandard)
+            If Not lineAdded Then
+                sopOrder.Lines.Add(solineStandard)
+                lineAdded = True
+            End If
             ' 1 Jan 1900 means no date was given, so the line's own date is kept.
             If line.TLReqDelDate <> DateSerial(1900, 1, 1) Then
                 solineStandard.RequestedDeliveryDate = line.TLReqDelDate

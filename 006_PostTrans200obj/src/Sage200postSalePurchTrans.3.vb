@@ -75,6 +75,10 @@ Partial Public Class Sage200postSalePurchTrans
                 '=====================================================================================================================================						
 
                 'NB issuing Sage API setting UnitSellingPrice will cause this to calculate the LineTotalValue of SOP with tax
+                If line.TLQty = 0 Then
+                    DataErrorText = prefixError & "Quantity must not be zero for an inclusive tax line"
+                    Return False
+                End If
                 soFreeTextLine.UnitSellingPrice = (line.TLTotIncluOfTax / line.TLQty)
 
                 'SOP  ACTUALLY SETS LineTotalValue for ex-vat

@@ -167,6 +167,15 @@ Public Class TransactionTests
             Assert.Equal(2, CInt(doc.Lines.Count))
         Next
     End Sub
+    ''' <summary>A sales order line of no quantity beside a line priced with tax included is refused with the code's message; no order is saved.</summary>
+    <Fact>
+    Public Sub InclusiveOrderWithAZeroQuantityLineIsRefused()
+        Dim count = Rows(Of Sage.Accounting.SOP.SOPOrder)().Count
+        Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SO", "THTransDate=" & Today()}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLTotIncluOfTax", "TLTaxCode", "TLNomCode"},
+                        {"ABC001", "WIDGET01", "Widget", "2", "12", "1", "4000"}, {"ABC001", "WIDGET01", "Widget", "0", "", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Assert.Contains(r.Seen, Function(m) m.Contains("Quantity must not be zero for an inclusive tax line"))
+        Assert.Equal(count, Rows(Of Sage.Accounting.SOP.SOPOrder)().Count)
+    End Sub
     ''' <summary>Stock movements in and out change the bin's stock by the line quantities; a write-off without its category is refused on its row.</summary>
     <Fact>
     Public Sub StockAdjustmentsMoveStock()
