@@ -138,6 +138,8 @@ Partial Public Class Sage200postSalePurchTrans
                     Dim r As String = ""
                     If Not .PostPaymentransaction(new_SORNum, False) Then
                         r = .ErrorTxt
+                        DataErrorText = r
+                        Return False
                     Else
                         r = "RcURN:" & .Receipt_URN & " = " & new_SORNum
 
@@ -170,6 +172,8 @@ Partial Public Class Sage200postSalePurchTrans
         If header.THPayValue <> 0 Then
             Dim tmpErrorTxt As String = ""
             If Not Me.PostIt_SIReceipt(0, tmpErrorTxt, Post_PaymentOnAccount) Then
+                DataErrorText = tmpErrorTxt
+                Return False
             Else
                 ' PostedRef and PostedNo both get the "RC:" reference, and only when the receipt
                 ' posts.
@@ -228,6 +232,7 @@ Partial Public Class Sage200postSalePurchTrans
             ' error text.
             If Not .PostPaymentransaction(new_SORNum, Post_PaymentOnAccount) Then
                 TransactionRef = .ErrorTxt
+                PostIt_SIReceipt = False
             Else
                 TransactionRef = "RC:" & .Receipt_URN
             End If

@@ -81,6 +81,14 @@ Public Class Transaction3Tests
         Assert.Equal(New Decimal() {50D, 30D}, Entries("1200").Skip(bank).Select(Function(e) CDec(e.GoodsValueInBaseCurrency)).ToArray())
     End Sub
 
+    ''' <summary>A payment on account to a bank account the company does not have is refused with the code's message and its row is not marked posted.</summary>
+    <Fact>
+    Public Sub PaymentOnAccountToAnUnknownBankIsRefused()
+        Dim r = Import(Book("SAGE200TRANS", {"THTransactionType=SPOA", "THTransDate=" & Today(), "THBankAcc=1299", "THPayAmt=30", "THPayRef=BACS-X"}, {"THAccCode", "TLDesc"}, {"ABC001", "Receipt"}), "Post Transaction", "Cancel", "OK")
+        Assert.Contains(r.Seen, Function(m) m.Contains("Bank Account code is invalid '1299'"))
+        Assert.DoesNotContain("POSTED", Cell(r.Sheet, 30, 1))
+    End Sub
+
     ''' <summary>An additional charge "CARR" on each side (the purchase list is keyed by name, its look-up by code).</summary>
     Private Shared Sub Charges()
         If Rows(Of Sage.Accounting.SOP.SOPAdditionalCharge)().Count > 0 Then Return
