@@ -161,6 +161,7 @@ Partial Public Class Sage200postSalePurchTrans
                 ' needs a first tax item to land on.
                 If Not IsNothing(TaxObj) Then
                     TaxObj.TaxAmount = TaxObj.TaxAmount + groAdj
+                    objSI.TaxValue = taxTotal + Convert.ToDecimal(groAdj)
                 End If
             End If
         End If
@@ -313,7 +314,7 @@ Partial Public Class Sage200postSalePurchTrans
 
         ' if the requested date is blank make it the same as the transaction date.
         If header.THDueDelDate = DateSerial(1900, 1, 1) Then
-            popOrder.RequestedDeliveryDate = header.THTransDate
+            popOrder.RequestedDeliveryDate = popOrder.DocumentDate
         Else
             popOrder.RequestedDeliveryDate = header.THDueDelDate
         End If
