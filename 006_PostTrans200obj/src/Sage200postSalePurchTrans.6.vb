@@ -49,6 +49,7 @@ popLedger As Sage.Accounting.POP.POPLedger) As Boolean
         ' The loop lets the exception handler retry. Any reply other than ReturnError runs the
         ' whole Try body again, and Finally runs before each pass. ReturnError without quit falls
         ' through to Exit Do and returns the default False.
+        Dim lineAdded As Boolean = False
         Do
 
             Try
@@ -169,7 +170,8 @@ popLedger As Sage.Accounting.POP.POPLedger) As Boolean
 
                 LastErrorPosition2 = "POAddStandardItemLine Stage 11 " & prefixError
 
-                popOrder.Lines.Add(popOrderLine)
+                If lineAdded = False Then popOrder.Lines.Add(popOrderLine)
+                lineAdded = True
                 Try
 
                     ' 1 Jan 1900 means no date was given on the sheet.
