@@ -120,7 +120,10 @@ Partial Public Class Sage200postSalePurchTrans
                     DataErrorText = "Cannot round transaction more than " & Globals.grossAmnountForAdjustmentLimit & "p. The differance between THRoundGrossTo and Transaction total is " & Math.Abs(CDbl(header.THRoundGrossTo) - invoiceComplete) & ".  Please resolve..."
                 End If
 
-                If Not IsNothing(TaxAnalysisItem) Then TaxAnalysisItem.TaxAmount += difference
+                If Not IsNothing(TaxAnalysisItem) Then
+                    TaxAnalysisItem.TaxAmount += difference
+                    objPI.TaxValue = totalTaxAmount + CDec(difference)
+                End If
             End If
         End If
 
