@@ -176,8 +176,8 @@ Partial Public Class Sage200postSalePurchTrans
 
 
     ''' <summary>
-    ''' Returns True only after both the posting and the report have run. If the report fails
-    ''' after posting, the caught exception still makes this return False.
+    ''' Returns True once the posting has run. If the report fails after posting, this still
+    ''' returns True.
     ''' </summary>
     Public Function ConvertSOToInvoice(ByVal DocumentNo As Long) As Boolean
 
@@ -198,18 +198,18 @@ Partial Public Class Sage200postSalePurchTrans
         ' Find the sales order by its document number
         ' ---------------------------------------------------------------------------
         sopOrders.Query.Filters.Add(New Sage.ObjectStore.Filter("DocumentNo", Format(DocumentNo, "0000000000")))
-        Dim sopOrder As SOPOrder = sopOrders.First
+        Dim sopOrder As SOPOrder = Nothing
 
         ' ---------------------------------------------------------------------------
         ' Attain the record lock
         ' ---------------------------------------------------------------------------
         LastErrorPosition2 = "ConvertSOToInvoice Stage 3"
 
-        ' The lock is taken outside the Try, so an error while locking is not caught by the
-        ' handlers below.
-        orderLock = Sage.Accounting.Application.Lock(sopOrder)
-
         Try
+            ' The lock is taken inside the Try, so an error while locking is caught by the
+            ' handlers below.
+            sopOrder = sopOrders.First
+            orderLock = Sage.Accounting.Application.Lock(sopOrder)
 
             ' ---------------------------------------------------------------------------
             ' Populate the selector with the sales orders.
@@ -231,6 +231,7 @@ Partial Public Class Sage200postSalePurchTrans
             ' ---------------------------------------------------------------------------
             LastErrorPosition2 = "ConvertSOToInvoice Stage 6"
             sopOrderUpdateCoordinator.PostInvoiceCredits()
+            postingSucceed = True
 
             ' ---------------------------------------------------------------------------
             ' Show the batch report.
@@ -342,8 +343,8 @@ Partial Public Class Sage200postSalePurchTrans
                 sopOrder.UseInvoiceAddress = False
 
                 With sopOrder.SOPDocDelAddress
-                    ' THPostalName is used for both the delivery and the invoice address.
-                    .PostalName = header.THPostalName
+                    ' THDelName is used when supplied, otherwise THPostalName.
+                    If header.THDelName <> "" Then .PostalName = header.THDelName Else .PostalName = header.THPostalName
                     .AddressLine1 = header.THDelAdd1
                     .AddressLine2 = header.THDelAdd2
                     .AddressLine3 = header.THDelAdd3
@@ -431,12 +432,11 @@ Partial Public Class Sage200postSalePurchTrans
             If header.THTransDate = DateSerial(1900, 1, 1) Then sopOrder.DocumentDate = Now Else sopOrder.DocumentDate = header.THTransDate
 
             LastErrorPosition2 = "SOSelectCustomer sage 14"
-            ' An unset delivery date copies THTransDate. If THTransDate is also unset, this
-            ' gets 1900-01-01, not the time used for the document date.
-            If header.THDueDelDate = DateSerial(1900, 1, 1) Then sopOrder.RequestedDeliveryDate = header.THTransDate Else sopOrder.RequestedDeliveryDate = header.THDueDelDate
+            ' An unset delivery date copies the document date set above.
+            If header.THDueDelDate = DateSerial(1900, 1, 1) Then sopOrder.RequestedDeliveryDate = sopOrder.DocumentDate Else sopOrder.RequestedDeliveryDate = header.THDueDelDate
 
             LastErrorPosition2 = "SOSelectCustomer sage 15"
-            If header.THPromDelDate = DateSerial(1900, 1, 1) Then sopOrder.PromisedDeliveryDate = header.THTransDate Else sopOrder.PromisedDeliveryDate = header.THPromDelDate
+            If header.THPromDelDate = DateSerial(1900, 1, 1) Then sopOrder.PromisedDeliveryDate = sopOrder.DocumentDate Else sopOrder.PromisedDeliveryDate = header.THPromDelDate
 
 
             ' Set the default warehouse ( can be overridden at line level ) 
