@@ -78,7 +78,7 @@ Public Class Sage200stocklookupClass
                 ' Rows with a blank name are left out of the list, but their id is still indexed
                 ' below with the blank key.
                 If key <> "" Then
-                    If Not recList.ContainsKey(key) Then
+                    If Not recList.ContainsKey(row.Code) Then
                         ' Entries are stored under the charge code with the name as the value.
                         recList.Add(row.Code, key)
                     End If
@@ -213,7 +213,8 @@ Public Class Sage200stocklookupClass
             Else
                 ret = "#INVALID"
             End If
-            ret = idIndex.GetCode(ID)
+            Dim code As String = idIndex.GetCode(ID)
+            If code <> "" Then ret = code
             Return ret
         End Function
 
@@ -345,7 +346,7 @@ Public Class Sage200stocklookupClass
                 If locationIDlist <> "" Then
                     ' Each id in locationIDlist must be followed by a comma, including the last
                     ' one, e.g. "12,15,". The match ignores case.
-                    If InStr(locationIDlist, wID & ",", CompareMethod.Text) > 0 Then
+                    If InStr("," & locationIDlist, "," & wID & ",", CompareMethod.Text) > 0 Then
                         chkd = True
                     End If
                 End If

@@ -2243,10 +2243,10 @@ Public Class ExtractCommon
                 For Each WarehouseItem As Sage.Accounting.Stock.WarehouseItem In StockItem.Warehouses
                     ' The DbKey is turned into its number text for the search in
                     ' locationIDlist, which must end each ID with a comma. For example, key 12
-                    ' is searched as "12,".
+                    ' is searched as ",12," in the list with a comma put before it.
                     Dim warehouseKeyInt As String = CLng(WarehouseItem.WarehouseDbKey)
                     Dim w As Boolean = False
-                    If InStr(stockCriteria.locationIDlist, warehouseKeyInt & ",", CompareMethod.Text) > 0 Then w = True
+                    If InStr("," & stockCriteria.locationIDlist, "," & warehouseKeyInt & ",", CompareMethod.Text) > 0 Then w = True
                     If w Then
                         Dim whName As String = WarehouseItem.Warehouse.Name
                         For Each BinItem As Sage.Accounting.Stock.BinItem In WarehouseItem.Bins
