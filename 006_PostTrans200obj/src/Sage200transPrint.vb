@@ -138,6 +138,7 @@ Public Class Sage200transPrint
     ''' nothing itself.
     ''' </summary>
     Public UseRemoteServer As Boolean = True 'turns on/off sending to the remote print server
+    Private remotePrintFailed As Boolean
 
     ''' <summary>
     ''' Returns True only when the form reports "OK". The e-mail and print flags are copied back
@@ -156,6 +157,7 @@ Public Class Sage200transPrint
             params.CheckEmailFlg = .CheckEmailFlg
             params.CheckPrintFlg = .CheckPrintFlg
         End With
+        f.Dispose()
         f = Nothing
     End Function
 
@@ -203,7 +205,7 @@ Public Class Sage200transPrint
 
                 ' count keeps file names distinct when several requests are written within the
                 ' same second.
-                Dim semaphoreFileName As String = semephoreDir & "\p" & Format(Now, "ddMMyyyyHH_mmss_" & count & "_" & .Ref) & ".txt"
+                Dim semaphoreFileName As String = semephoreDir & "\p" & Format(Now, "ddMMyyyyHH_mmss_") & count & "_" & .Ref & ".txt"
                 LastErrorPosition2 = "PrintToRemoteServer: semephoreFileName= " & semaphoreFileName
                 Tools.file.WriteTextToFile(semaphoreFileName, semaphoreFileData, -1, -1)
 
@@ -211,7 +213,7 @@ Public Class Sage200transPrint
             If runningOnDevMachine Then
                 Tools.file.CheckDirectoryExistsOrCreate(semephoreDir & "\backup")
                 LastErrorPosition2 = "PrintToRemoteServer: Create backup semephore file = " & semephoreDir
-                Tools.file.WriteTextToFile(semephoreDir & "\backup\p" & Format(Now, "ddMMyyyyHH_mmss_" & count & "_" & params.Ref) & ".txt", semaphoreFileData, -1, -1)
+                Tools.file.WriteTextToFile(semephoreDir & "\backup\p" & Format(Now, "ddMMyyyyHH_mmss_") & count & "_" & params.Ref & ".txt", semaphoreFileData, -1, -1)
             End If
 
             ' The service is started after the request file is written, so the new request is
@@ -230,6 +232,7 @@ Public Class Sage200transPrint
             ' Errors are shown to the user here and not rethrown.
             Dim msg = "ErrorMessage: " & ex.Message & vbNewLine & vbNewLine & " at Possition " & LastErrorPosition & vbNewLine & " at Possition2 " & LastErrorPosition2
             MsgBox(msg)
+            remotePrintFailed = True
         End Try
 
     End Sub
@@ -252,11 +255,12 @@ Public Class Sage200transPrint
             End Select
 
             ' True here means only that the request file was handed over. PrintToRemoteServer
-            ' shows its own errors and never reports them back, so the caller cannot tell whether
-            ' the document was printed.
+            ' shows its own errors and flags them, so a failed hand-over returns False, but the
+            ' caller cannot tell whether the document was printed.
             If UseRemoteServer Then
+                remotePrintFailed = False
                 PrintToRemoteServer(count, silent)
-                Return True
+                Return Not remotePrintFailed
             End If
 
             ' Ref must already start with the two-letter type code when this runs, because init
@@ -415,12 +419,12 @@ Public Class Sage200transPrint
 
         Dim invs As New List(Of Object)
         invs.Add(InvoiceCreditDbKey)
+        criterion.Values = invs.ToArray
 
         Select Case params.Destination
             Case transPrintDestination.email
                 report.OutputMode = Reporting.OutputModeEnum.OutputFile
                 report.OutputFileName = params.DocFilename
-                Dim OutlookMailSentOK As Boolean = Tools.Mail.OutlookSendMail(params.EmailTO, params.EmailSubject, params.EmailBody, params.DocFilename, params.EmailCC, "")
             Case transPrintDestination.PDF
                 report.OutputMode = Reporting.OutputModeEnum.OutputFile
                 report.OutputFileName = params.DocFilename
@@ -433,6 +437,9 @@ Public Class Sage200transPrint
         report.Title = params.Title
         report.FileName = params.formNameOrFilename
         report.Run()
+        If params.Destination = transPrintDestination.email Then
+            Dim OutlookMailSentOK As Boolean = Tools.Mail.OutlookSendMail(params.EmailTO, params.EmailSubject, params.EmailBody, params.DocFilename, params.EmailCC, "")
+        End If
 
         Return True
     End Function
@@ -711,6 +718,7 @@ Public Class Sage200transPrint
                                 report.FileName = "#" & layout.Layout
 
                                 report.OutputMode = Sage.Accounting.Reporting.OutputModeEnum.Preview
+                                report.Criteria = criteria
                                 report.Run()
 
                             End If
@@ -758,12 +766,13 @@ Public Class Sage200transPrint
         PrintActualSOTransaction = False
         Dim concurrencyLock As ActiveLock = Nothing
         Dim AnEntryIsInUse As Boolean = False
+        Dim printCoordinator As SOP.SOPPrintOrderAckCoordinator = Nothing
         LastErrorPosition2 = "Print:" & params.Ref
 
         Try
 
 
-            Dim printCoordinator As New SOP.SOPPrintOrderAckCoordinator
+            printCoordinator = New SOP.SOPPrintOrderAckCoordinator
             printCoordinator.ClearCriteria()
 
             ' Registers these two exception types as allowable warnings for this coordinator
@@ -902,6 +911,10 @@ Public Class Sage200transPrint
                 concurrencyLock.UnlockChildren()
                 concurrencyLock.Dispose()
                 concurrencyLock = Nothing
+            End If
+            If Not printCoordinator Is Nothing Then
+                printCoordinator.Dispose()
+                printCoordinator = Nothing
             End If
         End Try
     End Function
