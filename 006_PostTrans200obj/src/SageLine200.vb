@@ -56,6 +56,7 @@ Public Class SageLine200
                 installDirString = TryCast(o, String)
                 retVal = installDirString
             End If
+            regKey.Close()
         End If
         Return retVal
     End Function
@@ -72,6 +73,10 @@ Public Class SageLine200
         For Each kvp In sage200Companies
             kvp.Value.CloseDatabase()
         Next
+        If sageApp IsNot Nothing Then
+            sageApp.Disconnect()
+            sageApp.Dispose()
+        End If
         sageApp = Nothing
         acc.sysSettings.CompanyName = ""
         acc.CurrentOLECode = ""
@@ -94,18 +99,21 @@ Public Class SageLine200
         ' Clearing CurrentOLECode means the next OpenDatabase call does not take the
         ' already-current shortcut.
         acc.CurrentOLECode = ""
+        acc.LastOpenedDatabaseNo = -1
 
     End Sub
 
     Public Sub CloseAndOpenAgain()
         Dim ErrString As String = ""
         Dim failedToOpenToolkit As Boolean = False
-        OpenDatabase(CurrentOLECode, ErrString, failedToOpenToolkit)
+        Dim ReopenCode As String = CurrentOLECode
+        CloseDatabase()
+        OpenDatabase(ReopenCode, ErrString, failedToOpenToolkit)
 
     End Sub
     Public Function ChangeCompany(ByVal CompanyCode As String, ByRef errorString As String) As Boolean
-        ' Returns False only for a code not in the list. An empty or Nothing code, or the current
-        ' one, returns True without opening anything.
+        ' Returns False for a code not in the list or one that fails to open. An empty or Nothing
+        ' code, or the current one, returns True without opening anything.
         ChangeCompany = True
         If Not (IsNothing(CompanyCode)) Then
             If CompanyCode <> "" Then
@@ -113,12 +121,16 @@ Public Class SageLine200
                 CompanyCode = UCase(CompanyCode)
                 If CompanyCode <> CurrentOLECode Then
                     If sage200Companies.ContainsKey(CompanyCode) Then
-                        CurrentOLECode = CompanyCode
-                        OpenDatabase2(sage200Companies(CompanyCode).CompanyListNo, errorString)
-                        ' MainCompanyCode keeps the first company switched to, and later switches
-                        ' here do not overwrite it.
-                        If MainCompanyCode = "" Then
-                            MainCompanyCode = CompanyCode
+                        If OpenDatabase2(sage200Companies(CompanyCode).CompanyListNo, errorString) Then
+                            ' MainCompanyCode keeps the company that was open before the first
+                            ' switch, and later switches here do not overwrite it.
+                            If MainCompanyCode = "" Then
+                                MainCompanyCode = CurrentOLECode
+                            End If
+                            CurrentOLECode = CompanyCode
+                            curDB = sage200Companies(CompanyCode)
+                        Else
+                            ChangeCompany = False
                         End If
                     Else
                         ChangeCompany = False
@@ -131,11 +143,11 @@ Public Class SageLine200
     Public Sub UnchangeComany()
         If MainCompanyCode <> "" Then
             If MainCompanyCode <> CurrentOLECode Then
-                MainCompanyCode = CurrentOLECode
                 Dim ErrString As String = ""
                 Dim failedToOpenToolkit As Boolean = False
-                OpenDatabase(CurrentOLECode, ErrString, failedToOpenToolkit)
+                OpenDatabase(MainCompanyCode, ErrString, failedToOpenToolkit)
             End If
+            MainCompanyCode = ""
         End If
     End Sub
     Private Sub initiateToolkit(Optional ByVal GetCompanyListFlg As Boolean = True)
@@ -189,6 +201,7 @@ Public Class SageLine200
                     If OpenDatabase2(sage200Companies(CompanyCode).CompanyListNo, ErrString) Then
                         CurrentOLECode = CompanyCode
                         curDB = sage200Companies(CurrentOLECode)
+                        curDB.InitialiseObjectsIfClosed()
                         OpenDatabase = True
                     End If
                     comp = Nothing
@@ -326,6 +339,7 @@ Public Class SageLine200
                 End With
 
             Next
+            GetCompanyListToDisplay = True
         End If
     End Function
     Private Function GetCompanyList() As Boolean
@@ -397,8 +411,10 @@ Public Class SageLine200
         Else
             For Each kvp In sage200Companies
                 With kvp.Value
-                    RecordToText = "ComanyCode:" & .CompanyList_OLEcode & ", " & .CompanyList_Name & vbCrLf
-                    RecordToText &= "PATH:" & .CompanyList_Path & vbCrLf
+                    If .CompanyList_OLEcode = Code Then
+                        RecordToText = "ComanyCode:" & .CompanyList_OLEcode & ", " & .CompanyList_Name & vbCrLf
+                        RecordToText &= "PATH:" & .CompanyList_Path & vbCrLf
+                    End If
                 End With
 
             Next
@@ -524,9 +540,9 @@ retry:
 
     Public Sub ShowCompanySelection(ByRef CompanyName As String, ByRef CompanyCode As String, ByRef CompanyPATH As String, ByRef noCompaniesInList As Boolean)
         Dim frm As New frmCompanySelection
+        frm.Text = "Select Sage Line 50 Company"
         frm.ShowDialog()
         If frm.retOk Then
-            frm.Text = "Select Sage Line 50 Company"
             CompanyName = frm.ret_CompanyName
             CompanyCode = frm.ret_CopmanyCode
             CompanyPATH = frm.ret_CompanyPATH
@@ -534,6 +550,7 @@ retry:
         ' noCompaniesInList is copied even when the dialog was cancelled. The other ByRef values
         ' change only on OK.
         noCompaniesInList = frm.noCompaniesInList
+        frm.Dispose()
         frm = Nothing
     End Sub
 
@@ -682,6 +699,7 @@ retry:
 
 
             CloseDatabase()
+            InitialiseObjectsIfClosed()
 
         End Sub
 
@@ -893,11 +911,17 @@ retry:
                         Dim moduleAccPeriods As Accounting.SystemManager.SYSModuleAccountingPeriods = Accounting.SystemManager.SYSModuleAccountingPeriodsFactory.Factory.CreateNew()
                         moduleAccPeriods.Query.Filters.Add(New Sage.ObjectStore.Filter("SYSAccountingPeriodID", Sage.Common.Data.FilterOperator.EqualTo, CLng(period.SYSAccountingPeriodID)))
                         moduleAccPeriods.Query.Filters.Add(New Sage.ObjectStore.Filter("SYSModuleID", Sage.Common.Data.FilterOperator.EqualTo, CLng(SYSModuleID)))
-                        ' The cached range is stored before the module rows are read. The other
-                        ' cached results are written per row, so if several rows match, the last
-                        ' one wins.
+                        ' The cached range and empty results are stored before the module rows are
+                        ' read. The cached results are then written per row, so if several rows
+                        ' match, the last one wins.
                         LastStartDate = period.StartDate
                         LastEndDate = period.EndDate
+                        LastIsFuturePosting = False
+                        LastIsOpenPosting = False
+                        LastSYSModuleID = SYSModuleID
+                        LastRetYear = 0
+                        LastRetPeriod = 0
+                        LastgetPeriodFromDateTxt = "#INVALID"
                         For Each moduleAccPeriod As Accounting.SystemManager.SYSModuleAccountingPeriod In moduleAccPeriods
                             Dim PeriodInfo As String = ""
                             ' Posting status 0 is open, 1 is closed and 2 is future. A future
