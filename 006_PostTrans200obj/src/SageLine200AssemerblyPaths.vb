@@ -40,6 +40,7 @@ Public Class SageLine200AssemerblyPaths
                 ' A value that is not a string becomes Nothing and is treated as not installed.
                 installPath = TryCast(value, String)
             End If
+            subkey.Close()
         End If
         Globals.LogToDocs_AddinExpress("pointToAssembly: " & installPath)
         Try
