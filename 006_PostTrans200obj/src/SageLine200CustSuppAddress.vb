@@ -27,6 +27,8 @@ Public Class SageLine200custSuppAddress
 
         add1 = ""
         add2 = ""
+        add3 = ""
+        add4 = ""
 
         City = ""
         County = ""
@@ -35,6 +37,8 @@ Public Class SageLine200custSuppAddress
 
         new_add1 = ""
         new_add2 = ""
+        new_add3 = ""
+        new_add4 = ""
 
         new_City = ""
         new_County = ""
@@ -98,7 +102,7 @@ Public Class SageLine200custSuppAddress
         ' Loads the stored values first, because the comparison below needs them.
         PLLoadAddressDetailsSupp(supplier)
 
-        If add1 <> new_add1 Or add2 <> new_add2 Or City <> new_City Or County <> new_County Or Postcode <> new_Postcode Or Country <> new_Country Then
+        If add1 <> new_add1 Or add2 <> new_add2 Or add3 <> new_add3 Or add4 <> new_add4 Or City <> new_City Or County <> new_County Or Postcode <> new_Postcode Or Country <> new_Country Then
 
             With supplier.MainAddress
 
@@ -180,7 +184,7 @@ Public Class SageLine200custSuppAddress
 
         SLLoadAddressDetailsCust(customer)
 
-        If add1 <> new_add1 Or add2 <> new_add2 Or City <> new_City Or County <> new_County Or Postcode <> new_Postcode Or Country <> new_Country Then
+        If add1 <> new_add1 Or add2 <> new_add2 Or add3 <> new_add3 Or add4 <> new_add4 Or City <> new_City Or County <> new_County Or Postcode <> new_Postcode Or Country <> new_Country Then
 
             With customer.MainAddress
 

@@ -41,6 +41,21 @@ Public Class AccountContactTests
         Assert.Equal("2 Wharf Road|Quay|Ivy|Moss|01482 000111|ida@quay.example", String.Join("|", Enumerable.Range(5, 6).Select(Function(k) MasterDataTests.Cell(ws, row, k))))
     End Sub
 
+    ''' <summary>Customer and supplier import: a row whose only change is address line 3 writes that line to the account.</summary>
+    <Theory>
+    <InlineData("SAGE200CUST", "Cu")>
+    <InlineData("SAGE200SUPP", "Su")>
+    Public Sub AccountImportWritesAChangedAddressLine3(ByVal typeCode As String, ByVal p As String)
+        Dim ws = MasterData2Tests.TemplateSheet(typeCode, String.Join(",", {"Posted", "CRC", "Code", "Name", "Add1", "Add3"}.Select(Function(t) p & t)))
+        Dim code = "LNE" & p.ToUpper()
+        MasterDataTests.SetRow(ws, 5, 3, code, "Lane Traders", "3 Mill Lane", "Old Town")
+        MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
+        MasterDataTests.SetRow(ws, 5, 6, "New Town")
+        MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
+        Dim account As Object = If(p = "Cu", CObj((New Sage.Accounting.SalesLedger.Customers)(code)), (New Sage.Accounting.PurchaseLedger.Suppliers)(code))
+        Assert.Equal("New Town", CStr(account.MainAddress.AddressLine3))
+    End Sub
+
     ''' <summary>
     ''' The delivery-address pick on a customer the test imports with its contact and two named delivery addresses: a double-click on a
     ''' delivery cell stops at the look-up's licence check; behind it the account step finds the customer with
