@@ -268,7 +268,8 @@ Public Class SageLine200CustSuppContact
         End If
 
         'Roles
-        If ValidateTagSet(75, 94, webTopMapCount, "CuRole") Then
+        Dim roleTopMapCount As Int64 = 0
+        If ValidateTagSet(75, 94, roleTopMapCount, "CuRole") Then
             haveIssues = False
         End If
 
@@ -313,7 +314,8 @@ Public Class SageLine200CustSuppContact
         End If
 
         'Roles
-        If ValidateTagSet(75, 94, webTopMapCount, "CcRole") Then
+        Dim roleTopMapCount As Int64 = 0
+        If ValidateTagSet(75, 94, roleTopMapCount, "CcRole") Then
             haveIssues = False
         End If
 
@@ -350,7 +352,8 @@ Public Class SageLine200CustSuppContact
         End If
 
         'Roles
-        If ValidateTagSet(75, 94, webTopMapCount, "SuRole") Then
+        Dim roleTopMapCount As Int64 = 0
+        If ValidateTagSet(75, 94, roleTopMapCount, "SuRole") Then
             haveIssues = False
         End If
 
@@ -387,7 +390,8 @@ Public Class SageLine200CustSuppContact
         End If
 
         'Roles
-        If ValidateTagSet(75, 94, webTopMapCount, "ScRole") Then
+        Dim roleTopMapCount As Int64 = 0
+        If ValidateTagSet(75, 94, roleTopMapCount, "ScRole") Then
             haveIssues = False
         End If
 
@@ -470,7 +474,14 @@ Public Class SageLine200CustSuppContact
                     ' "12abc" gives 12.
                     .ContactID = Val(CellValue)
                 Case 24
-                    .DefaultContact = CellValue
+                    Select Case UCase(Trim(CStr(CellValue)))
+                        Case "YES"
+                            .DefaultContact = True
+                        Case ""
+                            .DefaultContact = False
+                        Case Else
+                            .DefaultContact = CellValue
+                    End Select
                 Case 25
                     .Salutation = CellValue
                 Case 26
@@ -1313,6 +1324,10 @@ cmupDeletePhoneFail:
 
             ' GetNextPhoneRec returns Nothing once getCur passes slot 4, which ends the loop.
             While IsNothing(phone) = False
+                If phone.AreaCode = "" And phone.CountryCode = "" And phone.Number = "" Then
+                    phone = GetNextPhoneRec(getCur, newContactPhone)
+                    Continue While
+                End If
                 Dim NewMob As CustomerContactValue = customerContact.Telephones.AddNew(customerContact, iCC, False)
                 NewMob.ValueAreaCode = phone.AreaCode
                 NewMob.ValueCountryCode = phone.CountryCode
@@ -1478,6 +1493,10 @@ cmupDeletePhoneFail:
             End Select
 
             While IsNothing(phone) = False
+                If phone.AreaCode = "" And phone.CountryCode = "" And phone.Number = "" Then
+                    phone = GetNextPhoneRec(getCur, newContactPhone)
+                    Continue While
+                End If
                 Dim NewMob As SupplierContactValue = supplierContact.Telephones.AddNew(supplierContact, iCC, False)
                 NewMob.ValueAreaCode = phone.AreaCode
                 NewMob.ValueCountryCode = phone.CountryCode
@@ -1638,6 +1657,10 @@ cmupDeletePhoneFail:
 
 
             While IsNothing(phone) = False
+                If phone.txtValue = "" Then
+                    phone = GetNextWebEmailRec(getCur, newContactWebEmail)
+                    Continue While
+                End If
                 Dim NewMob As CustomerContactValue = customerContact.Telephones.AddNew(customerContact, iCC, False)
                 NewMob.Value = phone.txtValue
 
@@ -1792,6 +1815,10 @@ cmupDeletePhoneFail:
 
 
             While IsNothing(phone) = False
+                If phone.txtValue = "" Then
+                    phone = GetNextWebEmailRec(getCur, newContactWebEmail)
+                    Continue While
+                End If
                 Dim NewMob As SupplierContactValue = supplierContact.Telephones.AddNew(supplierContact, iCC, False)
                 NewMob.Value = phone.txtValue
 
@@ -2037,6 +2064,7 @@ apiMupRelatedFail:
             End If
 
         Else
+            If RoleColumnTopIndex > 0 Then Return rtn
             Dim objSourceC As SYSTraderContactRoles = SYSTraderContactRolesFactory.Factory.CreateNew
             For Each ContactType As SYSTraderContactRole In objSourceC
                 Dim cRole As String = ""
@@ -2056,7 +2084,7 @@ apiMupRelatedFail:
 
                 If UseRole Then
                     cRole = ContactType.Role
-                    If cRole <> "" Then
+                    If cRole <> "" And RoleColumnTopIndex < MaxRoleColumns Then
                         RoleColumnTopIndex += 1
                         RoleColumn(RoleColumnTopIndex) = New Sage200RoleColumn()
                         With RoleColumn(RoleColumnTopIndex)
@@ -2582,9 +2610,9 @@ apiMupRelatedFail:
         SQL = SQL & "  " & AccPrefix & "Contact.MiddleName, " & AccPrefix & "Contact.LastName, " & AccPrefix & "Contact.SalutationID, " & AccPrefix & "ContactValue.ContactValueSubscriberNumber,"
         SQL = SQL & "  " & AccPrefix & "ContactValue.ContactValueAreaCode, " & AccPrefix & "ContactValue.ContactValueCountryCode, " & AccPrefix & "Contact." & AccPrefix & "AccountID,"
         SQL = SQL & "  " & AccPrefix & "ContactValue.ContactValue, " & AccPrefix & "Contact.ContactNamePreMigratedData, " & AccPrefix & "ContactValue." & AccPrefix & "ContactValueID"
-        ' Because this is an INNER JOIN, a contact with no value rows is not returned and so is
-        ' absent from currentContacts.
-        SQL = SQL & "  FROM " & AccPrefix & "Contact INNER JOIN"
+        ' Because this is a LEFT OUTER JOIN, a contact with no value rows is still returned, with
+        ' NULL value columns.
+        SQL = SQL & "  FROM " & AccPrefix & "Contact LEFT OUTER JOIN"
         SQL = SQL & "   " & AccPrefix & "ContactValue ON " & AccPrefix & "Contact." & AccPrefix & "ContactID = " & AccPrefix & "ContactValue." & AccPrefix & "ContactID"
         If SpecificContactID <> 0 Then
             SQL = SQL & "   WHERE (" & AccPrefix & "Contact." & AccPrefix & "ContactID = @KeyID)"
@@ -2633,6 +2661,7 @@ apiMupRelatedFail:
                     ' rows fill in the same object.
                     currentContacts.Add(lastCont, currentContact)
                 End If
+                If IsDBNull(reader("SYSContactTypeID")) Then Continue While
                 Dim ThisValue As String = reader("ContactValueCountryCode")
                 Dim ThisAreaCode As String = reader("ContactValueAreaCode")
                 Dim ThisSubs As String = reader("ContactValueSubscriberNumber")
@@ -2640,9 +2669,8 @@ apiMupRelatedFail:
                 'Lets put the data in the correct bit of the object dependant on the type
                 Select Case reader("SYSContactTypeID")
                     Case 0
-                        ' Phone, fax and mobile rows are kept only when the country code, area
-                        ' code and number are all non-empty.
-                        If ThisValue <> "" And ThisAreaCode <> "" And ThisSubs <> "" Then
+                        ' Phone, fax and mobile rows are kept when any part is non-empty.
+                        If ThisValue <> "" Or ThisAreaCode <> "" Or ThisSubs <> "" Then
                             With currentContact
                                 ' At most four values per kind are stored, but the count check
                                 ' below still runs on every kept row.
@@ -2675,7 +2703,7 @@ apiMupRelatedFail:
                         End If
 
                     Case 1
-                        If ThisValue <> "" And ThisAreaCode <> "" And ThisSubs <> "" Then
+                        If ThisValue <> "" Or ThisAreaCode <> "" Or ThisSubs <> "" Then
                             With currentContact
                                 If .FaxTopIndex < MaxRelatedPhoneNumbers Then
                                     .FaxTopIndex += 1
@@ -2699,7 +2727,7 @@ apiMupRelatedFail:
                         End If
 
                     Case 5
-                        If ThisValue <> "" And ThisAreaCode <> "" And ThisSubs <> "" Then
+                        If ThisValue <> "" Or ThisAreaCode <> "" Or ThisSubs <> "" Then
                             With currentContact
                                 If .MobileTopIndex < MaxRelatedPhoneNumbers Then
                                     .MobileTopIndex += 1

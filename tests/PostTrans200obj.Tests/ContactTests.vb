@@ -38,6 +38,16 @@ Public Class ContactTests
         Assert.Contains(seen, Function(s) s.Contains("nothing has changed"))
     End Sub
 
+    ''' <summary>Customer contact import with the default-contact column holding YES, as the extract writes it: the row's contact is added.</summary>
+    <Fact>
+    Public Sub CustomerContactImportTakesTheDefaultContactColumnAsExtracted()
+        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcDefaultContact,CcSalutation,CcFirstName,CcLastName")
+        MasterDataTests.SetRow(ws, 5, 3, "ABC001", "YES", "Ms", "Eve", "Dale")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Dim contact = New Sage.Accounting.SalesLedger.CustomerContacts().Cast(Of Sage.Accounting.SalesLedger.CustomerContact)().Last()
+        Assert.Equal("Eve|Dale", contact.FirstName & "|" & contact.LastName)
+    End Sub
+
     ''' <summary>Customer contact extract (Extract button, customer criteria answered Extract): the contacts written with their salutations and checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub CustomerContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
