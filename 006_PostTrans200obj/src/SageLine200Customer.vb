@@ -57,13 +57,15 @@ Public Class SageLine200Customer
         GetRecord = False
         Dim cnt As Long = 0
         Try
-            ' Any exception is swallowed and the result stays False. rec then keeps its previous
-            ' customer, so check the return value rather than rec.
+            ' Any exception clears rec and is passed on to the caller, so it is not reported as
+            ' an unknown code.
             rec = CUST.Item(Code)
             If Not IsNothing(rec) Then
                 Return True
             End If
         Catch ex As System.Exception
+            rec = Nothing
+            Throw
         End Try
     End Function
     Public Function GetRecordbyFieldName(ByVal FieldName As String, ByVal Code As String) As Boolean
@@ -83,7 +85,7 @@ Public Class SageLine200Customer
             CUST.Query.Filters.Add(fil)
             CUST.Find()
             ' Only the first match is kept when several customers share the value. On an
-            ' exception, rec is left as it was and False is returned.
+            ' exception, rec is cleared and the exception is passed on to the caller.
             If CUST.Count > 0 Then
                 rec = CUST(0)
                 Return True
@@ -92,6 +94,8 @@ Public Class SageLine200Customer
                 Return False
             End If
         Catch ex As System.Exception
+            rec = Nothing
+            Throw
         End Try
     End Function
     ''' <summary>
@@ -249,6 +253,7 @@ Public Class SageLine200Customer
                 End If
             End If
         End If
+        LVbox.Dispose()
         LVbox = Nothing
     End Function
 
@@ -389,6 +394,7 @@ Public Class SageLine200Customer
                 End If
             End If
         End If
+        LVbox.Dispose()
     End Function
     ''' <summary>
     ''' Joins non-empty values with ", ". For example, "Line one", "" and "Line two" give "Line one,
