@@ -100,11 +100,11 @@ Partial Public Class SageLine200Lookup
                                     ' other column.
                                     Globals.Tools.Text.ExtractCodeIfNeedBe(projCode, ",")
                                     Globals.Tools.Text.ExtractCodeIfNeedBe(phaseCode, ",")
-                                    ' The value read here must hold at least three characters,
-                                    ' because its first three pick cost (COS, COP) or revenue
+                                    ' The first three characters of the value read here pick
+                                    ' cost (COS, COP) or revenue
                                     ' (REV, ROP) items. Any other prefix runs no search and
                                     ' writes nothing.
-                                    Dim adjPrefix As String = adjType.ToUpper().Substring(0, 3)
+                                    Dim adjPrefix As String = UCase(Left(adjType, 3))
                                     Select Case adjPrefix
                                         Case "COS", "COP"
                                             result = Globals.acc.curDB.jobCosting.projectCostItem.SearchForTypedSoFarProjectItem(SageLine200jobCosting.SageLine200ProjectCostItem.costingTypes.cost, projCode, True, cellText, "Search for Project Item for Project ", True, "", phaseCode)
@@ -123,7 +123,7 @@ Partial Public Class SageLine200Lookup
                                     ' Same three-character rule as above. COS and COP pass
                                     ' True to the phase search, REV and ROP pass False, and
                                     ' any other prefix runs no search.
-                                    Dim adjPrefix As String = adjType.ToUpper().Substring(0, 3)
+                                    Dim adjPrefix As String = UCase(Left(adjType, 3))
                                     Select Case adjPrefix
                                         Case "COS", "COP"
                                             result = Globals.acc.curDB.jobCosting.projectCostItem.SearchForTypedSoFarPhaseItem(True, projCode, True, cellText, "Search for Project Phase for Project ", False)
@@ -650,10 +650,10 @@ Partial Public Class SageLine200Lookup
                                     Dim transType As String = CStr(Globals.transHeaderMappings.readHeaderValue(3, 0, False))
                                     Dim showAll As Boolean = True
                                     ' Batch and serial search only runs when the header type
-                                    ' starts with an upper-case S, and it needs a non-empty
-                                    ' header type. Otherwise nothing is searched and nothing
+                                    ' starts with an upper-case S. Otherwise, as with an
+                                    ' empty header type, nothing is searched and nothing
                                     ' is written.
-                                    If transType.Substring(0, 1) = "S" Then
+                                    If Left(transType, 1) = "S" Then
                                         Dim stockCode As String = GetValueStrFromOtherCol(row, 6, True)
                                         Dim warehouseName As String = GetValueStrFromOtherCol(row, 5, True)
                                         Dim binName As String = GetValueStrFromOtherCol(row, 194, True)
