@@ -597,10 +597,10 @@ Partial Public Class SageLine200Lookup
 
                             If Globals.transHeaderMappings.IsHeaderTagIDMapped(62) Then WriteBackToHeaderTagData(62, .DefaultContact.ContactAddress.PostCode)
 
-                            If Globals.transHeaderMappings.IsHeaderTagIDMapped(1035) Then WriteBackToHeaderTagData(1035, .DefaultContact.DefaultEmail)
+                            If Globals.transHeaderMappings.IsHeaderTagIDMapped(1035) Then WriteBackToHeaderTagData(1035, .DefaultContact.DefaultEmail.Value)
 
-                            If Globals.transHeaderMappings.IsHeaderTagIDMapped(120) Then WriteBackToHeaderTagData(120, .DefaultContact.DefaultFax)
-                            If Globals.transHeaderMappings.IsHeaderTagIDMapped(121) Then WriteBackToHeaderTagData(121, .DefaultContact.DefaultTelephone)
+                            If Globals.transHeaderMappings.IsHeaderTagIDMapped(120) Then WriteBackToHeaderTagData(120, .DefaultContact.DefaultFax.ValueCountryCode & " " & .DefaultContact.DefaultFax.ValueAreaCode & " " & .DefaultContact.DefaultFax.ValueSubscriberNumber)
+                            If Globals.transHeaderMappings.IsHeaderTagIDMapped(121) Then WriteBackToHeaderTagData(121, .DefaultContact.DefaultTelephone.ValueCountryCode & " " & .DefaultContact.DefaultTelephone.ValueAreaCode & " " & .DefaultContact.DefaultTelephone.ValueSubscriberNumber)
 
 
                         End If
