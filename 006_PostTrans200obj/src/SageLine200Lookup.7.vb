@@ -403,8 +403,8 @@ Partial Public Class SageLine200Lookup
                         TagTownColumnNo = 66
                         TagCountyColumnNo = 67
 
-                        TagPostCodeColumnNo = 66
-                        TagSegmentedPostCodeColumnNo = 67
+                        TagPostCodeColumnNo = 0
+                        TagSegmentedPostCodeColumnNo = 0
 
                     End If
 
@@ -430,8 +430,8 @@ Partial Public Class SageLine200Lookup
                         TagTownColumnNo = 68
                         TagCountyColumnNo = 69
 
-                        TagPostCodeColumnNo = 68
-                        TagSegmentedPostCodeColumnNo = 69
+                        TagPostCodeColumnNo = 0
+                        TagSegmentedPostCodeColumnNo = 0
                     End If
 
                     TagCountryColumnNo = 54
@@ -600,6 +600,7 @@ Partial Public Class SageLine200Lookup
 
                     End With
 
+                    frmAdr.Dispose()
                     frmAdr = Nothing
 
                 End If
