@@ -32,6 +32,15 @@ Public Class SageLine200ManuWarehouse
         Dim ok As Boolean = False
         Dim clearedOne As Boolean = False
         Dim alreadySetOne As Boolean = False
+        If WarehouseDbKey = 0 Then
+            For Each warItem As Sage.Accounting.Stock.WarehouseItem In stockItem.Warehouses
+                WarehouseDbKey = warItem.WarehouseDbKey
+                Exit For
+            Next
+            If WarehouseDbKey = 0 Then
+                Return False
+            End If
+        End If
         ' Every warehouse item is visited, with no early exit, so any other item flagged as
         ' default is cleared. Each Update is written straight away, so an exception part-way
         ' leaves the earlier changes stored.
@@ -79,8 +88,7 @@ Public Class SageLine200ManuWarehouse
             'they are not even a 200 spec object yet
             Dim m_MseWarehouseItem As Sage.Manufacturing.BusinessObjects.Sage200.Stock.MseWarehouseItem
             m_MseWarehouseItem = Sage.Manufacturing.BusinessObjects.Stock.Factories.MseWarehouseItemFactory.Factory.CreateNew()
-            ' With WarehouseDbKey 0, the loop above cleared every flagged record whose warehouse
-            ' key is non-zero, and the first warehouse item becomes the default.
+            ' With WarehouseDbKey 0, the first warehouse item becomes the default.
             If WarehouseDbKey = 0 Then
                 m_MseWarehouseItem.WarehouseItemDbKey = stockItem.Warehouses.First().PrimaryKey.GetDbKey()
                 m_MseWarehouseItem.IsDefaultWorksOrderWarehouse = True
