@@ -249,7 +249,7 @@ Partial Public Class SageLine200ProjectTree
 
                     If line.fieldSetFlg(SageLine200ProjectTreeLine.cplVariable.PjUsePeriod) Then
                         If cItem.AnalyseBudgetsByTradingPeriod <> line.PjUsePeriod Then
-                            coordinator.PCProjectTree.SetRevenueBudgetOverride(projectLine, line.PjUsePeriod)
+                            cItem.AnalyseBudgetsByTradingPeriod = line.PjUsePeriod
                         End If
 
                     End If
@@ -1332,13 +1332,13 @@ Partial Public Class SageLine200ProjectTree
     ''' <summary>
     ''' Same lookup, but sequence also returns the next free child sequence: one more than the
     ''' highest Sequence among children whose parent is this ID. Children at 0, 1 and 2 give 3, and
-    ''' no children give 1. The whole list is scanned rather than stopping at the match.
+    ''' no children give 0. The whole list is scanned rather than stopping at the match.
     ''' </summary>
     Private Function getProjectLineFromTree(ByVal PCProjectItemID As Long, ByRef sequence As Long) As PCProjectItemInfoView
 
         Dim projectLine As PCProjectItemInfoView
         projectLine = coordinator.PCProjectTree.RootProjectItem
-        sequence = 0
+        sequence = -1
         Dim catchPCProjectItemID As Long = 0
         If PCProjectItemID = projectLine.PCProjectItemID Then
             getProjectLineFromTree = projectLine

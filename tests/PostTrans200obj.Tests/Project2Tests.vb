@@ -202,4 +202,23 @@ Public Class Project2Tests
         Assert.Equal({300D, 80D}, children.Select(Function(c) CDec(c.BudgetCostValue)).ToArray())
         Assert.Equal(380D, CDec(Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostGroup)).Cast(Of PCProjectCostGroup)().Single(Function(g) Key(g) = Key(group)).BudgetCostValue))
     End Sub
+
+    ''' <summary>A cost item added under a stored project's group that holds no items yet is posted on its row and stored under that group with its budget.</summary>
+    <Fact>
+    Public Sub ProjectTreeItemAddedUnderEmptyGroup()
+        Dim sh = JobRun.Template("Sage200 Projects.xls", "Projects", "SAGE200PROJ", "PjPosted", "PjCRC", "PjID", "PjRoot", "PjL1", "PjL2", "PjTitle", "PjCostBudget")
+        CostGroupAndItem()
+        Dim code = "P7" & Date.Now.ToString("HHmmssff")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, Nothing, code, Nothing, Nothing, "Store room"}, {Nothing, Nothing, Nothing, Nothing, ".GRP1", Nothing, "Phase one"})
+        JobRun.Import("OK", "Yes", "Proceed", "Post Transaction")
+        Assert.Equal("POSTED", JobRun.Cell(sh, 6, 1))
+
+        JobRun.Rows(sh, 7, {Nothing, Nothing, Nothing, Nothing, Nothing, "INST6", "Shelving", 120})
+        JobRun.Import("OK", "Yes", "Proceed", "Post Transaction")
+        Assert.Equal("POSTED", JobRun.Cell(sh, 7, 1))
+        Dim project As PCProject = ManufacturingTests.Records(GetType(PCProject), "Code", code).Single()
+        Dim group = Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostGroup)).Cast(Of PCProjectCostGroup)().Single(Function(g) Key(g.PCProjectItemParentID) = Key(project))
+        Dim item = Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostItem)).Cast(Of PCProjectCostItem)().Single(Function(c) Key(c.PCProjectItemParentID) = Key(group))
+        Assert.Equal(120D, CDec(item.BudgetCostValue))
+    End Sub
 End Class
