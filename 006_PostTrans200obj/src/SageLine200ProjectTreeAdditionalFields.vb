@@ -110,6 +110,7 @@ Public Class SageLine200ProjectTreeAdditionalFields
                             analysisFieldSelection.Update()
                         End If
                         AddLineMatch = True
+                        FieldUpdated = True
                         Exit For
                     End If
                 Next
@@ -120,6 +121,7 @@ Public Class SageLine200ProjectTreeAdditionalFields
                         If Not analysisFieldSelection.DefaultSelection = "" Then
                             SetFieldValueToText(FieldName, analysisFieldSelection, analysisFieldSelection.DefaultSelection, DataErrorText)
                             AddLineMatch = True
+                            FieldUpdated = True
                         End If
                     End If
                     If Not AddLineMatch Then
