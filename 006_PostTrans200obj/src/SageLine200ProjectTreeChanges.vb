@@ -188,6 +188,8 @@ Public Class SageLine200ProjectTreeDepth
             'is root item, set depth to zero
             Dim newNode As New node
             With newNode
+                If rec.PCProjectItem.OverrideSubItemCostBudgets = True Then .costOveridden = True
+                If rec.PCProjectItem.OverrideSubItemRevenueBudgets = True Then .revOveridden = True
                 .depth = 0
             End With
             recList.Add(rec.PCProjectItemID, newNode)
@@ -295,7 +297,7 @@ Public Class SageLine200ProjectExtractFilter
                 Dim EOF As String
                 EOF = templateStructure.RowGetEOFText()
 
-                Dim GetCriteria As New frmExtractJobs
+                Using GetCriteria As New frmExtractJobs
                 With GetCriteria
                     .Label1.Text = templateStructure.filterDefinitions.GetWhereText()
                     .Text = "Extract Jobs " & acc.curDB.getFormCaption
@@ -325,6 +327,7 @@ Public Class SageLine200ProjectExtractFilter
                     If Criteria_Template <> "" Then getSpecifcTemplate = True
 
                 End With
+                End Using
 
             Else
                 CheckResizeCols = True
