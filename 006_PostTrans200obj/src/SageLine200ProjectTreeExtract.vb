@@ -52,6 +52,7 @@ Public Class SageLine200ProjectTreeExtract
         End If
 
         extractTreeToExcel(NoFilter, jobCriteria.boldGroups, True)
+        extractTemplateTree = True
 
     End Function
 
@@ -168,7 +169,7 @@ Public Class SageLine200ProjectTreeExtract
                     excelHelper.ActiveSheetRowClearContents(templateStructure.RowCurrent, templateStructure.RowCurrent + lengthOfSetOfProjectLines, True)
                 End If
 
-                ExtractJobLine(lineCount, extractObj, depthNo, rootBO, ParentPOID, NoFilter, boldGroups)
+                If ExtractJobLine(lineCount, extractObj, depthNo, rootBO, ParentPOID, NoFilter, boldGroups) = False Then Exit Function
                 lineCount += 1
 
                 For Each projBO As PCProjectItemInfoView In lines
@@ -180,7 +181,7 @@ Public Class SageLine200ProjectTreeExtract
                         depthNo = depth.GetDepthOfParent(projBO.PCProjectItemParentID)
                     End If
 
-                    ExtractJobLine(lineCount, extractObj, depthNo, projBO, ParentPOID, NoFilter, boldGroups)
+                    If ExtractJobLine(lineCount, extractObj, depthNo, projBO, ParentPOID, NoFilter, boldGroups) = False Then Exit For
                     lineCount += 1
 
                 Next
@@ -649,7 +650,7 @@ Public Class SageLine200ProjectTreeExtract
         Else
             ' With either column unmapped, everything goes into the nominal cell. Removing "//"
             ' turns "4000//" into "4000", while "4000/10/" is left as it is.
-            NomL = Nominal.Replace("//", "")
+            NomL = If(Nominal.EndsWith("//"), Nominal.Substring(0, Nominal.Length - 2), Nominal)
             accLookup.GetCodeDescriptionIfNeedBe(NomL, NominalTag)
             templateStructure.RowExtractTagSet(CType(NominalTag, zTag), NomL)
         End If
