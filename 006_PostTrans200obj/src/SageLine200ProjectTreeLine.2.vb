@@ -82,7 +82,7 @@ Public Class SageLine200ProjectTreeLookupLine
                     writeAssociatedColumn(SomethingMapped, row, 47, Globals.acc.curDB.jobCosting.projectTimeAndMaterialsPricingRule.GetNameByID(.StockIssuesPricingRuleID), False)
                     writeAssociatedColumn(SomethingMapped, row, 48, Globals.acc.curDB.jobCosting.projectTimeAndMaterialsPricingRule.GetNameByID(.OtherCostsPricingRuleID), False)
 
-                    writeAssociatedColumn(SomethingMapped, row, 32, .BudgetCostValue, False)
+                    writeAssociatedColumn(SomethingMapped, row, 32, .BudgetRevenueValue, False)
 
                     If .ShowCostBudgets = True Then
                         writeAssociatedColumn(SomethingMapped, row, 68, "YES", False)
