@@ -135,9 +135,9 @@ Public Class SageLine200ProjectTreeLine
             additionalFiledsLoaded = True
             additionalFileds = Nothing
         End If
-        ' Tags above 120 read the value array at offset 151, and the rest read the label array at
+        ' Tags above 150 read the value array at offset 151, and the rest read the label array at
         ' offset 101. For example, tag 152 gives PjAddV(1) and tag 103 gives PjAddL(2).
-        If TagID > 120 Then
+        If TagID > 150 Then
             Return PjAddV(TagID - 151)
         Else
             Return PjAddL(TagID - 101)
@@ -309,10 +309,10 @@ Public Class SageLine200ProjectTreeLine
                         End If
                         TotalBudgetCostQuantity = 0                                  'no totals set because going down the tree the lowest level overide should win
                         TotalBudgetCostValue = 0
-                        PjRevOvr = True
+                        PjCostOvr = True
                     Else
                         PjCostQty = 0 'this will be manually costed
-                        PjRevVal = 0
+                        PjCostVal = 0
                         TotalBudgetCostQuantity = 0
                         TotalBudgetCostValue = 0
                     End If
