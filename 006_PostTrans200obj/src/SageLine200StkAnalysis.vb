@@ -262,9 +262,9 @@ Public Class SageLine200StkAnalysis
                 mainRec.idIndex.add(Vals.SearchValue, UCase(newRec.Name))
 
                 ' A value is restored as selected when the category name followed by the value's
-                ' key occurs anywhere in the saved text, ignoring case. For example, category
+                ' key occurs as a whole entry in the saved text, ignoring case. For example, category
                 ' Colour with key 12 matches "Colour12".
-                If InStr(PersistanceList, mainRec.Name & CStr(newRec.dbKey), CompareMethod.Text) > 0 Then
+                If InStr(", " & PersistanceList.Trim() & ",", ", " & mainRec.Name & CStr(newRec.dbKey) & ",", CompareMethod.Text) > 0 Then
                     Dim NewParam As New SageLine200StkAnalysisValue
                     With NewParam
                         .Name = newRec.Name
@@ -295,12 +295,12 @@ Public Class SageLine200StkAnalysis
 
     Private Function LoadRelatedItems(StkCode As String, StkItem As Sage.Accounting.Stock.StockItem, ByRef StopFlg As Boolean) As Boolean
         ' The static code persists across calls, so the item's search rows are only re-read when
-        ' the stock code changes. Consecutive calls for the same code reuse the lists built for
-        ' it.
+        ' the stock code changes or the lists have been cleared. Consecutive calls for the same
+        ' code reuse the lists built for it.
         Static lastStkItmCodeOnTSPricesCached As String
         Dim ret As Boolean = False
 
-        If StkCode <> lastStkItmCodeOnTSPricesCached Then
+        If StkCode <> lastStkItmCodeOnTSPricesCached OrElse stockRecListByIndex.Count = 0 Then
             lastStkItmCodeOnTSPricesCached = StkCode
 
             stockRecList.Clear()
@@ -395,11 +395,11 @@ Public Class SageLine200StkAnalysis
         ' slot beyond the count, returns an empty string.
         Select Case CLng(Right(CStr(TagID), 2))
             Case 10
-                If tsrNo <= stockRecList.Count Then
+                If tsrNo <= stockRecListByIndex.Count Then
                     ret = stockRecListByIndex(tsrNo).CatName
                 End If
             Case 20
-                If tsrNo <= stockRecList.Count Then
+                If tsrNo <= stockRecListByIndex.Count Then
                     ret = stockRecListByIndex(tsrNo).ValName
                 End If
         End Select
@@ -510,7 +510,12 @@ Public Class SageLine200StkAnalysis
                     ' records the text in DataErrorText and returns False at once.
                     Do
                         Try
-                            catValObj.SearchValue = getCategoryValueObj(tgType.CatName, newType.ValName)
+                            Dim searchValObj = getCategoryValueObj(tgType.CatName, newType.ValName)
+                            If IsNothing(searchValObj) Then
+                                DataErrorText = "Stock Search value not found in tag Cat:" & tgType.CatName & " = " & newType.ValName
+                                Return ret
+                            End If
+                            catValObj.SearchValue = searchValObj
                             catValObj.Update()
                             Exit Do
                         Catch ex As Sage.Accounting.Exceptions.SageAccountingException
@@ -662,6 +667,7 @@ RetrySearch:
         ' Refresh drops all cached data and rebuilds the list from the database before showing it
         ' again.
         If selectedJob.retRefresh = True Then
+            selectedJob.Dispose()
             Me.ResetAllCache()
             GoTo RetrySearch
         End If
@@ -672,6 +678,7 @@ RetrySearch:
 
         End If
 
+        selectedJob.Dispose()
         selectedJob = Nothing
         Return ret
 
@@ -772,6 +779,7 @@ RetrySearch:
         Dim result As System.Windows.Forms.DialogResult = selectedJob.ShowDialog()
 
         If selectedJob.retRefresh Then
+            selectedJob.Dispose()
             Me.ResetAllCache()
             GoTo RetrySearch
         End If
@@ -782,6 +790,7 @@ RetrySearch:
 
         End If
 
+        selectedJob.Dispose()
         selectedJob = Nothing
         Return ret
 
