@@ -197,7 +197,7 @@ Public Class SageLine200StkLocations
 				End If
 			End If
 
-			lastBinTagNo = 100000 + (LocationNumberChecker * 10000)
+			lastBinTagNo = LocationNumberChecker
 			Dim BinNumberChecker As Long = 100
 			Do Until BinNumberChecker > 1000
 				tmpLoc = LocationNumberChecker + BinNumberChecker
@@ -350,7 +350,7 @@ Public Class SageLine200StkLocations
 				End If
 			Next
 			'ok save to current record
-			Dim tmpLetterLoc As Long = ConvertStringToDouble("1" & locIndex & "0095")
+			Dim tmpLetterLoc As Long = 100000 + (locIndex * 10000) + 95
 			Dim tmpLocLetter As Long = templateStructure.tagDefinitions.GetTagColumnByID(tmpLetterLoc)
 			If tmpLocLetter > 0 Then
 				excelHelper.ActiveSheetSetCellTextRef(templateStructure.RowCurrent, tmpLocLetter, BinsString)
@@ -437,9 +437,9 @@ Public Class SageLine200StkLocations
 								Do
 									Try
 										With existingLocationRec
-											.MaximumLevel = CDec(LocationData.MaximumLevel)
-											.MinimumLevel = CDec(LocationData.MinimumLevel)
-											.ReorderLevel = CDec(LocationData.ReorderLevel)
+											If LocationData.Set_MaximumLevel Then .MaximumLevel = CDec(LocationData.MaximumLevel)
+											If LocationData.Set_MinimumLevel Then .MinimumLevel = CDec(LocationData.MinimumLevel)
+											If LocationData.Set_ReorderLevel Then .ReorderLevel = CDec(LocationData.ReorderLevel)
 										End With
 										existingLocationRec.Update()
 										UpdateBins(locationIndex, existingLocationRec, StkCode, StockItem, DataErrorText, StopAllFlg)
