@@ -19,6 +19,7 @@ Public Class SageLine200StkNominalSpec
         Static LastPGcode As String
         If Code <> LastPGcode Then
             LastPGcode = Code
+            AccruedReceipts = Nothing : Issues = Nothing : Revenue = Nothing : Stock = Nothing
             For Each NomSpecRec As Sage.Accounting.Stock.ProductGroupNominalCode In nomSpecs
                 Select Case NomSpecRec.NominalUsage
                     Case Sage.Accounting.Stock.NominalUsageTypeEnum.NominalUsageAccruedReceipts
@@ -54,6 +55,7 @@ Public Class SageLine200StkNominalSpec
         Static LastPGcode As String
         If Code <> LastPGcode Then
             LastPGcode = Code
+            AccruedReceipts = Nothing : Issues = Nothing : Revenue = Nothing : Stock = Nothing
             For Each NomSpecRec As Sage.Accounting.Stock.StockItemNominalCode In nomSpecs
                 Select Case NomSpecRec.NominalUsageType
                     Case Sage.Accounting.Stock.NominalUsageTypeEnum.NominalUsageAccruedReceipts
