@@ -75,7 +75,7 @@ Public Class SageLine200StkSellingPrice
                         Prc.NewPrice = New_StandardPrice
                     Else
                         Prc.NewPrice = ConvertStringToDouble(CellValue)
-                        Prc.currentUseStandard = False
+                        Prc.newUseStandard = False
                     End If
                 Else
                     Prc = New SageLine200SellingPrice
@@ -90,7 +90,7 @@ Public Class SageLine200StkSellingPrice
                     ' A key of 0 marks a band with no existing record, so ImportProcess adds it
                     ' rather than updating it.
                     Prc.StockItemPriceDbKey = 0
-                    ' PriceBandIdx indexes the slots in the order SetPriceBandColumn filled them.
+                    ' PriceBandIdx is the slot SetPriceBandColumn filled for this tag's column.
                     Prc.NewPriceBandDbKey = PriceBandID(PriceBandIdx)
                     prices.Add(PriceBandIdx, Prc)
                 End If
@@ -116,7 +116,7 @@ Public Class SageLine200StkSellingPrice
         End If
     End Sub
     Public Function ImportProcess(StkCode As String, StockItem As Sage.Accounting.Stock.StockItem, ByRef DataErrorText As String,
-                                  StopAllFlg As Boolean) As Boolean
+                                  ByRef StopAllFlg As Boolean) As Boolean
 
 
         Dim ProcessComplete As Boolean = False
@@ -177,7 +177,7 @@ Public Class SageLine200StkSellingPrice
                 ' or set the stop flag to True to stop the entire importing
                 Dim stopFlag As Boolean = False
                 If acc.exceptionHandler.HandleException(newPriceRec, clName, FuncName, ex, DataErrorText, stopFlag, "") Then Continue Do
-                If stopFlag Then rtn = False : Exit Do
+                If stopFlag Then rtn = False : StopAllFlg = True : Exit Do
             Catch ex As Exception
 
                 ' default error handling action is push error through to user
@@ -283,6 +283,7 @@ Public Class SageLine200StkSellingPrice
                                     If x = "" Then
                                     ElseIf x = "Set Band" Then
                                     ElseIf acc.curDB.priceBook.lookup.priceBands.validate(x, errtxt) Then
+                                        NextIndex = PriceBandIdx
                                         Call SetPriceBandColumn(x)
                                     Else
                                         excelHelper.ActiveSheetSelectCellRange(.ExcelColumnLetter & templateStructure.PostTrans_TagExtra)

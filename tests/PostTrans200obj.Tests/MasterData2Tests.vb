@@ -35,6 +35,24 @@ Public Class MasterData2Tests
         Assert.Equal({"", "", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1), MasterDataTests.Cell(ws, 7, 1)})
     End Sub
 
+    ''' <summary>Stock import with a price column whose band heading is left blank before one headed TRADE: the TRADE column's price goes to the TRADE band.</summary>
+    <Fact>
+    Public Sub StockImportPutsABandColumnsPriceInTheBandItsHeadingNames()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        Dim band As New Sage.Accounting.PriceBook.PriceBand With {.Name = "TRADE"}
+        band.Update()
+        MasterDataTests.SetRow(ws, 1, 8, "StPriceBand1", "StPriceBand2")
+        MasterDataTests.SetRow(ws, 3, 9, "TRADE")
+        MasterDataTests.SetRow(ws, 5, 3, "GADGET06", "Gadget six", "GEN", "4.00", "SUP001", "", "3.25")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal("POSTED", MasterDataTests.Cell(ws, 5, 1))
+        Dim byBand As New Dictionary(Of Long, Decimal)
+        For Each p As Sage.Accounting.PriceBook.StockItemPrice In New Sage.Accounting.Stock.StockItems().Item("GADGET06").StockItemPrices
+            byBand.Add(CLng(p.PriceBandDbKey), CDec(p.Price))
+        Next
+        Assert.Equal(3.25D, byBand(CLng(band.PriceBand)))
+    End Sub
+
     ''' <summary>Stock extract (Extract button and its criteria dialog): the items written with their standard prices and checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub StockExtractWritesTheItemsWithChecksumsThatReimportUnchanged()
