@@ -53,6 +53,7 @@ Public Class SageLine200StkSuppliers
         currentlist.Clear()
         newList.Clear()
         haveAReasonToPRocess = False
+        lastStockItem = Nothing
 
     End Sub
 
@@ -68,9 +69,11 @@ Public Class SageLine200StkSuppliers
         ' sets the flag, and ResetAllCache clears it.
         If haveAReasonToPRocess = False Then Exit Function
         Dim rcdSkipped As Boolean = False
+        Dim loadStopped As Boolean = False
         ' offerIgnoreLine is False here, so extra suppliers show a message and stop rather than
         ' asking.
-        LoadRelatedItems(StkCode, StockItem, StopAllFlg, rcdSkipped, False)
+        LoadRelatedItems(StkCode, StockItem, loadStopped, rcdSkipped, False)
+        If loadStopped Then Exit Function
 
         ' This runs before both loops, so the sheet never writes more than one preferred flag.
         SetOnlyONEpreferred()
@@ -244,8 +247,7 @@ nextitem:
 
     ''' <summary>
     ''' Only the last preferred unit in key order is kept. If units 2 and 4 are both marked
-    ''' preferred, unit 2 is cleared and unit 4 stays. newList is indexed by _tagIndex, which only
-    ''' the code column (field 10) sets to the unit number.
+    ''' preferred, unit 2 is cleared and unit 4 stays. newList is keyed by unit number.
     ''' </summary>
     Private Sub SetOnlyONEpreferred()
         Dim preferredvalue As Long = 0
@@ -255,7 +257,7 @@ nextitem:
                 If preferredvalue > 0 Then
                     newList.Item(preferredvalue).Preferred = False
                 End If
-                preferredvalue = Value.Value._tagIndex
+                preferredvalue = Value.Key
             End If
         Next
     End Sub

@@ -35,6 +35,28 @@ Public Class MasterData2Tests
         Assert.Equal({"", "", "POSTED"}, {MasterDataTests.Cell(ws, 5, 1), MasterDataTests.Cell(ws, 6, 1), MasterDataTests.Cell(ws, 7, 1)})
     End Sub
 
+    Private Shared Function SupplierCodes(code As String) As String()
+        Return New Sage.Accounting.Stock.StockItems().Item(code).Suppliers.Cast(Of Sage.Accounting.Stock.StockItemSupplier)().Select(Function(s) CStr(s.Supplier.Reference)).ToArray()
+    End Function
+
+    ''' <summary>Stock import of an item with two suppliers, then again with only its first supplier column mapped: the import warns and keeps the supplier the sheet no longer lists.</summary>
+    <Fact>
+    Public Sub StockImportWithFewerSupplierColumnsKeepsTheUnlistedSupplier()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        Dim sup = Sage.Accounting.PurchaseLedger.SupplierFactory.Factory.CreateNew()
+        sup.Reference = "SUP902" : sup.Name = "Second supplier"
+        sup.Update()
+        MasterDataTests.SetRow(ws, 1, 8, "StSupp2Code")
+        MasterDataTests.SetRow(ws, 5, 3, "GADGET05", "Gadget five", "GEN", "2.50", "SUP001", "SUP902")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"SUP001", "SUP902"}, SupplierCodes("GADGET05"))
+
+        MasterDataTests.SetRow(ws, 1, 8, "")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("has more records than this number of columns"))
+        Assert.Equal({"SUP001", "SUP902"}, SupplierCodes("GADGET05"))
+    End Sub
+
     ''' <summary>Stock import with a price column whose band heading is left blank before one headed TRADE: the TRADE column's price goes to the TRADE band.</summary>
     <Fact>
     Public Sub StockImportPutsABandColumnsPriceInTheBandItsHeadingNames()
