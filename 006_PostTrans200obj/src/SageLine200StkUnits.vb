@@ -36,6 +36,7 @@ Public Class SageLine200StkUnits
         SgStockUnit_UnitDbKey = 0
         SgStockUnit_Name = ""
         New_SgStockUnit_Name = ""
+        ba = Nothing
     End Sub
 
 #Region "Import"
@@ -215,7 +216,7 @@ Public Class SageLine200StkUnits
                 ' The name is not compared because the match was made by name. Only conversion,
                 ' precision and own-price changes cause an update.
                 If oldUOM.SgUnitConversion <> checkUOM.SgUnitConversion Or oldUOM.SgUnitDP <> checkUOM.SgUnitDP Or oldUOM.SgUseOwn <> checkUOM.SgUseOwn Then
-                    Dim UOMToModify As ProductGroupUnit = getUOMobjByDbKey(oldUOM.UnitDbKey)
+                    Dim UOMToModify As ProductGroupUnit = getUOMobjInGroup(ProductGroup, oldUOM.UnitDbKey)
                     Dim Description As String = "Update Stock Group UOM " & StkCode & " " & checkUOM.Name
                     Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
 
@@ -256,7 +257,7 @@ Public Class SageLine200StkUnits
                 ' So any extra unit missing from the sheet, or whose name cell is blank, is
                 ' deleted here.
                 If gpItemToDelete.Value._deleteMeFlg Then
-                    Dim UOMToDelete As ProductGroupUnit = getUOMobjByDbKey(gpItemToDelete.Value.UnitDbKey)
+                    Dim UOMToDelete As ProductGroupUnit = getUOMobjInGroup(ProductGroup, gpItemToDelete.Value.UnitDbKey)
                     Dim Description As String = "Delete Stock Group UOM " & StkCode & " " & gpItemToDelete.Value.Name
                     Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
 
@@ -288,10 +289,10 @@ Public Class SageLine200StkUnits
 
         'now set the two main-UOM's...
 
-        If SgBaseUnit_Name <> New_SgBaseUnit_Name Then
+        If New_SgBaseUnit_Name <> "" AndAlso SgBaseUnit_Name <> New_SgBaseUnit_Name Then
             If acc.curDB.stock.lookup.UOM.validate(New_SgBaseUnit_Name, DataErrorText) Then
 
-                Dim BaseUOM As ProductGroupUnit = getUOMobjByDbKey(SgBaseUnit_UnitDbKey)
+                Dim BaseUOM As ProductGroupUnit = getUOMobjInGroup(ProductGroup, SgBaseUnit_UnitDbKey)
 
                 Dim Description As String = "Update Base - Stock Group UOM " & StkCode & " " & New_SgBaseUnit_Name
                 Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
@@ -318,11 +319,11 @@ Public Class SageLine200StkUnits
             End If
         End If
 
-        If SgStockUnit_Name <> New_SgStockUnit_Name Then
+        If New_SgStockUnit_Name <> "" AndAlso SgStockUnit_Name <> New_SgStockUnit_Name Then
             ' Unlike the base unit, a stock unit that fails validation ends the function here.
             If Not (acc.curDB.stock.lookup.UOM.validate(New_SgStockUnit_Name, DataErrorText)) Then Exit Function
 
-            Dim StockUOM As ProductGroupUnit = getUOMobjByDbKey(SgStockUnit_UnitDbKey)
+            Dim StockUOM As ProductGroupUnit = getUOMobjInGroup(ProductGroup, SgStockUnit_UnitDbKey)
             Dim Description As String = "Update Stock Unit - Stock Group UOM " & StkCode & " " & New_SgStockUnit_Name
             Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
 
@@ -358,6 +359,13 @@ Public Class SageLine200StkUnits
         'Now query the database and return the first match
         Return query.First
 
+    End Function
+
+    Private Function getUOMobjInGroup(ByVal stkGroup As ProductGroup, ByVal DbKey As Long) As ProductGroupUnit
+        For Each x As ProductGroupUnit In stkGroup.Units
+            If x.UnitDbKey = DbKey Then Return x
+        Next
+        Return Nothing
     End Function
 
 
