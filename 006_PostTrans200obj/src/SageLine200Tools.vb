@@ -206,6 +206,7 @@ Public Class SageLine200ToolsGroup
                             ret = ret + ", " + GetName(ret)
                         End If
                     End If
+                    frm.Dispose()
 
                 End If
             End If
