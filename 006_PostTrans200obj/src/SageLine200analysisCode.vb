@@ -423,6 +423,7 @@ Public Class SageLine200analysisCode
             Else
 
             End If
+            frmC.Dispose()
             frmC = Nothing
         Loop While refreshing = True
 
