@@ -52,9 +52,9 @@ Public Class SageLine200currency
     End Function
 
     ''' <summary>
-    ''' Multiplies by the rate of ToCurrencyCode, and first by the rate of FromCurrencyCode when
+    ''' Multiplies by the rate of ToCurrencyCode, and first divides by the rate of FromCurrencyCode when
     ''' that differs from BaseCurrency. With a To rate of 1.25, 100 becomes 125; with a From rate of
-    ''' 2 as well, 100 becomes 250. An unknown code yields a rate of -1, which flips the sign of the
+    ''' 2 as well, 100 becomes 62.5. An unknown code yields a rate of -1, which flips the sign of the
     ''' result.
     ''' </summary>
     Public Function convert(ByVal valToConvert As Double, ByVal ToCurrencyCode As String, Optional ByVal FromCurrencyCode As String = "") As Double
@@ -67,7 +67,7 @@ Public Class SageLine200currency
             convert = valToConvert
         Else
             If FromCurrencyCode <> BaseCurrency Then
-                convert = convert * GetOneUnitBaseEquals(FromCurrencyCode)
+                convert = convert / GetOneUnitBaseEquals(FromCurrencyCode)
             End If
             convert = convert * GetOneUnitBaseEquals(ToCurrencyCode)
         End If
@@ -391,13 +391,13 @@ Public Class SageLine200currency
                     End If
                 End If
                 ' With filterECVAT, purchase lists keep only currencies whose cached rate is
-                ' non-zero. Sales lists depend on CBool of the symbol text.
+                ' non-zero. Sales lists keep only currencies with a non-empty symbol.
                 If filterECVAT Then
                     If Display Then
                         If returnForPurchase Then
                             okToDisplay = (kvp.Value.OneUnitBaseEquals <> 0)
                         Else
-                            okToDisplay = CBool(kvp.Value.symbol)
+                            okToDisplay = (kvp.Value.symbol <> "")
                         End If
                     End If
                 Else
@@ -411,10 +411,6 @@ Public Class SageLine200currency
                     If NumFound = 0 Then lvi.Selected = True
                     DataFormModule.ListViewBox.Items.Add(lvi)
                     NumFound = NumFound + 1
-                Else
-                    ' Once something has matched, the first non-matching entry ends the scan. Only
-                    ' the run of consecutive matches from the first one is listed.
-                    If NumFound > 0 Then Exit For 'we can be certain it won't match
                 End If
             Next
             Dim res As System.Windows.Forms.DialogResult
@@ -431,6 +427,7 @@ Public Class SageLine200currency
                 res = DataFormModule.ShowDialog()
                 ' Refresh is checked before retOk, so a refresh request never returns a code.
                 If DataFormModule.retRefresh Then
+                    DataFormModule.Dispose()
                     ResetAllCache()
                     GoTo again
                 End If
@@ -443,6 +440,7 @@ Public Class SageLine200currency
                     End If
                 End If
             End If
+            DataFormModule.Dispose()
             DataFormModule = Nothing
             Exit Do
 again:
