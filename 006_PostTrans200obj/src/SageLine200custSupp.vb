@@ -53,6 +53,7 @@ Public Class SageLine200custSupp
             .Timer1.Enabled = True
             .ShowDialog()
         End With
+        frm.Dispose()
         frm = Nothing
     End Sub
 
