@@ -137,6 +137,7 @@ Public Class SageLine200drawings
                 If andReturnCommaName Then SearchForTyedSoFar = SearchForTyedSoFar & ", " & GetName(SearchForTyedSoFar)
             End If
         End If
+        frmL2.Dispose()
         frmL2 = Nothing
         Exit Function
     End Function
