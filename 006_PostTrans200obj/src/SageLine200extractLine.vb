@@ -425,10 +425,18 @@ Extractkip:     extractFilter = Nothing
                 End With
 
                 Dim opColl As Sage.Manufacturing.BusinessObjects.Operations.OperationCollection = Sage.Manufacturing.BusinessObjects.Operations.Factories.OperationCollectionFactory.Factory.CreateNew()
-                ' CInt throws on a non-numeric code or one outside the Int32 range, so this case
-                ' only works with a numeric code. It shares its import type with Sage200manOpReg,
-                ' which filters on Reference instead.
-                Dim op As Sage.Manufacturing.BusinessObjects.Operations.Operation = opColl.Item(CInt(codeToProcess))
+                ' Only the first operation matching the Reference is used. It shares its import
+                ' type with Sage200manOpReg, which also filters on Reference.
+                Dim Fil As New Filter
+                With Fil
+                    .Name = oSage200extract.Field_PrimaryKey
+                    .FilterOperator = FilterOperator.Equal
+                    .Value = codeToProcess
+                End With
+
+                opColl.Query.Filters.Add(Fil)
+
+                Dim op As Sage.Manufacturing.BusinessObjects.Operations.Operation = opColl.First
                 If IsNothing(op) = False Then
 
                     oSage200extract.ExtractLine(op, True)
@@ -706,6 +714,7 @@ Extractkip:     extractFilter = Nothing
                     ' The same criteria object is reused for every pass of the BOM walk.
                     oExtractBOMcriteria.InpLatestOnly = True
 
+                    Dim requestedCode As String = codeToProcess
                     Dim bNameReference As Boolean = False
                     ' Read once here, so the Caps Lock state applies to every pass of the walk.
                     If My.Computer.Keyboard.CapsLock = True Then
@@ -755,7 +764,7 @@ Extractkip:     extractFilter = Nothing
                     'was it filled with things?
 
                     If row = STARTROW Then
-                        Dim productName As String = acc.curDB.stock.GetName(codeToProcess)
+                        Dim productName As String = acc.curDB.stock.GetName(requestedCode)
                         If productName <> "#INVALID" Then
                             Call Lookup.writeAssociatedColumn(AttemptRowInc, row, 12, productName)
 
