@@ -557,7 +557,7 @@ Public Class SageLine200NominalCategoryies
 
         LoadRecsIfNeedBe()
 
-        Dim DisplayList2Col As New frmDisplayList2Col ' Display the list
+        Using DisplayList2Col As New frmDisplayList2Col ' Display the list
 
         With DisplayList2Col
             .ListViewBox.Items.Clear()
@@ -626,6 +626,7 @@ Public Class SageLine200NominalCategoryies
                 End If
             End If
         End With
+        End Using
     End Function
 
 End Class
