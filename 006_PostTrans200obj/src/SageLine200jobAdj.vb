@@ -398,11 +398,11 @@ Public Class SageLine200jobAdj
                                         _depCode = Tools.Text.ExtractCode(_readValue, True, "/")
                                         ValueOK = acc.curDB.gl.validate(_fullCode, ErrorText, SageLine200gl.NominalTypeEnum.none, SageLine200gl.NominalMajTypeEnum.none, True, "")
                                         If ValueOK Then _line.SP_NOMINAL_CODE = _nomCode
-                                        If _ccCode <> "" Then
+                                        If ValueOK AndAlso _ccCode <> "" Then
                                             ValueOK = acc.curDB.gl.lookup.costCentre.validate(_ccCode, ErrorText, False)
                                             If ValueOK Then _line.SP_CC_CODE = _ccCode
                                         End If
-                                        If _depCode <> "" Then
+                                        If ValueOK AndAlso _depCode <> "" Then
                                             ValueOK = acc.curDB.gl.lookup.department.validate(_depCode, ErrorText, False)
                                             If ValueOK Then _line.SP_DEPT_CODE = _depCode
                                         End If
@@ -667,7 +667,7 @@ _ZERO_LINE:
         validateAndConfirm = False
         Dim _erString As String = ""
         If TransactionStatus.Count_line > 0 Then
-            If IsNothing(transHeader._POSTED_DATE) Then
+            If transHeader._POSTED_DATE = #12:00:00 AM# Then
                 MsgBox("Transaction Date has not been specified!", MsgBoxStyle.Critical, ApplicationName)
                 validateAndConfirm = False
                 Exit Function
@@ -862,12 +862,12 @@ _ZERO_LINE:
                 Case 3 '"COP" ' COST O/B
                     PostedOK = PostTransaction_CostO_B_Adj(TransactionStatus, NeedToResetConnection)
             End Select
-            If transHeader.updateNominal Then
+            If transHeader.updateNominal AndAlso PostedOK Then
                 ' The nominal journal runs after the project posting because it reads
                 ' nomPostingDescription, which the project item builders fill in during that
-                ' posting. It is called whatever PostedOK holds, and its own return value is
-                ' not looked at here.
-                PostTransaction_ProjAdj_NormalJournal(TransactionStatus, NeedToResetConnection)
+                ' posting. It is called only when the project posting succeeded, and its own
+                ' return value is kept in PostedOK.
+                PostedOK = PostTransaction_ProjAdj_NormalJournal(TransactionStatus, NeedToResetConnection)
             End If
 
 

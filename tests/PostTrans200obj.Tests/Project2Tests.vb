@@ -151,6 +151,18 @@ Public Class Project2Tests
         Assert.Equal(40D, CDec(CType(ob.ProjectAdjustmentItems, IEnumerable).Cast(Of PCProjectCostAdjustmentItem)().Single().GoodsValue))
     End Sub
 
+    ''' <summary>A cost adjustment with no transaction date is refused with the code's message and posts nothing.</summary>
+    <Fact>
+    Public Sub CostAdjustmentWithoutADateIsRefused()
+        JobRun.Sheet("Sage200 Projects.xls", "Projects")
+        Project()
+        Dim file = TransactionTests.Book("SAGE200PROJADJ", {"THJournalType=COS", "THRef=ADJ602"}, {"TLProject", "TLProjectItem", "TLNominalCode", "TLDetails", "TLAmountCol"},
+                                         {"P600", "INST6", "7500", "Materials", "100"}, {"", "", "7510", "Materials", "-100"})
+        Dim r = TransactionTests.Import(file, "OK", "Yes", "Post Transaction", "Post", "Continue", "Cancel")
+        Assert.Contains(r.Seen, Function(m) m.Contains("Transaction Date has not been specified!"))
+        Assert.Empty(ManufacturingTests.Records(GetType(PCProjectCostAdjustment), "Reference", "ADJ602"))
+    End Sub
+
     Private Shared Function Key(ByVal o As Object) As Long
         Return Sage.ObjectStore.Store.KeyOf(o)
     End Function
