@@ -613,9 +613,9 @@ Public Class SageLine200jobCosting
                     DoThis = True
                 Else
                     ' Each row is checked again after the query, ignoring case. Name mode checks
-                    ' Description and Code; prefix mode checks the leading characters of Code.
+                    ' Title and Code; prefix mode checks the leading characters of Code.
                     If modelFilterisNameSearch Then
-                        If InStr(UCase(rec.Description), UCase(TyedSoFar), CompareMethod.Text) > 0 Or InStr(UCase(rec.Code), UCase(TyedSoFar), CompareMethod.Text) > 0 Then DoThis = True
+                        If InStr(UCase(rec.Title), UCase(TyedSoFar), CompareMethod.Text) > 0 Or InStr(UCase(rec.Code), UCase(TyedSoFar), CompareMethod.Text) > 0 Then DoThis = True
                     Else
                         If Left(UCase(rec.Code), Len(TyedSoFar)) = UCase(TyedSoFar) Then DoThis = True
                     End If
@@ -897,7 +897,7 @@ Public Class SageLine200jobCosting
             Dim TheProject As Sage.Accounting.ProjectCosting.PCProject = Sage.Accounting.ProjectCosting.PCProjectFactory.Factory.Fetch(optionalProjectCodePrepop)
             If IsNothing(TheProject) Then
                 MsgBox("Valid " & Globals.acc.curDB.jobCosting.terms.getTermName(SageLine200projectTerms.termType.Project) & " code must be selected first. Project='" & optionalProjectCodePrepop & "'")
-                Return False
+                Return ""
             End If
 
             Dim doNameSearch As Boolean = False
@@ -1036,7 +1036,7 @@ Public Class SageLine200jobCosting
             Dim TheProject As Sage.Accounting.ProjectCosting.PCProject = Sage.Accounting.ProjectCosting.PCProjectFactory.Factory.Fetch(optionalProjectCodePrepop)
             If IsNothing(TheProject) Then
                 MsgBox("Valid " & Globals.acc.curDB.jobCosting.terms.getTermName(SageLine200projectTerms.termType.Project) & " code must be selected first. Project='" & optionalProjectCodePrepop & "'")
-                Return False
+                Return ""
             End If
 
             Dim doNameSearch As Boolean = False
@@ -1131,6 +1131,7 @@ Public Class SageLine200jobCosting
             liveProjectCostItemViews = New Sage.Accounting.ProjectCosting.Views.PCProjectCostAndGroupItemViews(project, Types, Sage.Accounting.ProjectCosting.CostRevenueTypeEnum.CostOnly)
 
             If IsNothing(liveProjectCostItemViews.First) Then
+                Return Nothing
             End If
 
             Dim liveProject As Sage.Accounting.ProjectCosting.PCProjectCostItem = liveProjectCostItemViews.First.ProjectItem
@@ -1147,6 +1148,7 @@ Public Class SageLine200jobCosting
             liveProjectCostItemViews = New Sage.Accounting.ProjectCosting.Views.PCProjectCostAndGroupItemViews(project, Sage.Accounting.ProjectCosting.PCIntegrationOptionTypeEnum.TimesheetJournal, Sage.Accounting.ProjectCosting.CostRevenueTypeEnum.RevenueOnly)
 
             If IsNothing(liveProjectCostItemViews.First) Then
+                Return Nothing
             End If
 
             Dim liveProject As Sage.Accounting.ProjectCosting.PCProjectCostItem = liveProjectCostItemViews.First.ProjectItem
@@ -1395,7 +1397,7 @@ Public Class SageLine200jobCosting
                         End If
                     Else
                         'no records found
-                        If recCount = 0 And FilterCustomerRef <> "" Then
+                        If recCount = 0 And FilterCustomerRef <> "" And (doNameSearch Or acc.curDB.jobCosting.defaults.AutoGenerateProjCodes Or Scource) Then
                             ' This message only appears when a customer filter was given; without
                             ' one, finding nothing is silent.
                             MsgBox("No matching LIVE " & Globals.acc.curDB.jobCosting.terms.getTermName(SageLine200projectTerms.termType.Project) & " for account '" & FilterCustomerRef & "'", MsgBoxStyle.Information, ApplicationName)
