@@ -985,7 +985,7 @@ Partial Public Class SageLine200Lookup
                 Dim SLTagCol As Long = templateStructure.tagDefinitions.GetTagByID(16).ExcelColumnNo
                 Dim SLCode As String = excelHelper.ActiveSheetGetCellTextByRef(row, SLTagCol)
                 'if empty take the value from the row above
-                If SLCode = "" Then
+                If SLCode = "" AndAlso row > Globals.templateStructure.GetDefaultRowNumberForData Then
                     SLCode = excelHelper.ActiveSheetGetCellTextByRef(row - 1, SLTagCol)
                     writeAssociatedColumn(SomethingMapped, row, 16, SLCode, False)
 
