@@ -50,9 +50,9 @@ Public Class SageLine200nomAnalCodes
         End While
         If TypeOf it Is IDisposable Then TryCast(it, IDisposable).Dispose()
 
-        ' For the rest of this Sub, a failing statement moves on to the next one instead of
-        ' aborting the load.
-        On Error Resume Next
+        ' For the rest of this Sub, a failing statement clears the partly loaded cache and
+        ' passes the error on to the caller.
+        On Error GoTo LoadFailed
         it = c.GetEnumerator
         While it.MoveNext = True
             cm = it.Current
@@ -81,7 +81,11 @@ Public Class SageLine200nomAnalCodes
         If Globals.DebugTimings Then
             Globals.LogEnd("Nom Analysis Codes:" & res, False)
         End If
+        Exit Sub
 
+LoadFailed:
+        recList.Clear()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Function SearchForTyedSoFar(ByVal LookupInFilterRow As Boolean, ByVal TyedSoFar As String, ByVal WindowTitle As String) As String
@@ -160,6 +164,7 @@ Public Class SageLine200nomAnalCodes
                 res = DataFormModule.ShowDialog()
                 If DataFormModule.retRefresh Then
                     ResetAllCache()
+                    DataFormModule.Dispose()
                     GoTo again
                 End If
                 If DataFormModule.retOk Then
@@ -167,6 +172,7 @@ Public Class SageLine200nomAnalCodes
                     ret = DataFormModule.ret_Code
                 End If
             End If
+            DataFormModule.Dispose()
             DataFormModule = Nothing
             Exit Do
 again:
