@@ -170,6 +170,7 @@ Public Class SageLine200operations
                 If andReturnCommaName Then SearchForTyedSoFar = SearchForTyedSoFar & ", " & GetName(SearchForTyedSoFar)
             End If
         End If
+        frmL2.Dispose()
         frmL2 = Nothing
         Exit Function
     End Function
