@@ -177,6 +177,7 @@ Public Class SageLine200operationsResource
                 If andReturnCommaName Then SearchForTyedSoFar = SearchForTyedSoFar & ", " & GetName(SearchForTyedSoFar)
             End If
         End If
+        frmL2.Dispose()
         frmL2 = Nothing
         Exit Function
     End Function
