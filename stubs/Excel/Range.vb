@@ -230,7 +230,7 @@ Public Class Range
         If TypeOf v Is Boolean Then Return If(CBool(v), "TRUE", "FALSE")
         If TypeOf v Is String Then Return CStr(v)
         If fmt Is Nothing OrElse fmt = "" OrElse fmt = "General" OrElse fmt = "@" Then
-            If TypeOf v Is Date Then Return CDate(v).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
+            If TypeOf v Is Date Then Return CDate(v).ToString("d", CultureInfo.CurrentCulture)
             Return CDbl(v).ToString("0.##########", CultureInfo.InvariantCulture)
         End If
         Try
