@@ -138,7 +138,6 @@ Public Class Sage200transPrint
     ''' nothing itself.
     ''' </summary>
     Public UseRemoteServer As Boolean = True 'turns on/off sending to the remote print server
-    Private remotePrintFailed As Boolean
 
     ''' <summary>
     ''' Returns True only when the form reports "OK". The e-mail and print flags are copied back
@@ -161,7 +160,7 @@ Public Class Sage200transPrint
         f = Nothing
     End Function
 
-    Sub PrintToRemoteServer(count As Long, Optional silent As Boolean = False)
+    Function PrintToRemoteServer(count As Long, Optional silent As Boolean = False) As Boolean
         Try
             Dim semephoreDir As String = settings.LocalWokingDirectory & "\PrintSemephore"
             If runningOnDevMachine Then semephoreDir = "c:\PrintSemephore"
@@ -232,10 +231,10 @@ Public Class Sage200transPrint
             ' Errors are shown to the user here and not rethrown.
             Dim msg = "ErrorMessage: " & ex.Message & vbNewLine & vbNewLine & " at Possition " & LastErrorPosition & vbNewLine & " at Possition2 " & LastErrorPosition2
             MsgBox(msg)
-            remotePrintFailed = True
+            Return False
         End Try
-
-    End Sub
+        Return True
+    End Function
     Function PrintTransaction(ByRef errText As String, ByRef count As Long, silent As Boolean, SW_UseSage200InvoiceModule As Boolean) As Boolean
         PrintTransaction = False
 
@@ -255,12 +254,10 @@ Public Class Sage200transPrint
             End Select
 
             ' True here means only that the request file was handed over. PrintToRemoteServer
-            ' shows its own errors and flags them, so a failed hand-over returns False, but the
-            ' caller cannot tell whether the document was printed.
+            ' shows its own errors and returns False on them, so a failed hand-over returns False,
+            ' but the caller cannot tell whether the document was printed.
             If UseRemoteServer Then
-                remotePrintFailed = False
-                PrintToRemoteServer(count, silent)
-                Return Not remotePrintFailed
+                Return PrintToRemoteServer(count, silent)
             End If
 
             ' Ref must already start with the two-letter type code when this runs, because init
