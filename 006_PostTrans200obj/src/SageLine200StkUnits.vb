@@ -216,7 +216,7 @@ Public Class SageLine200StkUnits
                 ' The name is not compared because the match was made by name. Only conversion,
                 ' precision and own-price changes cause an update.
                 If oldUOM.SgUnitConversion <> checkUOM.SgUnitConversion Or oldUOM.SgUnitDP <> checkUOM.SgUnitDP Or oldUOM.SgUseOwn <> checkUOM.SgUseOwn Then
-                    Dim UOMToModify As ProductGroupUnit = getUOMobjInGroup(ProductGroup, oldUOM.UnitDbKey)
+                    Dim UOMToModify As ProductGroupUnit = getUOMobjByDbKey(ProductGroup, oldUOM.UnitDbKey)
                     Dim Description As String = "Update Stock Group UOM " & StkCode & " " & checkUOM.Name
                     Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
 
@@ -257,7 +257,7 @@ Public Class SageLine200StkUnits
                 ' So any extra unit missing from the sheet, or whose name cell is blank, is
                 ' deleted here.
                 If gpItemToDelete.Value._deleteMeFlg Then
-                    Dim UOMToDelete As ProductGroupUnit = getUOMobjInGroup(ProductGroup, gpItemToDelete.Value.UnitDbKey)
+                    Dim UOMToDelete As ProductGroupUnit = getUOMobjByDbKey(ProductGroup, gpItemToDelete.Value.UnitDbKey)
                     Dim Description As String = "Delete Stock Group UOM " & StkCode & " " & gpItemToDelete.Value.Name
                     Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
 
@@ -292,7 +292,7 @@ Public Class SageLine200StkUnits
         If New_SgBaseUnit_Name <> "" AndAlso SgBaseUnit_Name <> New_SgBaseUnit_Name Then
             If acc.curDB.stock.lookup.UOM.validate(New_SgBaseUnit_Name, DataErrorText) Then
 
-                Dim BaseUOM As ProductGroupUnit = getUOMobjInGroup(ProductGroup, SgBaseUnit_UnitDbKey)
+                Dim BaseUOM As ProductGroupUnit = getUOMobjByDbKey(ProductGroup, SgBaseUnit_UnitDbKey)
 
                 Dim Description As String = "Update Base - Stock Group UOM " & StkCode & " " & New_SgBaseUnit_Name
                 Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
@@ -323,7 +323,7 @@ Public Class SageLine200StkUnits
             ' Unlike the base unit, a stock unit that fails validation ends the function here.
             If Not (acc.curDB.stock.lookup.UOM.validate(New_SgStockUnit_Name, DataErrorText)) Then Exit Function
 
-            Dim StockUOM As ProductGroupUnit = getUOMobjInGroup(ProductGroup, SgStockUnit_UnitDbKey)
+            Dim StockUOM As ProductGroupUnit = getUOMobjByDbKey(ProductGroup, SgStockUnit_UnitDbKey)
             Dim Description As String = "Update Stock Unit - Stock Group UOM " & StkCode & " " & New_SgStockUnit_Name
             Dim PersistentSageClass As String = "Sage.Accounting.Stock.ProductGroupUnit"
 
@@ -350,18 +350,9 @@ Public Class SageLine200StkUnits
 
     End Function
 
-    Private Function getUOMobjByDbKey(ByVal DbKey As Long) As ProductGroupUnit
-        Dim query As New ProductGroupUnits
-
-        'Add a UnitDbKey filter to the query
-        query.Query.Filters.Add(New Sage.ObjectStore.Filter("UnitDbKey", DbKey))
-
-        'Now query the database and return the first match
-        Return query.First
-
-    End Function
-
-    Private Function getUOMobjInGroup(ByVal stkGroup As ProductGroup, ByVal DbKey As Long) As ProductGroupUnit
+    Private Function getUOMobjByDbKey(ByVal stkGroup As ProductGroup, ByVal DbKey As Long) As ProductGroupUnit
+        ' The unit key is shared by the groups that use the unit, so the match is made among
+        ' this group's own units.
         For Each x As ProductGroupUnit In stkGroup.Units
             If x.UnitDbKey = DbKey Then Return x
         Next
