@@ -141,14 +141,7 @@ Public Class PrintServerTests
     Public Sub TheProgramPrintsWhatWaitsThenEndsWhenNoExcelRuns()
         Dim docNo As String = NewOrder(0)
         Dim file As String = Request("p1.txt", 0, 3, docNo)
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(bin, "postTransPrintServer.exe") & """")
-        info.UseShellExecute = False
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        info.RedirectStandardError = True
-        Using p As Process = Process.Start(info)
-            If Not p.WaitForExit(40000) Then p.Kill()
-            Assert.True(p.HasExited AndAlso p.ExitCode = 0, p.StandardError.ReadToEnd())
-        End Using
+        RunTheProgramToItsEnd()
         Assert.False(IO.File.Exists(file))
         Assert.Contains("DocumentNo = " & docNo, IO.File.ReadAllText(Path.Combine(work, "SalesOrder_" & docNo & ".pdf")))
     End Sub
@@ -157,6 +150,11 @@ Public Class PrintServerTests
     <Fact>
     Public Sub TheProgramWithoutTheRequestFolderEndsWhenNoExcelRuns()
         Directory.Delete(requests)
+        RunTheProgramToItsEnd()
+    End Sub
+
+    ''' <summary>Runs the program as the add-in starts it and asserts that it ends by itself, without error.</summary>
+    Private Sub RunTheProgramToItsEnd()
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(bin, "postTransPrintServer.exe") & """")
         info.UseShellExecute = False
         info.EnvironmentVariables("MONO_IOMAP") = "all"
