@@ -220,6 +220,7 @@ Public Class SageLine200priceBookLookup
                     End If
                 End If
             End If
+            myList.Dispose()
             myList = Nothing
             Return ret
         End Function
@@ -320,6 +321,7 @@ Public Class SageLine200priceBookLookup
                     End If
                 End If
             End If
+            myList.Dispose()
             myList = Nothing
             Return ret
         End Function
@@ -750,10 +752,10 @@ Public Class SageLine200priceBookLookup
                         myList.ListViewBox.Items.Add(itmz)
                         num = num + 1
                     Else
-                        ' The scan stops at the first record that fails once at least one has
-                        ' matched, so only the first unbroken run of matches in recList's order is
-                        ' listed. A match that comes after a gap is never offered.
-                        If num > 0 Then
+                        ' Outside full-name search, the scan stops at the first record that fails
+                        ' once at least one has matched, since prefix matches form one unbroken
+                        ' run in recList's name order.
+                        If num > 0 And Not fullNameSearch Then
                             Exit For
                         End If
                     End If
@@ -781,6 +783,7 @@ Public Class SageLine200priceBookLookup
                     ' the loop.
                     If myList.retRefresh Then
                         ResetAllCache()
+                        myList.Dispose()
                         Continue Do
                     End If
 
@@ -792,6 +795,7 @@ Public Class SageLine200priceBookLookup
                         End If
                     End If
                 End If
+                myList.Dispose()
                 myList = Nothing
                 Exit Do
             Loop
