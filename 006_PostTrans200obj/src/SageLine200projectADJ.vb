@@ -109,12 +109,12 @@ Public Class SageLine200projectADJ
         Public Function loadProject(ptProjectCode As String, ByRef ErrorText As String) As Boolean
             Dim isOK As Boolean = False
 
-            ' The cache holds one project at a time. A call with the same code returns True with
+            ' The cache holds one project at a time. A call with the code of the last successful load returns True with
             ' no reload, and a different code clears both dictionaries before the fetch.
             If lastProjectCode = ptProjectCode Then
                 Return True
             End If
-            lastProjectCode = ptProjectCode
+            lastProjectCode = ""
             projectItems.Clear()
             projectPhaseItems.Clear()
             Try
@@ -160,7 +160,7 @@ Public Class SageLine200projectADJ
                         End If
                         ' Only parents whose PCProjectItemTypeID is nonzero are added to the phase
                         ' list used by the phase pick list.
-                        If statusrec.PCProjectItemTypeID <> 0 Then
+                        If Not IsNothing(statusrec) AndAlso statusrec.PCProjectItemTypeID <> 0 Then
                             If Not projectPhaseItems.ContainsKey(ParentPObject) Then
                                 projectPhaseItems.Add(ParentPObject, ParentPhaseDesc)
                             End If
@@ -173,16 +173,22 @@ Public Class SageLine200projectADJ
                     Return isOK
                 End If
                 isOK = True
+                lastProjectCode = ptProjectCode
             Catch x1 As Sage.Accounting.Exceptions.Ex70128Exception
                 Debug.WriteLine(x1.Message)
+                ErrorText = x1.Message
             Catch x2 As Sage.Accounting.Exceptions.Ex70105Exception
                 Debug.WriteLine(x2.Message)
+                ErrorText = x2.Message
             Catch x3 As Sage.Accounting.Exceptions.Ex70130Exception
                 Debug.WriteLine(x3.Message)
+                ErrorText = x3.Message
             Catch x4 As Sage.Accounting.Exceptions.Ex70148Exception
                 Debug.WriteLine(x4.Message)
+                ErrorText = x4.Message
             Catch x5 As Exception
                 Debug.WriteLine(x5.Message)
+                ErrorText = x5.Message
             End Try
             Return isOK
         End Function
@@ -266,20 +272,15 @@ Public Class SageLine200projectADJ
                         If Not dwin.ListViewBox.Items.ContainsKey(currCode) Then
                             lvwitem = New System.Windows.Forms.ListViewItem()
                             lvwitem.Text = currCode
+                            lvwitem.Name = currCode
                             lvwitem.SubItems.Add(currCode)
                             If Count = 0 Then
                                 lvwitem.Selected = True
                             End If
                             dwin.ListViewBox.Items.Add(lvwitem)
+                            Count = Count + 1
                         End If
-                        Count = Count + 1
 
-                    Else
-                        ' Scanning stops at the first non-match after any match, so only the first
-                        ' unbroken run of matching entries is listed.
-                        If Count > 0 Then
-                            Exit For
-                        End If
                     End If
 
                 Next
@@ -303,14 +304,17 @@ Public Class SageLine200projectADJ
                 End If
                 ' Clearing the cache also clears lastProjectCode, so the next loop pass fetches
                 ' the project from Sage again instead of reusing stale data.
+                dwin.Dispose()
                 ResetAllCache()
             End While
 
             ' Only an OK close returns the chosen code. Any other close returns an empty string.
+            Dim chosen As String = ""
             If dwin.retOk Then
-                Return dwin.ret_Code
+                chosen = dwin.ret_Code
             End If
-            Return ""
+            dwin.Dispose()
+            Return chosen
 
         End Function
 
@@ -400,10 +404,6 @@ Public Class SageLine200projectADJ
                             dwin.ListViewBox.Items.Add(lvwitem)
                         End If
                         Count = Count + 1
-                    Else
-                        If Count > 0 Then
-                            Exit For
-                        End If
                     End If
 
                 Next
@@ -420,13 +420,16 @@ Public Class SageLine200projectADJ
                 If Not dwin.retRefresh Then
                     Exit While
                 End If
+                dwin.Dispose()
                 ResetAllCache()
             End While
 
+            Dim chosen As String = ""
             If dwin.retOk Then
-                Return dwin.ret_Code
+                chosen = dwin.ret_Code
             End If
-            Return ""
+            dwin.Dispose()
+            Return chosen
 
         End Function
 
