@@ -252,6 +252,7 @@ Public Class SageLine200projectExpense
                         If Not frmDisp.ListViewBox.Items.ContainsKey(DisplayCode) Then
                             AVItem = New ListViewItem
                             AVItem.Text = DisplayCode
+                            AVItem.Name = DisplayCode
                             If aval.Value.unitRate > 0.0# Then
                                 AVItem.SubItems.Add(aval.Value.Name & " Unit=" & aval.Value.unitRate)
                             Else
@@ -278,6 +279,7 @@ Public Class SageLine200projectExpense
                         ' This clears only the item cache. Parent codes are still resolved through
                         ' the category cache as it stands.
                         ResetAllCache()
+                        frmDisp.Dispose()
                         Continue While
                     Else
                         ' Cancel leaves ret as "".
@@ -285,9 +287,11 @@ Public Class SageLine200projectExpense
                             ret = frmDisp.ret_Code
                             If andReturnCommaName Then ret = frmDisp.ret_Code & ", " & frmDisp.ret_Desc
                         End If
+                        frmDisp.Dispose()
                         Exit While
                     End If
                 End If
+                frmDisp.Dispose()
                 Exit While
             End While
             Return ret
@@ -467,10 +471,6 @@ Public Class SageLine200projectExpense
                         frmDisp.ListViewBox.Items.Add(AVItem)
 
                         foundCnt += 1
-                    Else
-                        ' Scanning stops at the first miss after a hit, so only a run of matches
-                        ' that sit next to each other in dictionary order is listed.
-                        If foundCnt > 0 Then Exit For
                     End If
                 Next
 
@@ -484,15 +484,18 @@ Public Class SageLine200projectExpense
                     Dim dlgRes As DialogResult = frmDisp.ShowDialog
                     If frmDisp.retRefresh Then
                         ResetAllCache()
+                        frmDisp.Dispose()
                         Continue While
                     Else
                         If frmDisp.retOk Then
                             ret = frmDisp.ret_Code
                             If andReturnCommaName Then ret = frmDisp.ret_Code & ", " & frmDisp.ret_Desc
                         End If
+                        frmDisp.Dispose()
                         Exit While
                     End If
                 End If
+                frmDisp.Dispose()
                 Exit While
             End While
             Return ret
@@ -501,6 +504,7 @@ Public Class SageLine200projectExpense
             RecordToText = ""
             If Code = "" Then Exit Function
             LoadRecsIfNeedBe()
+            If Not list.ContainsKey(Code) Then Exit Function
             Dim rec As SageLine200CostRate = list(Code)
             If IsNothing(rec) Then Exit Function
             RecordToText = "Code:" & rec.Code & ", " & rec.Description & vbCrLf
