@@ -167,9 +167,8 @@ Public Class SageLine200projectExpensePost
             LastErrorPosition2 = "PostTransaction Stage DONE "
 
 
-            ' Val keeps only the leading number, so "000123" is stored as "123". A claim number
-            ' with no leading digits gives "0".
-            Me.ReturnedClaimNo = Val(expRecord.ClaimNumber)
+            ' The claim number is returned exactly as generated, leading zeros and prefix included.
+            Me.ReturnedClaimNo = CStr(expRecord.ClaimNumber)
 
             expRecord = Nothing
 

@@ -110,7 +110,7 @@ Public Class Project2Tests
         Assert.Equal(Sage.Accounting.TimesheetAndExpenses.ExpenseSheetStatusEnum.Submitted, sheet.Status)
         Assert.Equal("Smith, Jo", CStr(sheet.Claimant.SurnameForename))
         Assert.Equal(24D, CDec(sheet.ClaimRecords.Single().GrossAmount))
-        Assert.Equal(CStr(Val(sheet.ClaimNumber)), JobRun.Cell(r.Sheet, 30, 1).Substring(7))
+        Assert.Equal(CStr(sheet.ClaimNumber), JobRun.Cell(r.Sheet, 30, 1).Substring(7))
 
         file = TransactionTests.Book("SAGE200PROJEXP", {"PaxProjectCode=P600", "PeHReferance=EXP601"}, {"PtHWorksNumber", "PeExpDate", "PeExpenseGroup", "PeExpenseItem", "PeNarative", "PeGross", "PeProjectItem"},
                                      {"E600", TransactionTests.Today(), "TRAVEL6", "NOSUCH", "Unknown item", "10", "INST6"})
