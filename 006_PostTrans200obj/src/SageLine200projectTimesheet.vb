@@ -278,13 +278,6 @@ Public Class SageLine200projectTimesheet
                         End If
                         lForm.ListViewBox.Items.Add(lLVitem)
                         recCount += 1
-                    Else
-                        ' Matching stops at the first non-matching record after a match. So only
-                        ' the first unbroken run of matches, in dictionary enumeration order,
-                        ' reaches the list. A later match separated by a non-match is never shown.
-                        If recCount > 0 Then
-                            Exit For
-                        End If
                     End If
                 Next
                 ' With exactly one match the code is returned at once and no list is shown.
@@ -314,6 +307,7 @@ Public Class SageLine200projectTimesheet
                             ret = ret & ", " & GetName(ret)
                         End If
                     End If
+                    lForm.Dispose()
 
                 End If
             Loop While redo
@@ -523,10 +517,6 @@ Public Class SageLine200projectTimesheet
                         End If
                         lForm.ListViewBox.Items.Add(lLVitem)
                         recCount += 1
-                    Else
-                        If recCount > 0 Then
-                            Exit For
-                        End If
                     End If
                 Next
                 If recCount = 1 Then
@@ -552,6 +542,7 @@ Public Class SageLine200projectTimesheet
                             ret = ret & ", " & GetName(ret)
                         End If
                     End If
+                    lForm.Dispose()
 
                 End If
             Loop While redo
@@ -694,9 +685,8 @@ Public Class SageLine200projectTimesheet
         End Function
         ''' <summary>
         ''' Loads the items and phases of one project into the two dictionaries and remembers its
-        ''' code. Calling again with the same code returns True at once and does no query. On any
-        ''' failure it returns False. Only the timesheet-disabled and unknown-project paths set
-        ''' ErrorText; after a caught exception ErrorText keeps whatever the caller passed in.
+        ''' code. Calling again with the code of the last successful load returns True at once and
+        ''' does no query. On any failure it returns False with the reason in ErrorText.
         ''' </summary>
         Function loadProject(ptProjectCode As String, ByRef ErrorText As String) As Boolean
             loadProject = False
@@ -704,9 +694,9 @@ Public Class SageLine200projectTimesheet
             If lastProjectCode = ptProjectCode Then
                 Return True
             End If
-            ' The code is recorded and both lists are cleared before the fetch, so items from the
-            ' previously loaded project never mix with this one.
-            lastProjectCode = ptProjectCode
+            ' The code is cleared with both lists before the fetch and recorded only on success, so
+            ' items from the previously loaded project never mix with this one.
+            lastProjectCode = ""
             projectItems.Clear()
             projectPhaseItems.Clear()
             Try
@@ -765,24 +755,30 @@ Public Class SageLine200projectTimesheet
                     If Not projectItems.ContainsKey(lastParentCode & "/" & abstractActivityComponent.Code) Then projectItems.Add(lastParentCode & "/" & abstractActivityComponent.Code, j)
                     ' Only parents whose project item type ID is non-zero are listed as phases.
                     ' Duplicate phase codes keep the first title.
-                    If PCProjectiStatusView.PCProjectItemTypeID <> 0 Then
+                    If Not IsNothing(PCProjectiStatusView) AndAlso PCProjectiStatusView.PCProjectItemTypeID <> 0 Then
                         If Not projectPhaseItems.ContainsKey(lastParentCode) Then projectPhaseItems.Add(lastParentCode, lastParentName)
                     End If
                 Next
 
                 newTimeRecord = Nothing
 
+                lastProjectCode = ptProjectCode
                 Return True
             Catch ex As Sage.Accounting.Exceptions.Ex70128Exception
                 Debug.WriteLine(ex.Message)
+                ErrorText = ex.Message
             Catch ex1 As Sage.Accounting.Exceptions.Ex70105Exception
                 Debug.WriteLine(ex1.Message)
+                ErrorText = ex1.Message
             Catch ex2 As Sage.Accounting.Exceptions.Ex70130Exception
                 Debug.WriteLine(ex2.Message)
+                ErrorText = ex2.Message
             Catch ex3 As Sage.Accounting.Exceptions.Ex70148Exception
                 Debug.WriteLine(ex3.Message)
+                ErrorText = ex3.Message
             Catch ex4 As Exception
                 Debug.WriteLine(ex4.Message)
+                ErrorText = ex4.Message
             End Try
             Return False
         End Function
@@ -861,17 +857,14 @@ Public Class SageLine200projectTimesheet
                         If Not lForm.ListViewBox.Items.ContainsKey(recordNameFilt) Then
                             lLVitem = New System.Windows.Forms.ListViewItem
                             lLVitem.Text = recordNameFilt
+                            lLVitem.Name = recordNameFilt
                             lLVitem.SubItems.Add(recordNameFilt)
 
                             If recCount = 0 Then
                                 lLVitem.Selected = True
                             End If
                             lForm.ListViewBox.Items.Add(lLVitem)
-                        End If
-                        recCount += 1
-                    Else
-                        If recCount > 0 Then
-                            Exit For
+                            recCount += 1
                         End If
                     End If
                 Next
@@ -890,6 +883,7 @@ Public Class SageLine200projectTimesheet
                     ElseIf lForm.retOk Then
                         ret = lForm.ret_Code
                     End If
+                    lForm.Dispose()
 
                 End If
             Loop While redo
@@ -978,10 +972,6 @@ Public Class SageLine200projectTimesheet
                             lForm.ListViewBox.Items.Add(lLVitem)
                         End If
                         recCount += 1
-                    Else
-                        If recCount > 0 Then
-                            Exit For
-                        End If
                     End If
                 Next
                 If recCount = 1 Then
@@ -998,6 +988,7 @@ Public Class SageLine200projectTimesheet
                     ElseIf lForm.retOk Then
                         ret = lForm.ret_Code
                     End If
+                    lForm.Dispose()
 
                 End If
             Loop While redo
