@@ -29,7 +29,7 @@ Public Class SageLine200projectTimesheetPostLineOLD
 
   Public timeRecord As TimeRecord = TimeRecordFactory.Factory.CreateNew()
 
-  Public PtStatus As targetStatusRec
+  Public PtStatus As targetStatusRec = targetStatusRec.none
   Public PtPostToPayroll As Boolean = False
   Public PtChrgRateType As String = ""
   ''' <summary>
@@ -113,6 +113,7 @@ Public Class SageLine200projectTimesheetPostLineOLD
 
             Dim PhaseCol As New PCProjectStatusViews
             PhaseCol.Query.Filters.Add(New Filter("PCProjectItemID", FilterOperator.Equal, New DbKey(PhaseID)))
+            PhaseCol.Find()
             Dim PhaseRec As PCProjectStatusView = PhaseCol.First
 
             ' If the parent phase cannot be found at all, fail at once rather than keep
@@ -232,7 +233,7 @@ Public Class SageLine200projectTimesheetPostLineOLD
       'Set userprofile to ensure posted user not the object owner
       Dim usrPrfl As TimeAndExpenseUserProfile = TimeAndExpenseUserProfileFactory.Factory.FetchByUserNumber(Sage.Accounting.Application.ActiveUserNumber)
       If Not usrPrfl Is Nothing Then
-        Dim usrpers As Sage.Accounting.People.Person = usrProf.Person
+        Dim usrpers As Sage.Accounting.People.Person = usrPrfl.Person
         timeRecord.SetStatus(setstatus, usrpers)
       End If
 
@@ -271,6 +272,7 @@ Public Class SageLine200projectTimesheetPostLineOLD
 
         Dim tsc As TimeRecordCoordinator
         Dim timesheetdata As New TimesheetForAmend
+        timesheetdata.TimeRecordId = postedRecordNumber
         ' Only the rates the caller supplied are put on the amend data. The other rate stays
         ' unset.
         If Not PtChrgeRate = -1 Then
@@ -291,10 +293,13 @@ Public Class SageLine200projectTimesheetPostLineOLD
               sb.Append(CPerror.Description)
             Next
             ErrorText = sb.ToString
+            Return False
           End If
 
         Catch ex As Exception
           Debug.WriteLine(ex.Message)
+          ErrorText = ex.Message
+          Return False
         End Try
 
       End If
@@ -306,8 +311,8 @@ Public Class SageLine200projectTimesheetPostLineOLD
   End Function
 
   ''' <summary>
-  ''' Carries amend values to TimeRecordCoordinator. In this file only ChargeRateValue and
-  ''' CostRateValue are set.
+  ''' Carries amend values to TimeRecordCoordinator. In this file only TimeRecordId,
+  ''' ChargeRateValue and CostRateValue are set.
   ''' </summary>
   Friend Class TimesheetForAmend
     Implements ITimesheet
