@@ -56,7 +56,7 @@ Public Class SageLine200stkBinSundry
     ''' </summary>
     Function SbIDcreateString(ByVal StockID As Long, ByVal WarehouseID As Long, ByVal LocationID As Long, ByVal BinID As Long, ByVal ConfirmedQtyInStock As Double) As String
         ' function to create an SbID string from the key parts
-        Return CStr(StockID) & "_" & CStr(WarehouseID) & "_" & CStr(LocationID) & "_" & CStr(BinID) & "_" & CStr(ConfirmedQtyInStock)
+        Return CStr(StockID) & "_" & CStr(WarehouseID) & "_" & CStr(LocationID) & "_" & CStr(BinID) & "_" & ConfirmedQtyInStock.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
     ''' <summary>
     ''' Returns the first of the stock item's warehouse records whose WarehouseDbKey matches, or
