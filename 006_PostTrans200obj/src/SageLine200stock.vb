@@ -140,8 +140,8 @@ Public Class SageLine200stock
                     Try
                         ' Every movement balance is visited and each match overwrites the last, so
                         ' the final matching balance gives the cost. With no warehouse given, that
-                        ' is the last balance across all buying prices. If an error stops the
-                        ' walk, the value set so far (0 if none) is kept.
+                        ' is the last balance across all buying prices. An error that stops the
+                        ' walk is passed on to the caller.
                         For Each r As Sage.Accounting.Stock.StockItemBuyingPrice In .Holding.BuyingPrices
                             If r.MovementBuyingPrices.Count > 0 Then
                                 For Each mbp As Sage.Accounting.Stock.MovementBuyingPrice In r.MovementBuyingPrices
@@ -161,6 +161,7 @@ Public Class SageLine200stock
                             End If
                         Next
                     Catch ex As Exception
+                        Throw
 
                     End Try
 
@@ -527,6 +528,7 @@ Public Class SageLine200stock
                 End If
             End If
         End If
+        frmLookupWindow.Dispose()
         frmLookupWindow = Nothing
         Exit Function
     End Function
@@ -613,6 +615,7 @@ Public Class SageLine200stock
                 End If
             End If
         End If
+        frmLookupWindow.Dispose()
         frmLookupWindow = Nothing
         Exit Function
     End Function
@@ -722,6 +725,7 @@ Public Class SageLine200stock
                 End If
             End If
         End If
+        frmLookupWindow.Dispose()
         frmLookupWindow = Nothing
         Exit Function
     End Function
