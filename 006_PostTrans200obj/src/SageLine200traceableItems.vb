@@ -200,6 +200,7 @@ Inherits SageLine50_CommonSearch1
             End If
         End If
 
+        f.Dispose()
         f = Nothing
 
 exitP:
@@ -356,6 +357,7 @@ exitP:
 ' Target of the re-ask below. The same form is shown again, so earlier selections are still
 ' marked.
 eg:
+            SearchForTyedSoFar_Serial = vbNullString
             Dim R As DialogResult
             R = f.ShowDialog()
 
@@ -400,6 +402,7 @@ eg:
             End If
         End If
 
+        f.Dispose()
         f = Nothing
 
 exitP:
