@@ -165,7 +165,7 @@ Public Class SageLine200vat
         ' the next pass, so the list is reloaded from Sage.
         Do
             LoadRecsIfNeedBe()
-            Dim frmDisplayList As New frmDisplayList2Col
+            Using frmDisplayList As New frmDisplayList2Col
             With frmDisplayList
                 .ListViewBox.Items.Clear()
                 Dim lvi As System.Windows.Forms.ListViewItem
@@ -214,9 +214,9 @@ Public Class SageLine200vat
                     If filterECVAT Then
                         If isAMatch Then
                             If returnForPurchase Then
-                                FilterOK = itm.Value.OutputNominalAccount
+                                FilterOK = (itm.Value.OutputNominalAccount <> "")
                             Else
-                                FilterOK = itm.Value.InputNominalAccount
+                                FilterOK = (itm.Value.InputNominalAccount <> "")
                             End If
                         End If
                     Else
@@ -234,12 +234,6 @@ Public Class SageLine200vat
                         End If
                         .ListViewBox.Items.Add(lvi)
                         FoundLp += 1
-                    Else
-                        ' Listing stops at the first entry that fails after a match, so only the
-                        ' first run of consecutive matches in list order is shown.
-                        If FoundLp > 0 Then
-                            Exit For
-                        End If
                     End If
                 Next
                 ' A single match is returned without showing the dialog.
@@ -281,6 +275,7 @@ Public Class SageLine200vat
                     Exit Do
                 End If
             End With
+            End Using
         Loop
         SearchForTyedSoFar = ret
     End Function

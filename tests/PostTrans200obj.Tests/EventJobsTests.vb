@@ -114,7 +114,7 @@ Public Class EventJobsTests
         End Try
     End Sub
 
-    ''' <summary>Tax and currency look-ups: " " (a words search) lists every tax code, "E" lists the currencies whose code starts so; the chosen ones come back as "code, name".</summary>
+    ''' <summary>Tax and currency look-ups: " " (a words search) lists every tax code, a typed word every code whose name holds it, "E" lists the currencies whose code starts so; the chosen ones come back as "code, name".</summary>
     <Fact>
     Public Sub TaxAndCurrencyLookupsListTheCompanyCodes()
         Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^|TLTaxCode^"))
@@ -123,6 +123,10 @@ Public Class EventJobsTests
             Using p As New PickRow("1")
                 Assert.Equal("1, Standard rate", db.vat.SearchForTyedSoFar(False, " ", "Select Tax", True, False, False, False))
                 Assert.Equal({"0", "1", "2", "5"}, p.Rows)
+            End Using
+            Using p As New PickRow("5")
+                Assert.Equal("5, Reduced rate", db.vat.SearchForTyedSoFar(False, "rate", "Select Tax", True, False, False, False))
+                Assert.Equal({"0", "1", "5"}, p.Rows)
             End Using
             Using p As New PickRow("EUR")
                 Assert.Equal("EUR, Euro", db.currency.SearchForTyedSoFar(False, "E", "Select Currency", True, False, False))
