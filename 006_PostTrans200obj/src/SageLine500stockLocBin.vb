@@ -378,7 +378,7 @@ Public Class SageLine200stockLocBins
                     Else
                         RecText1 = xx.Key
                         If Left(xx.Value.WhareHouse, Leng) = TypedSoFarU Or xx.Value.WhareHouse = TypedSoFarU _
-                            Or Left(xx.Value.Bin, Leng) = TypedSoFarU Or xx.Value.Bin = TypedSoFarU Then
+                            Or UCase(Left(xx.Value.Bin, Leng)) = TypedSoFarU Or UCase(xx.Value.Bin) = TypedSoFarU Then
                             IncludeRecFLG = True
 
                         End If
@@ -420,8 +420,6 @@ Public Class SageLine200stockLocBins
                     If matchCount = 0 Then lstitem.Selected = True
                     DisplayListfrm.ListViewBox.Items.Add(lstitem)
                     matchCount += 1
-                ElseIf matchCount > 0 Then
-                    Exit For
                 End If
             Next
 
@@ -448,6 +446,7 @@ Public Class SageLine200stockLocBins
                     End If
                     Exit Do
                 Else      'its true we hit a refresh
+                    DisplayListfrm.Dispose()
                     ResetAllCache()
                 End If
             Else
@@ -455,6 +454,7 @@ Public Class SageLine200stockLocBins
             End If
         Loop       'this is for the refresh one'
 
+        If Not IsNothing(DisplayListfrm) Then DisplayListfrm.Dispose()
         DisplayListfrm = Nothing
 
         ' A result of 0 means nothing was chosen or the dialog was cancelled, and Nothing is
@@ -501,6 +501,7 @@ Public Class SageLine200StockUOM
         Dim ret As String = ""
         Dim stockItems As New Line.StockItems
         Dim stockItem As Sage.Accounting.Stock.StockItem = stockItems.Item(stkCode)
+        If IsNothing(stockItem) Then Return ret
         For Each stockItemUnit As Sage.Accounting.Stock.StockItemUnit In stockItem.Units
             ret = stockItemUnit.UnitName    'only returns one anyway'
             Exit For
