@@ -664,7 +664,7 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
         importType = zSage200importType.Sage200suppCont
         Field_PrimaryKey = "Reference"
         Field_Desc = "Name"
-        If custSuppCriteria.GetCrtieria(True, GetDataFromListFlg, addToExistingData, CheckResizeCols) = False Then Exit Sub
+        If custSuppCriteria.GetCrtieria(False, GetDataFromListFlg, addToExistingData, CheckResizeCols) = False Then Exit Sub
 
         AndFilterUsingRelatedCodes = _AndFilterUsingRelatedCodes
         DontFilterExisting = _DontFilterExisting
@@ -913,7 +913,7 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
                                 excelHelper.ActiveSheetSetCellTextRef(row, colPosted, "ERROR:CANNOT_FIND:" & stockCode)
                             Else
 
-                                If ExtractLineTrans(obj, ImportTransHeader, LookupLocalClass, InpLinesAppend) = False Then Exit Sub
+                                If ExtractLineTrans(obj, ImportTransHeader, LookupLocalClass, InpLinesAppend) = False Then Exit While
 
 
                             End If
@@ -966,11 +966,11 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
         stockCriteria.InpGroupByCategory = False
         'After extract do the following...
         Dim nTAG As Long = templateStructure.tagDefinitions.GetTagColumnByID(6)
+        ' Without a product column (tag 6) there are no codes to read, so the update stops here.
+        If nTAG = 0 Then MsgBox("No product column defined.", MsgBoxStyle.Critical, Globals.ApplicationName) : Exit Sub
         Dim clr1 As New zClearData
         clr1.ClearData(True, zClearData.clearDataOtion.LinesOnly, 0, False, nTAG)
         clr1 = Nothing
-        ' Without a product column (tag 6) there are no codes to read, so the update stops here.
-        If nTAG = 0 Then MsgBox("No product column defined.", MsgBoxStyle.Critical, Globals.ApplicationName) : Exit Sub
 
         Dim row2 As Long = templateStructure.PostTrans_DataStartRow
         Dim consecBlankCells As Long = 0
@@ -1070,8 +1070,9 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
                 If IsNothing(obj) Then
                     excelHelper.ActiveSheetSetCellTextRef(row, colPosted, "ERROR:CANNOT_FIND:" & Code)
                 Else
-                    If ExtractLineADJ(obj, LookupLocalClass, currentLocation, locationName, WHS, LocationMDF) = False Then Exit Sub
+                    If ExtractLineADJ(obj, LookupLocalClass, currentLocation, locationName, WHS, LocationMDF) = False Then Exit For
                 End If
+                row += 1
             Next
 
         Else
@@ -1268,15 +1269,17 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
 
         Dim roomList() As String = Nothing
         If GetCodeList(GetDataFromListFlg, roomList, "", False) Then
+            Dim stopExtract As Boolean = False
             For Each Code As String In roomList
                 Dim objs As Sage.Manufacturing.BusinessObjects.Operations.OperationCollection = Sage.Manufacturing.BusinessObjects.Operations.Factories.OperationCollectionFactory.Factory.CreateNew
                 Dim flt2 As New Filter
                 flt2.Name = Me.Field_PrimaryKey : flt2.FilterOperator = FilterOperator.Equal : flt2.Value = Code
                 objs.Query.Filters.Add(flt2)
                 For Each obj As Sage.Manufacturing.BusinessObjects.Operations.Operation In objs
-                    Me.ExtractLine(obj, False, "")
+                    If Me.ExtractLine(obj, False, "") = False Then stopExtract = True : Exit For
                 Next obj
                 row += 1
+                If stopExtract Then Exit For
             Next
         Else
             Dim objs As Sage.Manufacturing.BusinessObjects.Operations.OperationCollection = Sage.Manufacturing.BusinessObjects.Operations.Factories.OperationCollectionFactory.Factory.CreateNew
@@ -1322,9 +1325,11 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
                 objs.Query.Filters.Add(flt2)
                 ' The first operation whose Reference equals the code is used.
                 Dim obj As Operation = objs.First
-                For Each objc As OperationResource In obj.OperationResources
-                    If Me.ExtractLine(objc, False, obj.Reference & ", " & obj.Description) = False Then Exit For
-                Next objc
+                If Not IsNothing(obj) Then
+                    For Each objc As OperationResource In obj.OperationResources
+                        If Me.ExtractLine(objc, False, obj.Reference & ", " & obj.Description) = False Then Exit For
+                    Next objc
+                End If
                 row += 1
             Next
         Else
@@ -1900,7 +1905,7 @@ Partial Public Class Sages200Extract : Inherits ExtractCommon
                         excelHelper.ActiveSheetSetCellTextRef(row, colPosted, "ERROR:CANNOT_FIND:" & stockCode)
                     Else
 
-                        If ExtractLineStkBin(obj, LookupLocalClass, stockCriteria, mappedOpUnit) = False Then Exit Sub
+                        If ExtractLineStkBin(obj, LookupLocalClass, stockCriteria, mappedOpUnit) = False Then Exit While
 
 
                     End If
