@@ -273,7 +273,9 @@ exitProc:
     'get default build package
     Dim boms As BillOfMaterials.BomComponentLineCollection = bomRecord.BuildPackageSelector.DefaultBuildPackage.BomComponentLineCollection
     For Each component As BomComponentLine In boms
-      ExtractLine(BomCode, component, Sages200ExtractBOMType.Sage200component, "Component", bversion, False)
+      If Not ExtractLine(BomCode, component, Sages200ExtractBOMType.Sage200component, "Component", bversion, False) Then
+        Return False
+      End If
 
       If getSubItems Then
         ' Only subassembly and phantom lines are queued, and only when subassemblies were
@@ -288,7 +290,9 @@ exitProc:
     Dim opLines As BillOfMaterials.BomOperationLineCollection = bomRecord.BuildPackageSelector.DefaultBuildPackage.BomOperationLineCollection
     For Each op As BomOperationLine In opLines
 
-      ExtractLine(BomCode, op, Sages200ExtractBOMType.Sage200operation, "Operation", bversion, False)
+      If Not ExtractLine(BomCode, op, Sages200ExtractBOMType.Sage200operation, "Operation", bversion, False) Then
+        Return False
+      End If
     Next
 
   End Function ' extractstockbom***
