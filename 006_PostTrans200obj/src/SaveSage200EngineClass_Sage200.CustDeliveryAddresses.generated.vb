@@ -50,7 +50,7 @@ Public Class ImportSage200custDel
             Trader = acc.curDB.customer.getObjByCode(accountCodeString)
         Else
             errorString = "Cannot find Address parent account '" & accountCodeString & "'"
-            Call templateStructure.extractStopOnAndReportAnyErrors(errorString, 16)
+            Call templateStructure.extractStopOnAndReportAnyErrors(errorString, tagString.TagID)
             GoTo SingleExitPoint
         End If
 
