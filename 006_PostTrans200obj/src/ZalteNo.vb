@@ -13,12 +13,15 @@ Public Class ZalteNo
             ' file, so "C:\Tools\ZalteNo.exe.lck" becomes "C:\Tools\ZalteNo.exe".
             Dim newFilename As String = filename.Substring(0, filename.Length - 4)
             Try
-                ' File.Move throws if the target already exists, so any older .exe is deleted
-                ' first.
-                If System.IO.File.Exists(newFilename) = True Then System.IO.File.Delete(newFilename)
+                ' File.Move throws if the target already exists, so any older .exe is replaced
+                ' in place instead, and is kept if that fails.
                 ' If one rename fails, the others are still tried, and the result reflects only
                 ' the ones that succeeded.
-                System.IO.File.Move(filename, newFilename)
+                If System.IO.File.Exists(newFilename) = True Then
+                    System.IO.File.Replace(filename, newFilename, Nothing)
+                Else
+                    System.IO.File.Move(filename, newFilename)
+                End If
                 RenamedLockFilesToLockedFiles = True
             Catch ex As Exception
 
