@@ -1111,8 +1111,8 @@ Public Class editTransStructures
         ''' <summary>
         ''' Reloads the account defaults for THAccCode from the customer or supplier ledger, chosen
         ''' by isSalesSide. Set THAccCode and isSalesSide first. An account that is not found
-        ''' changes nothing. The cost centre and department codes are not cleared here. For an
-        ''' account with neither, they keep the previous account's values.
+        ''' changes nothing. For an account with neither a cost centre nor a department, both
+        ''' codes are cleared.
         ''' </summary>
         Public Function getAccountInfo()
 
@@ -1133,6 +1133,8 @@ Public Class editTransStructures
                             AccDefaultNominalDepartmentCode = .DefaultNominalDepartment
                         Else
                             AccDefaultNominalCode = .DefaultNominalAccountNumber
+                            AccDefaultNominalCostCentreCode = ""
+                            AccDefaultNominalDepartmentCode = ""
                         End If
 
                         LastErrorPosition2 = "getAccoutnsInfo sage 5c AccDefaultNominalCode = THAccCode='" & THAccCode & "'"
@@ -1179,6 +1181,8 @@ Public Class editTransStructures
                             AccDefaultNominalDepartmentCode = .DefaultNominalDepartment
                         Else
                             AccDefaultNominalCode = .DefaultNominalAccountNumber
+                            AccDefaultNominalCostCentreCode = ""
+                            AccDefaultNominalDepartmentCode = ""
                         End If
 
                         LastErrorPosition2 = "getAccoutnsInfo sage 51c AccDefaultNominalCode= THAccCode='" & THAccCode & "'"
@@ -1226,7 +1230,7 @@ Public Class editTransStructures
                                                        Optional andScanUpColumnForValues As Boolean = True, _
                                                        Optional doNotMoanAboutNoAccountCode As Boolean = False) As Boolean
 
-            GetAccountAndTransTypeIfNeedBe = True 'successs
+            GetAccountAndTransTypeIfNeedBe = True 'returns True - didnt find it, FALSE - Found it
 
             ' put read transactin bit at the top here!!!
             templateStructControl.ReadTransHeaderStructureAboveTagLine()
@@ -1307,8 +1311,8 @@ Public Class editTransStructures
                 End Select
             End If
 
-            ' IsOrder is only ever set to True here. A True left by an earlier call on the same
-            ' object stays True for a later non-order type.
+            ' IsOrder is cleared here and then set to True for order types only.
+            IsOrder = False
             Select Case SalePurchTrans.header.transType
                 Case Sage200postSalePurchTrans.Sage200SalePurchType.SO, Sage200postSalePurchTrans.Sage200SalePurchType.PO
                     IsOrder = True
@@ -1428,7 +1432,7 @@ Public Class editTransStructures
                                     AccCreditLimit = .CreditLimit
                                 End With
                             End With
-                            GetAccountAndTransTypeIfNeedBe = False 'FAIL
+                            GetAccountAndTransTypeIfNeedBe = False 'found it
                         Else
                             ' With doNotMoanAboutNoAccountCode the message is skipped silently.
                             ' The account fields then keep whatever they held before.
@@ -1482,7 +1486,7 @@ Public Class editTransStructures
                                     AccCreditLimit = .CreditLimit
                                 End With
                             End With
-                            GetAccountAndTransTypeIfNeedBe = False 'FAIL
+                            GetAccountAndTransTypeIfNeedBe = False 'found it
                         Else
                             If Not doNotMoanAboutNoAccountCode Then
                                 MsgBox("Cannot find account '" & THAccCode & "' thus cannot get account defaults which are needed to lookup price etc." & vbCrLf & vbCrLf & _
@@ -1506,7 +1510,6 @@ Public Class editTransStructures
                     ' result even when it is empty.
                     If lineStructure_THDefaultLoc.ExcelColumnNo > 0 Then
                         locationStr = excelHelper.ActiveSheetGetCellTextByRef(row, lineStructure_THDefaultLoc.ExcelColumnNo)
-                        THAccCodeLastRef = excelHelper.FuncGetColumnLetterFromNumber(lineStructure_THDefaultLoc.ExcelColumnNo) & CStr(row)
                         Tools.Text.ExtractCodeIfNeedBe(locationStr, ",")
                         THWarehouse = locationStr
                     End If
