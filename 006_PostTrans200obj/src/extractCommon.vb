@@ -110,7 +110,7 @@ Public Class ExtractCommon
             'Get data is filtered to get records with codes starting at
             If GetSingleItem <> "" Then
                 ' The single code is returned as a one-item array.
-                Dim temp As New ArrayList
+                Dim temp As New List(Of String)
                 temp.Add(GetSingleItem)
                 result = temp.ToArray
                 GetCodeList = True
@@ -1668,7 +1668,7 @@ Public Class ExtractCommon
             ' calls take the parts in turn. For example "4000 / 10 / 20" leaves CostCentre
             ' "4000", Department "10" and spare "20". Those go to NominalTag, CCtag and
             ' DepTag.
-            Ref1 = Nominal & " / "
+            Ref1 = Nominal.Replace(" / ", "/").Replace("/", " / ") & " / "
             CostCentre = Globals.Tools.Text.ExtractCode(Ref1, True, " / ")
             Department = Globals.Tools.Text.ExtractCode(Ref1, True, " / ")
             spare = Globals.Tools.Text.ExtractCode(Ref1, True, " / ")
@@ -1722,7 +1722,7 @@ Public Class ExtractCommon
                         ' and use up no order number, so Order follows the order of the found
                         ' codes in InpCategories.
                         Dim SC As Sage.Accounting.Stock.ProductGroup = acc.curDB.stock.lookup.stockGroup.getObjByCode((Trim(line)))
-                        If Not IsNothing(SC) Then
+                        If Not IsNothing(SC) AndAlso Not categoryList.ContainsKey(SC.ProductGroup) Then
                             Dim newRec As New categoryListRec
                             If stockCriteria.InpCatIncludeCode Then
                                 newRec.Desc = SC.Code & ", " & SC.Description
@@ -1730,8 +1730,8 @@ Public Class ExtractCommon
                                 newRec.Desc = SC.Code
                             End If
                             newRec.Order = order
-                            ' A code listed twice reaches Add again with the same ProductGroup
-                            ' key, which the Dictionary rejects with an exception.
+                            ' A code listed twice is skipped above, as its ProductGroup key is
+                            ' already in the Dictionary.
                             categoryList.Add(SC.ProductGroup, newRec)
                             order += 1
                         End If
@@ -1888,9 +1888,12 @@ Public Class ExtractCommon
             Dim lastrow As Long = 0
             Dim rowcur As Long
             For rowcur = Globals.templateStructure.PostTrans_DataStartRow To Globals.templateStructure.RowCurrent
-                ' Rows are compared on the first seven characters of the key in column 1. A
-                ' change ends the current block, whose first row is made bold.
-                Dim cat As String = Left(Globals.excelHelper.ActiveSheetGetCellTextByRef(rowcur, MnuCategoryKeyColumn), 7)
+                ' Rows are compared on the first seven characters of the key in column 1, or,
+                ' without category filtering, on the key less its A/B suffix. A change ends the
+                ' current block, whose first row is made bold.
+                Dim key As String = Globals.excelHelper.ActiveSheetGetCellTextByRef(rowcur, MnuCategoryKeyColumn)
+                Dim cat As String = Left(key, 7)
+                If Not stockCriteria.doFilterSortCategory And key <> "" Then cat = Left(key, Len(key) - 1)
 
                 ' The first data row starts the first block.
                 If lastCat = "" Then

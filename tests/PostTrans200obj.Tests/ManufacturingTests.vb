@@ -173,6 +173,33 @@ Public Class ManufacturingTests
         Assert.Contains("ASSY03|Gate", rows)
     End Sub
 
+    ''' <summary>Extract with one bill's code typed in the stock criteria dialog writes that bill alone.</summary>
+    <Fact>
+    Public Sub BomExtractOfATypedCodeWritesThatBill()
+        Dim sh = JobRun.Sheet("Sage200 Manufacturing.xls", "BOM")
+        StockItems("ASSY05", "ASSY06")
+        JobRun.Rows(sh, 5, {Nothing, Nothing, "", "ASSY05", "Hinge", ""}, {Nothing, Nothing, "", "ASSY06", "Latch", ""})
+        JobRun.Import()
+        sh.Range("A5:F6").ClearContents()
+        Dim typer As New Timer With {.Interval = 200}
+        AddHandler typer.Tick,
+            Sub()
+                Dim f = Application.OpenForms.OfType(Of frmExtractStockQuestion)().FirstOrDefault(Function(x) x.Visible)
+                If f Is Nothing Then Return
+                typer.Stop()
+                f.Controls.Find("InpBomCode", True)(0).Text = "ASSY06"
+                CType(f.Controls.Find("Button1", True)(0), Button).PerformClick() ' Overwrite All
+            End Sub
+        typer.Start()
+        Try
+            JobRun.Extract("OK", "Yes")
+        Finally
+            typer.Dispose()
+        End Try
+        Assert.Equal("ASSY06|Latch", JobRun.Cell(sh, 5, 4) & "|" & JobRun.Cell(sh, 5, 5))
+        Assert.Equal("", JobRun.Cell(sh, 6, 4))
+    End Sub
+
     ''' <summary>Labour, machine and tool resources, their groups and the operations register: each template imports its rows into its own register (the groups no longer into cost centres); Extract writes them back.</summary>
     <Theory>
     <InlineData("SAGE200MANLAB", "Ml", "LabourResource", "Reference")>
