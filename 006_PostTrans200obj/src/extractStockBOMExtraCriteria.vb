@@ -27,6 +27,7 @@ Public Class extractStockBOMExtraCriteria
             Me.InpObsolete = frm.InpObsolete.Checked
             Me.InpLatestOnly = frm.InpLatestOnly.Checked
             Me.InpRetired = frm.InpRetired.Checked
+            frm.Dispose()
             frm = Nothing
         End If
     End Sub
