@@ -31,6 +31,8 @@ Public Class extractStockCriteria
     Public retOK As String = ""
 
     Private dataEnteredIsValid As Boolean
+    Private stLocFoundIn As String = ""
+    Private stSellPriceFoundIn As String = ""
     Public InpBOMsubAssChk As Boolean
     Public InpBomIncBuiltChk As Boolean
     Public InpBomIncPahntomChk As Boolean
@@ -300,6 +302,7 @@ AlterMenu:
 
                     Select Case .retOK
                         Case "#CANCEL"
+                            .Dispose()
                             GoTo ExtractFinishRoutine
                         Case Else
                             ' On invalid entry the dialog is shown again rather than returning.
@@ -350,6 +353,7 @@ AlterMenu:
                     End Select
 
                 End With
+                MyForm.Dispose()
                 MyForm = Nothing
 
             Else 'If Not TemplateType_NoFilter Then
@@ -428,6 +432,7 @@ ExtractFinishRoutine:
             .ShowDialog()
             ' Cancel returns False; every other path returns True.
             If .retOK = "#CANCEL" Then
+                .Dispose()
                 GoTo stkBimLineExtractStockFinishRoutine
             End If
 
@@ -441,6 +446,7 @@ AlterMenu:
             End Select
         End With
 
+        MyForm.Dispose()
         MyForm = Nothing
 
         GetStockCrtieria_4StkBimLineExtract = True
@@ -454,7 +460,8 @@ stkBimLineExtractStockFinishRoutine:
     ''' in the extra tag row. An empty box is stored and written as empty.
     ''' </summary>
     Public Sub Set_StLocMin(ByVal ArrayNo As Long, ByVal TagID As Long, ByVal field As System.Windows.Forms.TextBox)
-        Dim Locid As String = "", foundIn As String = ""
+        If ArrayNo = 1 Then stLocFoundIn = ""
+        Dim Locid As String = "", foundIn As String = stLocFoundIn
         Dim locCode As String = field.Text
 
         If locCode <> "" Then
@@ -467,12 +474,13 @@ stkBimLineExtractStockFinishRoutine:
                 MsgBox("Location code '" + locCode + "' is invalid in StLocMin" & CStr(ArrayNo), MsgBoxStyle.Critical, ApplicationName)
                 Exit Sub
             Else
-                If InStr(foundIn, locCode, CompareMethod.Text) > 0 Then
+                If InStr(foundIn, "|" + locCode + "|", CompareMethod.Text) > 0 Then
                     MsgBox("Location code '" + locCode + "' has been entered more than once, in StLocMin" & CStr(ArrayNo), MsgBoxStyle.Critical, ApplicationName)
                     dataEnteredIsValid = False
                     Return
                 End If
                 foundIn = foundIn + "|" + locCode + "|"
+                stLocFoundIn = foundIn
             End If
         End If
         StLocMin(CInt(ArrayNo)) = locCode
@@ -491,7 +499,8 @@ stkBimLineExtractStockFinishRoutine:
     ''' stored.
     ''' </summary>
     Public Sub Set_StSellPrice(ByVal ArrayNo As Long, ByVal TagID As Long, ByVal field As System.Windows.Forms.TextBox)
-        Dim sbId As String = "", foundIn As String = ""
+        If ArrayNo = 1 Then stSellPriceFoundIn = ""
+        Dim sbId As String = "", foundIn As String = stSellPriceFoundIn
         Dim bandName As String = Trim(field.Text)
 
         If bandName <> "" Then
@@ -502,12 +511,13 @@ stkBimLineExtractStockFinishRoutine:
                     MsgBox("Price band name '" + bandName + "' is invalid in StSellPrice" & CStr(ArrayNo), MsgBoxStyle.Critical, ApplicationName)
                     Exit Sub
                 Else
-                    If InStr(foundIn, bandName, CompareMethod.Text) > 0 Then
+                    If InStr(foundIn, "|" + bandName + "|", CompareMethod.Text) > 0 Then
                         MsgBox("Price band name '" + bandName + "' has been entered more than once, in StSellPrice" & CStr(ArrayNo), MsgBoxStyle.Critical, ApplicationName)
                         dataEnteredIsValid = False
                         Return
                     End If
                     foundIn = foundIn + "|" + bandName + "|"
+                    stSellPriceFoundIn = foundIn
                 End If
             End If
         End If
