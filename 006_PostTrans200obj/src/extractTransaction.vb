@@ -72,10 +72,12 @@ Public Class extractTransaction
                 templateStructure.RowClearAllBeforeExtract(True, -1)
                 templateStructure.RowClearAllBeforeExtract(False, -1)
 
-                If Not ExtractStart(False) Then Exit Sub
+                If ExtractStart(False) Then
 
-                ExtractTransactions(f2.selectedList, f2)
-                ExtractEnd()
+                    ExtractTransactions(f2.selectedList, f2)
+                    ExtractEnd()
+
+                End If
 
             End If
 
@@ -104,6 +106,8 @@ Public Class extractTransaction
         ' and never divides.
         Dim count As Long = 1
         Dim totCount As Long = selectedList.Count
+        Dim headerDone As Boolean = False
+        Dim stopRequested As Boolean = False
 
         Try
 
@@ -130,10 +134,10 @@ Public Class extractTransaction
 
                     Ref = r.transHeader.THEdDocNo
 
-                    ' count rises for failed items too, so only the first item in the list can
-                    ' write the header. If that item fails processItem, no header is written.
-                    If count = 1 Then ' do the top bits (extract once only)
+                    ' Only the first item that passes processItem writes the header.
+                    If Not headerDone Then ' do the top bits (extract once only)
                         ExtractTransHeader(r.transHeader)
+                        headerDone = True
                     End If
 
                     Dim c2 As Int64 = 0
@@ -144,10 +148,15 @@ Public Class extractTransaction
                     For Each l In r.transLines
                         LineNo = LineNo + 1
                         c2 = c2 + 1
-                        extractTransLine(r.transHeader, l.Value, Ref, LineNo, c2)
+                        If Not CBool(extractTransLine(r.transHeader, l.Value, Ref, LineNo, c2)) Then
+                            stopRequested = True
+                            Exit For
+                        End If
                     Next
 
                     fileLineNo = fileLineNo + 1
+
+                    If stopRequested Then Exit For
 
                 Else
 
@@ -284,9 +293,9 @@ Public Class extractTransaction
             transHeaderMappings.WriteToCellValueByTagID(117, transHeader.THOrderPriority, True)
         End If
 
-        ' i = 1 gives tags 144, 147, 150 and 153. i = 4 gives 147, 150, 153 and 156. Each spare
-        ' array is read at index 1 to 4, so it needs index 4.
-        For i As Int32 = 1 To 4
+        ' i = 1 gives tags 144, 147, 150 and 153. i = 3 gives 146, 149, 152 and 155. Each spare
+        ' array is read at index 1 to 3.
+        For i As Int32 = 1 To 3
             If transHeaderMappings.IsHeaderTagIDinHeader(143 + i) Then
                 transHeaderMappings.WriteToCellValueByTagID(143 + i, transHeader.THSpareText(i), True)
             End If
@@ -323,7 +332,7 @@ Public Class extractTransaction
             transHeaderMappings.WriteToCellValueByTagID(57, transHeader.THDelContact, True)
         End If
         If transHeaderMappings.IsHeaderTagIDinHeader(118) Then
-            transHeaderMappings.WriteToCellValueByTagID(118, transHeader.THDelCounty, True)
+            transHeaderMappings.WriteToCellValueByTagID(118, transHeader.THDelCountry, True)
         End If
         If transHeaderMappings.IsHeaderTagIDinHeader(1035) Then
             transHeaderMappings.WriteToCellValueByTagID(1035, transHeader.THDelEmail, True)
@@ -589,7 +598,7 @@ Public Class extractTransaction
                             Case 50
                                 valueTowrite = transHeader.THInvAdd1
                             Case 52
-                                valueTowrite = transHeader.THInvAdd2
+                                valueTowrite = transHeader.THInvCity
                             Case 68
                                 valueTowrite = transHeader.THInvAdd3
                             Case 69
@@ -771,7 +780,8 @@ Public Class extractTransaction
         ' 11th line when it is 10.
         If frmStatusCount = windowManager.frmStatusUpdateEvery Then
             If windowManager.frmStatusIsStop() Then
-                extractTransLine = False
+                frmStatusCount = 0
+                Return False
             End If
             frmStatusCount = 0
         Else

@@ -93,6 +93,18 @@ Public Class Transaction2Tests
         Next
     End Sub
 
+    ''' <summary>An order delivered to another address in another county, extracted with the delivery country in the header: the cell gets the country.</summary>
+    <Fact>
+    Public Sub ExtractWritesTheDeliveryCountryToTheHeader()
+        TransactionTests.Import(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SO", "THTransDate=" & TransactionTests.Today(), "THDelAdd1=1 Quay", "THDelCounty=Humberside", "THDelCountry=GB"}, {"THAccCode", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                                {"ABC001", "WIDGET01", "Widget", "2", "4.5", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Dim docNo = CStr(CType(Docs("SO").Last(), Object).DocumentNo)
+        Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=SO", "THAccCode=", "THEdTransNo=", "THDelCountry="}, EditTags))
+        ExtractThroughPicker("Sales Order", docNo, "OK")
+        Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
+        Assert.Equal("United Kingdom", TransactionTests.Cell(ws, 6, 3))
+    End Sub
+
     ''' <summary>Extract with only the document number tag (239) mapped copies an existing sales order or quote into the header and rows; importing the sheet posts it as a new document with the same lines.</summary>
     <Fact>
     Public Sub CopyOfAnExistingOrderPostsAsANewOrder()
