@@ -108,6 +108,7 @@ Public Class fieldExplorierClass
             ' Only read-write properties get a value. Read-only ones still get a row with an empty
             ' value.
             If prop.CanRead AndAlso prop.CanWrite Then
+                po = Nothing
                 po = prop.GetValue(rec, Nothing)
                 If IsNothing(po) Then
                 Else
