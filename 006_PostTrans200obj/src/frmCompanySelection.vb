@@ -15,6 +15,7 @@ Public Class frmCompanySelection
     End Sub
     Public Sub SelectCompany()
         Dim col As ListView.SelectedListViewItemCollection = Me.CompanyListView.SelectedItems
+        If col.Count = 0 Then Exit Sub
         Dim item As ListViewItem
         ' MultiSelect is off, so this runs at most once; subitems 0 to 2 follow the code, name and
         ' PATH columns.
