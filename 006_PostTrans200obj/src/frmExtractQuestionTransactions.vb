@@ -24,8 +24,9 @@ Public Class frmExtractQuestionTransactions
         Dim selectedFlg As Boolean = False
         Dim item As ListViewItem
 
-        ' MultiSelect is False, so this runs at most once; with no selection ret_Code keeps its
-        ' earlier value.
+        ' MultiSelect is False, so this runs at most once; with no selection ret_Code stays
+        ' empty.
+        ret_Code = ""
         For Each item In ListViewBox.SelectedItems
             ret_Code = item.SubItems(0).Text
             ret_Desc = item.SubItems(1).Text
@@ -47,6 +48,7 @@ Public Class frmExtractQuestionTransactions
             ret_CheckWritePriceListPrice = CheckWritePriceListPrice.Checked
 
             retOK = True
+            selectedFlg = True
 
         End If
 
@@ -82,7 +84,7 @@ Public Class frmExtractQuestionTransactions
         End If
 
 
-        If Not Selected() = True Then
+        If Selected() = True Then
             retOK = "#OK"
             Me.Hide()
         End If
