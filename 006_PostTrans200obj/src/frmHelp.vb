@@ -304,6 +304,7 @@ Public Class frmHelp
             ' There is no Exit For, so when IDs repeat the last matching row wins.
             If ID = selectedExample Then
                 LastSelectedFilename = ""
+                LastSelectedsheetname = ""
                 Dim notes As String = XmlNod.SelectSingleNode("Notes").InnerText
                 Dim filename As String = XmlNod.SelectSingleNode("Filename").InnerText
                 Dim sheetname As String = XmlNod.SelectSingleNode("Sheet").InnerText
@@ -361,12 +362,13 @@ Public Class frmHelp
 
             selectedHelp = ConvertStringToDouble(temp)
 
-            ' This returns before the final validity check, so ValidHelpSelected keeps the True
-            ' set when this row was inserted.
+            ' This returns before the final validity check, so ValidHelpSelected is set here
+            ' from the scanned page.
             If selectedHelp = -1 Then
                 Dim defaultWebPage As String
                 defaultWebPage = templateStructControl.scanForHelpWebPage(False)
                 LastSelectedURL = defaultWebPage
+                ValidHelpSelected = (LastSelectedURL <> "")
                 Exit Sub
             End If
 
