@@ -60,6 +60,7 @@ Public Class frmPrint
         If p.emailToaCC <> "" Then
             txtSmallHelp.Text = "CC to " & p.emailToaCC
         End If
+        txtSmallHelpText = txtSmallHelp.Text
 
         'Ok ... Fill up the listbox
         Dim d As Dictionary(Of String, emailList) = New Dictionary(Of String, emailList)
@@ -82,8 +83,8 @@ Public Class frmPrint
                     .email = email
                     .selected = True
                 End With
-                ' Dictionary.Add throws if the same address appears twice in EmailTO.
-                d.Add(email, e)
+                ' An address that appears twice in EmailTO is listed once.
+                If Not d.ContainsKey(email) Then d.Add(email, e)
             End If
             email = Globals.Tools.Text.ExtractCode(t, True, ",")
         Loop
@@ -155,7 +156,7 @@ Public Class frmPrint
 
             If TextManualEmail.Text <> "" Then
                 If recipientsString <> "" Then
-                    recipientsString = recipientsString & "," & TextManualEmail.Text
+                    recipientsString = recipientsString & TextManualEmail.Text
                 Else
                     recipientsString = TextManualEmail.Text
                 End If
@@ -189,8 +190,8 @@ Public Class frmPrint
 
     Public Sub ShowPleaseWait()
         If Globals.printingNotInitialised = False Then
-            ' Only the first call saves the current help text. Every later tick restores that
-            ' first saved text.
+            ' The help text is saved when the dialog is filled and again on the first call.
+            ' Every later tick restores that saved text.
             Globals.printingNotInitialised = True 'the 1st time through it's a timer
             txtSmallHelpText = txtSmallHelp.Text
             txtSmallHelp.Text = "Opening PostTrans Print Server please wait..."
