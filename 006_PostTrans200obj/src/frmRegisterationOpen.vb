@@ -24,12 +24,14 @@ Public Class frmRegisterationOpen
 
         Dim msg As String = ""
         ' Each assignment raises TextChanged and reruns ValidateStuff. The e-mail field also keeps
-        ' "@" and ".".
+        ' "@", ".", "-", "_" and "+".
         Me.InpCompany.Text = Globals.Tools.Text.ExtractChrsSpaceAndNumbers(Me.InpCompany.Text, "", "")
         Me.InpFirst.Text = Globals.Tools.Text.ExtractChrsSpaceAndNumbers(Me.InpFirst.Text, "", "")
         Me.InpSurname.Text = Globals.Tools.Text.ExtractChrsSpaceAndNumbers(Me.InpSurname.Text, "", "")
-        Me.InpEmail.Text = Globals.Tools.Text.ExtractChrsSpaceAndNumbers(Me.InpEmail.Text, "@.", "")
+        Me.InpEmail.Text = Globals.Tools.Text.ExtractChrsSpaceAndNumbers(Me.InpEmail.Text, "@.-_+", "")
         Me.InpPhone.Text = Globals.Tools.Text.ExtractChrsSpaceAndNumbers(Me.InpPhone.Text, "", "")
+
+        If Not Me.Button1.Enabled Then Exit Sub
 
         ' The form is hidden, not disposed, so the caller can still read the cleaned fields.
         Me.Hide()
