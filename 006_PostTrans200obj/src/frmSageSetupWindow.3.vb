@@ -256,7 +256,8 @@ Partial Public Class frmSageSetupWindow
 
             End Select
         Catch ex As Exception
-
+            Me.Show()
+            MsgBox(ex.Message, vbExclamation, ApplicationName)
         End Try
 
     End Sub
@@ -320,11 +321,11 @@ Partial Public Class frmSageSetupWindow
             If frmSetupTrackColumnMovement Then
                 FldText = Me.txtA67.Text
                 If FldText = "" Then
-                    ' Column mode keeps only the first character of the relative address, so "D7"
+                    ' Column mode keeps only the leading letters of the relative address, so "D7"
                     ' adds "D".
-                    Me.txtA67.Text = Strings.Left(Add, 1)
+                    Me.txtA67.Text = LeadingColumnLetters(Add)
                 Else
-                    Me.txtA67.Text = FldText & "," & Strings.Left(Add, 1)
+                    Me.txtA67.Text = FldText & "," & LeadingColumnLetters(Add)
                 End If
             End If
         End If
@@ -375,7 +376,7 @@ Partial Public Class frmSageSetupWindow
                 SetInhibitEvent(False)
                 Me.Button62.Text = "Stop"
                 ' The column path restarts from the active cell's column letter.
-                Me.txtA67.Text = Strings.Left(excelHelper.ActiveGetCellAddress, 1)
+                Me.txtA67.Text = LeadingColumnLetters(excelHelper.ActiveGetCellAddress)
 
 
             Else
@@ -481,18 +482,17 @@ Partial Public Class frmSageSetupWindow
     Private Sub Button12_Click(sender As Object, e As EventArgs) Handles Button12.Click
         Dim folderBrowserDialog1 As FolderBrowserDialog = New FolderBrowserDialog()
 
-        folderBrowserDialog1.ShowDialog()
-
-        ' The dialog result is not checked. Cancelling a new dialog leaves SelectedPath empty,
-        ' which blanks the box.
-        Me.txtA28.Text = folderBrowserDialog1.SelectedPath
+        ' The box is only changed when a folder is chosen; cancelling keeps the current path.
+        If folderBrowserDialog1.ShowDialog() = DialogResult.OK Then
+            Me.txtA28.Text = folderBrowserDialog1.SelectedPath
+        End If
     End Sub
     Private Sub Button13_Click(sender As Object, e As EventArgs) Handles Button13.Click
         Dim folderBrowserDialog1 As FolderBrowserDialog = New FolderBrowserDialog()
 
-        folderBrowserDialog1.ShowDialog()
-
-        Me.txtA30.Text = folderBrowserDialog1.SelectedPath
+        If folderBrowserDialog1.ShowDialog() = DialogResult.OK Then
+            Me.txtA30.Text = folderBrowserDialog1.SelectedPath
+        End If
 
     End Sub
 
@@ -544,14 +544,21 @@ Partial Public Class frmSageSetupWindow
             excelHelper.ActiveGetCellAddressRef(x, y)
             If ReturnOnlyColRef Then
                 excelHelper.ActiveSheetSelectCellRef(x, y + 1)
-                ' Only the first character of the address is kept as the column.
-                fieldText = Strings.Left(cell, 1)
+                ' Only the leading letters of the address are kept as the column.
+                fieldText = LeadingColumnLetters(cell)
             Else
                 excelHelper.ActiveSheetSelectCellRef(x + 1, y)
                 fieldText = cell
             End If
         End If
     End Sub
+    Private Function LeadingColumnLetters(address As String) As String
+        Dim i As Integer = 0
+        While i < address.Length AndAlso Char.IsLetter(address(i))
+            i += 1
+        End While
+        Return Strings.Left(address, i)
+    End Function
     Public Sub doRegText(showInMessage As Boolean)
 
         ' Always written to txtRegistration. The message box is shown only when showInMessage is
@@ -619,9 +626,9 @@ Partial Public Class frmSageSetupWindow
     Private Sub Button19_Click(sender As Object, e As EventArgs) Handles Button19.Click
         Dim folderBrowserDialog1 As FolderBrowserDialog = New FolderBrowserDialog()
 
-        folderBrowserDialog1.ShowDialog()
-
-        Me.InpRegisterPath.Text = folderBrowserDialog1.SelectedPath
+        If folderBrowserDialog1.ShowDialog() = DialogResult.OK Then
+            Me.InpRegisterPath.Text = folderBrowserDialog1.SelectedPath
+        End If
     End Sub
 
     Private Sub LockDesignToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LockDesignToolStripMenuItem.Click
