@@ -21,6 +21,7 @@ Partial Public Class frmSageSetupWindow
             If Not Me.Visible Then MyBase.Show()
 
         Catch ex As Exception
+            If Not Me.Visible Then MyBase.Show()
         End Try
     End Sub
 
