@@ -145,7 +145,7 @@ Public Class frmShowLedger
 
             coord.SingleCustomer = cust
             ' The Show O/S checkbox drives ShowCompleted here.
-            coord.ShowCompleted = CheckOS.Checked
+            coord.ShowCompleted = Not CheckOS.Checked
             coord.DoArchived = False
             coord.Populate()
 

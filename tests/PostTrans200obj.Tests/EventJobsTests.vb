@@ -159,6 +159,34 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Double-click on the account header cell, then the ledger window's Orders tab with "Show O/S" ticked as it opens: the customer's live order is listed, its completed one is not.</summary>
+    <Fact>
+    Public Sub TheLedgerOrdersTabShowsOnlyOutstandingOrders()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            Dim nos As New List(Of Long)
+            For Each s In {Sage.Accounting.OrderProcessing.DocumentStatusEnum.Live, Sage.Accounting.OrderProcessing.DocumentStatusEnum.Complete}
+                Dim order As New Sage.Accounting.SOP.SOPOrder With {.Customer = (New Sage.Accounting.SalesLedger.Customers)("ABC001"), .DocumentStatus = s}
+                order.Update()
+                nos.Add(CLng(order.DocumentNo))
+            Next
+            Dim shown As New List(Of Long)
+            Using t = SheetJobsTests.WhenShown("frmShowLedger", Sub(f)
+                                                                   SheetJobsTests.Ctl(Of TabControl)(f, "TabControl1").SelectedIndex = 1
+                                                                   Pump(5)
+                                                                   shown.AddRange(SheetJobsTests.Ctl(Of ListView)(f, "SOheadersListView").Items.Cast(Of ListViewItem)().Select(Function(i) CLng(Val(i.Text))))
+                                                                   f.Close()
+                                                               End Sub), d As New DialogAnswers("OK")
+                EngineHost.App.DoubleClickCell("C4")
+                Pump(40)
+            End Using
+            Assert.Contains(nos(0), shown)
+            Assert.DoesNotContain(nos(1), shown)
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ''' <summary>Double-click on a stock code in a line: the stock level window shows the item's warehouses.</summary>
     <Fact>
     Public Sub DoubleClickOnAStockLineShowsItsLevels()
