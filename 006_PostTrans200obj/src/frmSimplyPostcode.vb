@@ -22,10 +22,12 @@ Public Class frmSimplyPostcode
 
     Dim PostcodeSearch As New zSimplyPostcode
 
+    Dim LastSearched As String = ""
+
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        ' Button1 is the Accept button, so Enter lands here; with no results yet it always
-        ' searches.
-        If ListBox1.Items.Count = 0 Then ' We need to search the postcode
+        ' Button1 is the Accept button, so Enter lands here; with no results yet, or a postcode not
+        ' yet searched, it always searches.
+        If ListBox1.Items.Count = 0 Or Me.InpPostcode.Text <> LastSearched Then ' We need to search the postcode
             search()
             Exit Sub
         End If
@@ -66,6 +68,7 @@ Public Class frmSimplyPostcode
     Sub search()
         ' Cleared first so results from an earlier postcode are not kept.
         ListBox1.Items.Clear()
+        LastSearched = Me.InpPostcode.Text
         With PostcodeSearch
             If .GetFullAddressToList(DataKey, Me.InpPostcode.Text, ListBox1) Then
                 LinkTOBuyMore.Visible = True
@@ -99,6 +102,8 @@ Public Class frmSimplyPostcode
 
             Else
                 MsgBox(.General_credits_display_text & ControlChars.NewLine & .General_errormessage, MsgBoxStyle.Critical, ApplicationName)
+                Me.Text = "Simply Postcode Lookup : " & .General_credits_display_text
+                Exit Sub
             End If
         End With
 
@@ -113,7 +118,7 @@ Public Class frmSimplyPostcode
     Private Sub InpPostcode_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles InpPostcode.LostFocus
         ' Searches on leaving the box only from six characters up, so "AB1 2CD" at 7 searches but
         ' "AB1 2" at 5 does not.
-        If Len(InpPostcode.Text) > 5 Then search()
+        If Len(InpPostcode.Text) > 5 And InpPostcode.Text <> LastSearched And Not ((MouseButtons And System.Windows.Forms.MouseButtons.Left) = System.Windows.Forms.MouseButtons.Left And Button1.ClientRectangle.Contains(Button1.PointToClient(MousePosition))) Then search()
 
 
     End Sub
