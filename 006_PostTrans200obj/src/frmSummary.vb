@@ -39,10 +39,10 @@ Public Class frmSummary
     End Sub
 
     Private Sub ButtonMinus_Click(sender As Object, e As EventArgs) Handles ButtonMinus.Click
-        If grossAmnountForAdjustment < (grossAmnountForAdjustmentOriginalValue - Globals.grossAmnountForAdjustmentLimit) Then
+        If Math.Round(grossAmnountForAdjustment, 2) <= Math.Round(grossAmnountForAdjustmentOriginalValue - Globals.grossAmnountForAdjustmentLimit, 2) Then
             MsgBox("The maximum you are allowed to adjust is " & Globals.grossAmnountForAdjustmentLimit & " peance", MsgBoxStyle.Critical, Globals.ApplicationName)
         Else
-            grossAmnountForAdjustment = grossAmnountForAdjustment - 0.01
+            grossAmnountForAdjustment = Math.Round(grossAmnountForAdjustment - 0.01, 2)
             updateGrossAmnountForAdjustmentTxt()
         End If
     End Sub
@@ -51,15 +51,15 @@ Public Class frmSummary
     ''' Public so the caller can fill the label after setting the amount fields.
     ''' </summary>
     Public Sub updateGrossAmnountForAdjustmentTxt()
-        ' The Double is appended with default formatting, not rounded to two decimals.
+        ' The Double is appended with default formatting, so 12.30 shows as 12.3.
         LabelGross.Text = grossAmnountForAdjustmentTxt & grossAmnountForAdjustment
     End Sub
 
     Private Sub ButtonPlus_Click(sender As Object, e As EventArgs) Handles ButtonPlus.Click
-        If grossAmnountForAdjustment > (grossAmnountForAdjustmentOriginalValue + Globals.grossAmnountForAdjustmentLimit) Then
+        If Math.Round(grossAmnountForAdjustment, 2) >= Math.Round(grossAmnountForAdjustmentOriginalValue + Globals.grossAmnountForAdjustmentLimit, 2) Then
             MsgBox("The maximum you are allowed to adjust is " & Globals.grossAmnountForAdjustmentLimit & " peance", MsgBoxStyle.Critical, Globals.ApplicationName)
         Else
-            grossAmnountForAdjustment = grossAmnountForAdjustment + 0.01
+            grossAmnountForAdjustment = Math.Round(grossAmnountForAdjustment + 0.01, 2)
             updateGrossAmnountForAdjustmentTxt()
         End If
     End Sub
