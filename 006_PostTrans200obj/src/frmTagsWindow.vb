@@ -749,11 +749,13 @@ Public Class frmTagsWindow
 
     Private Sub CheckSetValue_CheckedChanged(sender As Object, e As EventArgs) Handles CheckSetValue.CheckedChanged
         If inhibitOptionEvents Then Exit Sub
+        inhibitOptionEvents = True
         Me.CheckBlank.Checked = False
         Me.TextBoxSetValue.Text = ""
         Me.TextBoxSetValue.Enabled = True
         Me.ButtonSetValue.Enabled = True
         Me.CheckSetFormula.Checked = False
+        inhibitOptionEvents = False
         Try
             Dim row1 As Long = 0
             Dim col1 As Long = 0
@@ -781,7 +783,8 @@ Public Class frmTagsWindow
     End Sub
 
     ''' <summary>
-    ''' Set only by UpdateCellProperties. Every option handler tests it first.
+    ''' Set by UpdateCellProperties, and briefly by the Set to Value and Set to Formula handlers
+    ''' while they untick the other options. Every option handler tests it first.
     ''' </summary>
     Private inhibitOptionEvents As Boolean = False
 
@@ -807,11 +810,13 @@ Public Class frmTagsWindow
 
     Private Sub CheckSetFormula_CheckedChanged(sender As Object, e As EventArgs) Handles CheckSetFormula.CheckedChanged
         If inhibitOptionEvents Then Exit Sub
+        inhibitOptionEvents = True
         Me.CheckBlank.Checked = False
         Me.CheckSetValue.Checked = False
         Me.TextBoxSetValue.Text = ""
         Me.TextBoxSetValue.Enabled = True
         Me.ButtonSetValue.Enabled = True
+        inhibitOptionEvents = False
     End Sub
 
     Private Sub CheckBoxDontTrim_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBoxDontTrim.CheckedChanged
