@@ -79,6 +79,8 @@ Public Class getTransFromList
         invcs.Query.Filters.Add(New Sage.ObjectStore.Filter("DocumentNo", DocNo))
         invcs.Find()
 
+        If invcs.Count = 0 Then Exit Sub
+
         ' Only the first document matching the number is logged. Any later match is ignored.
         Dim invc As Sage.Accounting.SOP.SOPInvoiceCredit = invcs.First
 
