@@ -46,8 +46,8 @@ Public Class getTransFromListToStructure
         transLines = New Dictionary(Of Long, transLinesObjEdit) ' clear array for next transaction
 
 
-        LastErrorPosition2 = "Reading " & prefix & codeParts(0) & codeParts(1)
-        frm.Text = "Reading Transaction " & prefix & codeParts(0) & codeParts(1)
+        LastErrorPosition2 = "Reading " & prefix & codeParts(1)
+        frm.Text = "Reading Transaction " & prefix & codeParts(1)
         ' Pro formas and quotes share the sales order reader. Invoices and credits share the
         ' invoice reader, which works out line types from the line data.
         Select Case prefix
