@@ -139,6 +139,7 @@ Public Class importEditTransaction
                         ' A failed header or line jumps past the save and the summary, so no edits
                         ' from this run are saved, but usage is still recorded.
                         If Not importEditTranClass.ImportHeader(transactionStatus, groupName, errorMsg) Then
+                            windowManager.frmStatusClose()
                             GoTo endProcessing
                         End If
                         SaveNeeded = True
@@ -147,7 +148,10 @@ Public Class importEditTransaction
                     If templateStructure.RowCRCCheck(1) Then
 
 
-                        If Not importEditTranClass.ImportLine(transactionStatus, groupName, errorMsg) Then GoTo endProcessing
+                        If Not importEditTranClass.ImportLine(transactionStatus, groupName, errorMsg) Then
+                            windowManager.frmStatusClose()
+                            GoTo endProcessing
+                        End If
                         SaveNeeded = True
                         lastUpdateMsg += 1
 

@@ -177,6 +177,19 @@ Public Class Transaction2Tests
         Assert.Equal("Widget/2;Carriage/1", Lines(Doc("SO", x.DocNo)))
     End Sub
 
+    ''' <summary>An edited header with a date out of range is refused with the code's message: the status window is closed and the failing cell stays selected.</summary>
+    <Fact>
+    Public Sub EditWithAnInvalidHeaderDateClosesTheStatusWindow()
+        Dim x = ExtractedOrder("SO")
+        x.Sheet.Cells(30, 11).Value = Date.Today.AddYears(-30)
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "j15e_" & Guid.NewGuid().ToString("N") & ".xls")
+        x.Book.SaveAs(file)
+        Dim r = TransactionTests.Import(file, "OK")
+        Assert.Contains(r.Seen, Function(s) s.Contains("Date INVALID in column K"))
+        Assert.Equal("", windowManager.frmStatusGetTxt())
+        Assert.Equal("K30", EngineHost.App.ActiveCell.Address(False, False))
+    End Sub
+
     ''' <summary>Only one of the two edit tags mapped: the import and the extract refuse with the code's message, and nothing is posted.</summary>
     <Fact>
     Public Sub OnlyOneOfTheEditTagsMappedIsRefused()
