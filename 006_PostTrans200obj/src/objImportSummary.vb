@@ -143,7 +143,7 @@ Public Class ImportTransSummaryProjAdj
         html.TableHeader(Title, Debit, Credit, Qty, TaxCode)
 
         For Each line As KeyValuePair(Of String, recordCrDb) In summaryList
-            html.TableRow(" &nbsp;&nbsp;&nbsp;&nbsp; " & line.Key, Format(line.Value.Db, PriceMask), Format(line.Value.Cr, PriceMask), Format(line.Value.Qty, PriceMask), line.Value.TLTaxCode)
+            html.TableRow(" &nbsp;&nbsp;&nbsp;&nbsp; " & line.Key, Format(line.Value.Db, PriceMask), Format(line.Value.Cr, PriceMask), Format(line.Value.Qty, QtyMask), line.Value.TLTaxCode)
         Next
 
         html.TableEnd()
