@@ -23,7 +23,7 @@ Public Class SageLine200bins
     End Function
     ''' <summary>
     ''' Matches item key, location Name and bin name, and uses only the first result. The ByRef
-    ''' outputs are zeroed when nothing matches. On an exception they keep whatever was already set.
+    ''' outputs are zeroed when nothing matches. An exception while reading the bin is passed on to the caller.
     ''' </summary>
     Public Function getObjByCode(stockItemDbKey As Long, LocationCode As String, BinCode As String, ByRef InStockLevel As Double, ByRef FreeStockLevel As Double, ByRef LastCost As Decimal) As Sage.Accounting.Stock.BinItem
         ' An empty bin code looks up the bin named "Unspecified".
@@ -55,7 +55,7 @@ Public Class SageLine200bins
                     Return Nothing
                 End If
             Catch ex As Exception
-                Return Nothing
+                Throw
             End Try
         Else
             InStockLevel = 0
