@@ -30,13 +30,13 @@ Public Class zDbStuff
         Else
             Server_type = zServerType.MSSQL
         End If
-        If runningOnDevMachine Then silentErrors = False ' always show errors if dev machine
         ConnectionString = _ConnectionString
         silentErrors = _silentErrors
+        If runningOnDevMachine Then silentErrors = False ' always show errors if dev machine
     End Sub
 
     Private Shared Function SqlNumber(value As Object) As String
-        If IsNothing(value) OrElse IsDBNull(value) Then Return ""
+        If IsNothing(value) OrElse IsDBNull(value) Then Return "Null"
         Return Convert.ToDecimal(value, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
 
@@ -402,7 +402,7 @@ Public Class zDbStuff
 
                 myCommand = objConnection.CreateCommand
                 myCommand.CommandText = SQL
-                myCommand.BeginExecuteNonQuery()
+                ExecuteSQL_ForMSSQL = myCommand.EndExecuteNonQuery(myCommand.BeginExecuteNonQuery())
             End If
         Catch myException As Data.SqlClient.SqlException
             ' Handle any errors that may have occurred.
@@ -410,7 +410,7 @@ Public Class zDbStuff
             Dim errStr = ""
             For i = 0 To myException.Errors.Count - 1
                 Dim myError As Data.SqlClient.SqlError = myException.Errors(i)
-                errStr = "Message = " & myError.Message + vbCrLf
+                errStr = errStr + "Message = " & myError.Message + vbCrLf
                 errStr = errStr + "Source = " & myError.Source + vbCrLf
             Next i
             Tools.logs.LogErrorMessage(LastErrorPosition + vbTab + LastErrorPosition2, errStr + vbTab + SQL.ToString)
@@ -418,7 +418,8 @@ Public Class zDbStuff
             Else
                 MsgBox(LastErrorPosition + vbCrLf + LastErrorPosition2 + vbCrLf + errStr + vbCrLf + SQL.ToString)
             End If
-            tran.Rollback()
+            ErrorDesc = errStr + vbTab + SQL.ToString
+            If tran IsNot Nothing Then tran.Rollback()
         Catch e As Exception
             Tools.logs.LogErrorMessage(LastErrorPosition + vbTab + LastErrorPosition2, e.Message + vbTab + SQL.ToString)
             If silentErrors Then
@@ -426,7 +427,7 @@ Public Class zDbStuff
                 MsgBox(LastErrorPosition + vbCrLf + LastErrorPosition2 + vbCrLf + e.Message + vbCrLf + SQL.ToString)
             End If
             ErrorDesc = e.Message + vbTab + SQL.ToString
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
         Finally
             objConnection.Close()
         End Try
@@ -705,29 +706,35 @@ Public Class zDbStuff
         If (Server_type = zServerType.MSSQL) Then
             Dim objConnection As New Data.SqlClient.SqlConnection(ConnectionString)
             objConnection.Open()
-            Dim SqlCommand As New Data.SqlClient.SqlCommand(SQL, objConnection)
-            Dim dr As Data.SqlClient.SqlDataReader = SqlCommand.ExecuteReader
-            LookupFieldValueByID = Nothing
-            If dr.Read Then
-                If IsDBNull(dr(FieldNameToGetValueFrom)) = False Then
-                    LookupFieldValueByID = dr(FieldNameToGetValueFrom)
+            Try
+                Dim SqlCommand As New Data.SqlClient.SqlCommand(SQL, objConnection)
+                Dim dr As Data.SqlClient.SqlDataReader = SqlCommand.ExecuteReader
+                LookupFieldValueByID = Nothing
+                If dr.Read Then
+                    If IsDBNull(dr(FieldNameToGetValueFrom)) = False Then
+                        LookupFieldValueByID = dr(FieldNameToGetValueFrom)
+                    End If
                 End If
-            End If
-            dr.Close()
-            objConnection.Close()
+                dr.Close()
+            Finally
+                objConnection.Close()
+            End Try
         Else
             Dim objConnection As New Data.OleDb.OleDbConnection(ConnectionString)
             objConnection.Open()
-            Dim SqlCommand As New Data.OleDb.OleDbCommand(SQL, objConnection)
-            Dim dr As Data.OleDb.OleDbDataReader = SqlCommand.ExecuteReader
-            LookupFieldValueByID = Nothing
-            If dr.Read Then
-                If IsDBNull(dr(FieldNameToGetValueFrom)) = False Then
-                    LookupFieldValueByID = dr(FieldNameToGetValueFrom)
+            Try
+                Dim SqlCommand As New Data.OleDb.OleDbCommand(SQL, objConnection)
+                Dim dr As Data.OleDb.OleDbDataReader = SqlCommand.ExecuteReader
+                LookupFieldValueByID = Nothing
+                If dr.Read Then
+                    If IsDBNull(dr(FieldNameToGetValueFrom)) = False Then
+                        LookupFieldValueByID = dr(FieldNameToGetValueFrom)
+                    End If
                 End If
-            End If
-            dr.Close()
-            objConnection.Close()
+                dr.Close()
+            Finally
+                objConnection.Close()
+            End Try
         End If
     End Function
     Public Class zTableDef
@@ -757,9 +764,9 @@ Public Class zDbStuff
             Else
                 Server_type = zServerType.MSSQL
             End If
-            If runningOnDevMachine Then silentErrors = False ' always show errors if dev machine
             ConnectionString = _ConnectionString
             silentErrors = _silentErrors
+            If runningOnDevMachine Then silentErrors = False ' always show errors if dev machine
         End Sub
 
         Public Function valueGetSet(FieldName As String, ByRef valueToSet As Object, setFlag As Boolean) As Boolean
@@ -1082,6 +1089,18 @@ Public Class zDbStuff
                             thisField.contents = dr(thisField.name)
                         Case zColumnType.ctInteger, zColumnType.ctDouble
                             thisField.contents = dr(thisField.name)
+                        Case zColumnType.ctDateAndTime, zColumnType.ctDateAndTimeNull
+                            If IsDBNull(dr(thisField.name)) Then
+                                thisField.contents = Nothing
+                            Else
+                                thisField.contents = dr(thisField.name)
+                            End If
+                        Case zColumnType.ctDate, zColumnType.ctDateNull
+                            If IsDBNull(dr(thisField.name)) Then
+                                thisField.contents = DateSerial(1900, 1, 1)
+                            Else
+                                thisField.contents = dr(thisField.name)
+                            End If
                     End Select
                     thisField = Nothing
                 Next
@@ -1147,19 +1166,21 @@ Public Class zDbStuff
                 objConnection.Open()
                 Dim SqlCommand As New Data.OleDb.OleDbCommand(SQL, objConnection)
                 Dim dr As Data.OleDb.OleDbDataReader = SqlCommand.ExecuteReader
-                If dr.Read Then
+                dr.Close()
+                If dr.RecordsAffected > 0 Then
                     delete = True
                 End If
-                dr.Close()
+                objConnection.Close()
             Else
                 Dim objConnection As New Data.SqlClient.SqlConnection(ConnectionString)
                 objConnection.Open()
                 Dim SqlCommand As New Data.SqlClient.SqlCommand(SQL, objConnection)
                 Dim dr As Data.SqlClient.SqlDataReader = SqlCommand.ExecuteReader
-                If dr.Read Then
+                dr.Close()
+                If dr.RecordsAffected > 0 Then
                     delete = True
                 End If
-                dr.Close()
+                objConnection.Close()
             End If
 
             Return delete
@@ -1186,6 +1207,7 @@ Public Class zDbStuff
                 doesRecordExist_OLEdB = True
             End If
             dr.Close()
+            objConnection.Close()
         End Function
         Private Function doesRecordExist_SQLdB(id As Object) As Object
             doesRecordExist_SQLdB = False
@@ -1200,6 +1222,7 @@ Public Class zDbStuff
                 doesRecordExist_SQLdB = True
             End If
             dr.Close()
+            objConnection.Close()
         End Function
 
         Public Function save(ByRef id As Object, insertRecord As Boolean, ByRef ErrorDesc As String) As Boolean
