@@ -379,7 +379,7 @@ Partial Public Class zExcel
                     v = TryCast(rng(r, ColNumberToScan), Excel.Range).Text
                     If extractCodeFlg = True Then v = Tools.Text.ExtractCode(v, False, ",")
                 End While
-                If r <> currentRow Then BottomRow = r + 1
+                If r <> currentRow Then BottomRow = If(v = valueToScan, r, r + 1)
 
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(ws)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(rng)
@@ -493,17 +493,19 @@ Partial Public Class zExcel
                 While Not ((v <> valueToScan) Or (v2 <> valueToScan2))
                     r = r + 1
                     v = TryCast(rng(r, ColNumberToScan), Excel.Range).Text
+                    v2 = TryCast(rng(r, ColNumberToScan2), Excel.Range).Text
                 End While
                 If r <> currentRow Then TopRow = r - 1
 
                 r = currentRow
                 v = TryCast(rng(r, ColNumberToScan), Excel.Range).Text
                 v2 = TryCast(rng(r, ColNumberToScan2), Excel.Range).Text
-                While Not (((v <> valueToScan) Or (v2 <> valueToScan2)) And (r > 0))
+                While Not ((v <> valueToScan) Or (v2 <> valueToScan2) Or (r = 1))
                     r = r - 1
                     v = TryCast(rng(r, ColNumberToScan), Excel.Range).Text
+                    v2 = TryCast(rng(r, ColNumberToScan2), Excel.Range).Text
                 End While
-                If r <> currentRow Then BottomRow = r + 1
+                If r <> currentRow Then BottomRow = If(v = valueToScan And v2 = valueToScan2, r, r + 1)
 
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(ws)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(rng)
@@ -1971,7 +1973,7 @@ Found:
         ExcelApp.Workbooks.Add()
     End Sub
     ''' <summary>
-    ''' Reports locked when writing A1's text back to A1 raises. It starts as True, so any failure
+    ''' Reports locked when writing A1's formula back to A1 raises. It starts as True, so any failure
     ''' counts as locked.
     ''' </summary>
     Public Function FuncIsSheetLocked() As Boolean
@@ -1979,7 +1981,7 @@ Found:
 
         FuncIsSheetLocked = True
         Try
-            cellValue = ActiveSheetGetCellTextByRange("A1")
+            cellValue = ActiveSheetGetCellFormulaByRange("A1")
             ActiveSheetSetCellTextRange("A1", cellValue)
             FuncIsSheetLocked = False
         Catch ex As Exception
