@@ -411,7 +411,7 @@ Public Class zHeaderMappings
 
     Function OverideHeaderValue(CellValue As Object, TagID As Long, Optional addToExistingValue As Boolean = False) As Boolean
         If headerCells.ContainsKey(TagID) Then
-            If CellValue <> "" Then
+            If CStr(CellValue) <> "" Then
                 If addToExistingValue = True Then
                     ' With numbers this sums, so 10 += 5 gives 15. With two strings VB's + joins
                     ' them. A blank CellValue leaves the stored value as it is.
