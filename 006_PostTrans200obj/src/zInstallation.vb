@@ -67,7 +67,7 @@ Public Class zInstallation
                     repoChangeFlag = True
                     SetupWindowText = "Repository Directory =" & settings.CommonNetworkPath
                 Else
-                    SetupWindowText = "Repository Directory =" & settings.CommonNetworkPath & " NOT VISIBLE"
+                    SetupWindowText = "Repository Directory =" & NewCommonNetworkPath & " NOT VISIBLE"
                 End If
             End If
             LastErrorPosition2 = "setCommonNetworkPath changed2"
