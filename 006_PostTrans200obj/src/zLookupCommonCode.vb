@@ -199,6 +199,7 @@ Public Class zLookupCommonCode
 
         ' A single match is returned straight away without showing the dialog.
         If CountOk = 1 Then
+            frmDisplayList.Dispose()
             If andReturnCommaName Then
                 ' This "code, description" form is the same one GetCodeDescriptionIfNeedBe builds.
                 DisplayList = firstOkCode & ", " & firstOkDesc
@@ -208,9 +209,9 @@ Public Class zLookupCommonCode
         Else
             If CountOk > 0 Then
                 If ShowCodeOnlyInListBox Then
-                    ' Replace removes every "1", not just the marker, so "1Bank 1" becomes "Bank
-                    ' ".
-                    frmDisplayList.Text = Replace(headline, "1", "")
+                    ' Only the leading marker is removed, so "1Bank 1" becomes "Bank
+                    ' 1".
+                    frmDisplayList.Text = Mid(headline, 2)
                     If SingleColumnList Then
                         frmDisplayList.Text = Replace(headline, "!", "")
                         frmDisplayList.SetColWidth(0, "Value", 2500)
@@ -232,9 +233,11 @@ Public Class zLookupCommonCode
                     Else
                         DisplayList = firstOkCode
                     End If
+                    frmDisplayList.Dispose()
                     Exit Function
                 End If
             End If
+            frmDisplayList.Dispose()
             frmDisplayList = Nothing
         End If
 
@@ -310,6 +313,7 @@ Public Class zLookupCommonCode
         Loop
 
         If CountOk = 1 Then
+            frmDisplayList.Dispose()
             DisplaySimpleList = firstOkCode
         Else
             If CountOk > 0 Then
@@ -317,15 +321,15 @@ Public Class zLookupCommonCode
                 frmDisplayList.SetColWidth(0, "Value", 2500)
                 frmDisplayList.SetColWidth(1, "Description", 0)
 
-                frmDisplayList.Text = headline
-
                 Dim ret = frmDisplayList.ShowDialog()
                 If frmDisplayList.retOk Then
                     firstOkCode = frmDisplayList.ret_Code
                     DisplaySimpleList = firstOkCode
+                    frmDisplayList.Dispose()
                     Exit Function
                 End If
             End If
+            frmDisplayList.Dispose()
             frmDisplayList = Nothing
         End If
 
