@@ -185,6 +185,7 @@ Public Class SageLine200Labour
                 End If
             End If
 
+            frmDisplayList2Col.Dispose()
             frmDisplayList2Col = Nothing
         End If
 
@@ -229,6 +230,7 @@ Public Class SageLine200reasons
                 Return True
             End If
         Catch ex As Exception
+            Throw
         End Try
 
         Return False
@@ -347,6 +349,7 @@ Public Class SageLine200reasons
                 End If
             End If
 
+            frmDisplayList2Col.Dispose()
             frmDisplayList2Col = Nothing
         End If
 
