@@ -318,6 +318,7 @@ Public Class zSage200CreateExampleTempalate
             .ShowDialog()
 
         End With
+        f.Dispose()
         f = Nothing
 
     End Sub
@@ -344,13 +345,13 @@ Public Class zSage200CreateExampleTempalate
             Select Case FormatAsDate
                 Case dataType.tNone
                 Case dataType.tCurrency, dataType.tDouble
-                    excelHelper.ActiveSheetCellFormatNumber(LabelCol & row, "#,##0.00")
+                    excelHelper.ActiveSheetCellFormatNumber(DataCol & row, "#,##0.00")
                 Case dataType.tInteger
-                    excelHelper.ActiveSheetCellFormatNumber(LabelCol & row, "#,##0")
+                    excelHelper.ActiveSheetCellFormatNumber(DataCol & row, "#,##0")
                 Case dataType.tDate
-                    excelHelper.ActiveSheetCellFormatNumber(LabelCol & row, "dd MMM yyyy")
+                    excelHelper.ActiveSheetCellFormatNumber(DataCol & row, "dd MMM yyyy")
                 Case Else
-                    excelHelper.ActiveSheetCellFormatNumber(LabelCol & row, "@")
+                    excelHelper.ActiveSheetCellFormatNumber(DataCol & row, "@")
             End Select
 
             excelHelper.ActiveSheetSetCellTFormulaRange(DataCol & row, Formula)
