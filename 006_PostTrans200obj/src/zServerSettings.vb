@@ -94,6 +94,10 @@ Public Class zServerSettings
         Dim XTypeCode As String = Trim(FieldsToProces(2))
         LogAdd("   Line:" & line)
         If UCase(TypeCode) = UCase(XTypeCode) Then
+            If UBound(FieldsToProces) < 11 Then
+                LogAddError("ERROR: EDIT line has too few fields")
+                Return Nothing
+            End If
             Dim FieldName As String = Trim(FieldsToProces(3))
             Dim dataTypeText As String = Trim(FieldsToProces(4))
             ' Val reads the leading number, e.g. "12abc" gives 12 and a blank gives 0.
