@@ -357,6 +357,7 @@ Public Class zSettings
                         what = ""
 
                     Else
+                        what = filepath & "\" & ApplicationName
                         tools.Registry.SaveLocalUser("Software\" & settingsInRegistery & "\Settings", "WorkingDirectory", what)
                         tools.logs.debugPrintLine("initialise", "Found WorkingDirectory=" & what & " using  GetFolderPath(SpecialFolder.LocalApplicationData)", "", "", "", "", "", "", "", "", "", 1024000)
                     End If
@@ -609,10 +610,10 @@ Public Class zSettings
         Dim svn2 As String = tools.Text.ExtractCode(versionInfo2, True, ".")
 
         ' Both sides are strings, so this is a text comparison, not a numeric one. For example, a
-        ' running version of 4.5.12 gives "4005012" and a file version of 4.5.3 gives "4005003",
+        ' running version of 4.5.12 gives "004005012" and a file version of 4.5.3 gives "004005003",
         ' so the result is True. It is True only when the running assembly's version sorts above
         ' the file's version.
-        If (Major1 & Format(ConvertStringToDouble(minor1), "000") & Format(ConvertStringToDouble(svn1), "000")) > (Major2 & Format(ConvertStringToDouble(minor2), "000") & Format(ConvertStringToDouble(svn2), "000")) Then IsNewVersionOfFile = True
+        If (Format(ConvertStringToDouble(Major1), "000") & Format(ConvertStringToDouble(minor1), "000") & Format(ConvertStringToDouble(svn1), "000")) > (Format(ConvertStringToDouble(Major2), "000") & Format(ConvertStringToDouble(minor2), "000") & Format(ConvertStringToDouble(svn2), "000")) Then IsNewVersionOfFile = True
 
     End Function
 
