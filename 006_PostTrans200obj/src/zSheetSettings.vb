@@ -49,7 +49,8 @@ Partial Public Class zSheetSettings
         'if the opened workbook changes the cache should be reloaded.
 
         CheckIfWorkbookHasChanged = False
-        If Last_GetSettingByRef <> excelHelper.WorkbookGetFullPath Then
+        If SelectionChanged_LastWorkBook <> excelHelper.WorkbookGetFullPath Then
+            SelectionChanged_LastWorkBook = excelHelper.WorkbookGetFullPath
             CacheLoad()
             CheckIfWorkbookHasChanged = True
         End If
@@ -194,6 +195,9 @@ Partial Public Class zSheetSettings
 
         Dim Col As Long = 0, Row As Long = 0
         excelHelper.FuncGetColRowFromRange(Range, Col, Row)
+        If IsNothing(SettingsSheetContents) Then
+            CacheLoad()
+        End If
         If SettingsSheetContents(Col, Row) <> "" Then
             GetSettingDoesExistByRange = True
         End If
