@@ -382,7 +382,7 @@ mustReadTxExit:
                     GoTo mustLoadExit
                 End If
             Else
-                Last_A1CellValue = Current_A1CellValue
+                Last_A1CellValue = ""
             End If
 
             LastErrorPosition2 = "StructureControl.LoadStructure stage 8"
@@ -650,9 +650,9 @@ mustLoadExit:
 
             If CompCode <> acc.sysSettings.CompCode Then
                 success = acc.ChangeCompany(CompCode, accountsError) 'allowbale to use call as I will not be pulling data from WH account
+            Else
+                success = True
             End If
-
-            success = True
         End If
 
         Return success
@@ -781,7 +781,7 @@ mustLoadExit:
         ' Any COM error skips that line and carries on.
         On Error Resume Next
 
-        scanForHelpWebPage = False
+        scanForHelpWebPage = ""
         If templateStructure.PostTrans_TagRow = 0 Then
             Exit Function
         End If
@@ -793,7 +793,7 @@ mustLoadExit:
         Dim wks As Excel._Worksheet = CType(excelHelper.ActiveWindow.ActiveSheet, Excel._Worksheet)
         Dim cellRange As String = "A1:Z" & CStr(templateStructure.PostTrans_TagRow)
 
-        Dim myRange As Excel.Worksheet = wks.Range(cellRange, Globals.ExcelMissingInterop).Worksheet
+        Dim myRange As Excel.Range = wks.Range(cellRange, Globals.ExcelMissingInterop)
 
         Dim myLink As Excel.Hyperlink = Nothing
         Dim Col As Long = 0
