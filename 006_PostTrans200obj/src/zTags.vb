@@ -70,17 +70,25 @@ Public Class zTags
         Me.sortColumnBeforeImport2 = 0
         Me.sortColumnBeforeImport3 = 0
 
-        ' Only bands 1 and 2 are zeroed here. Bands 3 to 5 keep whatever the previous load left in
-        ' them.
+        ' All five bands are zeroed here before the file is read.
         Me.userDefineTagBandStart(1) = 0
         Me.userDefineTagBandStart(2) = 0
+        Me.userDefineTagBandStart(3) = 0
+        Me.userDefineTagBandStart(4) = 0
+        Me.userDefineTagBandStart(5) = 0
         Me.userDefineTagBandEnd(1) = 0
         Me.userDefineTagBandEnd(2) = 0
+        Me.userDefineTagBandEnd(3) = 0
+        Me.userDefineTagBandEnd(4) = 0
+        Me.userDefineTagBandEnd(5) = 0
 
-        ' PrimaryKeyID is reset here, but PrimaryKeyName, EOFTagNumberID, EOFSQLName and
-        ' EOFTagNumberDataType are not. A file without those flags leaves the previous load's
-        ' values in place.
+        ' PrimaryKeyID, PrimaryKeyName, EOFTagNumberID, EOFSQLName and EOFTagNumberDataType are
+        ' reset here. A file without those flags leaves them empty.
         Me.PrimaryKeyID = 0
+        Me.PrimaryKeyName = ""
+        Me.EOFTagNumberID = 0
+        Me.EOFSQLName = ""
+        Me.EOFTagNumberDataType = ""
         Dim modifierIsDown As Boolean = My.Computer.Keyboard.CtrlKeyDown
 
 
@@ -356,7 +364,7 @@ Public Class zTags
                         ' ColumnsSOrt has code 0, not the code of the tag read before it.
                         Dim lineCellSort As Long = 0
                         lineCellSort = Val(nodeElement.SelectSingleNode("ColumnsSOrt").InnerText)
-                        If lineCellSort > 0 Then
+                        If lineCellSort <> 0 Then
                             If lineCellSort = 1 Then sortColumnAfterExtract1 = lineTagNo
                             If lineCellSort = 2 Then sortColumnAfterExtract2 = lineTagNo
                             If lineCellSort = 3 Then sortColumnAfterExtract3 = lineTagNo
@@ -870,6 +878,8 @@ Public Class zTags
         Dim txt2 As String = ""
         If tag.DataTypeID = dataType.tHeading Then
             txt1 = ""
+            txtLink.Visible = False
+            txtLinkUrl = ""
 
             txt2 = "This Is a heading to break up the list of tags into sensible sections"
             If ctrlIsDown Then txt2 = "ID:" & lineTagNum & " Sort:" & tag.DisplayOrder & vbCrLf & txt2
@@ -929,8 +939,8 @@ Public Class zTags
 
         setLastPos("DesignWindowInseetTagsSelected : Initialisation 1 ", "")
 
-        ' Sheet events are held off while cells are written, and turned back on at the end of the
-        ' Try block.
+        ' Sheet events are held off while cells are written, and turned back on before the
+        ' function returns.
         SetInhibitEvent(True)
 
         Try
@@ -1249,7 +1259,6 @@ Public Class zTags
 
             Loop
 
-            SetInhibitEvent(False)
         Catch ex As Exception
             ' LastErrorPosition and LastErrorPosition2 are breadcrumbs set along the way, so the
             ' message shows the last stage reached.
@@ -1263,6 +1272,7 @@ Public Class zTags
         End Try
 
 out:
+        SetInhibitEvent(False)
 
     End Function
     ''' <summary>
