@@ -225,7 +225,7 @@ Public Class zTagsFilter
         primmaryKeyList.Add(code, 1)
     End Sub
     Public Function PrimaryKeyDoesExist() As Boolean
-        If primmaryKeyList.Count > 1 Then Return True Else Return False
+        If primmaryKeyList.Count > 0 Then Return True Else Return False
     End Function
     Public Function PrimaryKeyisAlreadyInList(ByVal code As String) As Boolean
         If primmaryKeyList.ContainsKey(code) = True Then Return True Else Return False
