@@ -571,7 +571,7 @@ retry:
 
                                 If .DetectCellChange Then
                                     Dim tagOverideHeader As New zTagOverideHeader
-                                    PointerToTagsOverideHeader.Add(.TagID, tagOverideHeader)
+                                    PointerToTagsOverideHeader(.TagID) = tagOverideHeader
 
                                 End If
 
@@ -671,7 +671,7 @@ retry:
 
         Next
         Marshal.ReleaseComObject(wsheet)
-        Marshal.ReleaseComObject(cmt)
+        If cmt IsNot Nothing Then Marshal.ReleaseComObject(cmt)
         excelObj = Nothing
         Marshal.ReleaseComObject(ws)
 
@@ -1119,30 +1119,30 @@ retry:
 
         ' A Tag1ID of 0 sorts nothing. Sorting covers column A to the last used column, from the
         ' first data row to the last used row.
-        If Tag1ID <> 0 And Tag2ID = 0 And tagDefIn.sortColumnBeforeImport3 = 0 Then
+        If Tag1ID <> 0 And Tag2ID = 0 And Tag3ID = 0 Then
             Dim lastColumnLetter As String = Globals.excelHelper.ActiveSheetGetLastCol(True)
             Dim tag1Letter As String = tagDefIn.GetTagByID(Tag1ID).ExcelColumnLetter
             Dim lastRow As Long = Globals.excelHelper.ActiveSheetGetLastRow()
 
-            Globals.excelHelper.ActiveSheetSortRange("A" & PostTrans_DataStartRow & ":" & lastColumnLetter & lastRow, tag1Letter & PostTrans_DataStartRow, zExcel.xlSortOrder.xlAscending)
+            Globals.excelHelper.ActiveSheetSortRange("A" & PostTrans_DataStartRow & ":" & lastColumnLetter & lastRow, tag1Letter & PostTrans_DataStartRow, Orientation1)
         End If
 
-        If Tag1ID <> 0 And Tag2ID <> 0 And tagDefIn.sortColumnBeforeImport3 = 0 Then
+        If Tag1ID <> 0 And Tag2ID <> 0 And Tag3ID = 0 Then
             Dim lastColumnLetter As String = Globals.excelHelper.ActiveSheetGetLastCol(True)
             Dim tag1Letter As String = tagDefIn.GetTagByID(Tag1ID).ExcelColumnLetter
             Dim tag2Letter As String = tagDefIn.GetTagByID(Tag2ID).ExcelColumnLetter
             Dim lastRow As Long = Globals.excelHelper.ActiveSheetGetLastRow()
 
             Globals.excelHelper.ActiveSheetSortRange("A" & PostTrans_DataStartRow & ":" & lastColumnLetter & lastRow,
-                                                     tag1Letter & PostTrans_DataStartRow, zExcel.xlSortOrder.xlAscending,
-                                                     tag2Letter & PostTrans_DataStartRow, zExcel.xlSortOrder.xlAscending,
+                                                     tag1Letter & PostTrans_DataStartRow, Orientation1,
+                                                     tag2Letter & PostTrans_DataStartRow, Orientation2,
                                                      "", zExcel.xlSortOrder.xlAscending)
 
 
         End If
 
 
-        If Tag1ID <> 0 And Tag2ID <> 0 And tagDefIn.sortColumnBeforeImport3 <> 0 Then
+        If Tag1ID <> 0 And Tag2ID <> 0 And Tag3ID <> 0 Then
             Dim lastColumnLetter As String = Globals.excelHelper.ActiveSheetGetLastCol(True)
             Dim tag1Letter As String = tagDefIn.GetTagByID(Tag1ID).ExcelColumnLetter
             Dim tag2Letter As String = tagDefIn.GetTagByID(Tag2ID).ExcelColumnLetter
@@ -1150,9 +1150,9 @@ retry:
             Dim lastRow As Long = Globals.excelHelper.ActiveSheetGetLastRow()
 
             Globals.excelHelper.ActiveSheetSortRange("A" & PostTrans_DataStartRow & ":" & lastColumnLetter & lastRow,
-                                                    tag1Letter & PostTrans_DataStartRow, zExcel.xlSortOrder.xlAscending,
-                                                    tag2Letter & PostTrans_DataStartRow, zExcel.xlSortOrder.xlAscending,
-                                                    tag3Letter & PostTrans_DataStartRow, zExcel.xlSortOrder.xlAscending)
+                                                    tag1Letter & PostTrans_DataStartRow, Orientation1,
+                                                    tag2Letter & PostTrans_DataStartRow, Orientation2,
+                                                    tag3Letter & PostTrans_DataStartRow, Orientation3)
 
         End If
 
@@ -1671,7 +1671,7 @@ retry:
                             ' default such as "Y" throws here.
                             v1value = CLng(obj.DefaultValue)
                             If AndWriteBackAnyDefaultValues Then
-                                Globals.excelHelper.ActiveSheetSetCellTextRef(RowCurrent, obj.ExcelColumnNo, "YES")
+                                Globals.excelHelper.ActiveSheetSetCellTextRef(RowCurrent, obj.ExcelColumnNo, IIf(v1value <> 0, "YES", ""))
                             End If
                         Else
                             v1value = 0
@@ -1696,7 +1696,7 @@ retry:
                         If obj.DefaultValue <> "" Then
                             v1value = CLng(obj.DefaultValue)
                             If AndWriteBackAnyDefaultValues Then
-                                Globals.excelHelper.ActiveSheetSetCellTextRef(RowCurrent, obj.ExcelColumnNo, "YES")
+                                Globals.excelHelper.ActiveSheetSetCellTextRef(RowCurrent, obj.ExcelColumnNo, IIf(v1value <> 0, "YES", ""))
                             End If
                         Else
                             v1value = 0
@@ -1849,7 +1849,7 @@ retry:
 
         Dim tmp As Object
         Dim TagObj As zTag = tagDefinitions.GetTagByID(TagID)
-        tmp = TagRowImportGet(TagObj, DoEval, , , , True)
+        tmp = TagRowImportGet(TagObj, , DoEval, , , True)
         TagObj = Nothing
         Return tmp
     End Function
@@ -2130,6 +2130,8 @@ retry:
 
 
                             Dim col As Long = 0, row As Long = 0
+                            ' FuncGetColRowFromRange gives the row in its second argument, so "col"
+                            ' holds the row here and the comment lands on the header cell.
                             Globals.excelHelper.FuncGetColRowFromRange(Headers.HeaderCellRef, col, row)
                             Globals.excelHelper.ActiveSheetSetCellCommentRef(col, row, sheetCellComment)
                         End If
@@ -2265,7 +2267,7 @@ retry:
                 For nn = 1 To xlSheets.Count
 
                     ' TagsList works on the active sheet, so each sheet is activated in turn. An
-                    ' error skips the remaining sheets, and "Done!" is still shown.
+                    ' error skips the remaining sheets and is shown instead of "Done!".
                     xlSheets(nn).Activate()
 
                     TagsList(True)
@@ -2274,7 +2276,8 @@ retry:
                 Marshal.ReleaseComObject(xlSheets)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message, MsgBoxStyle.Critical, Globals.ApplicationName)
+                Exit Sub
             Finally
                 Globals.excelHelper.ExcelApp.DisplayAlerts = True
             End Try
