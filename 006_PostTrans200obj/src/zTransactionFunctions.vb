@@ -44,7 +44,7 @@ Public Class zTestDatabaseSundryItems
             If FieldCount > 0 Then prefix2 = ","
 
             Select Case Tag.DataTypeID
-                Case dataType.tText
+                Case dataType.tText, dataType.tMemo
                     LastErrorPosition2 = "UpdateSQLfield : Text : " & Tag.PostransName & " : " & Tag.SQLName & " = " & ValueToSave
                     ' prefix goes before the column name, inside the comma, e.g. ",T.Col='x'".
                     ret = prefix2 & prefix & VF_Name & "=" & Tools.SQL.CleanTextForSQL(CStr(ValueToSave), Tag.TextLength, True)
@@ -229,7 +229,7 @@ Public Class zTransactionFunctions
                 ' are swapped so the numbered copy is saved as a workbook.
                 Dim ext As String = Mid(fullname, CInt(loc), Len(fullname))
                 If ext = ".xlt" Then ext = ".xls"
-                If ext = ".xltx" Then ext = ".xlsm"
+                If ext = ".xltx" Then ext = ".xlsx"
                 If ext = ".xltm" Then ext = ".xlsm"
 
                 strmsg = " Getting Sheet value in " & transHeaderMappings.GetHeaderCellRefByTagID(1012)
