@@ -41,9 +41,11 @@ Public Class zUpdateCellsAfterLookup
                     windowManager.CommandPostTransaction()
 
                 Case "PASTE"
+                    Dim focusRow As Long = setFocusRow
+                    Dim focusCol As Long = setFocusCol
                     ProcessList()
-                    If setFocusRow > 0 Then
-                        excelHelper.ActiveSheetSelectCellRef(setFocusRow, setFocusCol)
+                    If focusRow > 0 Then
+                        excelHelper.ActiveSheetSelectCellRef(focusRow, focusCol)
                     End If
                 Case "AndFillInOtherHeaderValues"
                     'PASTE REQUESTED FROM THE SAGE LINE 200
@@ -208,7 +210,7 @@ Public Class zUpdateCellsAfterLookup
                             If dONLINE Then
 
                                 Dim dTag As zTag = templateStructure.tagDefinitions.GetTagByColumnNumber(col)
-                                Select Case UCase(dTag.PostransName)
+                                Select Case UCase(If(dTag Is Nothing, "", dTag.PostransName))
                                     Case "TLPOSTED"
 
                                         Dim t As String = Tools.Text.ExtractLastWord(condition, ";", 0)
@@ -315,7 +317,7 @@ Public Class zUpdateCellsAfterLookup
                                             ' IsCustomer flag, and each is a separate PRO feature.
                                             If trans.SalePurchTrans.header.IsCustomer Then
                                                 If registration.isProVersion("Customer Ledger Drill Down", True) Then
-                                                    If Data1 = "#INVALID" Then
+                                                    If condition = "#INVALID" Then
                                                         MsgBox("Invalid Account", MsgBoxStyle.Critical, ApplicationName)
                                                     Else
                                                         acc.curDB.custsuppLookup.showLedger(trans.THAccCode, True)
@@ -325,7 +327,7 @@ Public Class zUpdateCellsAfterLookup
                                                 End If
                                             Else
                                                 If registration.isProVersion("Supplier Ledger Drill Down", True) Then
-                                                    If Data1 = "#INVALID" Then
+                                                    If condition = "#INVALID" Then
                                                         MsgBox("Invalid Account", MsgBoxStyle.Critical, ApplicationName)
                                                     Else
                                                         acc.curDB.custsuppLookup.showLedger(trans.THAccCode, False)

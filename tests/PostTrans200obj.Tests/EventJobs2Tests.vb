@@ -249,9 +249,10 @@ Public Class EventJobs2Tests
         End Try
     End Sub
 
-    ''' <summary>Posted references that are not printed from a double-click: a sales invoice line while A1 setting 59 is off shows nothing; a header reference of a type the print does not know says so.</summary>
+    ''' <summary>Posted references that are not printed from a double-click: a sales invoice line while A1 setting 59 is off shows nothing, nor does a note in a line column without a tag; a header reference of a type the print does not know says so.</summary>
     <Theory>
     <InlineData("A30", "POSTED:SI5_0", "")>
+    <InlineData("C30", "note", "")>
     <InlineData("C5", "XX5", "Transaction type not supported 'XX'")>
     Public Sub DoubleClickOnAReferenceThatIsNotPrinted(ByVal cell As String, ByVal value As String, ByVal message As String)
         Dim wb = EventJobsTests.OpenConnected(EventJobsTests.Book("THTransactionType=SO", "THAccCode=ABC001", "THAftWriteRef=", "|TLStock^", "|WIDGET01"))
