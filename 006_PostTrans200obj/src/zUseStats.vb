@@ -1,11 +1,13 @@
 Imports Microsoft.VisualBasic
 Imports System
 Imports System.IO
+Imports System.Collections.Generic
 
 Public Class zUseStats
     Dim Directory As String = ""
     Dim FilenameUpdateDate As String = ""
-    Dim MessgaeTreadBusy As Boolean = False
+    Shared MessgaeTreadBusy As Boolean = False
+    Shared FileLock As New Object
     Dim LicenseNo As Int64 = 0
     Public UseageURL As String = "https://www.stats-service.example/Reg/webservice/ZServerRegUsage.aspx?d="
 
@@ -28,6 +30,7 @@ Public Class zUseStats
         Dim Filename As String = Directory & "\PostTrans_" & Format(Now(), "yyyyMM") & "_" & A1Tag & ".txt"
         Dim Data As String = ""
         FilenameUpdateDate = Directory & "\PostTrans_LastDate.txt"
+        SyncLock FileLock
         If My.Computer.FileSystem.FileExists(Filename) Then
             Tools.file.ReadFileToText(Filename, Data)
             Dim YearMonth As String = Tools.Text.ExtractCode(Data, True, ",")
@@ -46,10 +49,12 @@ Public Class zUseStats
         ' With no licence number, counts are only kept locally.
         If LicenseNo > 0 Then
             If Not MessgaeTreadBusy Then
+                MessgaeTreadBusy = True
                 Dim myNewThread As New System.Threading.Thread(AddressOf DoServerUpdate)
                 myNewThread.Start()
             End If
         End If
+        End SyncLock
     End Sub
 
     Private Sub DoServerUpdate()
@@ -114,18 +119,21 @@ Public Class zUseStats
         Try
             LastErrorPosition2 = "SendDataToServer Dir:" & Directory
             Dim di As New IO.DirectoryInfo(Directory)
-            ' This pattern also matches PostTrans_LastDate.txt, so it is read and sent like a
-            ' count file, deleted on a YES reply, and rewritten by the caller.
+            ' This pattern also matches PostTrans_LastDate.txt, which is skipped in the loop below.
             Dim aryFi As IO.FileInfo() = di.GetFiles("PostTrans_*.txt")
+            Dim sentFiles As New Dictionary(Of String, Int64())
             Dim fi As IO.FileInfo
             Dim strDIP As String = ""
             Dim Response1 As String
             For Each fi In aryFi
+                If String.Equals(fi.Name, "PostTrans_LastDate.txt", StringComparison.OrdinalIgnoreCase) Then Continue For
 
                 ' Open the file to read from.
                 Dim DataAccumulation As String = ""
                 LastErrorPosition2 = "SendDataToServer Reading:" & fi.FullName.ToString
-                Tools.file.ReadFileToText(fi.FullName.ToString, DataAccumulation)
+                SyncLock FileLock
+                    Tools.file.ReadFileToText(fi.FullName.ToString, DataAccumulation)
+                End SyncLock
 
                 ' Read in file to variables...
                 LastErrorPosition2 = "SendDataToServer Reading2:" & fi.FullName.ToString
@@ -136,9 +144,10 @@ Public Class zUseStats
                 Dim _Count_Delete As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataAccumulation, True, ",")))
 
                 ' The cap is checked before appending, so the query can pass 2010 characters by
-                ' one record; files left out here are still deleted after a YES reply.
+                ' one record; files left out here are kept for a later upload.
                 If Len(strDIP) < 2010 Then
                     strDIP &= YearMonth & "|" & A1Tag & "|" & _NewCount & "|" & _UpdateCount & "|" & _Count_Delete & "|"
+                    sentFiles.Add(fi.FullName.ToString, {_NewCount, _UpdateCount, _Count_Delete})
                 End If
             Next
             strDIP = UseageURL & LicenseNo & "|" & strDIP
@@ -149,10 +158,26 @@ Public Class zUseStats
             If Response1 = "YES" Then
                 SentOK = True
                 For Each fi In aryFi
+                    If Not sentFiles.ContainsKey(fi.FullName.ToString) Then Continue For
                     LastErrorPosition2 = "SendDataToServer Deleting:" & fi.FullName.ToString
+                    SyncLock FileLock
                     If My.Computer.FileSystem.FileExists(fi.FullName.ToString) Then
-                        My.Computer.FileSystem.DeleteFile(fi.FullName.ToString)
+                        ' Counts that postUseage added while sending are kept for the next upload.
+                        Dim DataNow As String = ""
+                        Tools.file.ReadFileToText(fi.FullName.ToString, DataNow)
+                        Dim YearMonth As String = Tools.Text.ExtractCode(DataNow, True, ",")
+                        Dim A1Tag As String = Tools.Text.ExtractCode(DataNow, True, ",")
+                        Dim Sent As Int64() = sentFiles(fi.FullName.ToString)
+                        Dim _NewCount As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataNow, True, ","))) - Sent(0)
+                        Dim _UpdateCount As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataNow, True, ","))) - Sent(1)
+                        Dim _Count_Delete As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataNow, True, ","))) - Sent(2)
+                        If _NewCount = 0 And _UpdateCount = 0 And _Count_Delete = 0 Then
+                            My.Computer.FileSystem.DeleteFile(fi.FullName.ToString)
+                        Else
+                            SaveToFile(fi.FullName.ToString, YearMonth, A1Tag, _NewCount, _UpdateCount, _Count_Delete)
+                        End If
                     End If
+                    End SyncLock
                 Next
             End If
         Catch ex As Exception
