@@ -64,6 +64,7 @@ Public Class zfileImport
         Dim row As Long = templateStructure.PostTrans_DataStartRow
         Dim col As Long = 0 'col used is importInToColumn
         SetInhibitEvent(True)
+        Try
         excelHelper.ExcelSpeedScreenUpdating(0)
         excelHelper.ActiveSheetSelectCellRange(importInToColumn & row) : excelHelper.ActiveGetCellAddressRef(row, col)
         LastErrorPosition2 = "Initialise: Run batch files.  Does it Exist? " & runBatfile
@@ -105,8 +106,10 @@ Public Class zfileImport
                     Cleard = Nothing
                 End If
         End Select
+        Finally
         excelHelper.ExcelSpeedScreenUpdating(-1)
         SetInhibitEvent(False)
+        End Try
     End Sub
 
     Sub ImportBatchOfFiles(sortByDate As Boolean, row As Long, col As Long)
@@ -212,7 +215,7 @@ Public Class zfileImport
                 ' Only the first line's length is checked. A longer line gets one extra width
                 ' entry for the remaining characters.
                 If lineLenght > fixedLength Then
-                    ReDim Preserve UpLimits(CountOfCharacters + 1) : UpLimits(i) = fixedLength - CountOfCharacters
+                    ReDim Preserve UpLimits(CountOfCharacters + 1) : UpLimits(i) = lineLenght - fixedLength
                 End If
                 ' A first line shorter than the spec ends this file with a False result, so no
                 ' file name is recorded for it.
@@ -253,6 +256,7 @@ Public Class zfileImport
 
         End With
 nextFile:
+        Parser1.Dispose()
     End Function
 
 End Class

@@ -242,6 +242,35 @@ Public Class SheetJobsTests
         wb.Close(False)
     End Sub
 
+    ''' <summary>File: a line longer than the fixed-width specification gives its remaining characters to one more column.</summary>
+    <Fact>
+    Public Sub FileImportsTheRestOfALongerFixedWidthLineIntoOneMoreColumn()
+        Dim dir = ImportFolder("c.txt", "GADGET02Gadget  GEN" & vbLf)
+        Dim wb = EngineHost.Open(WithSettings("Sage200 Stock.xls", 42, dir, 43, "*.txt", 45, "C", 48, "F", 50, "8", 53, "1"))
+        PumpUntil(Function() EngineHost.Addin.AdxRibbonGetFile.Visible, 3)
+        Using d As New DialogAnswers("Yes", "OK")
+            Assert.True(EngineHost.Addin.ClickControl("File"))
+        End Using
+        Assert.Equal("GADGET02", Cell(wb, "Stock", "C5"))
+        Assert.Equal("Gadget  GEN", Cell(wb, "Stock", "D5"))
+        wb.Close(False)
+    End Sub
+
+    ''' <summary>File: an import folder that is not there is reported, and Excel gets its screen updating and automatic calculation back.</summary>
+    <Fact>
+    Public Sub FileImportFromAMissingFolderGivesExcelItsScreenBack()
+        Dim dir = Path.Combine(Path.GetTempPath(), "j11.import." & Guid.NewGuid().ToString("N"))
+        Dim wb = EngineHost.Open(WithSettings("Sage200 Stock.xls", 42, dir, 43, "*.csv", 45, "C", 46, "Comma", 48, "T", 53, "1"))
+        PumpUntil(Function() EngineHost.Addin.AdxRibbonGetFile.Visible, 3)
+        Using d As New DialogAnswers("Yes", "OK")
+            EngineHost.Addin.ClickControl("File")
+            Assert.Contains(d.Seen, Function(s) s.Contains(dir))
+        End Using
+        Assert.True(EngineHost.App.ScreenUpdating)
+        Assert.Equal(Excel.XlCalculation.xlCalculationAutomatic, EngineHost.App.Calculation)
+        wb.Close(False)
+    End Sub
+
     ''' <summary>Clear on a blank sheet of a new workbook, answered as the user makes a new template of the type (template list tab, type chosen, closing window passed); returns the sheet.</summary>
     Friend Shared Function NewTemplate(ByVal typeCode As String) As Excel.Worksheet
         Dim wb = EngineHost.App.Workbooks.Add()
