@@ -244,18 +244,18 @@ Public Class zLookup
         CellAddress = excelHelper.FuncGetColumnLetterFromNumber(col) & row
         ' Each setting is read only after its endpoint is found to exist.
         If sheetSettings.GetSettingDoesEndpointExistByRange("A7") Then
-            If CellAddress = sheetSettings.GetSettingByRangeNoConversion("A7") Then TextToDisplay = DoLookupOnTags(row, col, "THTransactionType")
+            If CellAddress = sheetSettings.GetSettingByRangeNoConversion("A7") Then retValue = DoLookupOnTags(row, col, "THTransactionType")
         End If
         If sheetSettings.GetSettingDoesEndpointExistByRange("A8") Then
             If CellAddress = sheetSettings.GetSettingByRangeNoConversion("A8") Then
                 ' If several settings name the same cell, the last matching check wins, since each
-                ' one assigns TextToDisplay.
-                TextToDisplay = DoLookupOnTags(row, col, "THAccountCode")
+                ' one assigns retValue.
+                retValue = DoLookupOnTags(row, col, "THAccountCode")
             End If
         End If
         If sheetSettings.GetSettingDoesEndpointExistByRange("A11") Then
             If CellAddress = sheetSettings.GetSettingByRangeNoConversion("A11") Then
-                TextToDisplay = DoLookupOnTags(row, col, "TLJobCode")
+                retValue = DoLookupOnTags(row, col, "TLJobCode")
             End If
         End If
         If sheetSettings.GetSettingDoesEndpointExistByRange("A24") Then
