@@ -21,6 +21,7 @@ Public Class zmsSQLconnectClass
         If partSQLConnection = "" Then
             If Globals.templateStructControl.connectToAccountsIfNeedBe("", False) = False Then
                 MsgBox("Please connect to Sage 200 comany first using the [Connect] button...", MsgBoxStyle.Critical, Globals.ApplicationName)
+                parent.Show()
                 Exit Function
             End If
         End If
