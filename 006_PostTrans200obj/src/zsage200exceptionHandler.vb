@@ -39,7 +39,7 @@ Public Class zsage200exceptionHandler
         If silent Then
             Return exceptionQresponse.ProceedAlways
         End If
-        Dim exceptionForm As New frm200exceptionDialog
+        Using exceptionForm As New frm200exceptionDialog
 
         With exceptionForm
             .Text = Title
@@ -65,6 +65,7 @@ Public Class zsage200exceptionHandler
             End Select
 
         End With
+        End Using
     End Function
 
 
