@@ -191,10 +191,12 @@ Public Class zzDatabaseStuff
         End If
 
         Sql = Sql & ";"
-        result = ExecuteSQL(Sql, ErrorDesc)
+        Dim UpdateErr As String = ""
+        result = ExecuteSQL(Sql, UpdateErr)
+        If UpdateErr <> "" Then ErrorDesc = UpdateErr
         If Not DoUpdateAsWell Then Return result
-        If result = 0 Then
-            Sql = "INSERT INTO " & TableName & " ( " & ID_Name
+        If result = 0 AndAlso UpdateErr = "" Then
+            Sql = "INSERT INTO [" & TableName & "] ( " & ID_Name
             If ID2_Name <> "" Then
                 Sql = Sql & ", " & ID2_Name
             End If
@@ -287,7 +289,7 @@ Public Class zzDatabaseStuff
             Else
                 YourNewSQlCommand = SqlConnection.CreateCommand()
                 YourNewSQlCommand.CommandText = SQL
-                YourNewSQlCommand.BeginExecuteNonQuery()
+                Count = YourNewSQlCommand.EndExecuteNonQuery(YourNewSQlCommand.BeginExecuteNonQuery())
             End If
 
         Catch ex As SqlException
@@ -295,7 +297,7 @@ Public Class zzDatabaseStuff
             Dim sErr As String = ""
             For x = 0 To ex.Errors.Count - 1
                 With ex.Errors(x)
-                    sErr = "Message = " & .Message & vbNewLine
+                    sErr = sErr & "Message = " & .Message & vbNewLine
                     sErr = sErr & "Source = " & .Source & vbNewLine
                 End With
             Next
@@ -306,6 +308,8 @@ Public Class zzDatabaseStuff
         Catch ex As Exception
             ErrorDesc = "Error SQL :" & ex.Message & " = " & SQL
             SqlTransaction.Rollback()
+        Finally
+            SqlConnection.Close()
         End Try
         SqlTransaction = Nothing
         YourNewSQlCommand = Nothing
@@ -343,6 +347,8 @@ Public Class zzDatabaseStuff
         Catch ex As Exception
             ErrorDesc = "Error SQL :" & ex.Message & " = " & SQL
             SqlTransaction.Rollback()
+        Finally
+            OleConnection.Close()
         End Try
         SqlTransaction = Nothing
         YourNewSQlCommand = Nothing
@@ -371,21 +377,21 @@ Public Class zzDatabaseStuff
 
         If InStr(DomainIDUpdated, "," & AdditionalID & ",") = 0 Then
             If Not SetValueFlg Then
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 If ExecuteSQL(SqlDailyTotal, ErrDes) = 0 Then
                     SqlDailyTotal = "INSERT INTO [Daily Totals] ( DTDate, DTNumber" & Format(VariableNumber, "00") & ",DTDomainID )"
-                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & Value & " AS Expr2, " & AdditionalID & " as expr3;"
+                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AS Expr2, " & AdditionalID & " as expr3;"
                     ExecuteSQL(SqlDailyTotal, ErrDes)
                 End If
             Else
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & Value
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 If ExecuteSQL(SqlDailyTotal, ErrDes) = 0 Then
                     SqlDailyTotal = "INSERT INTO [Daily Totals] ( DTDate, DTNumber" & Format(VariableNumber, "00") & ",DTDomainID )"
-                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & Value & " AS Expr2, " & AdditionalID & " as expr3;"
+                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AS Expr2, " & AdditionalID & " as expr3;"
                     ExecuteSQL(SqlDailyTotal, ErrDes)
                 End If
             End If
@@ -394,12 +400,12 @@ Public Class zzDatabaseStuff
             DomainIDUpdated = DomainIDUpdated & AdditionalID & ","
         Else
             If Not SetValueFlg Then
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 ExecuteSQL(SqlDailyTotal, ErrDes, True)
             Else
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & Value
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 ExecuteSQL(SqlDailyTotal, ErrDes, True)
@@ -468,11 +474,12 @@ Public Class zzDatabaseStuff
             Dim SqlConnection As SqlConnection
             SqlConnection = New SqlConnection(ConnectionString)
             SqlConnection.Open()
+            Try
             Dim YourSqlCommand As SqlCommand
             YourSqlCommand = New SqlCommand(SQL, SqlConnection)
             Dim CashReader As SqlDataReader = YourSqlCommand.ExecuteReader()
             If CashReader.Read Then
-                VALUE1 = CashReader("VALUE1")
+                If Not IsDBNull(CashReader("VALUE1")) Then VALUE1 = CashReader("VALUE1")
                 If InStr(SQL, "VALUE2") > 0 Then If Not IsDBNull(CashReader("VALUE2")) Then VALUE2 = CashReader("VALUE2")
                 If InStr(SQL, "VALUE3") > 0 Then If Not IsDBNull(CashReader("VALUE3")) Then VALUE3 = CashReader("VALUE3")
                 If InStr(SQL, "VALUE4") > 0 Then If Not IsDBNull(CashReader("VALUE4")) Then VALUE4 = CashReader("VALUE4")
@@ -483,16 +490,19 @@ Public Class zzDatabaseStuff
                 FoundRecord = True
             End If
             CashReader.Close()
+            Finally
             SqlConnection.Close()
+            End Try
         Else
             Dim SqlConnection As OleDb.OleDbConnection
             SqlConnection = New OleDb.OleDbConnection(ConnectionString)
             SqlConnection.Open()
+            Try
             Dim YourSqlCommand As OleDb.OleDbCommand
             YourSqlCommand = New OleDb.OleDbCommand(SQL, SqlConnection)
             Dim CashReader As OleDb.OleDbDataReader = YourSqlCommand.ExecuteReader()
             If CashReader.Read Then
-                VALUE1 = CashReader("VALUE1")
+                If Not IsDBNull(CashReader("VALUE1")) Then VALUE1 = CashReader("VALUE1")
                 If InStr(SQL, "VALUE2") > 0 Then If Not IsDBNull(CashReader("VALUE2")) Then VALUE2 = CashReader("VALUE2")
                 If InStr(SQL, "VALUE3") > 0 Then If Not IsDBNull(CashReader("VALUE3")) Then VALUE3 = CashReader("VALUE3")
                 If InStr(SQL, "VALUE4") > 0 Then If Not IsDBNull(CashReader("VALUE4")) Then VALUE4 = CashReader("VALUE4")
@@ -503,7 +513,9 @@ Public Class zzDatabaseStuff
                 FoundRecord = True
             End If
             CashReader.Close()
+            Finally
             SqlConnection.Close()
+            End Try
         End If
         Return FoundRecord
     End Function
@@ -518,6 +530,7 @@ Public Class zzDatabaseStuff
             Dim SqlConnection As SqlConnection
             SqlConnection = New SqlConnection(ConnectionString)
             SqlConnection.Open()
+            Try
             Dim YourSqlCommand As SqlCommand
             YourSqlCommand = New SqlCommand(SQL, SqlConnection)
             Dim CashReader As SqlDataReader = YourSqlCommand.ExecuteReader()
@@ -526,11 +539,14 @@ Public Class zzDatabaseStuff
                 If Not IsDBNull(CashReader(FieldNameToGetValueFrom)) Then LookupFieldValueByID = CashReader(FieldNameToGetValueFrom)
             End If
             CashReader.Close()
+            Finally
             SqlConnection.Close()
+            End Try
         Else
             Dim SqlConnection As OleDb.OleDbConnection
             SqlConnection = New OleDb.OleDbConnection(ConnectionString)
             SqlConnection.Open()
+            Try
             Dim YourSqlCommand As OleDb.OleDbCommand
             YourSqlCommand = New OleDb.OleDbCommand(SQL, SqlConnection)
             Dim CashReader As OleDb.OleDbDataReader = YourSqlCommand.ExecuteReader()
@@ -539,7 +555,9 @@ Public Class zzDatabaseStuff
                 If Not IsDBNull(CashReader(FieldNameToGetValueFrom)) Then LookupFieldValueByID = CashReader(FieldNameToGetValueFrom)
             End If
             CashReader.Close()
+            Finally
             SqlConnection.Close()
+            End Try
         End If
     End Function
 #End Region
