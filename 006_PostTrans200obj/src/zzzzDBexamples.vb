@@ -7,7 +7,7 @@ Class zzzzDBexamples
     End Sub
     Public Function LookupTownIDByName(ByVal Name As String, ByVal AreaID As Long) As Long
         Dim strSQL = "SELECT Town.* FROM Town  WHERE (((Town.TOName)=@Name) and ((Town.TOAreaID)=@AreaID));"
-        Dim Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
+        Using Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
         Conn.Open()
         Dim Sqlcmd As New SqlCommand(strSQL, Conn)
         ' A Nothing name is sent as an empty string.
@@ -22,6 +22,7 @@ Class zzzzDBexamples
         End If
         myReader.Close()
         Conn.Close()
+        End Using
     End Function
     Function ReadInCurrenciesToArray()
         Dim Currency(1) As Object
@@ -30,7 +31,7 @@ Class zzzzDBexamples
         ' runs.
         If Currency(1) = 0 Then
             Dim strSQL = "SELECT Currencies.* FROM Currencies ORDER BY Currencies.CRName;"
-            Dim Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
+            Using Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
             Conn.Open()
             Dim Sqlcmd As New SqlCommand(strSQL, Conn)
             Dim myReader As SqlDataReader
@@ -42,12 +43,13 @@ Class zzzzDBexamples
             Loop
             myReader.Close()
             Conn.Close()
+            End Using
         End If
     End Function
     Function FillSourceList(ByVal List) As Object
         Dim strSQL = "SELECT Source.* FROM [Source]  WHERE (((Source.SCDisplayOnCreateNewAccounts)=1))  ORDER BY Source.SCSource;"
         FillSourceList = False
-        Dim Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
+        Using Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
         Conn.Open()
         Dim Sqlcmd As New SqlCommand(strSQL, Conn)
         Dim myReader As SqlDataReader
@@ -60,6 +62,7 @@ Class zzzzDBexamples
         Loop
         myReader.Close()
         Conn.Close()
+        End Using
     End Function
 
     Function PostFutureAction(ByVal AccountID As Long, ByVal AdvertID As Long, ByVal HIType As String, ByVal HIValue As Double, ByVal HISubject As String, ByVal HIActionDate As Date, Optional ByVal HIUser As String = "SYSTEM") As Object
@@ -68,7 +71,7 @@ Class zzzzDBexamples
         Dim strError As String = ""
         strSQL = "INSERT INTO Actions ( HIAccountID, HIAdvertID,  HIType, HIValue, HISubject, HIUser,HIActionDate )"
         ' Single quotes are doubled to keep text inside its SQL literal, so it's becomes 'it''s'.
-        strSQL = strSQL & " SELECT " & AccountID & " AS Expr1, " & AdvertID & "  AS Expr2,  '" & Replace(HIType, "'", "''") & "' AS Expr4, " & HIValue & " AS Expr5, '" & Replace(HISubject, "'", "''") & "' AS Expr6, '" & Replace(HIUser, "'", "''") & "' AS Expr7, " & Database.QueryDate(HIActionDate, 0) & " AS Expr8;"
+        strSQL = strSQL & " SELECT " & AccountID & " AS Expr1, " & AdvertID & "  AS Expr2,  '" & Replace(HIType, "'", "''") & "' AS Expr4, " & HIValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AS Expr5, '" & Replace(HISubject, "'", "''") & "' AS Expr6, '" & Replace(HIUser, "'", "''") & "' AS Expr7, " & Database.QueryDate(HIActionDate, 0) & " AS Expr8;"
         If Database.ExecuteSQL(strSQL, strError, 0) = 0 Then
             Tools.logs.LogErrorMessage("PostFutureAction", "Could not update Actions " & strError & " = " & strSQL)
         Else
@@ -81,13 +84,13 @@ Class zzzzDBexamples
         Dim strSQL As String = ""
         Dim strError As String = ""
         ' The column comes from VariableNumber padded to two digits, so 3 updates DTNumber03.
-        strSQL = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value
+        strSQL = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
         strSQL = strSQL & " WHERE ((([Daily Totals].DTDate)=" & Database.QueryDate(Now(), 0) & "));"
         ' A 0 result is taken to mean no row exists for today yet, so one is inserted with Value
         ' as the starting total.
         If Database.ExecuteSQL(strSQL, strError, 0) = 0 Then
             strSQL = "INSERT INTO [Daily Totals] ( DTDate, DTNumber" & Format(VariableNumber, "00") & " )"
-            strSQL = strSQL & " SELECT " & Database.QueryDate(Now(), 0) & " AS Expr1, " & Value & " AS Expr2;"
+            strSQL = strSQL & " SELECT " & Database.QueryDate(Now(), 0) & " AS Expr1, " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AS Expr2;"
             If Database.ExecuteSQL(strSQL, strError, 0) = 0 Then
                 Call Tools.Mail.Send_e_mail(server, "support@mail.example", "Error SQL:Licence CreateNew", strSQL, "Support", 0, "", "", "", "", "", "", "", "", "", "")
                 Exit Function
