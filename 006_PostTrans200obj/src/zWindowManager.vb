@@ -149,7 +149,7 @@ Public Class zWindowManager
 
     Public Sub ALLClose()
         If Not IsNothing(frmStatus) Then
-            frmStatus.Hide()
+            frmStatus.Dispose()
             frmStatus = Nothing
         End If
 
@@ -282,6 +282,7 @@ Public Class zWindowManager
         If ImportType <> "" Then
             v.InpDontShowAgain.Visible = True
             If Globals.dontShowAgainList.Contains(ImportType) Then
+                v.Dispose()
                 Return "OK"
             End If
         End If
@@ -324,7 +325,8 @@ Public Class zWindowManager
         If v.RetOK = "CANCELAll" Then
             cancelAll = True
         End If
-        Return v.RetOK
+        frmSummaryDisplay = v.RetOK
+        v.Dispose()
 
     End Function
 
@@ -515,6 +517,7 @@ Public Class zWindowManager
 
         ' Clears any earlier cancel-all, so a new run is not stopped at once.
         cancelAll = False
+        If Not IsNothing(frmStatus) Then frmStatus.Dispose()
         frmStatus = New frmStatus
 
         Globals.excelHelper.ExcelGetPosAndSize(myleft, mytop, mWidthOuter, mHeightOuter)
