@@ -1074,36 +1074,8 @@ Public Class zDbStuff
             objConnection.Open()
             Dim SqlCommand As New Data.OleDb.OleDbCommand(SQL, objConnection)
             Dim dr As Data.OleDb.OleDbDataReader = SqlCommand.ExecuteReader
-            Dim thisField As zDatabaseFields
             If dr.Read Then
-                For Each kvp As KeyValuePair(Of String, zDatabaseFields) In fields
-                    thisField = kvp.Value
-                    Select Case thisField.fieldType
-                        Case zColumnType.ctString, zColumnType.ctMemo
-                            If IsDBNull(dr(thisField.name)) = False Then
-                                thisField.contents = dr(thisField.name)
-                            Else
-                                thisField.contents = ""
-                            End If
-                        Case zColumnType.ctBoolean
-                            thisField.contents = dr(thisField.name)
-                        Case zColumnType.ctInteger, zColumnType.ctDouble
-                            thisField.contents = dr(thisField.name)
-                        Case zColumnType.ctDateAndTime, zColumnType.ctDateAndTimeNull
-                            If IsDBNull(dr(thisField.name)) Then
-                                thisField.contents = Nothing
-                            Else
-                                thisField.contents = dr(thisField.name)
-                            End If
-                        Case zColumnType.ctDate, zColumnType.ctDateNull
-                            If IsDBNull(dr(thisField.name)) Then
-                                thisField.contents = DateSerial(1900, 1, 1)
-                            Else
-                                thisField.contents = dr(thisField.name)
-                            End If
-                    End Select
-                    thisField = Nothing
-                Next
+                loadFields(dr)
                 loadBrPrimaryID_OLEdB = True
             End If
             dr.Close()
@@ -1118,41 +1090,45 @@ Public Class zDbStuff
             objConnection.Open()
             Dim SqlCommand As New Data.SqlClient.SqlCommand(SQL, objConnection)
             Dim dr As Data.SqlClient.SqlDataReader = SqlCommand.ExecuteReader
-            Dim thisField As zDatabaseFields
             If dr.Read Then
-                For Each kvp As KeyValuePair(Of String, zDatabaseFields) In fields
-                    thisField = kvp.Value
-                    Select Case thisField.fieldType
-                        Case zColumnType.ctString, zColumnType.ctMemo
-                            If IsDBNull(dr(thisField.name)) = False Then
-                                thisField.contents = dr(thisField.name)
-                            Else
-                                thisField.contents = ""
-                            End If
-                        Case zColumnType.ctBoolean
-                            thisField.contents = dr(thisField.name)
-                        Case zColumnType.ctInteger, zColumnType.ctDouble
-                            thisField.contents = dr(thisField.name)
-                        Case zColumnType.ctDateAndTime, zColumnType.ctDateAndTimeNull
-                            If IsDBNull(dr(thisField.name)) Then
-                                thisField.contents = Nothing
-                            Else
-                                thisField.contents = dr(thisField.name)
-                            End If
-                        Case zColumnType.ctDate, zColumnType.ctDateNull
-                            If IsDBNull(dr(thisField.name)) Then
-                                thisField.contents = DateSerial(1900, 1, 1)
-                            Else
-                                thisField.contents = dr(thisField.name)
-                            End If
-                    End Select
-                    thisField = Nothing
-                Next
+                loadFields(dr)
                 loadBrPrimaryID_SQLdB = True
             End If
             dr.Close()
             objConnection.Close()
         End Function
+        ''' <summary>Copies the current row of either reader into the fields.</summary>
+        Private Sub loadFields(dr As Data.IDataRecord)
+            Dim thisField As zDatabaseFields
+            For Each kvp As KeyValuePair(Of String, zDatabaseFields) In fields
+                thisField = kvp.Value
+                Select Case thisField.fieldType
+                    Case zColumnType.ctString, zColumnType.ctMemo
+                        If IsDBNull(dr(thisField.name)) = False Then
+                            thisField.contents = dr(thisField.name)
+                        Else
+                            thisField.contents = ""
+                        End If
+                    Case zColumnType.ctBoolean
+                        thisField.contents = dr(thisField.name)
+                    Case zColumnType.ctInteger, zColumnType.ctDouble
+                        thisField.contents = dr(thisField.name)
+                    Case zColumnType.ctDateAndTime, zColumnType.ctDateAndTimeNull
+                        If IsDBNull(dr(thisField.name)) Then
+                            thisField.contents = Nothing
+                        Else
+                            thisField.contents = dr(thisField.name)
+                        End If
+                    Case zColumnType.ctDate, zColumnType.ctDateNull
+                        If IsDBNull(dr(thisField.name)) Then
+                            thisField.contents = DateSerial(1900, 1, 1)
+                        Else
+                            thisField.contents = dr(thisField.name)
+                        End If
+                End Select
+                thisField = Nothing
+            Next
+        End Sub
 
 
         Public Function delete(ByRef id As Object) As Boolean
