@@ -128,26 +128,19 @@ Public Class zUseStats
             For Each fi In aryFi
                 If String.Equals(fi.Name, "PostTrans_LastDate.txt", StringComparison.OrdinalIgnoreCase) Then Continue For
 
-                ' Open the file to read from.
-                Dim DataAccumulation As String = ""
+                ' Open the file to read from, and read it in to variables.
                 LastErrorPosition2 = "SendDataToServer Reading:" & fi.FullName.ToString
+                Dim YearMonth As String = "", A1Tag As String = "", Counts As Int64()
                 SyncLock FileLock
-                    Tools.file.ReadFileToText(fi.FullName.ToString, DataAccumulation)
+                    Counts = ReadCounts(fi.FullName.ToString, YearMonth, A1Tag)
                 End SyncLock
-
-                ' Read in file to variables...
-                LastErrorPosition2 = "SendDataToServer Reading2:" & fi.FullName.ToString
-                Dim YearMonth As String = Tools.Text.ExtractCode(DataAccumulation, True, ",")
-                Dim A1Tag As String = Tools.Text.ExtractCode(DataAccumulation, True, ",")
-                Dim _NewCount As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataAccumulation, True, ",")))
-                Dim _UpdateCount As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataAccumulation, True, ",")))
-                Dim _Count_Delete As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataAccumulation, True, ",")))
+                Dim _NewCount As Int64 = Counts(0), _UpdateCount As Int64 = Counts(1), _Count_Delete As Int64 = Counts(2)
 
                 ' The cap is checked before appending, so the query can pass 2010 characters by
                 ' one record; files left out here are kept for a later upload.
                 If Len(strDIP) < 2010 Then
                     strDIP &= YearMonth & "|" & A1Tag & "|" & _NewCount & "|" & _UpdateCount & "|" & _Count_Delete & "|"
-                    sentFiles.Add(fi.FullName.ToString, {_NewCount, _UpdateCount, _Count_Delete})
+                    sentFiles.Add(fi.FullName.ToString, Counts)
                 End If
             Next
             strDIP = UseageURL & LicenseNo & "|" & strDIP
@@ -163,14 +156,12 @@ Public Class zUseStats
                     SyncLock FileLock
                     If My.Computer.FileSystem.FileExists(fi.FullName.ToString) Then
                         ' Counts that postUseage added while sending are kept for the next upload.
-                        Dim DataNow As String = ""
-                        Tools.file.ReadFileToText(fi.FullName.ToString, DataNow)
-                        Dim YearMonth As String = Tools.Text.ExtractCode(DataNow, True, ",")
-                        Dim A1Tag As String = Tools.Text.ExtractCode(DataNow, True, ",")
+                        Dim YearMonth As String = "", A1Tag As String = ""
+                        Dim CountsNow As Int64() = ReadCounts(fi.FullName.ToString, YearMonth, A1Tag)
                         Dim Sent As Int64() = sentFiles(fi.FullName.ToString)
-                        Dim _NewCount As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataNow, True, ","))) - Sent(0)
-                        Dim _UpdateCount As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataNow, True, ","))) - Sent(1)
-                        Dim _Count_Delete As Int64 = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(DataNow, True, ","))) - Sent(2)
+                        Dim _NewCount As Int64 = CountsNow(0) - Sent(0)
+                        Dim _UpdateCount As Int64 = CountsNow(1) - Sent(1)
+                        Dim _Count_Delete As Int64 = CountsNow(2) - Sent(2)
                         If _NewCount = 0 And _UpdateCount = 0 And _Count_Delete = 0 Then
                             My.Computer.FileSystem.DeleteFile(fi.FullName.ToString)
                         Else
@@ -183,5 +174,18 @@ Public Class zUseStats
         Catch ex As Exception
         End Try
         Return SentOK
+    End Function
+
+    ''' <summary>Reads a count file: its month and tag, and its new, update and delete counts.</summary>
+    Private Function ReadCounts(ByVal Filename As String, ByRef YearMonth As String, ByRef A1Tag As String) As Int64()
+        Dim Data As String = ""
+        Tools.file.ReadFileToText(Filename, Data)
+        YearMonth = Tools.Text.ExtractCode(Data, True, ",")
+        A1Tag = Tools.Text.ExtractCode(Data, True, ",")
+        Dim Counts(2) As Int64
+        For i As Integer = 0 To 2
+            Counts(i) = CLng(ConvertStringToDouble(Tools.Text.ExtractCode(Data, True, ",")))
+        Next
+        Return Counts
     End Function
 End Class
