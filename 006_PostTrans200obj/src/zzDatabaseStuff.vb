@@ -367,6 +367,8 @@ Public Class zzDatabaseStuff
     Public Function UpdateDailyTotals(ByVal Server As Object, ByVal AdditionalID As Long, ByVal VariableNumber As Long, Optional ByVal Value As Double = 1, Optional ByVal SetValueFlg As Integer = False)
         Dim SqlDailyTotal As String = ""
         Dim ErrDes As String = ""
+        ' The value is written with a point as the decimal separator, whatever the machine's culture.
+        Dim ValueText As String = Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         UpdateDailyTotals = True
 
@@ -377,21 +379,21 @@ Public Class zzDatabaseStuff
 
         If InStr(DomainIDUpdated, "," & AdditionalID & ",") = 0 Then
             If Not SetValueFlg Then
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & ValueText
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 If ExecuteSQL(SqlDailyTotal, ErrDes) = 0 Then
                     SqlDailyTotal = "INSERT INTO [Daily Totals] ( DTDate, DTNumber" & Format(VariableNumber, "00") & ",DTDomainID )"
-                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AS Expr2, " & AdditionalID & " as expr3;"
+                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & ValueText & " AS Expr2, " & AdditionalID & " as expr3;"
                     ExecuteSQL(SqlDailyTotal, ErrDes)
                 End If
             Else
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & ValueText
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 If ExecuteSQL(SqlDailyTotal, ErrDes) = 0 Then
                     SqlDailyTotal = "INSERT INTO [Daily Totals] ( DTDate, DTNumber" & Format(VariableNumber, "00") & ",DTDomainID )"
-                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AS Expr2, " & AdditionalID & " as expr3;"
+                    SqlDailyTotal = SqlDailyTotal & " SELECT " & QueryDate(Now()) & " AS Expr1, " & ValueText & " AS Expr2, " & AdditionalID & " as expr3;"
                     ExecuteSQL(SqlDailyTotal, ErrDes)
                 End If
             End If
@@ -400,12 +402,12 @@ Public Class zzDatabaseStuff
             DomainIDUpdated = DomainIDUpdated & AdditionalID & ","
         Else
             If Not SetValueFlg Then
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = [DTNumber" & Format(VariableNumber, "00") & "]+" & ValueText
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 ExecuteSQL(SqlDailyTotal, ErrDes, True)
             Else
-                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SqlDailyTotal = "UPDATE [Daily Totals] SET [Daily Totals].DTNumber" & Format(VariableNumber, "00") & " = " & ValueText
                 SqlDailyTotal = SqlDailyTotal & " WHERE ((([Daily Totals].DTDate)=" & QueryDate(Now()) & ") and (([Daily Totals].DTDomainID)=" & AdditionalID & "));"
 
                 ExecuteSQL(SqlDailyTotal, ErrDes, True)
