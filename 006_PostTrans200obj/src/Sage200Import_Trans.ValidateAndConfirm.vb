@@ -180,19 +180,19 @@ Function validateAndConfirm(ByRef TransactionStaus As zSage200TransactionStatus,
                 exchageRate = ImportTransHeader.AccCurrencyCode & ", " & acc.curDB.currency.GetName(ImportTransHeader.AccCurrencyCode) & " System exchange rate:" & ImportTransHeader.THExchangeRate
             Else
                 ImportTransHeader.THExchangeRate = CDbl(ImportTransHeader.THExchangeRate)
-                Dim xxx As Double = acc.curDB.currency.GetOneUnitBaseEquals(ImportTransHeader.AccCurrencyCode, ImportTransHeader.THTransDate)
-                Dim PercentDiff As Decimal = Math.Abs(ImportTransHeader.THExchangeRate - xxx)
+                Dim systemRate As Double = acc.curDB.currency.GetOneUnitBaseEquals(ImportTransHeader.AccCurrencyCode, ImportTransHeader.THTransDate)
+                Dim PercentDiff As Decimal = Math.Abs(ImportTransHeader.THExchangeRate - systemRate)
 
                 ' The overridden rate is compared with the system rate for the transaction date. A
                 ' difference over 10% of the system rate asks for confirmation. For example, a
                 ' system rate of 1.20 and an entered 1.35 differ by 0.15, which is 12.5%, so the
                 ' prompt appears. When the system rate is 0 the check is skipped to avoid dividing
                 ' by zero.
-                If xxx > 0 Then
+                If systemRate > 0 Then
 
-                    PercentDiff = (PercentDiff / xxx) * 100
+                    PercentDiff = (PercentDiff / systemRate) * 100
                     If PercentDiff > 10 Then 'more than 10% warning
-                        If MsgBox("The Exchange rate for currency " & ImportTransHeader.AccCurrencyCode & ", " & acc.curDB.currency.GetName(ImportTransHeader.AccCurrencyCode) & " in the system is " & xxx & ", and you have overidden this with " & ImportTransHeader.THExchangeRate & vbCrLf & vbCrLf & "Continue?", vbQuestion + vbYesNo, ApplicationName) = vbNo Then
+                        If MsgBox("The Exchange rate for currency " & ImportTransHeader.AccCurrencyCode & ", " & acc.curDB.currency.GetName(ImportTransHeader.AccCurrencyCode) & " in the system is " & systemRate & ", and you have overidden this with " & ImportTransHeader.THExchangeRate & vbCrLf & vbCrLf & "Continue?", vbQuestion + vbYesNo, ApplicationName) = vbNo Then
                             ' Answering No returns False, with nothing posted.
                             Exit Function
                         End If
