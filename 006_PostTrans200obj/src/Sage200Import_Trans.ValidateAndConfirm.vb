@@ -527,21 +527,21 @@ Function validateAndConfirm(ByRef TransactionStaus As zSage200TransactionStatus,
 
                 If exchageRate <> "" Then .AppendLineWithTitle("Currency:", exchageRate)
 
-                Dim RateNok As Boolean = False
-                Dim ratbreason As Boolean = False
+                Dim isOpenPosting As Boolean = False
+                Dim isFuturePosting As Boolean = False
 
                 If ImportTransHeader.IsOrderInvoiceModuleTransaction Then
                 Else
 
                     If ImportTransHeader.isSalesSide Then
-                        .AppendLineWithTitle("Period:", acc.curDB.periods.getPeriodFromDateTxtDesc(ImportTransHeader.THTransDate, SageLine200.sage200CompaniesClass.SYSModuleIDtype.SalesLedger, "dd MMM yyyy", RateNok, ratbreason))
+                        .AppendLineWithTitle("Period:", acc.curDB.periods.getPeriodFromDateTxtDesc(ImportTransHeader.THTransDate, SageLine200.sage200CompaniesClass.SYSModuleIDtype.SalesLedger, "dd MMM yyyy", isOpenPosting, isFuturePosting))
                     Else
 
-                        .AppendLineWithTitle("Period:", acc.curDB.periods.getPeriodFromDateTxtDesc(ImportTransHeader.THTransDate, SageLine200.sage200CompaniesClass.SYSModuleIDtype.PurchaseLedger, "dd MMM yyyy", RateNok, ratbreason))
+                        .AppendLineWithTitle("Period:", acc.curDB.periods.getPeriodFromDateTxtDesc(ImportTransHeader.THTransDate, SageLine200.sage200CompaniesClass.SYSModuleIDtype.PurchaseLedger, "dd MMM yyyy", isOpenPosting, isFuturePosting))
                     End If
 
 
-                    If RateNok = False Then .AppendLine("<strong>Period is closed</strong>")
+                    If isOpenPosting = False Then .AppendLine("<strong>Period is closed</strong>")
                 End If
 
                 If ImportTransHeader.needToCreateLocation Then .AppendLine("<strong>Creating new locations list below</strong> <small>with 'Unspecified' bin, according to switch in settings</small>")
