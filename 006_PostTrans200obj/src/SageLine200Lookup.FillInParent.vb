@@ -215,8 +215,8 @@ Partial Public Class SageLine200Lookup
                     Select Case Left(tagIstype, 2)
                         Case "CO", "SB", "PH"
                             Tools.Text.ExtractCodeIfNeedBe(dataToDisplay, ",")
-                            Dim reqsir As String = acc.curDB.stock.GetName(dataToDisplay)
-                            writeAssociatedColumn(SomethingMapped, row, 12, reqsir, False)
+                            Dim stockName As String = acc.curDB.stock.GetName(dataToDisplay)
+                            writeAssociatedColumn(SomethingMapped, row, 12, stockName, False)
                         Case "OP"
                             Tools.Text.ExtractCodeIfNeedBe(dataToDisplay, ",")
                             Dim thedesc As String = acc.curDB.manufacturing.operations.GetName(dataToDisplay)
