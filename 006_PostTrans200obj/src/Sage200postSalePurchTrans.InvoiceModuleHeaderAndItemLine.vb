@@ -159,11 +159,11 @@ Partial Public Class Sage200postSalePurchTrans
         Dim siLine As New SOPStandardItemLine
         siLine.SOPOrderReturn = sopInvoice
 
-        Dim k1 As String = "Add So line " & prefixError
-        Dim kt1 As String = "Sage.Accounting.SOP.SOPStandardItemLineINV"
+        Dim nameOfFunction As String = "Add So line " & prefixError
+        Dim qualifiedClassname As String = "Sage.Accounting.SOP.SOPStandardItemLineINV"
         ' Allowables for this line are registered once, before the loop, so a retry reuses them
-        ' under the same key kt1.
-        acc.exceptionHandler.AddAllowables(siLine, kt1)
+        ' under the same key qualifiedClassname.
+        acc.exceptionHandler.AddAllowables(siLine, qualifiedClassname)
         ' The loop condition never becomes true. A pass ends by returning, by Continue Do after a
         ' handled accounting exception (which rebuilds the same siLine from the top), or by Exit
         ' Do, which leads to Return False.
@@ -413,7 +413,7 @@ Partial Public Class Sage200postSalePurchTrans
                 ' If the handler deals with the exception, the whole line is set up again on the
                 ' same siLine object. If it marks the exception as ignored, or doesn't handle it,
                 ' the method returns False.
-                If acc.exceptionHandler.HandleException(siLine, kt1, k1, sx, DataErrorText, ignore, "") Then
+                If acc.exceptionHandler.HandleException(siLine, qualifiedClassname, nameOfFunction, sx, DataErrorText, ignore, "") Then
                     Continue Do
                 ElseIf ignore = True Then
                     Return False
