@@ -408,12 +408,11 @@ Partial Public Class Sage200postSalePurchTrans
 
                 Return True
             Catch ex As SageAccountingException
-                Dim sx As SageAccountingException = ex
                 Dim ignore As Boolean = False
                 ' If the handler deals with the exception, the whole line is set up again on the
                 ' same siLine object. If it marks the exception as ignored, or doesn't handle it,
                 ' the method returns False.
-                If acc.exceptionHandler.HandleException(siLine, qualifiedClassname, nameOfFunction, sx, DataErrorText, ignore, "") Then
+                If acc.exceptionHandler.HandleException(siLine, qualifiedClassname, nameOfFunction, ex, DataErrorText, ignore, "") Then
                     Continue Do
                 ElseIf ignore = True Then
                     Return False
