@@ -97,7 +97,6 @@ Partial Public Class Sage200Import_Trans
 
         For Each line In transLines
 
-            Dim transLine12345 = line.Value
             Dim PostLine As New Sage200postSalePurchTrans.lineClass
             With line.Value
                 ' The comma is the separator between code and name when TLNomCode came from
