@@ -104,7 +104,6 @@ Partial Public Class Sage200postSalePurchTrans
         Next
         objPI.TaxValue = totalTaxAmount
 
-        ' #7784 Invoice Round to function bug [usability]
         If header.THRoundGrossToIsMapped Then
             Dim invoiceComplete As Double = totalTaxAmount + objPI.NetValue
             ' The difference is rounded to 2 dp before it is tested. For example, a THRoundGrossTo
@@ -176,7 +175,7 @@ Partial Public Class Sage200postSalePurchTrans
                 Else
                     Globals.LastErrorPosition2 = "Is System setting to allow Nominal to be updated is OFF?"
 
-                    '#2906 only amended if we have a valid nom key - if not then the nominal passed is a known default eg hostages trans
+                    'only amended if we have a valid nom key - if not then the nominal passed is a known default eg hostages trans
                     If line.Value.TLNomDbKey > 0 Then
                         Dim nomSpec As Sage.Accounting.Common.NominalSpecification = acc.curDB.gl.getObjNominalSpec(line.Value.TLNomDbKey)
                         Lineitem.NominalSpecification = nomSpec
