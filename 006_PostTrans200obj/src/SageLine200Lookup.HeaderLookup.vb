@@ -205,9 +205,9 @@ Partial Public Class SageLine200Lookup
                                 Dim delTelephone As String = ""
                                 Dim delContact As String = ""
                                 Dim delAddressPostalName As String = ""
-                                Dim delAddress15 As String = ""
-                                Dim delAddress16 As String = ""
-                                Dim delAddress17 As String = ""
+                                Dim delCity As String = ""
+                                Dim delCounty As String = ""
+                                Dim delCountry As String = ""
 
                                 Dim sDelReturn As Sage.Accounting.SOP.CustDeliveryAddress
 
@@ -230,9 +230,9 @@ Partial Public Class SageLine200Lookup
                                     ' uses segmented addresses. The same check guards the matching
                                     ' write-back, so those tags are not touched otherwise.
                                     If acc.curDB.sysSettings.UseSegmentedAddress Then
-                                        delAddress15 = sDelReturn.City
-                                        delAddress16 = sDelReturn.County
-                                        delAddress17 = sDelReturn.Country
+                                        delCity = sDelReturn.City
+                                        delCounty = sDelReturn.County
+                                        delCountry = sDelReturn.Country
                                     End If
 
                                     delPostcode = sDelReturn.PostCode
@@ -250,9 +250,9 @@ Partial Public Class SageLine200Lookup
                                     delAddress4 = ""
                                     delAddressPostalName = ""
                                     If acc.curDB.sysSettings.UseSegmentedAddress Then
-                                        delAddress15 = ""
-                                        delAddress16 = ""
-                                        delAddress17 = ""
+                                        delCity = ""
+                                        delCounty = ""
+                                        delCountry = ""
                                     End If
                                     delPostcode = ""
                                     delEmail = ""
@@ -271,9 +271,9 @@ Partial Public Class SageLine200Lookup
                                 WriteBackToHeaderTagData(zTag.tagNumber.THDelAdd3, delAddress3)
                                 WriteBackToHeaderTagData(zTag.tagNumber.THDelAdd4, delAddress4)
                                 If acc.curDB.sysSettings.UseSegmentedAddress Then
-                                    WriteBackToHeaderTagData(zTag.tagNumber.THDelCity, delAddress15)
-                                    WriteBackToHeaderTagData(zTag.tagNumber.THDelCounty, delAddress16)
-                                    WriteBackToHeaderTagData(zTag.tagNumber.THDelCountry, delAddress17)
+                                    WriteBackToHeaderTagData(zTag.tagNumber.THDelCity, delCity)
+                                    WriteBackToHeaderTagData(zTag.tagNumber.THDelCounty, delCounty)
+                                    WriteBackToHeaderTagData(zTag.tagNumber.THDelCountry, delCountry)
                                 End If
 
                                 WriteBackToHeaderTagData(zTag.tagNumber.THDelPostcode, delPostcode)
