@@ -161,11 +161,11 @@ Partial Public Class Sage200postSalePurchTrans
                 Dim Lineitem As Sage.Accounting.ProjectCosting.Integration.PCProjectCostAnalysisItem = thisProjectPurchaseInvoiceAnalysisCoordinator.ProjectAnalysisItems.AddNew()
 
                 Globals.LastErrorPosition2 = "PISet_Project_Analysis_Values Stage 3 " & line.Value.THProject
-                Dim project1 As Sage.Accounting.ProjectCosting.PCProjectItem = Sage.Accounting.ProjectCosting.PCProjectFactory.Factory.Fetch(line.Value.THProject)
+                Dim projectItem As Sage.Accounting.ProjectCosting.PCProjectItem = Sage.Accounting.ProjectCosting.PCProjectFactory.Factory.Fetch(line.Value.THProject)
                 Globals.LastErrorPosition2 = "PISet_Project_Analysis_Values Stage 3 " & line.Value.THProject & " " & line.Value.THCostCode
                 Dim projectCostItem As Sage.Accounting.ProjectCosting.PCProjectCostItem = acc.curDB.jobCosting.projectCostItem.getObj(line.Value.THProject, line.Value.THCostCode, "")
 
-                Lineitem.Project = project1
+                Lineitem.Project = projectItem
                 Lineitem.ProjectCostItem = projectCostItem
 
                 'NOTE: From a validation perspective (and the UI) , the Nominal Specification must be set BEFORE the TaxCode is set.
@@ -190,7 +190,7 @@ Partial Public Class Sage200postSalePurchTrans
                 ' one kept.
                 Lineitem.TaxCode = Sage.Accounting.TaxModule.TaxCodeFactory.Factory.FetchExemptTaxCode
 
-                Dim newNarrative = String.Format("PI / {0} / {1} / {2}", objPI.supplier.reference, project1.Code, line.Value.THCostCode)
+                Dim newNarrative = String.Format("PI / {0} / {1} / {2}", objPI.supplier.reference, projectItem.Code, line.Value.THCostCode)
                 If line.Value.TLDesc <> "" Then newNarrative = newNarrative & " / " & line.Value.TLDesc
 
                 Lineitem.Narrative = newNarrative
@@ -229,10 +229,10 @@ Partial Public Class Sage200postSalePurchTrans
             Globals.LastErrorPosition2 = "PISet_Project_Analysis_Values_CREDIT Stage 2 "
             For Each line As KeyValuePair(Of String, projRec) In ProjectList
                 Dim LineItem As Sage.Accounting.ProjectCosting.Integration.PCProjectCostAnalysisItem = thisProjectPurchaseCreditNoteAnalysisCoordinator.ProjectAnalysisItems.AddNew()
-                Dim project1 As Sage.Accounting.ProjectCosting.PCProjectItem = Sage.Accounting.ProjectCosting.PCProjectFactory.Factory.Fetch(line.Value.THProject)
+                Dim projectItem As Sage.Accounting.ProjectCosting.PCProjectItem = Sage.Accounting.ProjectCosting.PCProjectFactory.Factory.Fetch(line.Value.THProject)
                 Dim projectCostItem As Sage.Accounting.ProjectCosting.PCProjectCostItem = acc.curDB.jobCosting.projectCostItem.getObj(line.Value.THProject, line.Value.THCostCode, "")
 
-                LineItem.Project = project1
+                LineItem.Project = projectItem
                 LineItem.ProjectCostItem = projectCostItem
 
                 'NOTE: From a validation perspective (and the UI) , the Nominal Specification must be set BEFORE the TaxCode is set.
@@ -256,7 +256,7 @@ Partial Public Class Sage200postSalePurchTrans
                 ' code, then the line's tax code after the values.
                 LineItem.TaxCode = Sage.Accounting.TaxModule.TaxCodeFactory.Factory.FetchExemptTaxCode
 
-                Dim newNarrative = String.Format("PI / {0} / {1} / {2}", objPI.supplier.reference, project1.Code, line.Value.THCostCode)
+                Dim newNarrative = String.Format("PI / {0} / {1} / {2}", objPI.supplier.reference, projectItem.Code, line.Value.THCostCode)
                 If line.Value.TLDesc <> "" Then newNarrative = newNarrative & " / " & line.Value.TLDesc
                 LineItem.Narrative = newNarrative
 
