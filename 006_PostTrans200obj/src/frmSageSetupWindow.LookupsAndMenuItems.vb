@@ -108,7 +108,7 @@ Partial Public Class frmSageSetupWindow
     ''' This handler is wired to Leave, not TextChanged, so the lookup runs once when focus leaves
     ''' the box rather than on every keystroke. A51 and A53 are wired the same way.
     ''' </summary>
-    Private Sub A43_TextChanged(sender As Object, e As EventArgs) Handles A43.Leave
+    Private Sub A43_Leave(sender As Object, e As EventArgs) Handles A43.Leave
         bomLoookup(A43)
     End Sub
 
@@ -153,7 +153,7 @@ Partial Public Class frmSageSetupWindow
         bomLoookup(A47)
     End Sub
 
-    Private Sub A51_TextChanged(sender As Object, e As EventArgs) Handles A51.Leave
+    Private Sub A51_Leave(sender As Object, e As EventArgs) Handles A51.Leave
         bomLoookup(A51)
     End Sub
 
@@ -161,7 +161,7 @@ Partial Public Class frmSageSetupWindow
         bomLoookup(A52)
     End Sub
 
-    Private Sub A53_TextChanged(sender As Object, e As EventArgs) Handles A53.Leave
+    Private Sub A53_Leave(sender As Object, e As EventArgs) Handles A53.Leave
         bomLoookup(A53)
     End Sub
 
