@@ -7,7 +7,7 @@ Imports PostTrans200obj
 ''' classes it guards), the bin and batch double-clicks, the chosen delivery address written back, and posted
 ''' documents printed to a file or e-mailed.
 ''' </summary>
-Public Class EventJobs2Tests
+Public Class LookupAndEmailTests
 
     ''' <summary>Price bands, customer discount groups and product group discounts: " " lists the company's records, the chosen one comes back; a typed start with one match comes straight back.</summary>
     <Fact>
