@@ -3,7 +3,7 @@ Imports PostTrans200obj
 Imports Sage.Accounting.ProjectCosting
 
 ''' <summary>Project templates: projects with their tree imported and extracted back; timesheets, expenses and adjustments posted to projects.</summary>
-Public Class Project2Tests
+Public Class ProjectTreeAndPostingTests
     ''' <summary>The company's cost group GRP1 and cost item INST6 that projects are built from.</summary>
     Friend Shared Sub CostGroupAndItem()
         If Not ManufacturingTests.Records(GetType(PCCostGroup), "Code", "GRP1").Any() Then
