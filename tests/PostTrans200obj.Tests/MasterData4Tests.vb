@@ -65,7 +65,7 @@ Public Class MasterData4Tests
         Assert.Equal({53.5D, 10.7D}, {CDec(order.TotalNetValue), CDec(order.TotalTaxValue)})
 
         Dim wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=PO", "THAccCode=", "THEdTransNo="}, {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode"}))
-        Transaction2Tests.ExtractThroughPicker("Purchase Order", CStr(order.DocumentNo), "OK")
+        OrderCopyAndEditTests.ExtractThroughPicker("Purchase Order", CStr(order.DocumentNo), "OK")
         Dim ws = CType(wb.Worksheets(1), Excel.Worksheet)
         Assert.Equal({"WIDGET01|1,Standard rate", "|1,Standard rate"}, Enumerable.Range(30, 2).Select(Function(r) TransactionTests.Cell(ws, r, 5) & "|" & TransactionTests.Cell(ws, r, 9)).ToArray())
     End Sub

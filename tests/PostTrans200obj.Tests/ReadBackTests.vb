@@ -12,18 +12,18 @@ Public Class ReadBackTests
     Public Sub SalesDocumentLinesAreKeptForTheNextSession()
         Dim docNo As String = "", wb As Excel.Workbook = Nothing
         For Each type In {"SQ", "SO"}
-            docNo = Transaction2Tests.NewOrder(type, "ABC001")
+            docNo = OrderCopyAndEditTests.NewOrder(type, "ABC001")
             Sage.ObjectStore.Store.Current = New Sage.ObjectStore.Store(Sage.ObjectStore.Store.Current.File) ' the company read from its file, as the next session opens it
-            wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THAccCode=", "THEdTransNo="}, Transaction2Tests.EditTags))
-            Transaction2Tests.ExtractThroughPicker(If(type = "SQ", "Quote", "Sales Order"), docNo, "OK")
-            Assert.Matches("^\|_01\d+_02\d+\|\d+\|Edit(, Live)?\|WIDGET01\|Widget\|2\|4.5\|", Transaction2Tests.Row(wb.Worksheets(1), 30))
-            Assert.Matches("^\|_01\d+_02\d+\|\d+\|Edit(, Live)?\|\|Carriage\|1\|15\|", Transaction2Tests.Row(wb.Worksheets(1), 31))
+            wb = EngineHost.Open(TransactionTests.Book("SAGE200TRANS", {"THTransactionType=" & type, "THAccCode=", "THEdTransNo="}, OrderCopyAndEditTests.EditTags))
+            OrderCopyAndEditTests.ExtractThroughPicker(If(type = "SQ", "Quote", "Sales Order"), docNo, "OK")
+            Assert.Matches("^\|_01\d+_02\d+\|\d+\|Edit(, Live)?\|WIDGET01\|Widget\|2\|4.5\|", OrderCopyAndEditTests.Row(wb.Worksheets(1), 30))
+            Assert.Matches("^\|_01\d+_02\d+\|\d+\|Edit(, Live)?\|\|Carriage\|1\|15\|", OrderCopyAndEditTests.Row(wb.Worksheets(1), 31))
         Next
         CType(wb.Worksheets(1), Excel.Worksheet).Cells(30, 7).Value = 5
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "i21_" & Guid.NewGuid().ToString("N") & ".xls")
         wb.SaveAs(file)
         TransactionTests.Import(file, "OK")
-        Assert.Equal("Widget/5;Carriage/1", Transaction2Tests.Lines(Transaction2Tests.Doc("SO", docNo)))
+        Assert.Equal("Widget/5;Carriage/1", OrderCopyAndEditTests.Lines(OrderCopyAndEditTests.Doc("SO", docNo)))
     End Sub
 
     ''' <summary>A built item's component line imported (its bill made with it): the BOM extract writes the bill and the BOM item extract its line, the "Include Built" box ticked in both.</summary>

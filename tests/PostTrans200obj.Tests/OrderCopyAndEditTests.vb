@@ -7,7 +7,7 @@ Imports Xunit
 ''' extracted to the sheet, and returns; each sheet made for its case, the result read back from the
 ''' sheet and the stand-in company.
 ''' </summary>
-Public Class Transaction2Tests
+Public Class OrderCopyAndEditTests
     Friend Shared ReadOnly EditTags As String() = {"TLEdCRC", "TLEdLineID", "TLEdStatus", "TLStock", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode", "THTransDate", "TLEdCommand"}
 
     ''' <summary>Saves a sales or purchase order through the import and gives its document number.</summary>
