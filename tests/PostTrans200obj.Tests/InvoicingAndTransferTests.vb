@@ -2,7 +2,7 @@ Imports Xunit
 Imports EngineTests.TransactionTests
 
 ''' <summary>Further SAGE200TRANS document types and line types, and SAGE200TRANSADJ movements, imported behind the licence check.</summary>
-Public Class Transaction3Tests
+Public Class InvoicingAndTransferTests
 
     ''' <summary>Opens the company as an import does (a run cancelled on its summary), so that records can be made before the runs.</summary>
     Private Shared Sub Connect()
