@@ -2,7 +2,7 @@ Imports Xunit
 Imports Sage.Manufacturing.BusinessObjects
 Imports Sage.Manufacturing.BusinessObjects.BillOfMaterials
 
-Public Class Manufacturing2Tests
+Public Class BomVersionAndLineTests
     Private Shared Function Bills(ByVal reference As String) As List(Of BomRecord)
         Return ManufacturingTests.Records(GetType(BomRecord), "Reference", reference).Cast(Of BomRecord)().OrderBy(Function(b) Val(CStr(b.BomVersion))).ToList()
     End Function
