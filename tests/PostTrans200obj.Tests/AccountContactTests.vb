@@ -22,7 +22,7 @@ Public Class AccountContactTests
     <InlineData("SAGE200CUST", "Cu")>
     <InlineData("SAGE200SUPP", "Su")>
     Public Sub AccountImportFillsTheDefaultContactThatTheExtractGivesBack(ByVal typeCode As String, ByVal p As String)
-        Dim ws = MasterData2Tests.TemplateSheet(typeCode, String.Join(",", {"Posted", "CRC", "Code", "Name", "Add1", "Add2", "FirstName", "LastName", "Phone1", "Email1"}.Select(Function(t) p & t)))
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet(typeCode, String.Join(",", {"Posted", "CRC", "Code", "Name", "Add1", "Add2", "FirstName", "LastName", "Phone1", "Email1"}.Select(Function(t) p & t)))
         Dim code = "QUA" & p.ToUpper()
         MasterDataTests.SetRow(ws, 5, 3, code, "Quay Traders", "2 Wharf Road", "Quay", "Ida", "Moss", "01482 000111", "ida@quay.example")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
@@ -46,7 +46,7 @@ Public Class AccountContactTests
     <InlineData("SAGE200CUST", "Cu")>
     <InlineData("SAGE200SUPP", "Su")>
     Public Sub AccountImportWritesAChangedAddressLine3(ByVal typeCode As String, ByVal p As String)
-        Dim ws = MasterData2Tests.TemplateSheet(typeCode, String.Join(",", {"Posted", "CRC", "Code", "Name", "Add1", "Add3"}.Select(Function(t) p & t)))
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet(typeCode, String.Join(",", {"Posted", "CRC", "Code", "Name", "Add1", "Add3"}.Select(Function(t) p & t)))
         Dim code = "LNE" & p.ToUpper()
         MasterDataTests.SetRow(ws, 5, 3, code, "Lane Traders", "3 Mill Lane", "Old Town")
         MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
@@ -65,10 +65,10 @@ Public Class AccountContactTests
     ''' </summary>
     <Fact>
     Public Sub ChosenDeliveryAddressOfAnImportedCustomerIsWrittenToTheHeader()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUST", "CuPosted,CuCRC,CuCode,CuName,CuFirstName,CuLastName,CuPhone1")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200CUST", "CuPosted,CuCRC,CuCode,CuName,CuFirstName,CuLastName,CuPhone1")
         MasterDataTests.SetRow(ws, 5, 3, "DOC001", "Dockside Ltd", "Ola", "Reed", "01482 222333")
         MasterDataTests.ImportSheet("OK", "Yes", "Proceed")
-        ws = MasterData2Tests.TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CuDelPostcode")
+        ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200CUSTDEL", "CdPosted,CdCRC,CdAccount,CdName,CdAdd1,CuDelPostcode")
         MasterDataTests.SetRow(ws, 5, 3, "DOC001", "Yard", "7 Dock Lane", "HU7 7DL")
         MasterDataTests.SetRow(ws, 6, 3, "DOC001", "Shop", "9 Basin Row", "HU9 9BR")
         MasterDataTests.ImportSheet("OK", "Yes")

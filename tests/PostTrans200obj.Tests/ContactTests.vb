@@ -11,7 +11,7 @@ Public Class ContactTests
     ''' <summary>Customer contact import: a new contact of its customer with its e-mail, the next import skipping the row through its checksum.</summary>
     <Fact>
     Public Sub CustomerContactImportAddsAContactAndSkipsTheUnchangedRow()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
         MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Ann", "Walker", "ann@abc.example")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
         Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1)) ' the row updates an existing account
@@ -26,7 +26,7 @@ Public Class ContactTests
     ''' <summary>Supplier contact import: a new contact of its supplier with its telephone, the next import skipping the row through its checksum.</summary>
     <Fact>
     Public Sub SupplierContactImportAddsAContactAndSkipsTheUnchangedRow()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
         MasterDataTests.SetRow(ws, 5, 3, "SUP001", "Mr", "Bob", "Parts", "01234 567890")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
         Assert.Equal("UPDATED", MasterDataTests.Cell(ws, 5, 1)) ' the row updates an existing account
@@ -41,7 +41,7 @@ Public Class ContactTests
     ''' <summary>Customer contact import with the default-contact column holding YES, as the extract writes it: the row's contact is added.</summary>
     <Fact>
     Public Sub CustomerContactImportTakesTheDefaultContactColumnAsExtracted()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcDefaultContact,CcSalutation,CcFirstName,CcLastName")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcDefaultContact,CcSalutation,CcFirstName,CcLastName")
         MasterDataTests.SetRow(ws, 5, 3, "ABC001", "YES", "Ms", "Eve", "Dale")
         MasterDataTests.ImportSheet("OK", "Yes")
         Dim contact = New Sage.Accounting.SalesLedger.CustomerContacts().Cast(Of Sage.Accounting.SalesLedger.CustomerContact)().Last()
@@ -51,7 +51,7 @@ Public Class ContactTests
     ''' <summary>Customer contact extract (Extract button, customer criteria answered Extract): the contacts written with their salutations and checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub CustomerContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcEmail1")
         MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Cara", "Hill", "cara@abc.example")
         MasterDataTests.ImportSheet("OK", "Yes")
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
@@ -67,7 +67,7 @@ Public Class ContactTests
     ''' <summary>Supplier contact extract (Extract button, supplier criteria answered Extract): the contacts written with their salutations and checksums, so importing the unchanged sheet changes nothing.</summary>
     <Fact>
     Public Sub SupplierContactExtractWritesTheContactsWithChecksumsThatReimportUnchanged()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200SUPPCONT", "ScPosted,ScCRC,ScAccount,ScSalutation,ScFirstName,ScLastName,ScPhone1")
         MasterDataTests.SetRow(ws, 5, 3, "SUP001", "Mr", "Dan", "Stone", "0113 000111")
         MasterDataTests.ImportSheet("OK", "Yes")
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()

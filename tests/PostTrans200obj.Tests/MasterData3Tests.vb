@@ -16,7 +16,7 @@ Public Class MasterData3Tests
 
     ''' <summary>Customer discount groups made through their own template's import (which refreshes the add-in's list of groups).</summary>
     Private Shared Sub Groups(ParamArray names As String())
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISC", DiscTags)
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISC", DiscTags)
         For i = 0 To names.Length - 1
             MasterDataTests.SetRow(ws, 5 + i, 4, names(i), names(i) & " customers")
         Next
@@ -30,7 +30,7 @@ Public Class MasterData3Tests
     ''' <summary>Customer discount group import: new groups created and their ids written back, an over-long name reported; on the next import the changed row (found by its id) updated, the unchanged one skipped, the put-right row created.</summary>
     <Fact>
     Public Sub DiscountGroupImportAddsUpdatesReportsAWrongRowAndSkipsUnchangedRows()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISC", DiscTags)
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISC", DiscTags)
         MasterDataTests.SetRow(ws, 5, 4, "RETAIL", "Retail")
         MasterDataTests.SetRow(ws, 6, 4, "CASH", "Cash")
         MasterDataTests.SetRow(ws, 7, 4, New String("L"c, 61), "Too long")
@@ -50,7 +50,7 @@ Public Class MasterData3Tests
     <Fact>
     Public Sub DiscountGroupExtractWritesTheGroupsWithChecksumsThatReimportUnchanged()
         Groups("WHOLESALE")
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISC", DiscTags)
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISC", DiscTags)
         Dim seen = MasterDataTests.Extract("Overite All", "OK")
         Dim count = ExtractedRows(seen)
         Assert.Contains("WHOLESALE|WHOLESALE customers", Enumerable.Range(5, count).Select(Function(r) MasterDataTests.Cell(ws, r, 4) & "|" & MasterDataTests.Cell(ws, r, 5)))
@@ -75,7 +75,7 @@ Public Class MasterData3Tests
     <InlineData("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc", "GEN TRADE,GEN,TRADE,10,5", "GEN2,NOGROUP,TRADE,10,5", 5)>
     Public Sub QuantityDiscountImportAddsUpdatesAndReportsAWrongRow(typeCode As String, tags As String, good As String, bad As String, codeCol As Integer)
         Groups("TRADE")
-        Dim ws = MasterData2Tests.TemplateSheet(typeCode, tags)
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet(typeCode, tags)
         MasterDataTests.SetRow(ws, 5, 4, good.Split(","c))
         MasterDataTests.SetRow(ws, 6, 4, bad.Split(","c))
         MasterDataTests.ImportSheet("OK", "Yes")
@@ -100,7 +100,7 @@ Public Class MasterData3Tests
     <InlineData("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc", "GEN BULK,GEN,BULK,50,12", "GEN BULK|GEN, General|BULK|50|12")>
     Public Sub QuantityDiscountExtractWritesTheDiscountsWithChecksumsThatReimportUnchanged(typeCode As String, tags As String, values As String, written As String)
         Groups("BULK")
-        Dim ws = MasterData2Tests.TemplateSheet(typeCode, tags)
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet(typeCode, tags)
         MasterDataTests.SetRow(ws, 5, 4, values.Split(","c))
         MasterDataTests.ImportSheet("OK", "Yes")
         CType(ws.Range("A5:L8"), Excel.Range).ClearContents()
@@ -118,14 +118,14 @@ Public Class MasterData3Tests
     <Fact>
     Public Sub DiscountLinkImportLinksGroupsToDiscountsAndTheExtractListsThem()
         Groups("CONTRACT", "SITE")
-        Dim wd = MasterData2Tests.TemplateSheet("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc")
+        Dim wd = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc")
         MasterDataTests.SetRow(wd, 5, 4, "WIDGET01 CONTRACT", "0", "WIDGET01", "Each", "CONTRACT", "20", "4")
         MasterDataTests.ImportSheet("OK", "Yes")
-        Dim wg = MasterData2Tests.TemplateSheet("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc")
+        Dim wg = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISCGRP", "DgPosted,DgCRC,DgID,DgName,DgProductGroup,DgCustGroup,DiBreak1From,DiBreak1Disc")
         MasterDataTests.SetRow(wg, 5, 4, "GEN CONTRACT", "GEN", "CONTRACT", "30", "3")
         MasterDataTests.ImportSheet("OK", "Yes")
 
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISCLINK", "DlPosted,DlCRC,DlID,DlGroup,DlStockDiscount,DlGroupDiscount,DlSummary")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISCLINK", "DlPosted,DlCRC,DlID,DlGroup,DlStockDiscount,DlGroupDiscount,DlSummary")
         MasterDataTests.SetRow(ws, 5, 4, "SITE", "WIDGET01 CONTRACT", "")
         MasterDataTests.SetRow(ws, 6, 4, "SITE", "", "GEN CONTRACT")
         MasterDataTests.SetRow(ws, 7, 4, "NOSUCHGRP", "WIDGET01 CONTRACT", "")
@@ -149,7 +149,7 @@ Public Class MasterData3Tests
         d.Update()
         Dim b As New Sage.Accounting.PriceBook.ValueDiscountBreak With {.ValueMoreThan = 500D, .DiscountPercentValue = 2.5D, .OrderValueDiscountDbKey = d.OrderValueDiscount}
         b.Update()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200ORDVAL", "OvPosted,OvCRC,OvID,OvName,OvDescription,DiBreak1From,DiBreak1Disc")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200ORDVAL", "OvPosted,OvCRC,OvID,OvName,OvDescription,DiBreak1From,DiBreak1Disc")
         MasterDataTests.SetRow(ws, 5, 4, "SMALL ORDERS", "Orders over 50", "50", "1")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
         Assert.Contains(seen, Function(s) s.Contains("Sorry PostTrans does not allow the import of Order Value records"))
@@ -195,7 +195,7 @@ Public Class MasterData3Tests
     Private Const AssetTags = "AsPosted,AsCRC,AsNumber,AsDescription,AsInitialValue,AsAcquiredDate,AsDepreciationType,AsExpectedLife,AsBalNominal,AsPLNominal"
 
     Private Shared Function AssetSheet() As Excel.Worksheet
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200ASSET", AssetTags)
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200ASSET", AssetTags)
         CType(ws.Range("I5:J8"), Excel.Range).NumberFormat = "@"
         Return ws
     End Function
@@ -324,7 +324,7 @@ Public Class MasterData3Tests
     ''' <summary>Customer contact roles (a role column named by its heading, the company's "Accounts" role): the new contact given the role marked on its row; a row of an unknown account is reported and makes no contact.</summary>
     <Fact>
     Public Sub ContactImportGivesTheMarkedRoleAndReportsAnUnknownAccount()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcRole1")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200CUSTCONT", "CcPosted,CcCRC,CcAccount,CcSalutation,CcFirstName,CcLastName,CcRole1")
         MasterDataTests.SetRow(ws, 3, 7, "Accounts")
         MasterDataTests.SetRow(ws, 5, 3, "ABC001", "Ms", "Eve", "Stone", "Y")
         MasterDataTests.SetRow(ws, 6, 3, "NOSUCH", "Mr", "Noel", "Body", "Y")

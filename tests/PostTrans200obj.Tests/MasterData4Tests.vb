@@ -28,7 +28,7 @@ Public Class MasterData4Tests
     ''' <summary>Product group import with its revenue and issue nominal accounts, then the product group extract: the group written back with them.</summary>
     <Fact>
     Public Sub ProductGroupImportKeepsItsNominalAccountsForTheExtract()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200STKPRDGRP", "SgPosted,SgCRC,SgCode,SgDescription,SgRevNom,SgIssueNom")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200STKPRDGRP", "SgPosted,SgCRC,SgCode,SgDescription,SgRevNom,SgIssueNom")
         CType(ws.Range("E5:F8"), Excel.Range).NumberFormat = "@"
         MasterDataTests.SetRow(ws, 5, 3, "TOOLS", "Tools", "4010", "5000")
         MasterDataTests.ImportSheet("OK", "Yes")

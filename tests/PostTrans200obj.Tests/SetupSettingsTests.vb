@@ -34,7 +34,7 @@ Public Class SetupSettingsTests
     ''' <summary>Setup's discount options "Auto Create Discount Name" and "Include Discount Summary" ticked and OK'd: the stock discount import names the new discount from its item and its break summary.</summary>
     <Fact>
     Public Sub DiscountOptionsTickedInSetupNameTheImportedDiscount()
-        Dim ws = MasterData2Tests.TemplateSheet("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc")
+        Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc")
         Using d As New DialogAnswers("OK")
             Dim w = SheetJobs2Tests.OpenSetup()
             SheetJobs2Tests.Ctl(Of CheckBox)(w, "A32").Checked = True

@@ -2,7 +2,7 @@ Imports Xunit
 Imports PostTrans200obj
 
 ''' <summary>Further master-data templates (stock items, …): imported behind the Import button's licence check and extracted back through the Extract button.</summary>
-Public Class MasterData2Tests
+Public Class StockAndDeliveryAddressTests
     ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
     Shared Sub New()
         Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
