@@ -2,7 +2,7 @@ Imports Xunit
 Imports PostTrans200obj
 
 ''' <summary>Discount, order value, fixed asset and stock bin templates: imported behind the Import button's licence check and extracted back through the Extract button.</summary>
-Public Class MasterData3Tests
+Public Class DiscountsBinsAndAssetsTests
     ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
     Shared Sub New()
         Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
