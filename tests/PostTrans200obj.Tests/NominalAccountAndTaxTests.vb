@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>Records the jobs make read back by the next job: a nominal account with its cost centre and department, a product group's and a stock item's nominal accounts, a purchase order's stock line tax.</summary>
-Public Class MasterData4Tests
+Public Class NominalAccountAndTaxTests
     ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
     Shared Sub New()
         Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
