@@ -13,13 +13,13 @@ Public Class SetupSettingsTests
         Dim dir = SheetJobsTests.ImportFolder("a.txt", "Code;Name;Group;Price" & vbLf & "GADGET02;Gadget;GEN;7.5" & vbLf)
         Dim wb = EngineHost.Open("Sage200 Stock.xls")
         Using d As New DialogAnswers("Yes", "OK")
-            Dim w = SheetJobs2Tests.OpenSetup()
-            SheetJobs2Tests.Ctl(Of TextBox)(w, "txtA31").Text = "C"
-            SheetJobs2Tests.Ctl(Of ComboBox)(w, "txtA32").Text = "Semicolon"
-            SheetJobs2Tests.Ctl(Of TextBox)(w, "txtA28").Text = dir
-            SheetJobs2Tests.Ctl(Of TextBox)(w, "txtA29").Text = "*.txt"
-            SheetJobs2Tests.Ctl(Of ComboBox)(w, "txtModeNoCombo").SelectedIndex = 1
-            SheetJobs2Tests.Raise(SheetJobs2Tests.Ctl(Of Button)(w, "Button1"), "Click")
+            Dim w = SetupWindowAndSheetEventTests.OpenSetup()
+            SetupWindowAndSheetEventTests.Ctl(Of TextBox)(w, "txtA31").Text = "C"
+            SetupWindowAndSheetEventTests.Ctl(Of ComboBox)(w, "txtA32").Text = "Semicolon"
+            SetupWindowAndSheetEventTests.Ctl(Of TextBox)(w, "txtA28").Text = dir
+            SetupWindowAndSheetEventTests.Ctl(Of TextBox)(w, "txtA29").Text = "*.txt"
+            SetupWindowAndSheetEventTests.Ctl(Of ComboBox)(w, "txtModeNoCombo").SelectedIndex = 1
+            SetupWindowAndSheetEventTests.Raise(SetupWindowAndSheetEventTests.Ctl(Of Button)(w, "Button1"), "Click")
             ' the button follows the sheet's settings when a sheet is activated
             EngineHost.App.ActivateSheet("Bins")
             EngineHost.App.ActivateSheet("Stock")
@@ -36,10 +36,10 @@ Public Class SetupSettingsTests
     Public Sub DiscountOptionsTickedInSetupNameTheImportedDiscount()
         Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200DISCSTK", "DsPosted,DsCRC,DsID,DsGrpCode,DsType,DsStkCode,DsUnit,DsDiscGrp,DiBreak1From,DiBreak1Disc")
         Using d As New DialogAnswers("OK")
-            Dim w = SheetJobs2Tests.OpenSetup()
-            SheetJobs2Tests.Ctl(Of CheckBox)(w, "A32").Checked = True
-            SheetJobs2Tests.Ctl(Of CheckBox)(w, "A42").Checked = True
-            SheetJobs2Tests.Raise(SheetJobs2Tests.Ctl(Of Button)(w, "Button1"), "Click")
+            Dim w = SetupWindowAndSheetEventTests.OpenSetup()
+            SetupWindowAndSheetEventTests.Ctl(Of CheckBox)(w, "A32").Checked = True
+            SetupWindowAndSheetEventTests.Ctl(Of CheckBox)(w, "A42").Checked = True
+            SetupWindowAndSheetEventTests.Raise(SetupWindowAndSheetEventTests.Ctl(Of Button)(w, "Button1"), "Click")
         End Using
         MasterDataTests.SetRow(ws, 5, 4, "MY DISCOUNT", "0", "WIDGET01", "Each", "", "10", "5")
         MasterDataTests.ImportSheet("OK", "Yes")

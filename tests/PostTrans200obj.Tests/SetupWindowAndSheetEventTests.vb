@@ -3,7 +3,7 @@ Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>The add-in's Setup window pieces, Support/Unlock/Find and the sheet events, as AddinModule reaches them.</summary>
-Public Class SheetJobs2Tests
+Public Class SetupWindowAndSheetEventTests
     Private Shared Sub Pump(Optional ByVal ticks As Integer = 10)
         For i = 1 To ticks
             Application.DoEvents()
