@@ -2,7 +2,7 @@ Imports PostTrans200obj
 Imports Xunit
 
 ''' <summary>
-''' Transaction templates, second part: existing documents copied or edited through the Extract button's
+''' Transaction templates: existing documents copied or edited through the Extract button's
 ''' transaction picker (frmEditTransGet) and saved back by the edit import (tags 2 and 237), products
 ''' extracted to the sheet, and returns; each sheet made for its case, the result read back from the
 ''' sheet and the stand-in company.
