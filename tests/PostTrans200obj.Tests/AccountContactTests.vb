@@ -1,7 +1,7 @@
 Imports Xunit
 Imports PostTrans200obj
 
-''' <summary>Accounts imported with their default contact, extracted back, and read by the header jobs (issue 20, items 1 and 7).</summary>
+''' <summary>Accounts imported with their default contact, extracted back, and read by the header jobs.</summary>
 Public Class AccountContactTests
     ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
     Shared Sub New()

@@ -2,7 +2,7 @@ Imports Xunit
 Imports PostTrans200obj
 
 ''' <summary>
-''' Jobs the add-in runs on Excel events (issue 16): cell look-ups, double-click drill-downs, printing posted
+''' Jobs the add-in runs on Excel events: cell look-ups, double-click drill-downs, printing posted
 ''' documents, next sheet. Typed look-ups stop at the licence check here (its server can't be reached), so
 ''' their tests begin behind it, at the look-up classes the check guards, and hand the chosen code on as the
 ''' look-up does (queued cell writes and the PASTE / AndFillInOtherHeaderValues / EXTRACTLINE messages).

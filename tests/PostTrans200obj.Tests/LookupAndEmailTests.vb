@@ -2,7 +2,7 @@ Imports Xunit
 Imports PostTrans200obj
 
 ''' <summary>
-''' More jobs the add-in runs on Excel events (issue 16): look-ups as you type for price books, analysis codes,
+''' More jobs the add-in runs on Excel events: look-ups as you type for price books, analysis codes,
 ''' projects, manufacturing, bins and batches (their licence check stops them here, so they begin at the look-up
 ''' classes it guards), the bin and batch double-clicks, the chosen delivery address written back, and posted
 ''' documents printed to a file or e-mailed.

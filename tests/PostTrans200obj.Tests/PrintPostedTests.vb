@@ -2,7 +2,7 @@ Imports Xunit
 Imports EngineTests.TransactionTests
 
 ''' <summary>
-''' Printing a posted document (issue 25): an order posted from a SAGE200TRANS sheet behind the licence check writes its
+''' Printing a posted document: an order posted from a SAGE200TRANS sheet behind the licence check writes its
 ''' reference as the print reads it, the document type before the number, to the rows and to the header's THAftWriteRef;
 ''' a double-click on the row's POSTED cell hands it to the print server, which the add-in starts from the working folder.
 ''' </summary>
