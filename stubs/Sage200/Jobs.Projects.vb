@@ -560,7 +560,7 @@ Namespace Sage.Accounting.TimesheetAndExpenses
             Dim items As New List(Of ActivityComponent)
             For Each v In tree.GetAllChildren(tree.RootProjectItemUniqueIdentity)
                 Dim ci = TryCast(v.PCProjectItem, Sage.Accounting.ProjectCosting.PCProjectCostItem)
-                If ci IsNot Nothing Then items.Add(New ActivityComponent With {.PCProjectCostItem = ci, .ID = CLng(ci.Id), .Code = ci.Code, .Description = ci.Title})
+                If ci IsNot Nothing Then items.Add(New ActivityComponent With {.PCProjectCostItem = ci, .ID = ci.Id, .Code = ci.Code, .Description = ci.Title})
             Next
             g.Children = items
             g.Bag("PCProjectItemID") = Store.KeyOf(projectId)

@@ -92,7 +92,7 @@ Public Class InvoicingAndTransferTests
     ''' <summary>An additional charge "CARR" on each side (the purchase list is keyed by name, its look-up by code).</summary>
     Private Shared Sub Charges()
         If Rows(Of Sage.Accounting.SOP.SOPAdditionalCharge)().Count > 0 Then Return
-        Dim tax = New Sage.Accounting.TaxModule.TaxCodes().Cast(Of Sage.Accounting.TaxModule.TaxCode)().First(Function(t) CStr(t.Code) = "1")
+        Dim tax = New Sage.Accounting.TaxModule.TaxCodes().Cast(Of Sage.Accounting.TaxModule.TaxCode)().First(Function(t) t.Code = "1")
         Dim nom = New Sage.Accounting.NominalLedger.NominalCodes().Cast(Of Sage.Accounting.NominalLedger.NominalCode)().First(Function(n) n.Reference = "4010").NLNominalAccount
         Call New Sage.Accounting.SOP.SOPAdditionalCharge With {.Code = "CARR", .Name = "Carriage", .TaxCode = tax, .NominalCodeDbKey = nom}.Update()
         Dim p As New Sage.Accounting.POP.POPAdditionalCharge With {.Name = "CARR", .TaxCode = tax, .NominalCodeDbKey = nom}

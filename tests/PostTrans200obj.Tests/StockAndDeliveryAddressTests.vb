@@ -36,7 +36,7 @@ Public Class StockAndDeliveryAddressTests
     End Sub
 
     Private Shared Function SupplierCodes(code As String) As String()
-        Return New Sage.Accounting.Stock.StockItems().Item(code).Suppliers.Cast(Of Sage.Accounting.Stock.StockItemSupplier)().Select(Function(s) CStr(s.Supplier.Reference)).ToArray()
+        Return New Sage.Accounting.Stock.StockItems().Item(code).Suppliers.Cast(Of Sage.Accounting.Stock.StockItemSupplier)().Select(Function(s) s.Supplier.Reference).ToArray()
     End Function
 
     ''' <summary>Stock import of an item with two suppliers, then again with only its first supplier column mapped: the import warns and keeps the supplier the sheet no longer lists.</summary>
