@@ -60,7 +60,7 @@ Public Class SageLine200AssemerblyPaths
             Try
                 If Not (String.IsNullOrEmpty(s1)) Then
 
-                    Dim foundAssercombly As Boolean = False
+                    Dim foundAssembly As Boolean = False
 
                     'Try simple method first
                     Dim assemblyFilename = Path.Combine(s1, DEFAULT_ASSEMBLY)
@@ -74,7 +74,7 @@ Public Class SageLine200AssemerblyPaths
                             ' The method is static and takes no arguments. Its return value is
                             ' ignored.
                             resolverMethod.Invoke(Nothing, Nothing)
-                            foundAssercombly = True
+                            foundAssembly = True
 
                             LogToDocs_AddinExpress("pointToAssembly2: DONE OK " & s1)
 
@@ -83,7 +83,7 @@ Public Class SageLine200AssemerblyPaths
                     Catch
                     End Try
 
-                    If Not (foundAssercombly) Then
+                    If Not (foundAssembly) Then
                         LogToDocs_AddinExpress("pointToAssembly2: CANNOT FIND: " & assemblyFilename & " try alternative method")
 
                         '**********************************************************************
@@ -165,7 +165,7 @@ Public Class SageLine200AssemerblyPaths
 
         If Not (String.IsNullOrEmpty(s1)) Then
 
-            Dim foundAssercombly As Boolean = False
+            Dim foundAssembly As Boolean = False
 
             'Try simple method first
             Dim assemblyFilename = Path.Combine(s1, DEFAULT_ASSEMBLY)
@@ -175,12 +175,12 @@ Public Class SageLine200AssemerblyPaths
                     Dim resolverType As Type = asm.[GetType](ASSEMBLY_RESOLVER)
                     Dim resolverMethod As MethodInfo = resolverType.GetMethod(RESOLVER_METHOD)
                     resolverMethod.Invoke(Nothing, Nothing)
-                    foundAssercombly = True
+                    foundAssembly = True
                 End If
             Catch
             End Try
 
-            If Not (foundAssercombly) Then
+            If Not (foundAssembly) Then
                 'Try new method used by Sage 200 now as sometimes they stuff it up and don't call the it DEFAULT_ASSEMBLY
                 Dim assemblyFilename2 = Path.Combine(s1, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
                 Dim ass2 As Assembly = Nothing
