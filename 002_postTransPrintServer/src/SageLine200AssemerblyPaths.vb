@@ -38,11 +38,11 @@ Public Class SageLine200AssemerblyPaths
             pointToAssembly = True
         Else
 
-            Dim s1 As String = String.Empty
+            Dim clientInstallLocation As String = String.Empty
 
             'Try HKEY_CURRENT_USER first
             Dim currentUser As RegistryKey = Registry.CurrentUser
-            ' Only HKEY_CURRENT_USER is read. A missing key or value leaves s1 empty, and the
+            ' Only HKEY_CURRENT_USER is read. A missing key or value leaves clientInstallLocation empty, and the
             ' function returns False without any message.
             Dim subKey = currentUser.OpenSubKey(REG_PATH)
             If subKey IsNot Nothing Then
@@ -50,20 +50,20 @@ Public Class SageLine200AssemerblyPaths
                 If regKeyValue IsNot Nothing Then
                     ' A value that is not a string becomes Nothing, which IsNullOrEmpty also
                     ' rejects.
-                    s1 = TryCast(regKeyValue, String)
+                    clientInstallLocation = TryCast(regKeyValue, String)
                 End If
                 subKey.Close()
             End If
 
-            LogToDocs_AddinExpress("pointToAssembly: " & s1)
+            LogToDocs_AddinExpress("pointToAssembly: " & clientInstallLocation)
 
             Try
-                If Not (String.IsNullOrEmpty(s1)) Then
+                If Not (String.IsNullOrEmpty(clientInstallLocation)) Then
 
                     Dim foundAssembly As Boolean = False
 
                     'Try simple method first
-                    Dim assemblyFilename = Path.Combine(s1, DEFAULT_ASSEMBLY)
+                    Dim assemblyFilename = Path.Combine(clientInstallLocation, DEFAULT_ASSEMBLY)
                     ' All errors here are swallowed so the fallback still runs. A Sage.Common.dll
                     ' without the resolver type fails on GetMethod and falls through the same way.
                     Try
@@ -76,7 +76,7 @@ Public Class SageLine200AssemerblyPaths
                             resolverMethod.Invoke(Nothing, Nothing)
                             foundAssembly = True
 
-                            LogToDocs_AddinExpress("pointToAssembly2: DONE OK " & s1)
+                            LogToDocs_AddinExpress("pointToAssembly2: DONE OK " & clientInstallLocation)
 
                             pointToAssembly = True
                         End If
@@ -88,7 +88,7 @@ Public Class SageLine200AssemerblyPaths
 
                         '**********************************************************************
                         'Try new method used by Sage 200 now as sometimes they stuff it up and don't call the it DEFAULT_ASSEMBLY
-                        Dim assemblyFilename2 = Path.Combine(s1, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
+                        Dim assemblyFilename2 = Path.Combine(clientInstallLocation, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
                         Dim ass2 As Assembly = Nothing
 
                         Try
@@ -150,7 +150,7 @@ Public Class SageLine200AssemerblyPaths
     ''' </summary>
     Private Shared Sub FindCore200()
 
-        Dim s1 As String = String.Empty
+        Dim clientInstallLocation As String = String.Empty
 
         'Try HKEY_CURRENT_USER first
         Dim currentUser As RegistryKey = Registry.CurrentUser
@@ -158,17 +158,17 @@ Public Class SageLine200AssemerblyPaths
         If subKey IsNot Nothing Then
             Dim regKeyValue = subKey.GetValue(REGKEY_VALUE)
             If regKeyValue IsNot Nothing Then
-                s1 = TryCast(regKeyValue, String)
+                clientInstallLocation = TryCast(regKeyValue, String)
             End If
         End If
 
 
-        If Not (String.IsNullOrEmpty(s1)) Then
+        If Not (String.IsNullOrEmpty(clientInstallLocation)) Then
 
             Dim foundAssembly As Boolean = False
 
             'Try simple method first
-            Dim assemblyFilename = Path.Combine(s1, DEFAULT_ASSEMBLY)
+            Dim assemblyFilename = Path.Combine(clientInstallLocation, DEFAULT_ASSEMBLY)
             Try
                 If File.Exists(assemblyFilename) Then
                     Dim asm As Assembly = Assembly.LoadFrom(assemblyFilename)
@@ -182,7 +182,7 @@ Public Class SageLine200AssemerblyPaths
 
             If Not (foundAssembly) Then
                 'Try new method used by Sage 200 now as sometimes they stuff it up and don't call the it DEFAULT_ASSEMBLY
-                Dim assemblyFilename2 = Path.Combine(s1, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
+                Dim assemblyFilename2 = Path.Combine(clientInstallLocation, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
                 Dim ass2 As Assembly = Nothing
 
                 Try
