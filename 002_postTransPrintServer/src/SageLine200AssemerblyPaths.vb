@@ -88,34 +88,34 @@ Public Class SageLine200AssemerblyPaths
 
                         '**********************************************************************
                         'Try new method used by Sage 200 now as sometimes they stuff it up and don't call the it DEFAULT_ASSEMBLY
-                        Dim assemblyFilename2 = Path.Combine(clientInstallLocation, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
-                        Dim ass2 As Assembly = Nothing
+                        Dim proxyAssemblyFilename = Path.Combine(clientInstallLocation, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
+                        Dim proxyAssembly As Assembly = Nothing
 
                         Try
-                            LogToDocs_AddinExpress("pointToAssembly2: Trying " & assemblyFilename2)
-                            ass2 = Assembly.LoadFrom(assemblyFilename2)
+                            LogToDocs_AddinExpress("pointToAssembly2: Trying " & proxyAssemblyFilename)
+                            proxyAssembly = Assembly.LoadFrom(proxyAssemblyFilename)
                         Catch ex As FileNotFoundException
-                            MsgBox("PostTrans error trying to load SAge 200 assembly '" & assemblyFilename2 & "'" & vbCrLf & vbCrLf & "Error:" & ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal, "PostTrans")
+                            MsgBox("PostTrans error trying to load SAge 200 assembly '" & proxyAssemblyFilename & "'" & vbCrLf & vbCrLf & "Error:" & ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal, "PostTrans")
                         End Try
 
-                        If ass2 IsNot Nothing Then
+                        If proxyAssembly IsNot Nothing Then
                             Dim commonName As String = ""
-                            Dim ass3 As Assembly = Nothing
+                            Dim commonAssembly As Assembly = Nothing
                             Try
                                 ' Builds Sage.Common's full name from the proxy's name, keeping
                                 ' its version, culture and key token. For example,
                                 ' "Sage.MMS.SAA.Client.ServiceProxy, Version=V, ..." becomes
                                 ' "Sage.Common, Version=V, ...".
-                                commonName = ass2.FullName.Replace(SAGE_MMS_SAA_CLIENT_SERVICEPROXY, SAGE_COMMON)
+                                commonName = proxyAssembly.FullName.Replace(SAGE_MMS_SAA_CLIENT_SERVICEPROXY, SAGE_COMMON)
                                 LogToDocs_AddinExpress("pointToAssembly2: going to load common name " & commonName)
                                 ' Loads by assembly name, not by path.
-                                ass3 = Assembly.Load(commonName)
+                                commonAssembly = Assembly.Load(commonName)
                             Catch ex As FileNotFoundException
                                 MsgBox("PostTrans error trying to load SAge 200 assembly '" & commonName & "'" & vbCrLf & vbCrLf & "Error:" & ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal, "PostTrans")
                             End Try
 
-                            If ass3 IsNot Nothing Then
-                                Dim resolverType As Type = ass3.[GetType](ASSEMBLY_RESOLVER)
+                            If commonAssembly IsNot Nothing Then
+                                Dim resolverType As Type = commonAssembly.[GetType](ASSEMBLY_RESOLVER)
                                 Dim resolverMethod As MethodInfo = resolverType.GetMethod(RESOLVER_METHOD)
                                 resolverMethod.Invoke(Nothing, Nothing)
 
@@ -182,26 +182,26 @@ Public Class SageLine200AssemerblyPaths
 
             If Not (foundAssembly) Then
                 'Try new method used by Sage 200 now as sometimes they stuff it up and don't call the it DEFAULT_ASSEMBLY
-                Dim assemblyFilename2 = Path.Combine(clientInstallLocation, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
-                Dim ass2 As Assembly = Nothing
+                Dim proxyAssemblyFilename = Path.Combine(clientInstallLocation, SAGE_MMS_SAA_CLIENT_SERVICEPROXY_DLL)
+                Dim proxyAssembly As Assembly = Nothing
 
                 Try
-                    ass2 = Assembly.LoadFrom(assemblyFilename2)
+                    proxyAssembly = Assembly.LoadFrom(proxyAssemblyFilename)
                 Catch ex As FileNotFoundException
                     MessageBox.Show(ex.Message)
                 End Try
 
-                If ass2 IsNot Nothing Then
-                    Dim ass3 As Assembly = Nothing
+                If proxyAssembly IsNot Nothing Then
+                    Dim commonAssembly As Assembly = Nothing
                     Try
-                        Dim commonName As String = ass2.FullName.Replace(SAGE_MMS_SAA_CLIENT_SERVICEPROXY, SAGE_COMMON)
-                        ass3 = Assembly.Load(commonName)
+                        Dim commonName As String = proxyAssembly.FullName.Replace(SAGE_MMS_SAA_CLIENT_SERVICEPROXY, SAGE_COMMON)
+                        commonAssembly = Assembly.Load(commonName)
                     Catch ex As FileNotFoundException
                         MessageBox.Show(ex.Message)
                     End Try
 
-                    If ass3 IsNot Nothing Then
-                        Dim resolverType As Type = ass3.[GetType](ASSEMBLY_RESOLVER)
+                    If commonAssembly IsNot Nothing Then
+                        Dim resolverType As Type = commonAssembly.[GetType](ASSEMBLY_RESOLVER)
                         Dim resolverMethod As MethodInfo = resolverType.GetMethod(RESOLVER_METHOD)
                         resolverMethod.Invoke(Nothing, Nothing)
                     End If
