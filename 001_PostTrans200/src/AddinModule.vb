@@ -481,10 +481,9 @@ Public Class AddinModule
     Static Dim initialized As Boolean = False
 
     ' Only button clicks show this message, and only after the assembly lookup has failed. Event
-    ' handlers pass False so they fail quietly. The style 16 + 4096 is vbCritical plus
-    ' vbSystemModal.
+    ' handlers pass False so they fail quietly.
     If (onButtonClick = True And InitialisedSageObjectsFAILED = True) Then
-      MsgBox("Failed to connect to Sage 200.  PostTrans will not function until the issue with Sage 200 has been resolved." & vbCrLf & vbCrLf & "Detailed Log in 'My Documents\Add-in Express\PostTrans_init.log", 16 + 4096, "PostTrans")
+      MsgBox("Failed to connect to Sage 200.  PostTrans will not function until the issue with Sage 200 has been resolved." & vbCrLf & vbCrLf & "Detailed Log in 'My Documents\Add-in Express\PostTrans_init.log", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, "PostTrans")
     End If
 
     If (processing = False) Then
