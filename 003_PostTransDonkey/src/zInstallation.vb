@@ -18,7 +18,7 @@ Public Class zInstallation
         '* c:\Progam Files(x86)\Sage\Sage 50 Line\PostTransDonkey.exe
         Dim currentPath As String = My.Application.Info.DirectoryPath
 
-        Dim errs As Boolean = False
+        Dim foundPath As Boolean = False
 
         Dim assemblyNameInstall As String = My.Application.Info.AssemblyName
 
@@ -36,16 +36,16 @@ Public Class zInstallation
 
         If My.Computer.FileSystem.DirectoryExists(currentPath & "\" & "PostTrans for Sage Line 50") Then
             install50 = True
-            ' Despite its name, errs is True when an edition folder was found, so False at the
+            ' foundPath is True when an edition folder was found, so False at the
             ' check below means neither folder exists.
-            errs = True
+            foundPath = True
         End If
         If My.Computer.FileSystem.DirectoryExists(currentPath & "\" & "PostTrans for Sage Line 200") Then
             install200 = True
-            errs = True
+            foundPath = True
         End If
 
-        If errs = False Then
+        If foundPath = False Then
             MsgBox("This network install program expects to find either a sub directory called 'PostTrans for Sage Line 200' or 'PostTrans for Sage Line 50' in same folder.  Please run from correct network location.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, ApplicationName & " " & Tools.Text.RemoveLastWord(My.Application.Info.Version.ToString, "."))
             End
         End If
