@@ -298,15 +298,15 @@ Public Class Form1
     ''' </summary>
     Sub installInExcel()
 
-        Dim UnInstProgram As String
+        Dim InstProgram As String
         Dim DirWk As String = System.IO.Path.GetDirectoryName(Application.ExecutablePath)
         DirWk = DirWk.Replace("\Examples", "")
 
-        UnInstProgram = DirWk & "\adxregistrator.exe"
-        Dim UnInstCmd As String
-        UnInstCmd = "/install=""PostTrans200.dll"" /privileges=user"
+        InstProgram = DirWk & "\adxregistrator.exe"
+        Dim InstCmd As String
+        InstCmd = "/install=""PostTrans200.dll"" /privileges=user"
 
-        Call Tools.file.ExecuteProcessWithLongName(UnInstProgram, UnInstCmd, -1, -1)
+        Call Tools.file.ExecuteProcessWithLongName(InstProgram, InstCmd, -1, -1)
         ' A LoadBehavior of 3 makes Excel load and connect the add-in at startup.
         Tools.Registry.SaveLocalUser("Software\Microsoft\Office\Excel\Addins\PostTrans200.AddinModule", "LoadBehavior", 3)
     End Sub
