@@ -104,11 +104,11 @@ Public Class Form1
                             txt &= vbCrLf & vbCrLf & "PostTrans for " & AccountsName & " has been upgraded."
 
 
-                            Dim lastInstallDate2 As String = Tools.Registry.getLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "LastInstallDateTemp", "")
+                            Dim lastInstallDateTemp As String = Tools.Registry.getLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "LastInstallDateTemp", "")
                             ' This copies the date written by the upgrade run into
                             ' LastInstallDate. LastInstallDateTemp itself is left as it is here.
-                            Tools.Registry.SaveLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "LastInstallDate", lastInstallDate2)
-                            Tools.logs.debugPrintLine("Donkey6", "LastInstallDate=" & lastInstallDate2, "", "", "", "", "", "", "", "", "", 1024000)
+                            Tools.Registry.SaveLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "LastInstallDate", lastInstallDateTemp)
+                            Tools.logs.debugPrintLine("Donkey6", "LastInstallDate=" & lastInstallDateTemp, "", "", "", "", "", "", "", "", "", 1024000)
 
                             Dim accID As String = Tools.Registry.getLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "accID", "")
                             Tools.logs.debugPrintLine("Donkey7", "accID=" & accID, "", "", "", "", "", "", "", "", "", 1024000)
