@@ -144,9 +144,7 @@ Public Class Form1
                             Dim di As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo(netPath & "\PostTransSetup.msi")
                             ' The package's creation time is stored as 12 digits, from year down
                             ' to minute (yyyyMMddHHmm), so the values sort as text in time order.
-                            Dim dater As DateTime = di.CreationTime
-
-                            Tools.Registry.SaveLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "LastInstallDateTemp", FormatDate(dater))
+                            Tools.Registry.SaveLocalUser("Software\" & settingsRegNameOnServer & "\Settings", "LastInstallDateTemp", FormatDate(di.CreationTime))
 
                             ' End runs straight after the package is started, so installInExcel
                             ' below runs only when the package is missing.
