@@ -197,12 +197,11 @@ namespace CheckForUpgrade.AppCode
             try
             {
                 FileVersionInfo fi = FileVersionInfo.GetVersionInfo(folder+ @"\" + filename);
-                string v = string.Format("{0}.{1}.{2}",
+                return string.Format("{0}.{1}.{2}",
                     fi.FileMajorPart,
                     fi.FileMinorPart,
                     fi.FileBuildPart
                 );
-                return v;
             }
             catch
             {
