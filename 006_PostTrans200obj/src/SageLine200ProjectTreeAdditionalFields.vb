@@ -265,7 +265,7 @@ Public Class SageLine200ProjectTreeAdditionalFields
                 Case PCAnalysisFieldTypeEnum.pcaftResource
                     Retval &= ValTxt & ","
                 Case PCAnalysisFieldTypeEnum.pcaftProduct
-                    Retval &= ValTxt & "," & acc.curDB.stock.GetName(CStr(ValTxt))
+                    Retval &= ValTxt & "," & acc.curDB.stock.GetName(ValTxt)
                 Case Else
                     Retval &= ValTxt & ","
             End Select
