@@ -451,13 +451,13 @@ Public Class Sage200Import_TransTimeSheet
                                 '
                                 ' 4a. Set line.PtHWorksNumber to Header String if set
                                 '
-                                If transHeader.PtHWorksNumber <> "" And CStr(line.PtHWorksNumber) = "" Then
+                                If transHeader.PtHWorksNumber <> "" And line.PtHWorksNumber = "" Then
                                     line.PtHWorksNumber = transHeader.PtHWorksNumber
                                 End If
                                 '
                                 ' 4a. Set line.PtHProjectCode to Header String
                                 '
-                                If transHeader.PtHProjectCode <> "" And CStr(line.PtHProjectCode) = "" Then
+                                If transHeader.PtHProjectCode <> "" And line.PtHProjectCode = "" Then
                                     line.PtHProjectCode = transHeader.PtHProjectCode
                                 End If
 
