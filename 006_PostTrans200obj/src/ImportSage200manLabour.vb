@@ -141,7 +141,7 @@ Public Class ImportSage200manLabour : Inherits ImportCommon
 
         setLastPos(ProcName & " : Initialisation Do Tags ", "")
         For Each kvp As KeyValuePair(Of Long, zTag) In templateStructure.tagDefinitions.tagList
-            td = CType(kvp.Value, zTag)
+            td = kvp.Value
 
             If runningOnDevMachine Then If td.STOPcode Then Debugger.Break()
 
