@@ -448,7 +448,7 @@ Public Class SageLine200ProjectTreeExtract
                                     ' The cells are written inside WriteNominalCCDep. An empty
                                     ' nominal falls through with addCell True and writes a blank
                                     ' cell.
-                                    WriteNominalCCDep(PTLine.PjExpNom & "/" & PTLine.PjExpNomCC & "/" & PTLine.PjExpNomDep, CType(TKP.Value, zTag), 59, 60)
+                                    WriteNominalCCDep(PTLine.PjExpNom & "/" & PTLine.PjExpNomCC & "/" & PTLine.PjExpNomDep, TKP.Value, 59, 60)
                                     addCell = False
                                 End If
 
@@ -462,7 +462,7 @@ Public Class SageLine200ProjectTreeExtract
 
                             Case Is = 71 'PJ_RevNom
                                 If PTLine.PjRevNom <> "" Then
-                                    WriteNominalCCDep(PTLine.PjRevNom & "/" & PTLine.PjRevNomCC & "/" & PTLine.PjRevNomDep, CType(TKP.Value, zTag), 72, 73)
+                                    WriteNominalCCDep(PTLine.PjRevNom & "/" & PTLine.PjRevNomCC & "/" & PTLine.PjRevNomDep, TKP.Value, 72, 73)
                                     addCell = False
                                 End If
 
@@ -473,7 +473,7 @@ Public Class SageLine200ProjectTreeExtract
 
                             Case Is = 74 'PJ_WIPNom
                                 If PTLine.PjWIPNom <> "" Then
-                                    WriteNominalCCDep(PTLine.PjWIPNom & "/" & PTLine.PjWIPNomCC & "/" & PTLine.PjWIPNomDep, CType(TKP.Value, zTag), 75, 76)
+                                    WriteNominalCCDep(PTLine.PjWIPNom & "/" & PTLine.PjWIPNomCC & "/" & PTLine.PjWIPNomDep, TKP.Value, 75, 76)
                                     addCell = False
                                 End If
 
@@ -561,7 +561,7 @@ Public Class SageLine200ProjectTreeExtract
                                 End If
                             End If
                         End If
-                        templateStructure.RowExtractTagSet(CType(TKP.Value, zTag), stringFromSource, True)
+                        templateStructure.RowExtractTagSet(TKP.Value, stringFromSource, True)
                     End If
                 End If
             End With
@@ -638,7 +638,7 @@ Public Class SageLine200ProjectTreeExtract
                 NomL = NomL & ", " & acc.curDB.gl.GetName(Nominal, "", "")
             End If
 
-            templateStructure.RowExtractTagSet(CType(NominalTag, zTag), NomL)
+            templateStructure.RowExtractTagSet(NominalTag, NomL)
 
             accLookup.GetCodeDescriptionIfNeedBe(NomCC, tgCC)
             templateStructure.RowExtractTagSet(tgCC, NomCC)
@@ -652,7 +652,7 @@ Public Class SageLine200ProjectTreeExtract
             ' turns "4000//" into "4000", while "4000/10/" is left as it is.
             NomL = If(Nominal.EndsWith("//"), Nominal.Substring(0, Nominal.Length - 2), Nominal)
             accLookup.GetCodeDescriptionIfNeedBe(NomL, NominalTag)
-            templateStructure.RowExtractTagSet(CType(NominalTag, zTag), NomL)
+            templateStructure.RowExtractTagSet(NominalTag, NomL)
         End If
 
     End Sub
