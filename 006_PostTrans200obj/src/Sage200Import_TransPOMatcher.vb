@@ -41,15 +41,15 @@ Partial Public Class Sage200Import_TransPOMatcher
 
         Dim bal As New Sage.Accounting.POP.POPOrders
         Dim f1 As New Sage.ObjectStore.Filter
-        f1.Name = "DocumentTypeDbKey" : f1.FilterOperator = CInt(0) : f1.Value = CInt(0)
+        f1.Name = "DocumentTypeDbKey" : f1.FilterOperator = 0 : f1.Value = 0
         bal.Query.Filters.Add(f1)
         Dim f2 As New Sage.ObjectStore.Filter
-        f2.Name = "DocumentStatus" : f2.FilterOperator = CInt(1) : f2.Value = CInt(2)
+        f2.Name = "DocumentStatus" : f2.FilterOperator = 1 : f2.Value = 2
         bal.Query.Filters.Add(f2)
         ' A supplier ID of 0 means no supplier filter, so orders for all suppliers are read.
         If outStandingTrans.filterSupplierID <> 0 Then
             Dim fs As New Sage.ObjectStore.Filter
-            fs.Name = "Supplier" : fs.FilterOperator = CInt(0) : fs.Value = outStandingTrans.filterSupplierID
+            fs.Name = "Supplier" : fs.FilterOperator = 0 : fs.Value = outStandingTrans.filterSupplierID
             bal.Query.Filters.Add(fs)
         End If
         For Each salesTran As Sage.Accounting.POP.POPOrder In bal
