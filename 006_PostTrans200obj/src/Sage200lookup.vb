@@ -148,7 +148,7 @@ Public Class Sage200lookup
                         Select Case statement
                             Case ""
                             Case Else
-                                If CBool(acc.curDB.lookup.docLayout.validateByName(statement, DataErrorText, SageLine200DocumentLayout.SageLine200docType.statement)) Then
+                                If acc.curDB.lookup.docLayout.validateByName(statement, DataErrorText, SageLine200DocumentLayout.SageLine200docType.statement) Then
                                     ' validateByName saves the key of the layout it matched in
                                     ' lastDbKeyValidated. That key is read straight after the
                                     ' call, so no other validation may run in between. The layout
@@ -166,7 +166,7 @@ Public Class Sage200lookup
                         Select Case SLCredit
                             Case ""
                             Case Else
-                                If CBool(acc.curDB.lookup.docLayout.validateByName(SLCredit, DataErrorText, SageLine200DocumentLayout.SageLine200docType.SLCredit)) Then
+                                If acc.curDB.lookup.docLayout.validateByName(SLCredit, DataErrorText, SageLine200DocumentLayout.SageLine200docType.SLCredit) Then
                                     If lastDbKeyValidated <> doc.SYSDocumentLayoutVersionID Then
                                         LastErrorPosition2 = "Setting document type SalesCreditNotes = " & SLCredit
                                         doc.SYSDocumentLayoutVersionID = lastDbKeyValidated
@@ -178,7 +178,7 @@ Public Class Sage200lookup
                         Select Case SIN
                             Case ""
                             Case Else
-                                If CBool(acc.curDB.lookup.docLayout.validateByName(SIN, DataErrorText, SageLine200DocumentLayout.SageLine200docType.SIN)) Then
+                                If acc.curDB.lookup.docLayout.validateByName(SIN, DataErrorText, SageLine200DocumentLayout.SageLine200docType.SIN) Then
                                     If lastDbKeyValidated <> doc.SYSDocumentLayoutVersionID Then
                                         LastErrorPosition2 = "Setting document type SalesInvoice = " & SIN
                                         doc.SYSDocumentLayoutVersionID = lastDbKeyValidated
@@ -190,7 +190,7 @@ Public Class Sage200lookup
                         Select Case SOR
                             Case ""
                             Case Else
-                                If CBool(acc.curDB.lookup.docLayout.validateByName(SOR, DataErrorText, SageLine200DocumentLayout.SageLine200docType.SOR)) Then
+                                If acc.curDB.lookup.docLayout.validateByName(SOR, DataErrorText, SageLine200DocumentLayout.SageLine200docType.SOR) Then
                                     If lastDbKeyValidated <> doc.SYSDocumentLayoutVersionID Then
                                         LastErrorPosition2 = "Setting document type SalesOrder = " & SOR
                                         doc.SYSDocumentLayoutVersionID = lastDbKeyValidated
@@ -202,7 +202,7 @@ Public Class Sage200lookup
                         Select Case POR
                             Case ""
                             Case Else
-                                If CBool(acc.curDB.lookup.docLayout.validateByName(POR, DataErrorText, SageLine200DocumentLayout.SageLine200docType.POR)) Then
+                                If acc.curDB.lookup.docLayout.validateByName(POR, DataErrorText, SageLine200DocumentLayout.SageLine200docType.POR) Then
                                     If lastDbKeyValidated <> doc.SYSDocumentLayoutVersionID Then
                                         doc.SYSDocumentLayoutVersionID = lastDbKeyValidated
                                         docs.Update()
@@ -213,7 +213,7 @@ Public Class Sage200lookup
                         Select Case PIN
                             Case ""
                             Case Else
-                                If CBool(acc.curDB.lookup.docLayout.validateByName(PIN, DataErrorText, SageLine200DocumentLayout.SageLine200docType.PIN)) Then
+                                If acc.curDB.lookup.docLayout.validateByName(PIN, DataErrorText, SageLine200DocumentLayout.SageLine200docType.PIN) Then
                                     If lastDbKeyValidated <> doc.SYSDocumentLayoutVersionID Then
                                         LastErrorPosition2 = "Setting document type PurchaseInvoice = " & PIN
                                         doc.SYSDocumentLayoutVersionID = lastDbKeyValidated
