@@ -574,8 +574,7 @@ Public Class ExtractCommon
 
                                     'CREDIT
                                 Case 141 'Credit bureau
-                                    Dim var As String = acc.curDB.custsuppLookup.bureau.GetNameByID(cust.CustomerCreditInfo.SYSCreditBureauDbKey)
-                                    val = var
+                                    val = acc.curDB.custsuppLookup.bureau.GetNameByID(cust.CustomerCreditInfo.SYSCreditBureauDbKey)
                                 Case 142
                                     val = acc.curDB.custsuppLookup.creditPositions.GetNameByID(cust.CustomerCreditInfo.SYSCreditPositionDbKey)
                                 Case 143
