@@ -839,8 +839,7 @@ Public Class SageLine200jobCosting
             End If
 
             If costItemKey > 0 Then
-                Dim costItem As Sage.Accounting.ProjectCosting.PCProjectCostItem = Sage.Accounting.ProjectCosting.PCProjectCostItemFactory.Factory.Fetch(costItemKey)
-                Return costItem
+                Return Sage.Accounting.ProjectCosting.PCProjectCostItemFactory.Factory.Fetch(costItemKey)
             Else
                 Return Nothing
             End If
@@ -1134,8 +1133,7 @@ Public Class SageLine200jobCosting
                 Return Nothing
             End If
 
-            Dim liveProject As Sage.Accounting.ProjectCosting.PCProjectCostItem = liveProjectCostItemViews.First.ProjectItem
-            Return liveProject
+            Return liveProjectCostItemViews.First.ProjectItem
         End Function
 
         ''' <summary>
@@ -1151,8 +1149,7 @@ Public Class SageLine200jobCosting
                 Return Nothing
             End If
 
-            Dim liveProject As Sage.Accounting.ProjectCosting.PCProjectCostItem = liveProjectCostItemViews.First.ProjectItem
-            Return liveProject
+            Return liveProjectCostItemViews.First.ProjectItem
         End Function
 
     End Class
