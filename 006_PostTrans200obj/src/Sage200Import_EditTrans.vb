@@ -1251,7 +1251,7 @@ Partial Public Class Sage200Import_EditTrans
          If TagObject.ExcelColumnNo > 0 And TagObject.ReadOnlyValue = False And TagObject.HeaderTab = False Then
             ' Tag 7 is the only tag read with the fifth TagRowImportGet flag set. Keep this in
             ' step with the header pass.
-            If TagObject.TagID = 7 Then
+            If TagObject.TagID = tagIDs.TLDesc Then
                CellValue = templateStructure.TagRowImportGet(tag.Value, False, False, True, True, True)       'gets row value
             Else
                CellValue = templateStructure.TagRowImportGet(tag.Value, False, False, True, False, True)                 'gets row value             
