@@ -64,7 +64,7 @@ Public Class SageLine200analysisCode
             End If
             Return str
         End Function
-        Public Function GetOptions2() As String 'Bug 20141126
+        Public Function GetOptions2() As String
             Dim str As String
             If AllowOvertype = True Then
                 str = "(Any value or from list)"
@@ -154,7 +154,7 @@ Public Class SageLine200analysisCode
             With col.Value
                 If .ExcelColumnNo > 0 Then
                     Select Case area
-                        Case classAreas.anCustomer, classAreas.anSupplier 'Bug 20141126
+                        Case classAreas.anCustomer, classAreas.anSupplier
                             ' Tags 107 to 126 stand for analysis codes 1 to 20. For example, TagID
                             ' 110 gives AnalNo 4.
                             If .TagID > 106 And .TagID < 127 Then
@@ -331,7 +331,7 @@ Public Class SageLine200analysisCode
         Dim lastSQL As String = ""
 
         Dim ShowEveryThing As Boolean = False
-        Dim ShowReallyEverything As Boolean = False 'BUG 20121213
+        Dim ShowReallyEverything As Boolean = False
         settings.ShouldDoAFullNameSearch(TyedSoFar, ShowEveryThing, ShowReallyEverything)
 
         ' Nothing typed and no show-all request means no search and no dialog.
