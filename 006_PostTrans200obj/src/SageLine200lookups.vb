@@ -65,12 +65,12 @@ Partial Public Class SageLine200Lookup
         '
         If Left(tag.LookupAssociated, 7) = "Sage200" Then
             'e.g. "TableName/FieldName"
-            Dim sifc3e1 As New SageLine200extractLine
+            Dim extractLineLookup As New SageLine200extractLine
             ' Every associated lookup starting with "Sage200" is handled wholly here, so the
             ' Select Case below never sees these names.
-            sifc3e1.processLookUpWholeLine(tag.LookupAssociated, dataToDisplay, row, col, tag)
+            extractLineLookup.processLookUpWholeLine(tag.LookupAssociated, dataToDisplay, row, col, tag)
 
-            sifc3e1 = Nothing
+            extractLineLookup = Nothing
             Exit Sub
         End If
 
@@ -966,11 +966,11 @@ Partial Public Class SageLine200Lookup
                 If typedSoFar <> "" Then
                     'REMEMBER THE TAG can be anywhere in the line - costcentre for example
 
-                    Dim sifc3e8Lookup As New SageLine200ProjectTreeLookupLine
+                    Dim projectTreeLookupLine As New SageLine200ProjectTreeLookupLine
                     ' The tag can sit anywhere in the line, so the tag itself is passed on to
                     ' place the values.
-                    sifc3e8Lookup.AddLineFromL1_10selection(dataToDisplay, typedSoFar, SomethingMapped, row, tag)
-                    sifc3e8Lookup = Nothing
+                    projectTreeLookupLine.AddLineFromL1_10selection(dataToDisplay, typedSoFar, SomethingMapped, row, tag)
+                    projectTreeLookupLine = Nothing
 
 
                 Else
