@@ -339,12 +339,12 @@ Public Class SageLine200stockLocBins
     End Sub
     Public Function SearchForTyedSoFar(ByVal LookupInFilterRow As Boolean, ByVal TyedSoFar As String, ByVal WindowTitle As String, ByVal LoadBinsFlg As Boolean, Optional ByVal FilterBinBywarehouse As String = "") As SageLine200wareBins
         Dim rVal As SageLine200wareBins = Nothing
-        Dim FacebookSW As Boolean = False
+        Dim IncludeAllSW As Boolean = False
         Dim NameSearchSW As Boolean = False
-        Globals.settings.ShouldDoAFullNameSearch(TyedSoFar, FacebookSW, NameSearchSW)
+        Globals.settings.ShouldDoAFullNameSearch(TyedSoFar, IncludeAllSW, NameSearchSW)
 
         ' An empty search returns Nothing unless a full-name search was requested.
-        If TyedSoFar = "" And Not FacebookSW Then
+        If TyedSoFar = "" And Not IncludeAllSW Then
             Exit Function
         End If
         Dim DisplayListfrm As frmDisplayList2Col
@@ -372,7 +372,7 @@ Public Class SageLine200stockLocBins
                     RecText2 = xx.Key
                     ' A full-name search lists every record; only the warehouse filter below
                     ' narrows it.
-                    If FacebookSW Then
+                    If IncludeAllSW Then
                         'full name search
                         IncludeRecFLG = True
                     Else
@@ -387,7 +387,7 @@ Public Class SageLine200stockLocBins
 
                 Else
                     RecText2 = xx.Key
-                    If FacebookSW Then
+                    If IncludeAllSW Then
                         'full name search
                         IncludeRecFLG = True
                     Else
