@@ -352,7 +352,7 @@ Public Class SageLine200
 
             Try
                 GetCompanyList = False
-                Dim LookarooNo As Long = 0
+                Dim companyIndex As Long = 0
                 Dim CompanyNo As Long = 1
                 Dim CompanyName As String = ""
 
@@ -376,10 +376,10 @@ Public Class SageLine200
                         ' CompanyListNo is the zero-based position in sageApp.Companies, in
                         ' enumeration order. OpenDatabase2 passes it straight back to
                         ' Companies.Item, so it relies on the collection keeping the same order.
-                        .CompanyListNo = LookarooNo
+                        .CompanyListNo = companyIndex
                     End With
                     sage200Companies.Add(CompanyName, comp)
-                    LookarooNo += 1
+                    companyIndex += 1
                     CompanyNo += 1
                 Next
                 GetCompanyList = True
