@@ -762,13 +762,13 @@ Partial Public Class Sage200Import_Tran_Top
 
                             End If
                         Case zSage200importType.Sage200projTime
-                            Dim dummyAA As Object = templateStructure.TagRowImportGet(DebtorTag)
-                            If dummyAA = "" Then
+                            Dim debtorValue As Object = templateStructure.TagRowImportGet(DebtorTag)
+                            If debtorValue = "" Then
                                 GoTo Exitt
                             End If
                         Case zSage200importType.Sage200projExp
-                            Dim dummyAA As Object = templateStructure.TagRowImportGet(DebtorTag)
-                            If dummyAA = "" Then
+                            Dim debtorValue As Object = templateStructure.TagRowImportGet(DebtorTag)
+                            If debtorValue = "" Then
                                 GoTo Exitt
                             End If
 
