@@ -43,13 +43,13 @@ Public Class ImportSage200manLabour : Inherits ImportCommon
         Dim AcCodeTagID As Long = 8
         Dim AcNameTagID As Long = 9
         Dim RecordCode As String = templateStructure.TagRowImportGetString(templateStructure.tagDefinitions.GetTagByID(AcCodeTagID), True, False)
-        Dim tding As zTag = templateStructure.tagDefinitions.GetTagByID(AcCodeTagID)
+        Dim codeTag As zTag = templateStructure.tagDefinitions.GetTagByID(AcCodeTagID)
         Dim RecordText As String = templateStructure.TagRowImportGetString(templateStructure.tagDefinitions.GetTagByID(AcNameTagID), False, False) ' This is used as a descriptive name for teh user no requires an image check on import.
 
         ' DO some quick text length checks
-        If Len(RecordCode) > tding.TextLength Then
-            ErrorText = "Code '" & RecordCode & "' cannot not be longer than " & tding.TextLength
-            If templateStructure.extractStopOnAndReportAnyErrors(ErrorText, tding.TagID) Then GoTo ExitOnError
+        If Len(RecordCode) > codeTag.TextLength Then
+            ErrorText = "Code '" & RecordCode & "' cannot not be longer than " & codeTag.TextLength
+            If templateStructure.extractStopOnAndReportAnyErrors(ErrorText, codeTag.TagID) Then GoTo ExitOnError
         End If
 
         setLastPos(ProcName & ":Find record " & RecordCode, "")
