@@ -20,7 +20,7 @@ Public Class ImportSage200manBOMitem
         If acc.curDB.manufacturing.bom.defaults.useBomVersioning Then useBomVersioning = True
 
         useSheetCompOpDescriptions = sheetSettings.GetSettingByRangeWithConversion("A48", False)
-        Dim shtr As PostTrans200obj.zWindowManager.SummaryDisplayOptionsClass
+        Dim summaryOptions As PostTrans200obj.zWindowManager.SummaryDisplayOptionsClass
         Dim Header As String = "Import Manufacturing BOM Item Records"
         Dim Body As String = ""
         If registration.IsUseingDemoCompany Then
@@ -53,10 +53,10 @@ Public Class ImportSage200manBOMitem
          ' in the company name are replaced too.
          Body = Body.Replace("_", "&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;")
 
-        shtr = New PostTrans200obj.zWindowManager.SummaryDisplayOptionsClass
-        shtr.HideCancelALLBut = True
+        summaryOptions = New PostTrans200obj.zWindowManager.SummaryDisplayOptionsClass
+        summaryOptions.HideCancelALLBut = True
         ' The import runs only when the summary window returns "OK".
-        If windowManager.frmSummaryDisplay(templateStructControl.GetCurrentAlCell, True, Header, Body, shtr) = "OK" Then
+        If windowManager.frmSummaryDisplay(templateStructControl.GetCurrentAlCell, True, Header, Body, summaryOptions) = "OK" Then
 
             Import_Static_TopLevel()
 
