@@ -477,7 +477,7 @@ Public Class Sage200ImportTransHeader
 
 
         'Now get translocation
-        Dim wskdStr As String = ""
+        Dim warehouseStr As String = ""
 
         LastErrorPosition2 = "GetAccountAndTransTypeIfNeedBe sage 5 THDefaultLoc='" & TransactionTypeStr & "'"
 
@@ -485,22 +485,22 @@ Public Class Sage200ImportTransHeader
 
         If Not IsNothing(tag1) Then
             If tag1.ExcelColumnNo > 0 Then
-                wskdStr = excelHelper.ActiveSheetGetCellTextByRef(row, tag1.ExcelColumnNo)
-                PostTrans200obj.Tools.Text.ExtractCodeIfNeedBe(wskdStr, ",")
-                THWarehouse = wskdStr 'needed for lookups - like tax
+                warehouseStr = excelHelper.ActiveSheetGetCellTextByRef(row, tag1.ExcelColumnNo)
+                PostTrans200obj.Tools.Text.ExtractCodeIfNeedBe(warehouseStr, ",")
+                THWarehouse = warehouseStr 'needed for lookups - like tax
 
             End If
         End If
 
         ' The header cell is used only when the row gave no warehouse. If neither is mapped,
         ' THWarehouse keeps the value from the previous call.
-        If wskdStr = "" Then
+        If warehouseStr = "" Then
             If transHeaderMappings.headerCells.ContainsKey(116) Then
-                Dim dazs As String = transHeaderMappings.headerCells.Item(116).HeaderCellRef
-                If dazs <> "" Then
-                    wskdStr = CStr(excelHelper.ActiveSheetGetCellTextByRange(dazs))
-                    PostTrans200obj.Tools.Text.ExtractCodeIfNeedBe(wskdStr, ",")
-                    THWarehouse = wskdStr
+                Dim warehouseCellRef As String = transHeaderMappings.headerCells.Item(116).HeaderCellRef
+                If warehouseCellRef <> "" Then
+                    warehouseStr = CStr(excelHelper.ActiveSheetGetCellTextByRange(warehouseCellRef))
+                    PostTrans200obj.Tools.Text.ExtractCodeIfNeedBe(warehouseStr, ",")
+                    THWarehouse = warehouseStr
                 End If
             End If
         End If
