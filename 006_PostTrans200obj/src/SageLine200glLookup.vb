@@ -116,11 +116,11 @@ Public Class SageLine200glLookup
             Dim banks As New Sage.Accounting.PersistentBanks
             Dim bank As New Sage.Accounting.PersistentBank
 
-            Dim foo As New Sage.ObjectStore.Filter
-            foo.Name = "AccountCode"
-            foo.FilterOperator = Sage.Common.Data.FilterOperator.Equal
-            foo.Value = BankID
-            banks.Query.Filters.Add(foo)
+            Dim bankFilter As New Sage.ObjectStore.Filter
+            bankFilter.Name = "AccountCode"
+            bankFilter.FilterOperator = Sage.Common.Data.FilterOperator.Equal
+            bankFilter.Value = BankID
+            banks.Query.Filters.Add(bankFilter)
             banks.Find()
             bank = banks.First
             ' Returns "#INVALID" when no bank has that account code. Only the first match is read.
@@ -137,11 +137,11 @@ Public Class SageLine200glLookup
             Dim banks As New Sage.Accounting.PersistentBanks
             Dim bank As New Sage.Accounting.PersistentBank
 
-            Dim foo As New Sage.ObjectStore.Filter
-            foo.Name = "AccountCode"
-            foo.FilterOperator = Sage.Common.Data.FilterOperator.Equal
-            foo.Value = AccountCode
-            banks.Query.Filters.Add(foo)
+            Dim bankFilter As New Sage.ObjectStore.Filter
+            bankFilter.Name = "AccountCode"
+            bankFilter.FilterOperator = Sage.Common.Data.FilterOperator.Equal
+            bankFilter.Value = AccountCode
+            banks.Query.Filters.Add(bankFilter)
             banks.Find()
             bank = banks.First
             ' Returns -1 when no bank has that account code.
