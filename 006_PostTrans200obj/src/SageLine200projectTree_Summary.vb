@@ -87,14 +87,14 @@ Partial Public Class SageLine200ProjectTree
 
             Dim importSummary As New ImportJobSummary(projectTerm1, Globals.acc.curDB.sysSettings.DP_StockQtyMask, Globals.acc.curDB.sysSettings.DP_PriceMask)
             ' Row number passed to AddItem, counting every row including deletes.
-            Dim xx1 As Long = 0
+            Dim rowNumber As Long = 0
             For Each params In summaryLines
                 Dim wLines As summaryLinesObj = params.Value
 
                 Dim lineErrorText As String = ""
                 If wLines.DepthNo = -1 Then
 
-                    importSummary.AddItem(xx1, "<strong>DELETE:</strong>" & wLines.Title, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
+                    importSummary.AddItem(rowNumber, "<strong>DELETE:</strong>" & wLines.Title, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
 
                 Else
                     If wLines.DataErrorText <> "" Then lineErrorText = "<br><small><strong>" & wLines.DataErrorText & "</strong></small>"
@@ -108,10 +108,10 @@ Partial Public Class SageLine200ProjectTree
                             title = wLines.ProjectItemCode
                             If wLines.ProjectItemCode <> wLines.Title Then title = wLines.ProjectItemCode & ", " & wLines.Title
 
-                            importSummary.AddItem(xx1, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo + 1) & "<b>" & title & "</b>" & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
+                            importSummary.AddItem(rowNumber, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo + 1) & "<b>" & title & "</b>" & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
                         Else
                             ' Non-item rows at depth 0 are the project root, shown quoted in bold.
-                            importSummary.AddItem(xx1, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo) & "<strong>'" & wLines.Title & "'</strong>" & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
+                            importSummary.AddItem(rowNumber, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo) & "<strong>'" & wLines.Title & "'</strong>" & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
                         End If
                     Else
                         If wLines.ProjectItem Then
@@ -120,16 +120,16 @@ Partial Public Class SageLine200ProjectTree
 
 
 
-                            importSummary.AddItem(xx1, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo + 1) & "<b>" & title & "</b>" & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
+                            importSummary.AddItem(rowNumber, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo + 1) & "<b>" & title & "</b>" & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
                         Else
-                            importSummary.AddItem(xx1, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo) & wLines.Title & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
+                            importSummary.AddItem(rowNumber, Globals.Tools.Text.RepeatString("&nbsp; ", wLines.DepthNo) & wLines.Title & lineErrorText, wLines.BudgetCostQty, wLines.BudgetCostVal, wLines.BudgetRevQty, wLines.BudgetRevVal)
 
                         End If
                     End If
 
                 End If
                 wLines = Nothing
-                xx1 += 1
+                rowNumber += 1
             Next
 
             Dim tdisplayConformation As HTMLSummary
