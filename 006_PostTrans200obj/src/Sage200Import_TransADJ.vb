@@ -980,7 +980,7 @@ errHandler:
     Public Function PostTransaction(ByRef TransactionStaus As zSage200TransactionStatus) As Boolean
         Dim Success As Boolean = True
 
-        Dim binsCreatedListtt As New SortedList
+        Dim binsCreatedList As New SortedList
 
         Dim CurRowNo As Long = 0
 
@@ -1067,22 +1067,22 @@ errHandler:
                         ' most once per posting run however many lines need it. The key is added
                         ' even when creation reported an error, so a failed bin is not retried for
                         ' later lines. The line is still posted after a creation error.
-                        If binsCreatedListtt.ContainsKey(.TLLoc & .TLBin) = False Then
+                        If binsCreatedList.ContainsKey(.TLLoc & .TLBin) = False Then
                             acc.curDB.stock.StockLocBins.createBinIfNeedBe(.TLStock, .TLLoc, .TLBin, error_TLCheck, .TLBinSetAllocP, .TLBinSetPrim)
                             If error_TLCheck <> "" Then
                                 MsgBox(error_TLCheck, MsgBoxStyle.Critical, ApplicationName)
                             End If
-                            binsCreatedListtt.Add(.TLLoc & .TLBin, "")
+                            binsCreatedList.Add(.TLLoc & .TLBin, "")
                         End If
                     End If
                     If kvp.Value.NeedToCreateContraBin Then
-                        If binsCreatedListtt.ContainsKey(.TLContraLoc & .TLContraBin) = False Then
+                        If binsCreatedList.ContainsKey(.TLContraLoc & .TLContraBin) = False Then
                             ' Contra bins are created with priority 0 and are not primary.
                             acc.curDB.stock.StockLocBins.createBinIfNeedBe(.TLStock, .TLContraLoc, .TLContraBin, error_TLCheck, 0, False)
                             If error_TLCheck <> "" Then
                                 MsgBox(error_TLCheck, MsgBoxStyle.Critical, ApplicationName)
                             End If
-                            binsCreatedListtt.Add(.TLContraLoc & .TLContraBin, "")
+                            binsCreatedList.Add(.TLContraLoc & .TLContraBin, "")
                         End If
                     End If
 
@@ -1117,7 +1117,7 @@ errHandler:
                 CurRowNo += 1
             End If
         Next
-        binsCreatedListtt = Nothing
+        binsCreatedList = Nothing
         LastErrorPosition2 = "PostTransaction DONE"
 errHandler:
         Return Success
