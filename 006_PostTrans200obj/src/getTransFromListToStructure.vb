@@ -381,7 +381,6 @@ Public Class getTransFromListToStructure
 
 
         LastErrorPosition2 = "getTransactionToMemorySI sage 3 '" & lastCode & "'"
-        Dim Lolz As String = ""
         With transHeader
             .THTransactionType = .getTrasactionType(transType)
             .isSalesSide = True
@@ -498,7 +497,6 @@ Public Class getTransFromListToStructure
         End Try
 
 
-        Dim Lolz As String = ""
         LastErrorPosition2 = "getTransactionToMemory sage  3 '" & lastCode & "'"
 
         With transHeader
