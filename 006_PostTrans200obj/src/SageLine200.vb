@@ -1064,12 +1064,12 @@ retry:
             Private hasBeenRead As Boolean = False
 
             Private _UseSegmentedAddress As Boolean = False
-            Private hasBeenRead2 As Boolean = False
+            Private companyDetailHasBeenRead As Boolean = False
             'just sets the CacheHasBeenRead flag to say that CACHE needs re-reading
             Public Sub ResetAllCache()
 
                 ' Clears only hasBeenRead. The default country code has its own flag,
-                ' hasBeenRead2, and stays cached until this object is replaced.
+                ' companyDetailHasBeenRead, and stays cached until this object is replaced.
                 hasBeenRead = False
             End Sub
             Public Function UsePeriodExchangeRates() As Boolean
@@ -1105,17 +1105,17 @@ retry:
 
 
             Public Function DefaultCountryCode() As String
-                ' Uses hasBeenRead2, loaded by read2 from the company detail record, separately
+                ' Uses companyDetailHasBeenRead, loaded by readCompanyDetail from the company detail record, separately
                 ' from the system-settings fields.
-                If hasBeenRead2 = False Then read2()
+                If companyDetailHasBeenRead = False Then readCompanyDetail()
                 Return _DefaultCountryCode
             End Function
 
 
-            Private Sub read2()
+            Private Sub readCompanyDetail()
                 Dim company As Accounting.SystemManager.CompanyDetail = Accounting.SystemManager.CompanyDetailFactory.Factory.Fetch()
                 _DefaultCountryCode = company.ContactDetail.CountryCode.Code
-                hasBeenRead2 = True
+                companyDetailHasBeenRead = True
             End Sub
 
             Public Function TransactionDateValidation_Type() As Sage.Accounting.TransactionDateValidationTypeEnum
