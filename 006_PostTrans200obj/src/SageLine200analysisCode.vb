@@ -49,7 +49,7 @@ Public Class SageLine200analysisCode
             Return GetTagPrefix() & "Anal" & AnalysisCode_Number
         End Function
         ''' <summary>
-        ''' Wording used in the printed definitions. GetOptions2 words the same rules for the
+        ''' Wording used in the printed definitions. GetPickListOptions words the same rules for the
         ''' pick-list title.
         ''' </summary>
         Public Function GetOptions() As String
@@ -64,7 +64,7 @@ Public Class SageLine200analysisCode
             End If
             Return str
         End Function
-        Public Function GetOptions2() As String
+        Public Function GetPickListOptions() As String
             Dim str As String
             If AllowOvertype = True Then
                 str = "(Any value or from list)"
@@ -288,19 +288,19 @@ Public Class SageLine200analysisCode
     ''' </summary>
     Public Function GetDefinitions(ByRef result As Text.StringBuilder) As Boolean
         LoadRecsIfNeedBe()
-        GetDefinitions2(result, classAreas.anCustomer)
-        GetDefinitions2(result, classAreas.anSupplier)
-        GetDefinitions2(result, classAreas.anStock)
-        GetDefinitions2(result, classAreas.anNominal)
-        GetDefinitions2(result, classAreas.anStockBOM)
-        GetDefinitions2(result, classAreas.anSOPandInvModule)
-        GetDefinitions2(result, classAreas.anPOPDocument)
-        GetDefinitions2(result, classAreas.anStockTran)
+        GetDefinitionsForArea(result, classAreas.anCustomer)
+        GetDefinitionsForArea(result, classAreas.anSupplier)
+        GetDefinitionsForArea(result, classAreas.anStock)
+        GetDefinitionsForArea(result, classAreas.anNominal)
+        GetDefinitionsForArea(result, classAreas.anStockBOM)
+        GetDefinitionsForArea(result, classAreas.anSOPandInvModule)
+        GetDefinitionsForArea(result, classAreas.anPOPDocument)
+        GetDefinitionsForArea(result, classAreas.anStockTran)
         Return True
 
     End Function
 
-    Private Function GetDefinitions2(ByRef result As Text.StringBuilder, ByVal area As classAreas) As Boolean
+    Private Function GetDefinitionsForArea(ByRef result As Text.StringBuilder, ByVal area As classAreas) As Boolean
         Dim l As String = ""
         For Each col As KeyValuePair(Of String, SageLine200analCodeRec) In recList
             With col.Value
@@ -363,7 +363,7 @@ Public Class SageLine200analysisCode
                 With recList.Item(kee)
                     If Not IsNothing(recList.Item(kee)) Then
 
-                        lastSQL = "Select '" & .Name & "' " & .GetOptions2()
+                        lastSQL = "Select '" & .Name & "' " & .GetPickListOptions()
 
                         For Each col As KeyValuePair(Of String, String) In .recList
 
