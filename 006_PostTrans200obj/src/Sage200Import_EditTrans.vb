@@ -2169,7 +2169,7 @@ Partial Public Class Sage200Import_EditTrans
                   Dim newLineSop As New Sage.Accounting.SOP.SOPStandardItemLine
                   ' Each new line is linked to the order, filled by the import helper, and
                   ' posted only if the helper succeeds.
-                  newLineSop.SOPOrderReturn = CType(sopOrder, Sage.Accounting.SOP.SOPOrderReturn)
+                  newLineSop.SOPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  7 " & lastCode & " Standard"
                   ' A line is posted and counted only when the import helper returns True. On
                   ' False nothing is posted, the counts stay as they are, and the loop moves on
@@ -2187,7 +2187,7 @@ Partial Public Class Sage200Import_EditTrans
 
                Case "F" 'Free Text
                   Dim newLineFreeText As New Sage.Accounting.SOP.SOPFreeTextLine
-                  newLineFreeText.SOPOrderReturn = CType(sopOrder, Sage.Accounting.SOP.SOPOrderReturn)
+                  newLineFreeText.SOPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  7 " & lastCode & " FreeText"
                   If Not import.importFreeTextLine(newLineFreeText, dicLine.Value, prefix, transType, transHeader, DataErrorText) Then
                   Else
@@ -2200,7 +2200,7 @@ Partial Public Class Sage200Import_EditTrans
 
                Case "C" 'Comment
                   Dim newLineComment As New Sage.Accounting.SOP.SOPCommentLine
-                  newLineComment.SOPOrderReturn = CType(sopOrder, Sage.Accounting.SOP.SOPOrderReturn)
+                  newLineComment.SOPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  7 " & lastCode & " Comment"
                   If Not import.importCommentLine(newLineComment, dicLine.Value, prefix, transType, transHeader, DataErrorText) Then
                   Else
@@ -2213,7 +2213,7 @@ Partial Public Class Sage200Import_EditTrans
 
                Case "A" 'Additional Charge
                   Dim newLineAdditionalCharge As New Sage.Accounting.SOP.SOPAdditionalChargeLine
-                  newLineAdditionalCharge.SOPOrderReturn = CType(sopOrder, Sage.Accounting.SOP.SOPOrderReturn)
+                  newLineAdditionalCharge.SOPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  8 " & lastCode & " Additional Charge"
                   If Not import.importAdditionalChargeLine(newLineAdditionalCharge, dicLine.Value, prefix, transType, transHeader, DataErrorText, SW_ReadStockDescriptionFromSheet) Then
                   Else
@@ -2272,7 +2272,7 @@ Partial Public Class Sage200Import_EditTrans
                   Dim newLineSop As New Sage.Accounting.POP.POPStandardItemLine
                   ' Each new line is linked to the purchase order, filled by the import helper,
                   ' and posted only if the helper succeeds.
-                  newLineSop.POPOrderReturn = CType(sopOrder, Sage.Accounting.POP.POPOrderReturn)
+                  newLineSop.POPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  7 " & lastCode & " Standard"
                   If Not import.importStandardLinePO(newLineSop, dicLine.Value, prefix, transType, transHeader, DataErrorText, SW_ReadStockDescriptionFromSheet) Then
                   Else
@@ -2288,7 +2288,7 @@ Partial Public Class Sage200Import_EditTrans
 
                Case "F" 'Free Text
                   Dim newLineFreeText As New Sage.Accounting.POP.POPFreeTextLine
-                  newLineFreeText.POPOrderReturn = CType(sopOrder, Sage.Accounting.POP.POPOrderReturn)
+                  newLineFreeText.POPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  7 " & lastCode & " FreeText"
                   If Not import.importFreeTextLinePO(newLineFreeText, dicLine.Value, prefix, transType, transHeader, DataErrorText) Then
                   Else
@@ -2301,7 +2301,7 @@ Partial Public Class Sage200Import_EditTrans
 
                Case "C" 'Comment
                   Dim newLineComment As New Sage.Accounting.POP.POPCommentLine
-                  newLineComment.POPOrderReturn = CType(sopOrder, Sage.Accounting.POP.POPOrderReturn)
+                  newLineComment.POPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  7 " & lastCode & " Comment"
                   If Not import.importCommentLinePO(newLineComment, dicLine.Value, prefix, transType, transHeader, DataErrorText) Then
                   Else
@@ -2314,7 +2314,7 @@ Partial Public Class Sage200Import_EditTrans
 
                Case "A" 'Additional Charge
                   Dim newLineAdditionalCharge As New Sage.Accounting.POP.POPAdditionalChargeLine
-                  newLineAdditionalCharge.POPOrderReturn = CType(sopOrder, Sage.Accounting.POP.POPOrderReturn)
+                  newLineAdditionalCharge.POPOrderReturn = sopOrder
                   LastErrorPosition2 = "updateTransactionFromMemorySO sage  8 " & lastCode & " Additional Charge"
                   If Not import.importAdditionalChargeLinePO(newLineAdditionalCharge, dicLine.Value, prefix, transType, transHeader, DataErrorText, SW_ReadStockDescriptionFromSheet) Then
                   Else
