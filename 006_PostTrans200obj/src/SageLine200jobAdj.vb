@@ -1602,7 +1602,7 @@ _ZERO_LINE:
                 If _line.RowNumber > 0 Then
                     ' Overwrites the "POSTED" text written by the project posting with the
                     ' journal's URN.
-                    excelHelper.ActiveSheetSetCellTextRef(_line.RowNumber, templateStructure.MainColumnPOSTEDNo, "POSTED " & CType(instrument, NominalManualJournalInstrument).PostingReference.URN)
+                    excelHelper.ActiveSheetSetCellTextRef(_line.RowNumber, templateStructure.MainColumnPOSTEDNo, "POSTED " & instrument.PostingReference.URN)
                 End If
             Next
             TransactionStaus.Count_Update += 1
