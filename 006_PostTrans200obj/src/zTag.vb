@@ -622,7 +622,7 @@ End Class
         '-V1702 New function (Jan 2016)
         Dim rRet As String = "" 'return value
         ' Only these two conversion types produce a list; every other type returns "".
-        If Me.ConID = zTag.conversionType.StringPairList Or Me.ConID = CType(4, zTag.conversionType) Then
+        If Me.ConID = zTag.conversionType.StringPairList Or Me.ConID = zTag.conversionType.CharMap Then
             Dim s As String
             Dim RetDesc As String
             Dim RetVal As String
