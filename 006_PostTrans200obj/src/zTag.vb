@@ -287,7 +287,7 @@ End Class
                             End If
                         End If
                     End If
-                    RetValue = CDbl(ConvertStringToDouble(sValue))
+                    RetValue = ConvertStringToDouble(sValue)
                 Case dataType.tInteger 'Integers
                     ErBadDataType = "Integer"
                     LastErrorPosition2 = "GetValueForTagWithConversion : Get Integer value at " & ColLetter & Row & " for " & PostransName & " = '" & sValue & "' make sure it is a number"
