@@ -663,7 +663,7 @@ Public Class zTags
 
         Dim tmp As Boolean = False
         If tagList.ContainsKey(TagID) Then
-            tmp = CBool(tagList(TagID).ExcelColumnNo > 0)
+            tmp = tagList(TagID).ExcelColumnNo > 0
         Else
 
         End If
