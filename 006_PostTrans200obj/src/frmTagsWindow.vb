@@ -121,7 +121,7 @@ Public Class frmTagsWindow
                 ' Each selected line and its trimmed code are appended with a trailing comma, so
                 ' both strings end in "," when anything is selected.
                 For Each lineSel As String In ListBox1.SelectedItems
-                    Dim LineSel2 As String = lineSel.ToString
+                    Dim LineSel2 As String = lineSel
                     Dim tagCode As String = Tools.Text.ExtractCode(LineSel2, True, "|")
                     insertTagsTxt = insertTagsTxt & LineSel2 & ","
                     insertTagsCodeTxt = insertTagsCodeTxt & Trim(tagCode) & ","
@@ -135,7 +135,7 @@ Public Class frmTagsWindow
                 End If
 
                 For Each lineSel As String In ListBox2.SelectedItems
-                    Dim LineSel2 As String = lineSel.ToString
+                    Dim LineSel2 As String = lineSel
                     Dim tagCode As String = Tools.Text.ExtractCode(LineSel2, True, "|")
                     insertTagsTxt = insertTagsTxt & LineSel2 & ","
                     insertTagsCodeTxt = insertTagsCodeTxt & Trim(tagCode) & ","
@@ -143,7 +143,7 @@ Public Class frmTagsWindow
             End If
             If ListNo = 3 Then
                 For Each lineSel As String In ListBox3.SelectedItems
-                    Dim LineSel2 As String = lineSel.ToString
+                    Dim LineSel2 As String = lineSel
                     Dim tagCode As String = Tools.Text.ExtractCode(LineSel2, True, "|")
                     insertTagsTxt = insertTagsTxt & LineSel2 & ","
                     insertTagsCodeTxt = insertTagsCodeTxt & Trim(tagCode) & ","
