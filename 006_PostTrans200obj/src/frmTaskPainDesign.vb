@@ -106,7 +106,7 @@ Partial Public Class frmTaskPainDesign
 
             If ListNo = 1 Then
                 For Each item As String In ListBox1.SelectedItems
-                    Dim strTagFullDesc As String = item.ToString
+                    Dim strTagFullDesc As String = item
                     Dim strHideDesc As String = Tools.Text.ExtractCode(strTagFullDesc, True, "|")
                     ' Both strings are comma-terminated lists in selection order. Example: two
                     ' items give "A,B," with a trailing comma.
@@ -123,7 +123,7 @@ Partial Public Class frmTaskPainDesign
                 End If
 
                 For Each item As String In ListBox2.SelectedItems
-                    Dim strTagFullDesc As String = item.ToString
+                    Dim strTagFullDesc As String = item
                     Dim strHideDesc As String = Tools.Text.ExtractCode(strTagFullDesc, True, "|")
                     StrTag = StrTag & strTagFullDesc & ","
                     strDesc = strDesc & Trim(strHideDesc) & ","
@@ -132,7 +132,7 @@ Partial Public Class frmTaskPainDesign
 
             If ListNo = 3 Then
                 For Each item As String In ListBox3.SelectedItems
-                    Dim strTagFullDesc As String = item.ToString
+                    Dim strTagFullDesc As String = item
                     Dim strHideDesc As String = Tools.Text.ExtractCode(strTagFullDesc, True, "|")
                     StrTag = StrTag & strTagFullDesc & ","
                     strDesc = strDesc & Trim(strHideDesc) & ","
