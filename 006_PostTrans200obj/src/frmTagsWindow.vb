@@ -238,8 +238,7 @@ Public Class frmTagsWindow
             ' There is no early exit, so when several nodes share a type, the last matching node
             ' wins.
             If SEGtxt = templateType1 Then
-                Dim DescriptionCon1 As String = node1.SelectSingleNode("URL").InnerText
-                ShowThis = DescriptionCon1
+                ShowThis = node1.SelectSingleNode("URL").InnerText
             End If
         Next
         Try
