@@ -59,9 +59,8 @@ Partial Public Class frmTaskPainDesign
             Dim id As String = versionNode.InnerText
             If id = templateStructControl.GetCurrentAlCell() Then
                 Dim idx As Xml.XmlNode = RowNode.SelectSingleNode("URL")
-                Dim myString As String = idx.InnerText
 
-                URL = myString
+                URL = idx.InnerText
             End If
 
         Next
