@@ -55,12 +55,12 @@ Partial Public Class frmTaskPainDesign
         ' empty and no browser is opened.
         For Each RowNode As Xml.XmlNode In ndeList
 
-            Dim versionNode As Xml.XmlNode = RowNode.SelectSingleNode("TYPEId")
-            Dim id As String = versionNode.InnerText
+            Dim typeIdNode As Xml.XmlNode = RowNode.SelectSingleNode("TYPEId")
+            Dim id As String = typeIdNode.InnerText
             If id = templateStructControl.GetCurrentAlCell() Then
-                Dim idx As Xml.XmlNode = RowNode.SelectSingleNode("URL")
+                Dim urlNode As Xml.XmlNode = RowNode.SelectSingleNode("URL")
 
-                URL = idx.InnerText
+                URL = urlNode.InnerText
             End If
 
         Next
