@@ -365,9 +365,7 @@ Public Class frmHelp
             ' This returns before the final validity check, so ValidHelpSelected is set here
             ' from the scanned page.
             If selectedHelp = -1 Then
-                Dim defaultWebPage As String
-                defaultWebPage = templateStructControl.scanForHelpWebPage(False)
-                LastSelectedURL = defaultWebPage
+                LastSelectedURL = templateStructControl.scanForHelpWebPage(False)
                 ValidHelpSelected = (LastSelectedURL <> "")
                 Exit Sub
             End If
