@@ -1911,10 +1911,7 @@ Found:
     End Function
 
     Public Function FuncGetExcelVersion() As Double
-        Dim temp As Double
-
-        temp = ExcelApp.Application.Version
-        Return temp
+        Return ExcelApp.Application.Version
     End Function
 
 
@@ -2021,10 +2018,7 @@ Found:
     End Function
 
     Public Function FuncGetOrganizationName() As String
-        Dim temp As String
-
-        temp = ExcelApp.Application.OrganizationName
-        Return temp
+        Return ExcelApp.Application.OrganizationName
     End Function
     Public Function FuncConvertStringToDate(ByVal StrValue As String) As Date
         Dim number As Double
