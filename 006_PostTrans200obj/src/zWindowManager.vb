@@ -565,11 +565,7 @@ Public Class zWindowManager
         On Error Resume Next
         If Not IsNothing(frmStatus) Then
 
-            Dim mF As frmStatus
-
-            mF = frmStatus
-
-            With mF
+            With frmStatus
                 ' An empty argument leaves that line as it is, so a caller can update one line
                 ' only.
                 If t1 <> "" Then .txtLable1.Text = t1
