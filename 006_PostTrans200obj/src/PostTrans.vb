@@ -478,7 +478,7 @@ Public Class PostTrans
                                         registration.isProVersion("Module: Extras - Import Sales Recipts", True)
                                         'The match list type determines how we treat the list.
 
-                                        transHeaderMappings.ActiveSheetLoadHeaderx(True, True, True)
+                                        transHeaderMappings.ActiveSheetLoadHeader(True, True, True)
                                         Dim T23 As String = transHeaderMappings.GetHeaderCellValueByTagID(23)
 
                                         ' Outstanding invoices are only populated when header
@@ -532,7 +532,7 @@ Public Class PostTrans
                                     Case Else
 
                                         'First gather important information before hand..
-                                        transHeaderMappings.ActiveSheetLoadHeaderx(True, True, True)
+                                        transHeaderMappings.ActiveSheetLoadHeader(True, True, True)
                                         ' Tag 239 is looked up in the header mappings first,
                                         ' then in the tag definitions.
                                         Dim TREditCRC_Mapped As Boolean = transHeaderMappings.IsHeaderTagIDMapped(239)

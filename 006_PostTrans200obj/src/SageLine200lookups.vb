@@ -133,7 +133,7 @@ Partial Public Class SageLine200Lookup
                         '----------------------------------------------------------------------------------
                         'code read from transheader in REAL time to verify it has not changed in Excel since loaded
 
-                        Globals.transHeaderMappings.ActiveSheetLoadHeaderx(False, True, True)
+                        Globals.transHeaderMappings.ActiveSheetLoadHeader(False, True, True)
 
                         'LOAD DETAIL LINE TAX
                         '-----------------------------------------

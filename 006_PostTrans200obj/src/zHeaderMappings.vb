@@ -77,7 +77,7 @@ Public Class zHeaderMappings
     End Function
 
 
-    Function ActiveSheetLoadHeaderx(Optional ReadCellValue As Boolean = True, Optional AtStartOfTransaction As Boolean = True,
+    Function ActiveSheetLoadHeader(Optional ReadCellValue As Boolean = True, Optional AtStartOfTransaction As Boolean = True,
                                     Optional JustDoHeader As Boolean = False) As Boolean
         setLastPos("", "ActiveSheetLoadHeader : Load contents")
 
@@ -116,7 +116,7 @@ Public Class zHeaderMappings
         If xComment IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(xComment)
         xApp = Nothing
         Runtime.InteropServices.Marshal.ReleaseComObject(wS)
-        ActiveSheetLoadHeaderx = TagsHaveBeenChanged
+        ActiveSheetLoadHeader = TagsHaveBeenChanged
 
         If TagsHaveBeenChanged = True Then MsgBox("PostTrans has fixed the Tag row alteration you have made... Please try operation again..." & vbNewLine & vbNewLine &
                "If you wish to delete tag then delete the comment from cell in row " & templateStructure.PostTrans_TagRow, vbInformation, ApplicationName)
@@ -316,7 +316,7 @@ Public Class zHeaderMappings
                                     Dim cv As String = excelHelper.ActiveSheetGetCellTextByRef(r, c)
                                     If cv = "" Then
                                         excelHelper.ActiveSheetSetCellTextRef(r, c, TagOption)
-                                        ' Makes ActiveSheetLoadHeaderx return True and show the
+                                        ' Makes ActiveSheetLoadHeader return True and show the
                                         ' message asking the user to retry.
                                         TagsHaveBeenChanged = True
                                     End If

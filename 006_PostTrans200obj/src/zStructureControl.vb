@@ -171,7 +171,7 @@ Public Class zStructureControl
         End If
 
         If LevelRead < 9 Then
-            transHeaderMappings.ActiveSheetLoadHeaderx(True, True, False)
+            transHeaderMappings.ActiveSheetLoadHeader(True, True, False)
 
             LevelRead = 9
         End If
@@ -184,7 +184,7 @@ Public Class zStructureControl
         End If
 
         If LevelRead < 5 Then
-            transHeaderMappings.ActiveSheetLoadHeaderx(True, True, True) 'AboveTagLine
+            transHeaderMappings.ActiveSheetLoadHeader(True, True, True) 'AboveTagLine
             LevelRead = 5
         End If
     End Sub
@@ -199,7 +199,7 @@ Public Class zStructureControl
         If LevelRead < 2 Then
 
             If sheetDesignHasChanged_LoadHeaderFlg = True Then
-                transHeaderMappings.ActiveSheetLoadHeaderx(False, True, False)
+                transHeaderMappings.ActiveSheetLoadHeader(False, True, False)
 
                 ' Clearing the flag also stops a later ReadTransHeaderStructureAboveTagLine call
                 ' from loading.
@@ -220,7 +220,7 @@ Public Class zStructureControl
         If LevelRead < 1 Then
 
             If sheetDesignHasChanged_LoadHeaderFlg = True Then
-                transHeaderMappings.ActiveSheetLoadHeaderx(False, True, True) 'AboveTagLine
+                transHeaderMappings.ActiveSheetLoadHeader(False, True, True) 'AboveTagLine
                 sheetDesignHasChanged_LoadHeaderFlg = False
                 LevelRead = 1
             End If
@@ -397,7 +397,7 @@ mustReadTxExit:
                 If IsTransactionData = True Then
 
                     LastErrorPosition2 = "StructureControl.LoadStructure stage 9"
-                    transHeaderMappings.ActiveSheetLoadHeaderx(False, True, False)
+                    transHeaderMappings.ActiveSheetLoadHeader(False, True, False)
                 End If
             End If
         Else
