@@ -443,17 +443,17 @@ Public Class zTestDatabase
                         If .ExcelColumnNo > 0 Then
                             LastErrorPosition2 = "Reading " & .PostransName & " " & .SQLName
 
-                            Dim fred As String = ""
+                            Dim fieldValue As String = ""
                             ' A DBNull value is written to the sheet as an empty string.
-                            If Information.IsDBNull(reader(.SQLName)) = False Then fred = reader(.SQLName)
+                            If Information.IsDBNull(reader(.SQLName)) = False Then fieldValue = reader(.SQLName)
 
                             If .TagContainsArrowInSheet Then
                                 If .ConID > 0 Then
-                                    Lookup.GetCodeDescriptionIfNeedBe(fred, pair.Value)
+                                    Lookup.GetCodeDescriptionIfNeedBe(fieldValue, pair.Value)
                                 End If
                             End If
 
-                            templateStructure.RowExtractTagSet(pair.Value, fred, True, 0)
+                            templateStructure.RowExtractTagSet(pair.Value, fieldValue, True, 0)
 
                         End If
                     End If
@@ -561,22 +561,22 @@ Public Class zTestDatabase
                             If .ExcelColumnNo > 0 Then
                                 LastErrorPosition2 = "Reading " & .PostransName & " " & .SQLName
 
-                                Dim fred As String = ""
-                                If Information.IsDBNull(reader(.SQLName)) = False Then fred = reader(.SQLName)
+                                Dim fieldValue As String = ""
+                                If Information.IsDBNull(reader(.SQLName)) = False Then fieldValue = reader(.SQLName)
 
                                 If .TagContainsArrowInSheet Then
                                     If .ConID > 0 Then
-                                        Lookup.GetCodeDescriptionIfNeedBe(fred, pair.Value)
+                                        Lookup.GetCodeDescriptionIfNeedBe(fieldValue, pair.Value)
                                     End If
                                 End If
 
-                                templateStructure.RowExtractTagSet(pair.Value, fred, True, 0)
+                                templateStructure.RowExtractTagSet(pair.Value, fieldValue, True, 0)
 
                                 ' The row is set or cleared explicitly, so a row reused from an
                                 ' earlier extract never keeps its old bold.
                                 If .TagID = 8 Then
                                     'Header
-                                    If fred = "1, Heading" Then
+                                    If fieldValue = "1, Heading" Then
                                         excelHelper.ActiveSheetRowBold(templateStructure.RowCurrent, True, 0)
                                     Else
                                         excelHelper.ActiveSheetRowBold(templateStructure.RowCurrent, False, 0)
