@@ -540,7 +540,7 @@ Public Class ImportSage200manBOM
         bomVersion = Globals.acc.curDB.manufacturing.bom.bomCodeVersion.getBOMversionFromString(bomVersion)
         Dim t1 As zTag = Globals.templateStructure.tagDefinitions.GetTagByID(StartTagID)
 
-        Dim cadesValue As String = Globals.templateStructure.TagRowImportGetString(Globals.templateStructure.tagDefinitions.GetTagByID(EndTagID), False, False)
+        Dim bomDescription As String = Globals.templateStructure.TagRowImportGetString(Globals.templateStructure.tagDefinitions.GetTagByID(EndTagID), False, False)
 
         ' Whether an over-long code stops the row depends on extractStopOnAndReportAnyErrors.
         ' Otherwise the import carries on with the long code.
@@ -552,7 +552,7 @@ Public Class ImportSage200manBOM
         End If
 
         Globals.setLastPos(ProcName & ":Find record " & bomRef, "")
-        Globals.windowManager.frmStatusUpdate("", "Importing record:" & bomRef & " " & cadesValue)
+        Globals.windowManager.frmStatusUpdate("", "Importing record:" & bomRef & " " & bomDescription)
 
 
         Dim localBom As Sage.Manufacturing.BusinessObjects.BillOfMaterials.BomRecord = Nothing
