@@ -52,15 +52,15 @@ Public Class frmFindWindow
     Private Sub ListViewBox_DoubleClick(sender As Object, e As EventArgs) Handles ListViewBox.DoubleClick
         ' The file opened does not depend on the row double-clicked; only the accounts app ID
         ' "200" changes the file name.
-        Dim pathx As String = settings.globalSettings.getRegisterPath
+        Dim registerPath As String = settings.globalSettings.getRegisterPath
         ' Hiding comes before the existence check, so the form stays hidden when the missing-file
         ' warning appears.
         Me.Hide()
         Dim myfile As String = ""
         If settings.overideAccountsAppID = "200" Then
-            myfile = pathx & "\" & "QUOTE00042003.xls"
+            myfile = registerPath & "\" & "QUOTE00042003.xls"
         Else
-            myfile = pathx & "\" & "QUOTE00040503.xls"
+            myfile = registerPath & "\" & "QUOTE00040503.xls"
         End If
         If My.Computer.FileSystem.FileExists(myfile) Then
             ' An already open workbook is only selected; the ActivateSheet command is sent only
