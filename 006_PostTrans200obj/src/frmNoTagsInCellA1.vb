@@ -242,11 +242,11 @@ Public Class frmNoTagsInCellA1
                 ' The filename is cleared only when an ID matches. Any later row with the same ID
                 ' overwrites the earlier values.
                 LastSelectedFilename = ""
-                Dim ExampleTitle As String = current.SelectSingleNode("Notes").InnerText
+                Dim ExampleNotes As String = current.SelectSingleNode("Notes").InnerText
                 Dim ExampleFilename As String = current.SelectSingleNode("Filename").InnerText
                 Dim ExampleSheet As String = current.SelectSingleNode("Sheet").InnerText
 
-                If ExampleTitle <> "" Then txtLine2.Text = ExampleTitle
+                If ExampleNotes <> "" Then txtLine2.Text = ExampleNotes
                 If ExampleFilename <> "" Then LastSelectedFilename = ExampleFilename
                 If ExampleSheet <> "" Then LastSelectedsheetname = ExampleSheet
 
