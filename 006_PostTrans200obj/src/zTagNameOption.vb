@@ -63,15 +63,15 @@ Public Class zTagNameOption
 
         ' Example: "Qty^!~2" with column 7 sets in-cell searching, no-clear and sortByCol2 = 7,
         ' and returns "Qty".
-        Dim Success As String = tagName.Replace("^", "")
-        Success = Success.Replace("!", "")
-        Success = Success.Replace("'", "")
-        Success = Success.Replace("~1", "")
-        Success = Success.Replace("~2", "")
-        Success = Success.Replace("~3", "")
-        Success = Success.Replace("#", "")
+        Dim plainTagName As String = tagName.Replace("^", "")
+        plainTagName = plainTagName.Replace("!", "")
+        plainTagName = plainTagName.Replace("'", "")
+        plainTagName = plainTagName.Replace("~1", "")
+        plainTagName = plainTagName.Replace("~2", "")
+        plainTagName = plainTagName.Replace("~3", "")
+        plainTagName = plainTagName.Replace("#", "")
 
-        Return Success
+        Return plainTagName
     End Function
 
 End Class
