@@ -665,14 +665,14 @@ mustLoadExit:
     ''' </summary>
     Public Function GetMultiCompanyCode(Optional currectRow As Long = 0) As String
         LastErrorPosition2 = "GetMultiCompanyCode stage 1"
-        Dim Success As String = ""
+        Dim companyCode As String = ""
         'is there a current active cell
         If currectRow > 0 Then
             Dim CompCode As String = ""
             CompCode = GetMultiCompanyCodeFromRow(currectRow, False)
             If CompCode <> "" Then
-                Success = CompCode
-                Return Success
+                companyCode = CompCode
+                Return companyCode
             End If
         End If
 
@@ -686,25 +686,25 @@ mustLoadExit:
             Const tag0 = -10
             Dim tagCellRef As String = transHeaderMappings.GetHeaderCellRefByTagID(tag0)
             If tagCellRef <> "" Then
-                Success = UCase(excelHelper.ActiveSheetGetCellTextByRange(tagCellRef))
+                companyCode = UCase(excelHelper.ActiveSheetGetCellTextByRange(tagCellRef))
                 'test for hashtag and remove
-                Tools.Text.ExtractCodeIfNeedBe(Success, ",")
+                Tools.Text.ExtractCodeIfNeedBe(companyCode, ",")
 
-                If Success = "" Then
-                    Success = "#MAIN"
+                If companyCode = "" Then
+                    companyCode = "#MAIN"
                 End If
 
             End If
         End If
 
-        Return Success
+        Return companyCode
     End Function
 
     ''' <summary>
     ''' Returns "" when tag -10 is missing or has no column.
     ''' </summary>
     Public Function GetMultiCompanyCodeFromRow(currectRow As Long, Optional calledFromOverideHeader As Boolean = False) As String
-        Dim Success As String = ""
+        Dim companyCode As String = ""
         Dim tag As zTag = templateStructure.tagDefinitions.GetTagByID(-10)
         If Not IsNothing(tag) Then
             If tag.ExcelColumnNo > 0 Then
@@ -721,10 +721,10 @@ mustLoadExit:
 
                     End If
 
-                    Success = tagCellVal
+                    companyCode = tagCellVal
                 Else 'get the last tagvalue that was not blank
                     If calledFromOverideHeader = True Then
-                        Success = "" ' we do not allow to overide based up multiple headers
+                        companyCode = "" ' we do not allow to overide based up multiple headers
                     Else
                         Dim FoundTagRow As Long = 0
                         ' Searches upward no further than the data start row.
@@ -741,7 +741,7 @@ mustLoadExit:
 
                         End If
 
-                        Success = tagCellVal
+                        companyCode = tagCellVal
 
                     End If
                 End If
@@ -749,7 +749,7 @@ mustLoadExit:
             End If
         End If
 
-        Return Success
+        Return companyCode
     End Function
 
 
