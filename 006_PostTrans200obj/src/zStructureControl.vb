@@ -82,12 +82,12 @@ Public Class zStructureControl
             End If
 
             'use last settings 
-            Dim DummyRow As Long = 0
-            Dim DecendingOrderByCol As Long = 0
+            Dim activeRow As Long = 0
+            Dim activeCol As Long = 0
             ' Stores the active cell's position as the last position.
-            excelHelper.ActiveGetCellAddressRef(DummyRow, DecendingOrderByCol)
-            LastPositionCol = DecendingOrderByCol
-            LastPositionRow = DummyRow
+            excelHelper.ActiveGetCellAddressRef(activeRow, activeCol)
+            LastPositionCol = activeCol
+            LastPositionRow = activeRow
 
         End If
     End Sub
