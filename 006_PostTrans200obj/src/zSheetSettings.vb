@@ -193,12 +193,12 @@ Partial Public Class zSheetSettings
     Function GetSettingDoesExistByRange(ByVal Range As String) As Boolean
         GetSettingDoesExistByRange = False
 
-        Dim Col As Long = 0, Row As Long = 0
-        excelHelper.FuncGetColRowFromRange(Range, Col, Row)
+        Dim Row As Long = 0, Col As Long = 0
+        excelHelper.FuncGetColRowFromRange(Range, Row, Col)
         If IsNothing(SettingsSheetContents) Then
             CacheLoad()
         End If
-        If SettingsSheetContents(Col, Row) <> "" Then
+        If SettingsSheetContents(Row, Col) <> "" Then
             GetSettingDoesExistByRange = True
         End If
 
@@ -241,15 +241,15 @@ Partial Public Class zSheetSettings
         Else
 
 
-            Dim Col As Long = 0, row As Long = 0
-            excelHelper.FuncGetColRowFromRange(Range, Col, row)
+            Dim row As Long = 0, col As Long = 0
+            excelHelper.FuncGetColRowFromRange(Range, row, col)
             Dim val2 As String
             If IsNothing(SettingsSheetContents) Then
                 CacheLoad()
             End If
-            val2 = SettingsSheetContents(Col, row)
-            lastSettingdatatype = SettingsSheetContents(Col, row + 1)
-            lastSettingName = SettingsSheetContents(Col, row + 2)
+            val2 = SettingsSheetContents(row, col)
+            lastSettingdatatype = SettingsSheetContents(row, col + 1)
+            lastSettingName = SettingsSheetContents(row, col + 2)
             ' An empty setting returns Nothing, which GetSettingDoesEndpointExistByRange treats as
             ' not set.
             If val2 <> "" Then
@@ -308,13 +308,13 @@ Partial Public Class zSheetSettings
     ''' not into the settings sheet.
     ''' </summary>
     Sub WriteToCellPointedToBeSetting(ByVal ref As String, ByVal ValToWrite As String)
-        Dim COL As Long = 0, row As Long = 0
-        excelHelper.FuncGetColRowFromRange(ref, COL, row)
+        Dim row As Long = 0, col As Long = 0
+        excelHelper.FuncGetColRowFromRange(ref, row, col)
         Dim val2 As String
         If IsNothing(SettingsSheetContents) Then
             CacheLoad()
         End If
-        val2 = SettingsSheetContents(COL, row)
+        val2 = SettingsSheetContents(row, col)
 
         excelHelper.ActiveSheetSetCellTextRange(val2, ValToWrite)
 

@@ -2129,11 +2129,9 @@ retry:
                             Dim sheetCellComment As String = TagObj.GetTagCellComment
 
 
-                            Dim col As Long = 0, row As Long = 0
-                            ' FuncGetColRowFromRange gives the row in its second argument, so "col"
-                            ' holds the row here and the comment lands on the header cell.
-                            Globals.excelHelper.FuncGetColRowFromRange(Headers.HeaderCellRef, col, row)
-                            Globals.excelHelper.ActiveSheetSetCellCommentRef(col, row, sheetCellComment)
+                            Dim row As Long = 0, col As Long = 0
+                            Globals.excelHelper.FuncGetColRowFromRange(Headers.HeaderCellRef, row, col)
+                            Globals.excelHelper.ActiveSheetSetCellCommentRef(row, col, sheetCellComment)
                         End If
 
 
