@@ -326,7 +326,7 @@ Public Class zSage200CreateExampleTempalate
     ''' Writes a bold right-aligned label in LabelCol, inserts tag TagID and sets the data cell's
     ''' alignment. row is ByRef and always advances by one, so repeated calls fill consecutive rows.
     ''' </summary>
-    Private Sub createAfield(ByVal Title As String, ByVal LabelCol As String, ByVal DataCol As String, ByRef row As Long, ByVal TagID As Long, Optional ByVal Formula As String = "", Optional ByVal Justify As zExcel.justificationType = zExcel.justificationType.xlLeft, Optional ByVal setToBold As Boolean = False, Optional ByVal OverideColour As Long = 0, Optional ByVal FormatAsDate As dataType = dataType.tNone)
+    Private Sub createAfield(ByVal Title As String, ByVal LabelCol As String, ByVal DataCol As String, ByRef row As Long, ByVal TagID As Long, Optional ByVal Formula As String = "", Optional ByVal Justify As zExcel.justificationType = zExcel.justificationType.xlLeft, Optional ByVal setToBold As Boolean = False, Optional ByVal OverideColour As Long = 0, Optional ByVal FormatAsType As dataType = dataType.tNone)
 
         excelHelper.ActiveSheetSetCellTextRange(LabelCol & row, Title)
         excelHelper.ActiveSheetSetCellJustification(LabelCol & row, zExcel.justificationType.xlRight, zExcel.justificationType.xlBottom)
@@ -342,7 +342,7 @@ Public Class zSage200CreateExampleTempalate
             SetInhibitEvent(True)
             ' tNone leaves the format alone. Types not listed, such as tText or tYesNo10, become
             ' text "@".
-            Select Case FormatAsDate
+            Select Case FormatAsType
                 Case dataType.tNone
                 Case dataType.tCurrency, dataType.tDouble
                     excelHelper.ActiveSheetCellFormatNumber(DataCol & row, "#,##0.00")
