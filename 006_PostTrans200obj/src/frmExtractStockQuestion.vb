@@ -313,7 +313,7 @@ Public Class frmExtractStockQuestion
     Public Function locationListNameGet() As String
         Dim s As String = ""
         For Each tmp As String In InpLocationList.CheckedItems
-            Dim SearchC As String = tmp.ToString
+            Dim SearchC As String = tmp
             s = s & Tools.Text.ExtractCode(SearchC, False, ",") & ","
         Next
         Return s
@@ -325,7 +325,7 @@ Public Class frmExtractStockQuestion
     Public Function locationListGet() As String
         Dim s As String = ""
         For Each tmp As String In InpLocationList.CheckedItems
-            Dim SearchC As String = tmp.ToString
+            Dim SearchC As String = tmp
             Dim SearchCode As String = Tools.Text.ExtractCode(SearchC, True, "|")
             s = s & SearchC & ","
         Next
