@@ -129,10 +129,10 @@ Public Class zUseStats
                 If String.Equals(fi.Name, "PostTrans_LastDate.txt", StringComparison.OrdinalIgnoreCase) Then Continue For
 
                 ' Open the file to read from, and read it in to variables.
-                LastErrorPosition2 = "SendDataToServer Reading:" & fi.FullName.ToString
+                LastErrorPosition2 = "SendDataToServer Reading:" & fi.FullName
                 Dim YearMonth As String = "", A1Tag As String = "", Counts As Int64()
                 SyncLock FileLock
-                    Counts = ReadCounts(fi.FullName.ToString, YearMonth, A1Tag)
+                    Counts = ReadCounts(fi.FullName, YearMonth, A1Tag)
                 End SyncLock
                 Dim _NewCount As Int64 = Counts(0), _UpdateCount As Int64 = Counts(1), _Count_Delete As Int64 = Counts(2)
 
@@ -140,7 +140,7 @@ Public Class zUseStats
                 ' one record; files left out here are kept for a later upload.
                 If Len(strDIP) < 2010 Then
                     strDIP &= YearMonth & "|" & A1Tag & "|" & _NewCount & "|" & _UpdateCount & "|" & _Count_Delete & "|"
-                    sentFiles.Add(fi.FullName.ToString, Counts)
+                    sentFiles.Add(fi.FullName, Counts)
                 End If
             Next
             strDIP = UseageURL & LicenseNo & "|" & strDIP
@@ -151,21 +151,21 @@ Public Class zUseStats
             If Response1 = "YES" Then
                 SentOK = True
                 For Each fi In aryFi
-                    If Not sentFiles.ContainsKey(fi.FullName.ToString) Then Continue For
-                    LastErrorPosition2 = "SendDataToServer Deleting:" & fi.FullName.ToString
+                    If Not sentFiles.ContainsKey(fi.FullName) Then Continue For
+                    LastErrorPosition2 = "SendDataToServer Deleting:" & fi.FullName
                     SyncLock FileLock
-                    If My.Computer.FileSystem.FileExists(fi.FullName.ToString) Then
+                    If My.Computer.FileSystem.FileExists(fi.FullName) Then
                         ' Counts that postUseage added while sending are kept for the next upload.
                         Dim YearMonth As String = "", A1Tag As String = ""
-                        Dim CountsNow As Int64() = ReadCounts(fi.FullName.ToString, YearMonth, A1Tag)
-                        Dim Sent As Int64() = sentFiles(fi.FullName.ToString)
+                        Dim CountsNow As Int64() = ReadCounts(fi.FullName, YearMonth, A1Tag)
+                        Dim Sent As Int64() = sentFiles(fi.FullName)
                         Dim _NewCount As Int64 = CountsNow(0) - Sent(0)
                         Dim _UpdateCount As Int64 = CountsNow(1) - Sent(1)
                         Dim _Count_Delete As Int64 = CountsNow(2) - Sent(2)
                         If _NewCount = 0 And _UpdateCount = 0 And _Count_Delete = 0 Then
-                            My.Computer.FileSystem.DeleteFile(fi.FullName.ToString)
+                            My.Computer.FileSystem.DeleteFile(fi.FullName)
                         Else
-                            SaveToFile(fi.FullName.ToString, YearMonth, A1Tag, _NewCount, _UpdateCount, _Count_Delete)
+                            SaveToFile(fi.FullName, YearMonth, A1Tag, _NewCount, _UpdateCount, _Count_Delete)
                         End If
                     End If
                     End SyncLock
