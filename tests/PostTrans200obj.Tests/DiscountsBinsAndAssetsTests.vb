@@ -145,15 +145,16 @@ Public Class DiscountsBinsAndAssetsTests
     ''' <summary>Order value discounts: the import is refused as written (unless Ctrl is held), creating nothing; the extract writes the company's discounts with their value breaks.</summary>
     <Fact>
     Public Sub OrderValueImportIsRefusedAndTheExtractWritesTheDiscounts()
-        Dim d As New Sage.Accounting.PriceBook.OrderValueDiscount With {.Name = "BIG ORDERS", .Description = "Orders over 500"}
-        d.Update()
-        Dim b As New Sage.Accounting.PriceBook.ValueDiscountBreak With {.ValueMoreThan = 500D, .DiscountPercentValue = 2.5D, .OrderValueDiscountDbKey = d.OrderValueDiscount}
-        b.Update()
         Dim ws = StockAndDeliveryAddressTests.TemplateSheet("SAGE200ORDVAL", "OvPosted,OvCRC,OvID,OvName,OvDescription,DiBreak1From,DiBreak1Disc")
         MasterDataTests.SetRow(ws, 5, 4, "SMALL ORDERS", "Orders over 50", "50", "1")
         Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
         Assert.Contains(seen, Function(s) s.Contains("Sorry PostTrans does not allow the import of Order Value records"))
         Assert.DoesNotContain("SMALL ORDERS", New Sage.Accounting.PriceBook.OrderValueDiscounts().Select(Function(o) o.Name))
+
+        Dim d As New Sage.Accounting.PriceBook.OrderValueDiscount With {.Name = "BIG ORDERS", .Description = "Orders over 500"}
+        d.Update()
+        Dim b As New Sage.Accounting.PriceBook.ValueDiscountBreak With {.ValueMoreThan = 500D, .DiscountPercentValue = 2.5D, .OrderValueDiscountDbKey = d.OrderValueDiscount}
+        b.Update()
 
         CType(ws.Range("A5:H8"), Excel.Range).ClearContents()
         seen = MasterDataTests.Extract("Overite All", "OK")
@@ -186,7 +187,7 @@ Public Class DiscountsBinsAndAssetsTests
             seen = MasterDataTests.Extract("Overwrite All", "OK")
         End Using
         Dim count = Enumerable.Range(5, 20).Count(Function(r) MasterDataTests.Cell(ws, r, 3) <> "")
-        Assert.Contains("WIDGET01, Widget|HOME|Unspecified|100", Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(3, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
+        Assert.Contains("WIDGET01, Widget|HOME|Unspecified|" & BinQty("Unspecified"), Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(3, 4).Select(Function(k) MasterDataTests.Cell(ws, r, k)))))
         Assert.All(Enumerable.Range(5, count), Sub(r) Assert.StartsWith("_01", MasterDataTests.Cell(ws, r, 2)))
 
         seen = MasterDataTests.ImportSheet("OK", "No")

@@ -57,12 +57,13 @@ Public Class StockAndDeliveryAddressTests
         Assert.Equal({"SUP001", "SUP902"}, SupplierCodes("GADGET05"))
     End Sub
 
-    ''' <summary>Stock import with a price column whose band heading is left blank before one headed TRADE: the TRADE column's price goes to the TRADE band.</summary>
+    ''' <summary>Stock import with a price column whose band heading is left blank before one headed TRADE (a band made through its own template's import, which refreshes the add-in's list of bands): the TRADE column's price goes to the TRADE band.</summary>
     <Fact>
     Public Sub StockImportPutsABandColumnsPriceInTheBandItsHeadingNames()
+        MasterDataTests.SetRow(TemplateSheet("SAGE200PRICEBAND", "PbPosted,PbCRC,PbName,PbDescription"), 5, 3, "TRADE", "Trade prices")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Dim band = New Sage.Accounting.PriceBook.PriceBands().Cast(Of Sage.Accounting.PriceBook.PriceBand)().First(Function(b) b.Name = "TRADE")
         Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
-        Dim band As New Sage.Accounting.PriceBook.PriceBand With {.Name = "TRADE"}
-        band.Update()
         MasterDataTests.SetRow(ws, 1, 8, "StPriceBand1", "StPriceBand2")
         MasterDataTests.SetRow(ws, 3, 9, "TRADE")
         MasterDataTests.SetRow(ws, 5, 3, "GADGET06", "Gadget six", "GEN", "4.00", "SUP001", "", "3.25")
