@@ -129,9 +129,9 @@ Public Class Sage200Import_TransReciptsMatcher
                 For Each bankAcCode As String In NomList
                     If currencyCheck Then
                         If acc.curDB.currency.validate(bankAcCode, msg) Then
-                            Dim codeCur As String = acc.curDB.currency.GetCodeByID(bankAcCode)
+                            Dim currencyIDStr As String = acc.curDB.currency.GetIDByName(bankAcCode)
 
-                            Me.CurrencyIDFilter_List &= codeCur & ","
+                            Me.CurrencyIDFilter_List &= currencyIDStr & ","
                             curenyOfFirstItem = bankAcCode
                         Else
                             MsgBox("Invalid Currency code in Nominal List '" & bankAcCode & "' in '" & Me.NomainlCodeIfNoCashBook_List & "'", MsgBoxStyle.Critical, ApplicationName)

@@ -227,6 +227,27 @@ Public Class TransactionTests
             Assert.Equal("39.6", Cell(ws, row, 4))
         End Using
     End Sub
+    ''' <summary>Without the cash book, extract in MANUAL mode fills the rows with the outstanding invoices in the currencies of the nominal list.</summary>
+    <Fact>
+    Public Sub ReceiptsExtractWithoutCashBookReadsTheNominalList()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=INV-N"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                    {"ABC001", "Survey", "1", "44", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Dim cashBook = Sage.Accounting.CashBook.CashBookModuleFactory.Factory.Fetch()
+        cashBook.Enabled = False
+        cashBook.Update()
+        Globals.Sage200receiptsMatcher = Nothing
+        Try
+            Dim wb = EngineHost.Open(Book("SAGE200TRANSRECEIPT", {"THMatchMode=MANUAL", "THBankAccList=", "THNomIfNoCashBook=GBP,1200", "THTolerance=1"}, {"TLAccount", "TLDocRef", "TLOutstanding", "TLNet", "TLMatchURN"}))
+            Using d As New DialogAnswers("Yes", "OK")
+                Assert.True(EngineHost.Addin.ClickControl("Extract"))
+                Assert.Contains("INV-N", Enumerable.Range(30, 10).Select(Function(x) Cell(CType(wb.Worksheets(1), Excel.Worksheet), x, 3)))
+            End Using
+        Finally
+            cashBook.Enabled = True
+            cashBook.Update()
+            Globals.Sage200receiptsMatcher = Nothing
+        End Try
+    End Sub
     ''' <summary>Two receipts on a sheet, each matching an invoice, both post: the sheet's last row is read like the first.</summary>
     <Fact>
     Public Sub ReceiptsPostUpToTheLastRow()
