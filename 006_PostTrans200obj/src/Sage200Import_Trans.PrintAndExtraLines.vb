@@ -291,7 +291,6 @@ Partial Public Class Sage200Import_Trans
 				errorStr = errorStr & " in cell '" & templateStructure.tagDefinitions.GetTagColumnLetterByID(BaseID + 1) & templateStructure.RowCurrent & "' is invalid"
 				Exit Function
 			End If
-			Import_LineSetStockDefaults(lineToUse, SW_ReadStockDescriptionFromSheet, ActualStockQty, TransactionStaus)
 
 		End If
 
@@ -334,6 +333,7 @@ Partial Public Class Sage200Import_Trans
 			lineToUse.TLQty = extraLineQtydec
 			If extraLineActualPricedec <> Nothing Then lineToUse.TLUnitPrice = extraLineActualPricedec 'account for reading lines
 		End If
+		Import_LineSetStockDefaults(lineToUse, SW_ReadStockDescriptionFromSheet, ActualStockQty, TransactionStaus)
 		If extraLineDescriptionstr <> "" Then lineToUse.TLDesc = extraLineDescriptionstr
 
 		' A nominal code from the sheet must be a P&L code. Without one, the stock item's revenue
