@@ -172,9 +172,8 @@ Public Class Sage200Import_TransReciptsMatcher
                 Return False
             End If
 
-            ' When this field holds "USER", it is replaced with the user field name read from
-            ' header tag 11.
-            If matchByTHUserDefName = "USER" Then
+            ' In USER and USERACC modes the user field name is read from header tag 11.
+            If Left(SetMatchBy, 4) = "USER" Then
                 matchByTHUserDefName = transHeaderMappings.GetHeaderCellValueByTagID(11)
             End If
             Return True
@@ -468,7 +467,7 @@ Public Class Sage200Import_TransReciptsMatcher
         outStandingTrans.Clear()
 
 
-        Dim userDef As String = ""
+        Dim userDef As String = outStandingTrans.matchByTHUserDefName
         Dim Ec As Long = 0
         Dim AcRef As String = ""
         Dim AcCode As String = ""

@@ -248,6 +248,20 @@ Public Class TransactionTests
             Globals.Sage200receiptsMatcher = Nothing
         End Try
     End Sub
+    ''' <summary>In USER mode a receipt matches the outstanding invoice whose field named in THMatchUserDef holds the receipt's match value, and posts.</summary>
+    <Fact>
+    Public Sub ReceiptsMatchOnTheUserField()
+        Import(Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=880042"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                    {"ABC001", "Fitting", "1", "55", "1", "4000"}), "Post Transaction", "Cancel", "OK")
+        Globals.Sage200receiptsMatcher = Nothing
+        Try
+            Dim r = Import(Book("SAGE200TRANSRECEIPT", {"THMatchMode=USER", "THMatchUserDef=InstrumentNo", "THBankAccList=GBP,1200", "THTolerance=1"}, {"TLAccount", "TLPayDate", "TLRef", "TLNet", "TLDetails", "TLMatchURN"},
+                           {"ABC001", Today(), "BACS-U", "66", "Receipt", "880042"}), "Post Transaction", "OK", "Yes")
+            Assert.StartsWith("POSTED RcURN:", Cell(r.Sheet, 30, 1))
+        Finally
+            Globals.Sage200receiptsMatcher = Nothing
+        End Try
+    End Sub
     ''' <summary>Two receipts on a sheet, each matching an invoice, both post: the sheet's last row is read like the first.</summary>
     <Fact>
     Public Sub ReceiptsPostUpToTheLastRow()
