@@ -654,8 +654,9 @@ Public Class SageLine200Customer
             ' summed numbers.
             ageBalCo.Dispose()
             ageBalCo = Nothing
-            ' The record is new here, so CreditLimit still has its initial value of 10000. A
-            ' balance of 2500 gives 7500 available.
+            ' The customer's own limit replaces the initial 10000. A limit of 10000 and a balance
+            ' of 2500 give 7500 available.
+            rec.CreditLimit = customer.TradingAccount.CreditLimit
             rec.CreditAvail = rec.CreditLimit - rec.Balance
             Return rec
         End Function

@@ -278,8 +278,7 @@ Public Class SageLine200Supplier
     Class SageLine200SupplierCreditRec
         Public Balance As Double = 0
         ''' <summary>
-        ''' CreditLimit is not read from the supplier in this file, so CreditAvail is always
-        ''' computed against this 10000 default.
+        ''' GetSupplierBalance replaces this 10000 with the supplier's own limit.
         ''' </summary>
         Public CreditLimit As Double = 10000
         Public CreditAvail As Double = 10000
@@ -325,6 +324,7 @@ Public Class SageLine200Supplier
 
             ' For example, a limit of 10000 with aged balances of 100, 200 and 50 gives a Balance
             ' of 350 and CreditAvail of 9650.
+            ret.CreditLimit = Supplier.TradingAccount.CreditLimit
             ret.CreditAvail = ret.CreditLimit - ret.Balance
             Return ret
         End Function

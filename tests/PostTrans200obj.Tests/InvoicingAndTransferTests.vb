@@ -220,6 +220,24 @@ Public Class InvoicingAndTransferTests
         Assert.Equal(1.15D, CDec(invoice.DocumentToBaseCurrencyRate))
         Assert.Equal(-100D, CDec(Entries("4010").Skip(before).Single().GoodsValueInBaseCurrency))
     End Sub
+    ''' <summary>Set not to post over the credit limit (A1 setting 1), an invoice beyond the customer's own limit of 100 is refused.</summary>
+    <Fact>
+    Public Sub InvoiceOverTheCustomersCreditLimitIsRefused()
+        Connect()
+        Dim abc = (New Sage.Accounting.SalesLedger.Customers).Cast(Of Sage.Accounting.SalesLedger.Customer)().First(Function(c) c.Reference = "ABC001")
+        Dim small As New Sage.Accounting.SalesLedger.Customer With {.Reference = "LOW001", .Name = "Small Works Ltd"}
+        For Each f In {"CountryCode", "DefaultTaxCode", "SYSCurrencyID"}
+            small.SetField(f, abc.GetField(f))
+        Next
+        small.SetField("CreditLimit", 100D)
+        small.Update()
+        Dim file = Book("SAGE200TRANS", {"THTransactionType=SI", "THTransDate=" & Today(), "THCustRef=CL-1"}, {"THAccCode", "TLDesc", "TLQty", "TLUnitPrice", "TLTaxCode", "TLNomCode"},
+                        {"LOW001", "Fitting", "1", "150", "1", "4010"})
+        Setting(file, 1, "T")
+        Dim r = Import(file, "Post Transaction", "Cancel", "OK")
+        Assert.Contains(r.Seen, Function(s) s.Contains("Over Credit Limt.  Available:100.00"))
+        Assert.DoesNotContain("POSTED", Cell(r.Sheet, 30, 1))
+    End Sub
     ''' <summary>
     ''' A project issue (PI) takes stock out of its bin against a project's cost item and records the movement on it; an issue to a
     ''' cost item the project does not have is refused on its row.
