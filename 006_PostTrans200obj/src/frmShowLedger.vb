@@ -49,6 +49,7 @@ Public Class frmShowLedger
                 acc.curDB.customer.GetRecord(AccCode)
                 AccDbKey = acc.curDB.customer.rec.SLCustomerAccount
                 Dim custrec As SageLine200Customer.SageLine200CustomerCreditRec = acc.curDB.customer.credit.GetCustomerBalance(acc.curDB.customer.rec)
+                AccCreditLimit = custrec.CreditLimit
 
 
                 ' MonthBal(1) to MonthBal(4) are shown as this month, then over 1, 2 and 3 months.
@@ -59,6 +60,7 @@ Public Class frmShowLedger
                 acc.curDB.supplier.GetRecord(AccCode)
                 AccDbKey = acc.curDB.supplier.rec.PLSupplierAccount
                 Dim suprec As SageLine200Supplier.SageLine200SupplierCreditRec = acc.curDB.supplier.credit.GetSupplierBalance(acc.curDB.supplier.rec)
+                AccCreditLimit = suprec.CreditLimit
                 txtSummary.Text = "Balance:" & Format(suprec.Balance, acc.curDB.sysSettings.DP_PriceMask) & " " & "This month:" & Format(suprec.MonthBal(1), acc.curDB.sysSettings.DP_PriceMask) & " " & ">1:" & Format(suprec.MonthBal(2), acc.curDB.sysSettings.DP_PriceMask) & " " & ">2:" & Format(suprec.MonthBal(3), acc.curDB.sysSettings.DP_PriceMask) & " " & ">3:" & Format(suprec.MonthBal(4), acc.curDB.sysSettings.DP_PriceMask)
 
             End If
