@@ -106,7 +106,7 @@ Public Class SageLine200StkAlternatives
     ' <summary>
     ' Write Alternatives Tostock Item
     ' </summary>
-    Public Function ImportProcess(ByVal StkCode As String, ByVal StockItem As StockItem, ByRef DataErrorText As String, ByVal StopAllFlg As Boolean) As Boolean
+    Public Function ImportProcess(ByVal StkCode As String, ByVal StockItem As StockItem, ByRef DataErrorText As String, ByRef StopAllFlg As Boolean) As Boolean
         Dim theKEY As String
         Dim theValue As Sage200StockAlt
         Dim oldvalue As Sage200StockAlt
@@ -117,7 +117,7 @@ Public Class SageLine200StkAlternatives
         ' If no field was set since ResetAllCache, nothing is added, changed or deleted.
         If haveAReasonToProcess = False Then Exit Function
 
-        LoadRelatedItems(StkCode, StockItem, StopAllFlg, IgnoreThisLine, False)
+        If Not LoadRelatedItems(StkCode, StockItem, StopAllFlg, IgnoreThisLine, False) Then Exit Function
 
         SetOnlyONEpreferred()
 

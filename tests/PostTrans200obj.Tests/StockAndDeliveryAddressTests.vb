@@ -57,6 +57,28 @@ Public Class StockAndDeliveryAddressTests
         Assert.Equal({"SUP001", "SUP902"}, SupplierCodes("GADGET05"))
     End Sub
 
+    Private Shared Function AlternativeCodes(code As String) As String()
+        Return New Sage.Accounting.Stock.StockItems().Item(code).AlternativeItems.Cast(Of Sage.Accounting.Stock.AlternativeItem)().Select(Function(a) CStr(a.StockItemAlternative.Code)).ToArray()
+    End Function
+
+    ''' <summary>Stock import of an item with two alternatives, then again with only its first alternative column mapped: the import stops at the warning and the item keeps both.</summary>
+    <Fact>
+    Public Sub StockImportWithFewerAlternativeColumnsStopsAndKeepsTheAlternatives()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        MasterDataTests.SetRow(ws, 1, 8, "StAlt1Code", "StAlt2Code")
+        MasterDataTests.SetRow(ws, 5, 3, "ALT821", "First alternative", "GEN", "1.00", "SUP001")
+        MasterDataTests.SetRow(ws, 6, 3, "ALT822", "Second alternative", "GEN", "1.00", "SUP001")
+        MasterDataTests.SetRow(ws, 7, 3, "GADGET12", "Gadget twelve", "GEN", "2.00", "SUP001", "ALT821", "ALT822")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"ALT821", "ALT822"}, AlternativeCodes("GADGET12"))
+
+        MasterDataTests.SetRow(ws, 1, 9, "")
+        MasterDataTests.SetRow(ws, 7, 8, "ALT822")
+        Dim seen = MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Contains(seen, Function(s) s.Contains("has more records than this number of columns"))
+        Assert.Equal({"ALT821", "ALT822"}, AlternativeCodes("GADGET12"))
+    End Sub
+
     ''' <summary>Stock import with a price column whose band heading is left blank before one headed TRADE (a band made through its own template's import, which refreshes the add-in's list of bands): the TRADE column's price goes to the TRADE band.</summary>
     <Fact>
     Public Sub StockImportPutsABandColumnsPriceInTheBandItsHeadingNames()
