@@ -14,6 +14,7 @@ Public Class SageLine200StkAlternatives
     Private currentlist As New Dictionary(Of Long, Sage200StockAlt)
     Private newList As New Dictionary(Of Long, Sage200StockAlt)
     Private FirstColumnData As String = ""
+    Private CurrentStkCode As String = Nothing
 
     ''' <summary>
     ''' _deleteMeFlg starts as True, so any loaded alternative that no sheet code matches is deleted
@@ -31,6 +32,7 @@ Public Class SageLine200StkAlternatives
     Public Sub ResetAllCache()
         Me.currentlist.Clear()
         Me.newList.Clear()
+        CurrentStkCode = Nothing
         haveAReasonToProcess = False
     End Sub
 
@@ -281,16 +283,14 @@ Public Class SageLine200StkAlternatives
 
     Private Function LoadRelatedItems(ByVal StkCode As String, ByVal StkItem As StockItem,
                                       ByRef StopFlg As Boolean, ByRef ignoreThisLine As Boolean, ByVal offerIgnoreLine As Boolean) As Boolean
-        ' The Static local keeps its value between calls. The alternatives are re-read only when
-        ' the stock code changes, and a repeat call for the same code returns True with
-        ' currentlist unchanged.
-        Static CurrentStkCode As String
+        ' CurrentStkCode keeps the code of the last complete load until ResetAllCache. The
+        ' alternatives are re-read only when the stock code changes, and a repeat call for the
+        ' same code returns True with currentlist unchanged.
 
         LoadRelatedItems = False
         If StkCode = CurrentStkCode Then
             Return True
         End If
-        CurrentStkCode = StkCode
 
         Me.currentlist.Clear()
         Dim FirstItemCode As Long = 0
@@ -364,6 +364,7 @@ Public Class SageLine200StkAlternatives
             currentlist.Item(FirstItemCode) = tmpStkAlt
             currentlist.Item(1) = ReplaceStkAlt
         End If
+        CurrentStkCode = StkCode
         Return True
     End Function
 

@@ -61,6 +61,18 @@ Public Class StockAndDeliveryAddressTests
         Return New Sage.Accounting.Stock.StockItems().Item(code).AlternativeItems.Cast(Of Sage.Accounting.Stock.AlternativeItem)().Select(Function(a) CStr(a.StockItemAlternative.Code)).ToArray()
     End Function
 
+    ''' <summary>Stock import of two rows of the same item, each naming the same alternative: the item holds it once.</summary>
+    <Fact>
+    Public Sub StockImportOfTheSameItemOnTwoRowsAddsItsAlternativeOnce()
+        Dim ws = MasterDataTests.OpenSheet("Sage200 Stock.xls", "Stock")
+        MasterDataTests.SetRow(ws, 1, 8, "StAlt1Code")
+        MasterDataTests.SetRow(ws, 5, 3, "ALT811", "Alternative", "GEN", "1.00", "SUP001")
+        MasterDataTests.SetRow(ws, 6, 3, "GADGET11", "Gadget eleven", "GEN", "2.00", "SUP001", "ALT811")
+        MasterDataTests.SetRow(ws, 7, 3, "GADGET11", "Gadget eleven", "GEN", "2.50", "SUP001", "ALT811")
+        MasterDataTests.ImportSheet("OK", "Yes")
+        Assert.Equal({"ALT811"}, AlternativeCodes("GADGET11"))
+    End Sub
+
     ''' <summary>Stock import of an item with two alternatives, then again with only its first alternative column mapped: the import stops at the warning and the item keeps both.</summary>
     <Fact>
     Public Sub StockImportWithFewerAlternativeColumnsStopsAndKeepsTheAlternatives()
