@@ -209,8 +209,8 @@ Public Class SageLine200bom
         If forceReRead = False Then
             If IsNothing(rec) = False Then
                 ' The cached record is reused only when both code and version match, unless
-                ' forceReRead is set.
-                If StkCode = rec.Reference.ToString And Version = rec.BomVersion Then 'and the version is unchanged
+                ' forceReRead is set. An empty version is always fetched again.
+                If StkCode = rec.Reference.ToString AndAlso Version <> "" AndAlso Version = rec.BomVersion Then 'and the version is unchanged
                     Return True
                 End If
             End If
