@@ -235,7 +235,7 @@ Public Class SageLine200bom
 
         If forceReRead = False Then
             If IsNothing(rec) = False Then
-                If StkCode = rec.Reference.ToString And Ver = rec.BomVersion Then 'and the version is unchanged
+                If StkCode = rec.Reference.ToString AndAlso Ver <> "" AndAlso Ver = rec.BomVersion Then 'and the version is unchanged
                     Return True
                 End If
             End If
