@@ -304,10 +304,11 @@ Public Class SageLine200gl
                     DataErrorText = "autoCreateNomCCdepComination " & ex.Message
                     Return False
                 End Try
-                Exit For
+                Return True
             End If
         Next
-        Return True
+        DataErrorText = "Nominal Code '" & NominalCode & "' is invalid"
+        Return False
     End Function
 
     Public Function validate(ByVal NominalCode As String, _

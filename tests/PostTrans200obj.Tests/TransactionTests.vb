@@ -116,6 +116,18 @@ Public Class TransactionTests
         Assert.Equal("", Cell(r.Sheet, 30, 1))
     End Sub
 
+    ''' <summary>With combinations made as needed (setting 60), a journal line to an unknown nominal code with a known cost centre and department is refused on its row.</summary>
+    <Fact>
+    Public Sub NominalJournalToAnUnknownCodeIsRefusedWhenCombinationsAreMade()
+        Dim file = Book("SAGE200TRANSNOM", {"THJournalType=NOM", "THDate=" & Today()}, {"TLNomCode", "TLDetails", "TLDebit", "TLCredit"},
+                        {"7777/ADM/SAL", "Unknown", "5", ""}, {"2109", "Unknown", "", "5"})
+        Dim s = Settings.Split(","c) : s(60) = "T"
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace(Settings, String.Join(",", s)))
+        Dim r = Import(file, "Post Transaction", "OK")
+        Assert.Contains(r.Seen, Function(x) x.Contains("Invalid Nominal code, or Cost Centre/Depatment combination in row 30"))
+        Assert.Equal("", Cell(r.Sheet, 30, 1))
+    End Sub
+
     ''' <summary>Bank payments and receipts, grouped by cheque number on the lines, post with and without tax against the bank; an unknown tax code is refused.</summary>
     <Fact>
     Public Sub CashbookPaymentsAndReceiptsPostWithAndWithoutTax()
