@@ -593,14 +593,6 @@ Public Class SageLine200NominalCategoryies
                     NewLI.SubItems.Add(Name)
                     .ListViewBox.Items.Add(NewLI)
                     itemsAdded += 1
-                Else
-                    ' recList is sorted by code, so prefix matches on the code sit together.
-                    ' Scanning stops at the first miss after any hit, so only the first unbroken
-                    ' run of matches in code order is listed. With SearchByName every record
-                    ' matches and all are listed.
-                    If itemsAdded > 0 Then
-                        Exit For
-                    End If
                 End If
             Next
             ' See if only one match, if so, select it.

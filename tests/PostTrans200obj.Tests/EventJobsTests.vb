@@ -97,6 +97,26 @@ Public Class EventJobsTests
         End Try
     End Sub
 
+    ''' <summary>Nominal report category look-up: a typed word lists every category whose name holds it, also those whose codes are apart.</summary>
+    <Fact>
+    Public Sub NominalCategoryLookupListsEveryNameMatch()
+        Dim wb = OpenConnected(Book("THTransactionType=SI", "THAccCode=ABC001", "|TLStock^"))
+        Try
+            For Each c In {"QA|Quay plant", "QB|Other", "QC|Quay stores"}
+                Dim rec As New Sage.Accounting.NominalLedger.NominalCategory With {.Code = c.Split("|"c)(0), .Description = c.Split("|"c)(1)}
+                rec.Update()
+            Next
+            Dim categories = Globals.acc.curDB.gl.lookup.nominalCategory
+            categories.ResetAllCache()
+            Using p As New PickRow("QC")
+                Assert.Equal("QC, Quay stores", categories.SearchForTyedSoFar(False, "quay", "Select Category", True))
+                Assert.Equal({"QA", "QC"}, p.Rows)
+            End Using
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     ''' <summary>Stock look-up: the typed part finds the one matching item and it is written back; the warehouse look-up finds the warehouse; an unknown code finds nothing.</summary>
     <Fact>
     Public Sub StockLookupFindsTheItemAndWarehouse()
