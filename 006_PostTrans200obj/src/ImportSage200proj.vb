@@ -105,6 +105,7 @@ Public Class ImportSage200proj
     Public Function validateTags() As Boolean
         '*************** Start With Macro Project Code
         SW_showConformation = CBool(a1SheetSettings.GetSettingA1(14, zA1SheetSettings.a1DataTypes.a1boolean, False))
+        SW_setRevToCustomerBudget = CBool(a1SheetSettings.GetSettingA1(15, zA1SheetSettings.a1DataTypes.a1boolean, False))
         projectTree.SW_setRevToCustomerBudget = SW_setRevToCustomerBudget
         projectTree.SW_useSyetemTileForGroups = CBool(a1SheetSettings.GetSettingA1(16, zA1SheetSettings.a1DataTypes.a1boolean, False))
         projectTree.SW_useSyetemTitleForProjectItems = CBool(a1SheetSettings.GetSettingA1(17, zA1SheetSettings.a1DataTypes.a1boolean, False))

@@ -191,6 +191,7 @@ Public Class ProjectTreeAndPostingTests
         Dim group As PCProjectCostGroup = Sage.ObjectStore.Store.Current.Rows(GetType(PCProjectCostGroup)).Single(Function(g) Key(g) = Key(item.PCProjectItemParentID))
         Assert.Equal(Key(project), Key(group.PCProjectItemParentID))
         Assert.Equal(250D, CDec(item.BudgetCostValue))
+        Assert.Equal({2D, 500D}, {CDec(item.BudgetRevenueQuantity), CDec(item.BudgetRevenueValue)}) ' the quote's, as the sheet's setting 15 asks
         Assert.Equal("I" & Key(group) & "_" & Key(item), JobRun.Cell(sh, 7, 3))
         Dim contract As Sage.Accounting.ProjectCosting.Billing.BillingContract = CType(project.BillingContracts, IEnumerable).Cast(Of Sage.Accounting.ProjectCosting.Billing.BillingContract)().Single()
         Assert.Equal("ABC001", CStr(contract.Customer.Reference))
