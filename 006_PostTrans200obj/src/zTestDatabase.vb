@@ -114,12 +114,13 @@ Public Class zTestDatabase
             If templateStructure.RowCRCCheck() Then
                 templateStructure.RowImportStartProcess()
 
-                ' A blank previous CRC sends the row to the update path, and any other changed row
-                ' goes to the insert path. Both paths read every mapped column of the current row.
+                ' A blank previous CRC (a row never posted) sends the row to the insert path, and any
+                ' other changed row goes to the update path. Both paths read every mapped column of
+                ' the current row.
                 If templateStructure.CRClastCRCwasBlank() Then
-                    Import_THPosted_Update(db, TableName, EOFColText, Count_Add, Count_Update, Count_Error)
-                Else
                     Import_THPosted_Add(db, TableName, EOFColText, Count_Add, Count_Update, Count_Error)
+                Else
+                    Import_THPosted_Update(db, TableName, EOFColText, Count_Add, Count_Update, Count_Error)
                 End If
 
             Else
