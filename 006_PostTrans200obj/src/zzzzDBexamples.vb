@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports Cls_AddinExpress_XL_3
 Class zzzzDBexamples
     Private Database As zzDatabaseStuff
+    Private Currency(1) As Object
     Sub New()
         Database = New zzDatabaseStuff(zzDatabaseStuff.zzzzServerType.MSSQL)
     End Sub
@@ -25,10 +26,9 @@ Class zzzzDBexamples
         End Using
     End Function
     Function ReadInCurrenciesToArray()
-        Dim Currency(1) As Object
         ReadInCurrenciesToArray = False
-        ' Currency(1) is still Nothing here, and Nothing compares equal to 0, so the query always
-        ' runs.
+        ' Currency(1) is Nothing, which compares equal to 0, until the first read, so the query
+        ' runs once.
         If Currency(1) = 0 Then
             Dim strSQL = "SELECT Currencies.* FROM Currencies ORDER BY Currencies.CRName;"
             Using Conn As New System.Data.SqlClient.SqlConnection(Database.ConnectionString)
@@ -38,6 +38,7 @@ Class zzzzDBexamples
             myReader = Sqlcmd.ExecuteReader()
             Dim I As Integer
             Do While myReader.Read
+                If myReader.Item("CRID") > UBound(Currency) Then ReDim Preserve Currency(myReader.Item("CRID"))
                 Currency(myReader.Item("CRID")) = myReader.Item("CRConversion")
                 I = I + 1
             Loop
@@ -45,6 +46,7 @@ Class zzzzDBexamples
             Conn.Close()
             End Using
         End If
+        ReadInCurrenciesToArray = True
     End Function
     Function FillSourceList(ByVal List) As Object
         Dim strSQL = "SELECT Source.* FROM [Source]  WHERE (((Source.SCDisplayOnCreateNewAccounts)=1))  ORDER BY Source.SCSource;"
