@@ -13,7 +13,8 @@ Public Class zmsSQLconnectClass
 
         Dim partSQLConnection As Object
         ' This is the stored partial connection string from the current-user registry. When it is
-        ' empty, a Sage 200 connection must succeed before credentials are asked for.
+        ' empty, a Sage 200 connection must succeed before credentials are asked for; opening the
+        ' company stores the string, so it is read again then.
         partSQLConnection = Globals.Tools.Registry.getLocalUser("Software\" & Globals.settingsRegNameOnServer & "\Settings\setting", "con", "")
 
         parent.Hide()
@@ -24,6 +25,7 @@ Public Class zmsSQLconnectClass
                 parent.Show()
                 Exit Function
             End If
+            partSQLConnection = Globals.Tools.Registry.getLocalUser("Software\" & Globals.settingsRegNameOnServer & "\Settings\setting", "con", "")
         End If
 
         With frmSage50CompanyLogIn
