@@ -10,7 +10,7 @@ Public Class frmNoTagsInCellA1
     Dim LastSelectedsheetname As String = ""
     Dim LookupInhibitEvent As Boolean
     ''' <summary>
-    ''' Set only by Selected(). Cancel and opening an example leave it unchanged.
+    ''' Set by Selected() and cleared by populateWithData, so Cancel and opening an example leave it empty.
     ''' </summary>
     Public ret_A1Code As String = ""
 
@@ -33,6 +33,7 @@ Public Class frmNoTagsInCellA1
         Dim ShowTagsMarkedToHide As Boolean = False
         'Test for Ctrl key (return true if ctrl key pressed)
         ListViewBox.Items.Clear()
+        ret_A1Code = ""
         SearchForText = UCase(TextFilter)
 
         ' Holding Ctrl while the list is filled also shows types whose Hide value is non-zero.

@@ -292,6 +292,26 @@ Public Class SheetJobsTests
         Return ws
     End Function
 
+    ''' <summary>New template window: Cancel, after a type was chosen on an earlier showing, makes no template of that type on the new sheet.</summary>
+    <Fact>
+    Public Sub NewTemplateCancelledAfterAnEarlierChoiceMakesNone()
+        CType(NewTemplate("SAGE200CUST").Parent, Excel.Workbook).Close(False)
+        Dim wb = EngineHost.App.Workbooks.Add()
+        Application.DoEvents()
+        Dim shown = False
+        Using d As New DialogAnswers("Yes", "OK"),
+              t = WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                     shown = True
+                                                     Ctl(Of Button)(f, "Button1").PerformClick()
+                                                 End Sub),
+              t2 = WhenShown("frmNoTagsInCellA1end", Sub(f) Ctl(Of Button)(f, "Button2").PerformClick())
+            EngineHost.Addin.ClickControl("Clear")
+            PumpUntil(Function() shown)
+        End Using
+        Assert.Equal("", CStr(CType(wb.ActiveSheet, Excel.Worksheet).Range("B1").Text))
+        wb.Close(False)
+    End Sub
+
     ''' <summary>New template: Clear on a sheet without a template type offers a new one; choosing Customers builds the sheet (recommended tags, labels, settings sheet).</summary>
     <Fact>
     Public Sub ClearOnAPlainSheetMakesANewTemplateOfTheChosenType()
