@@ -215,6 +215,7 @@ Public Class frmNoTagsInCellA1
         selectTypeItem = Globals.Tools.Text.ExtractCode(textToFind, True, "|")
         LatestExampleID = Globals.ConvertStringToDouble(textToFind)
         ValidExampleSelected = False
+        LastSelectedFilename = ""
         txtLine2.Text = ""
 
 
@@ -240,7 +241,7 @@ Public Class frmNoTagsInCellA1
             Dim ExampleID As Long = Val(current.SelectSingleNode("ID").InnerText)
             If ExampleID = LatestExampleID Then
 
-                ' The filename is cleared only when an ID matches. Any later row with the same ID
+                ' The filename is cleared again on each match, so any later row with the same ID
                 ' overwrites the earlier values.
                 LastSelectedFilename = ""
                 Dim ExampleNotes As String = current.SelectSingleNode("Notes").InnerText

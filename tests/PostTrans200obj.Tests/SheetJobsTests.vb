@@ -312,6 +312,28 @@ Public Class SheetJobsTests
         wb.Close(False)
     End Sub
 
+    ''' <summary>New template window: a group heading chosen after an example leaves no example to open, so a double-click there opens nothing.</summary>
+    <Fact>
+    Public Sub ExampleHeadingChosenAfterAnExampleOpensNothing()
+        Dim wb = EngineHost.App.Workbooks.Add()
+        Application.DoEvents()
+        Dim stayed As Boolean? = Nothing
+        Using d As New DialogAnswers("Yes", "OK"),
+              t = WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                     Dim list = Ctl(Of ListBox)(f, "ListBox2")
+                                                     list.SelectedIndex = list.Items.Cast(Of Object).ToList().FindIndex(Function(i) CStr(i).Contains("Sales invoice"))
+                                                     list.SelectedIndex = list.Items.IndexOf("Stock")
+                                                     DoubleClick(list)
+                                                     stayed = f.Visible
+                                                     Ctl(Of Button)(f, "Button1").PerformClick()
+                                                 End Sub)
+            EngineHost.Addin.ClickControl("Clear")
+            PumpUntil(Function() stayed.HasValue)
+        End Using
+        Assert.True(stayed)
+        wb.Close(False)
+    End Sub
+
     ''' <summary>New template: Clear on a sheet without a template type offers a new one; choosing Customers builds the sheet (recommended tags, labels, settings sheet).</summary>
     <Fact>
     Public Sub ClearOnAPlainSheetMakesANewTemplateOfTheChosenType()
