@@ -190,7 +190,7 @@ Public Class zTagsFilter
                                 If InStr(UCase(filterText), " TO ", CompareMethod.Text) > 0 Then
                                     .filterType = zTagsFilterRec.filterTypes.fBetween
                                     Dim tempTxt As String = UCase(filterText)
-                                    filterText = Trim(Tools.Text.ExtractCode(tempTxt, True, " TO "))
+                                    filterText = Trim(Tools.Text.ExtractCode(tempTxt, True, " "))
                                     Tools.Text.ExtractCode(tempTxt, True, " ")
                                     .filterMatchValue2 = Trim(tempTxt)
                                 Else

@@ -113,6 +113,17 @@ Public Class MasterDataTests
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
 
+    ''' <summary>Nominal extract with the range "4000 TO 4999" in the filter row of the code column: the accounts in the range written.</summary>
+    <Fact>
+    Public Sub NominalExtractRangeFilterWritesTheAccountsInTheRange()
+        Dim ws = OpenSheet("Sage200 Nominal.xls", "Nominal")
+        SetRow(ws, 2, 3, "4000 TO 4999")
+        Extract("OK")
+        Dim codes = Enumerable.Range(5, 40).Select(Function(r) Cell(ws, r, 3)).TakeWhile(Function(c) c <> "").ToList()
+        Assert.Contains("4000", codes)
+        Assert.All(codes, Sub(c) Assert.InRange(CInt(c), 4000, 4999))
+    End Sub
+
     ''' <summary>
     ''' Nominal extract into a template the add-in makes (Clear on a blank sheet, Nominal chosen) and the user saves
     ''' and opens again: the code column, a text tag's, keeps the seeded code 0030 as text.
