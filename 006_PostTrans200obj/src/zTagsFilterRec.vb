@@ -124,7 +124,7 @@ Public Class zTagsFilterRec
                         ' Only the first Len(filterMatchValue) characters are compared. With
                         ' "CROMP" that is 5 characters.
                         Case filterTypes.fBegins : If UCase(Left(valueToFilter, Len(filterMatchValue))) = filterMatchValue Then doesMatch = True
-                        Case filterTypes.fBetween : If valueToFilter >= ConvertStringToDouble(filterMatchValue) And valueToFilter <= ConvertStringToDouble(filterMatchValue2) Then doesMatch = True
+                        Case filterTypes.fBetween : If IsNumeric(valueToFilter) AndAlso (valueToFilter >= ConvertStringToDouble(filterMatchValue) And valueToFilter <= ConvertStringToDouble(filterMatchValue2)) Then doesMatch = True
                         Case filterTypes.fLessGreaterThan : If UCase(valueToFilter) <> filterMatchValue Then doesMatch = True
                     End Select
                 End If

@@ -113,12 +113,14 @@ Public Class MasterDataTests
         Assert.Contains(seen, Function(s) s.Contains("Imported 0 new, 0 updated records") AndAlso s.Contains("nothing has changed"))
     End Sub
 
-    ''' <summary>Nominal extract with the range "4000 TO 4999" in the filter row of the code column: the accounts in the range written.</summary>
+    ''' <summary>Nominal extract with the range "4000 TO 4999" in the filter row of the code column: the accounts in the range written, and an account with a letter code passed over without ending the extract.</summary>
     <Fact>
     Public Sub NominalExtractRangeFilterWritesTheAccountsInTheRange()
         Dim ws = OpenSheet("Sage200 Nominal.xls", "Nominal")
+        SetRow(ws, 5, 3, "SUSP", "", "", "Suspense", "P")
+        ImportSheet("OK")
         SetRow(ws, 2, 3, "4000 TO 4999")
-        Extract("OK")
+        Assert.Contains(Extract("OK"), Function(s) s.Contains(" written "))
         Dim codes = Enumerable.Range(5, 40).Select(Function(r) Cell(ws, r, 3)).TakeWhile(Function(c) c <> "").ToList()
         Assert.Contains("4000", codes)
         Assert.All(codes, Sub(c) Assert.InRange(CInt(c), 4000, 4999))
