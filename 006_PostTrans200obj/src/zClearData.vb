@@ -25,6 +25,7 @@ Public Class zClearData
         ' Answering No exits before anything on the sheet is changed.
         If Not Silent Then If MsgBox("Are you sure you want to clear the data in the sheet?", vbYesNo + vbInformation, ApplicationName) = vbNo Then Exit Sub
         If templateStructure.PostTrans_DataStartRow = 0 Then templateStructure.SetPostTransRowNumbers(templateStructControl.IsTransactionTemplate)
+        If StartRow = 0 Then StartRow = templateStructure.PostTrans_DataStartRow
         If StartRow > EndRow Then Exit Sub
 
         If templateStructControl.IsTransactionTemplate Then
