@@ -16,6 +16,8 @@ Public Class Form1
     Dim sageApp As Sage.Accounting.Application
 
     Dim dontDeleteSemephoreFile As Boolean = False
+    ''' <summary>Printed requests whose file could not be deleted; a later scan deletes them instead of printing them again.</summary>
+    Dim printedFiles As New List(Of String)
     Dim dontCloseIfExcelIsNotRunning As Boolean = False '********************
 
     Dim HasShowenSage200Installed As Boolean = False
@@ -99,6 +101,7 @@ Public Class Form1
 
     Public Sub ProcessRemotePrint(ByVal fileName As String, ByVal OnFileChangeEvent As Boolean)
         LastErrorPosition = "ProcessRemotePrint"
+        If printedFiles.Contains(fileName) Then deleteFileName(fileName) : Exit Sub
         Try
             Dim completeText As String = ""
 
@@ -197,10 +200,15 @@ Public Class Form1
     Public Sub deleteFileName(ByVal fileName As String)
         On Error Resume Next
 
-        ' Errors are ignored, so a locked file stays in the folder and is processed again on the
-        ' next scan.
+        ' Errors are ignored, so a locked file stays in the folder. Its name is kept in
+        ' printedFiles, so the next scan tries the delete again without printing it again.
         Tools.WaitFor(0.3)
         My.Computer.FileSystem.DeleteFile(fileName)
+        If My.Computer.FileSystem.FileExists(fileName) Then
+            If Not printedFiles.Contains(fileName) Then printedFiles.Add(fileName)
+        Else
+            printedFiles.Remove(fileName)
+        End If
     End Sub
 
     ''' <summary>
