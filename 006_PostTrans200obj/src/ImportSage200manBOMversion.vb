@@ -252,11 +252,11 @@ Friend Class ImportSage200manBOMversion
                             '   must be done inside first 'try'
                             Try
                                 ' BOMrec is ByRef, so the caller continues with the record of the
-                                ' new version. If creation throws, the error is ignored, BOMrec
-                                ' keeps the record it had, and the version string below describes
-                                ' that record.
+                                ' new version. If creation throws, the error goes on to the
+                                ' handlers below, which count it and report it on the row.
                                 BOMrec = BOMrec.VersionCoordinator.CreateNewVersion()
                             Catch Ex As Exception
+                                Throw
                             End Try
 
                             objCode = acc.curDB.manufacturing.bom.bomCodeVersion.getBOMversionString(BOMrec)
