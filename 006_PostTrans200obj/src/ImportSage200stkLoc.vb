@@ -71,6 +71,8 @@ Public Class ImportSage200stkLoc
                         End If
                     Catch ex As Exception
                         Debug.WriteLine(ex.Message)
+                        Count_Error += 1
+                        templateStructure.RowExtractTagSet(1, "DELETE_NOTALLOWED:" & ex.Message, True)
                     End Try
                 Else
                     Count_Error += 1
