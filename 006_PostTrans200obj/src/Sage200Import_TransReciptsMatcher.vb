@@ -518,7 +518,6 @@ Public Class Sage200Import_TransReciptsMatcher
                             AcCode = .Reference
                             currencyCode = acc.curDB.currency.GetCodeByID(.SYSCurrencyID)
                             currencyID = .SYSCurrencyID
-                            docGrossValue = x.DocumentGrossValue
 
                             loaded = False
                             ' Despite its name, loaded = True means this customer's currency ID
@@ -535,6 +534,7 @@ Public Class Sage200Import_TransReciptsMatcher
                     End If
                     lastCustomerID = CLng(x.CustomerID)
                 End If
+                docGrossValue = x.DocumentGrossValue
                 If loaded = False Then
                     Dim out As New outStandingTransClass.outStandingTransLine
                     ' The key is the first 6 characters of "Reference, Name", then the due date as
