@@ -216,6 +216,7 @@ Public Class frmNoTagsInCellA1
         LatestExampleID = Globals.ConvertStringToDouble(textToFind)
         ValidExampleSelected = False
         LastSelectedFilename = ""
+        LastSelectedsheetname = ""
         txtLine2.Text = ""
 
 

@@ -334,6 +334,34 @@ Public Class SheetJobsTests
         wb.Close(False)
     End Sub
 
+    ''' <summary>New template window: an example without a sheet, chosen after one with a sheet, opens its workbook without looking for the earlier example's sheet.</summary>
+    <Fact>
+    Public Sub ExampleWithoutASheetChosenAfterOneWithASheetOpensWithoutThatSheet()
+        Dim xml As String = Path.Combine(EngineHost.WorkingDirectory, "Tags", "AExamples.xml")
+        Dim shipped As String = File.ReadAllText(xml)
+        Dim wb = EngineHost.App.Workbooks.Add()
+        Application.DoEvents()
+        Try
+            File.WriteAllText(xml, shipped.Replace("</dataroot>", "<zzzExportExamples><ID>21</ID><Title>Nominal, any sheet</Title><Filename>Sage200 Nominal.xls</Filename><Sheet/><Notes/><DisplayOrder>21</DisplayOrder><GroupHeading>0</GroupHeading><searchWord/></zzzExportExamples>" & vbCrLf & "</dataroot>"))
+            Using d As New DialogAnswers("Yes", "OK"),
+                  t = WhenShown("frmNoTagsInCellA1", Sub(f)
+                                                         Dim list = Ctl(Of ListBox)(f, "ListBox2")
+                                                         list.SelectedIndex = list.Items.Cast(Of Object).ToList().FindIndex(Function(i) CStr(i).Contains("Sales invoice"))
+                                                         list.SelectedIndex = list.Items.Cast(Of Object).ToList().FindIndex(Function(i) CStr(i).Contains("Nominal, any sheet"))
+                                                         DoubleClick(list)
+                                                     End Sub)
+                EngineHost.Addin.ClickControl("Clear")
+                PumpUntil(Function() EngineHost.App.ActiveWorkbook.Name = "Sage200 Nominal.xls")
+                Assert.Equal("Sage200 Nominal.xls", EngineHost.App.ActiveWorkbook.Name)
+                Assert.DoesNotContain(d.Seen, Function(s) s.Contains("Cannot select sheet"))
+            End Using
+            EngineHost.App.ActiveWorkbook.Close(False)
+        Finally
+            File.WriteAllText(xml, shipped)
+        End Try
+        wb.Close(False)
+    End Sub
+
     ''' <summary>New template: Clear on a sheet without a template type offers a new one; choosing Customers builds the sheet (recommended tags, labels, settings sheet).</summary>
     <Fact>
     Public Sub ClearOnAPlainSheetMakesANewTemplateOfTheChosenType()
