@@ -3,11 +3,6 @@ Imports PostTrans200obj
 
 ''' <summary>Accounts imported with their default contact, extracted back, and read by the header jobs.</summary>
 Public Class AccountContactTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     Private Shared Function ContactNames(ByVal prefix As String, ByVal code As String) As String()
         Dim account As Object = If(prefix = "Cu", CObj((New Sage.Accounting.SalesLedger.Customers)(code)), (New Sage.Accounting.PurchaseLedger.Suppliers)(code))
         Return CType(account.Contacts, IEnumerable).Cast(Of Object)().Select(Function(c) CStr(c.FirstName & " " & c.LastName)).ToArray()

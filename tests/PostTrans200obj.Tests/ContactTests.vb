@@ -3,11 +3,6 @@ Imports PostTrans200obj
 
 ''' <summary>Customer and supplier contact templates, imported behind the Import button's licence check.</summary>
 Public Class ContactTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     ''' <summary>Customer contact import: a new contact of its customer with its e-mail, the next import skipping the row through its checksum.</summary>
     <Fact>
     Public Sub CustomerContactImportAddsAContactAndSkipsTheUnchangedRow()

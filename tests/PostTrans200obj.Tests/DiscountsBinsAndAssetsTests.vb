@@ -3,11 +3,6 @@ Imports PostTrans200obj
 
 ''' <summary>Discount, order value, fixed asset and stock bin templates: imported behind the Import button's licence check and extracted back through the Extract button.</summary>
 Public Class DiscountsBinsAndAssetsTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     Private Const DiscTags = "DiPosted,DiCRC,DiID,DiName,DiDescription"
 
     Private Shared Function ExtractedRows(seen As List(Of String)) As Integer

@@ -27,6 +27,26 @@ Public NotInheritable Class EngineHost
         Addin = New PostTrans200.AddinModule()
         Addin.ConnectToHost(App)
         Application.DoEvents()
+        CloseWarmUpBox()
+    End Sub
+
+    ''' <summary>
+    ''' A start's warm-up (another thread) tells with a message box that the registration server cannot be
+    ''' reached; two threads drawing windows at once can bring Mono's toolkit down, so the box is closed on
+    ''' its own thread before the jobs start.
+    ''' </summary>
+    Friend Shared Sub CloseWarmUpBox()
+        Dim until = Date.Now.AddSeconds(10)
+        While Date.Now < until
+            Application.DoEvents()
+            Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.InvokeRequired)
+            If box IsNot Nothing Then
+                box.BeginInvoke(New MethodInvoker(Sub() box.Close()))
+                Threading.Thread.Sleep(500)
+                Exit Sub
+            End If
+            Threading.Thread.Sleep(100)
+        End While
     End Sub
 
     ''' <summary>Opens a workbook of the working folder's Examples (or a path) as the active workbook.</summary>

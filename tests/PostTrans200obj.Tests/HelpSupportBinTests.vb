@@ -3,11 +3,6 @@ Imports PostTrans200obj
 
 ''' <summary>The help topic of a template as the Examples window opens it, and stock bin rows imported after the importer sorts them by stock code.</summary>
 Public Class HelpSupportBinTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     ''' <summary>Examples: double-clicking the template's help topic opens its page under the web site's address, once.</summary>
     <Fact>
     Public Sub HelpTopicOpensItsPageUnderTheSiteAddress()

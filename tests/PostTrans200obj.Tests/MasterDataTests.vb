@@ -3,27 +3,6 @@ Imports PostTrans200obj
 
 ''' <summary>Master-data templates: rows of a template sheet imported into the company (behind the Import button's licence check) and the company's records extracted back to the sheet.</summary>
 Public Class MasterDataTests
-
-    ''' <summary>
-    ''' The add-in's start-up warm-up (another thread) tells with a message box that the registration
-    ''' server cannot be reached; two threads drawing windows at once can bring Mono's toolkit down, so
-    ''' the box is closed on its own thread before the jobs start.
-    ''' </summary>
-    Shared Sub New()
-        Dim unused = EngineHost.Addin
-        Dim until = Date.Now.AddSeconds(10)
-        While Date.Now < until
-            Application.DoEvents()
-            Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.InvokeRequired)
-            If box IsNot Nothing Then
-                box.BeginInvoke(New MethodInvoker(Sub() box.Close()))
-                Threading.Thread.Sleep(500)
-                Exit While
-            End If
-            Threading.Thread.Sleep(100)
-        End While
-    End Sub
-
     ''' <summary>Opens a sheet of a fresh copy of an example workbook, its settings naming the stand-in's company (as the company selection writes them).</summary>
     Friend Shared Function OpenSheet(workbook As String, sheet As String) As Excel.Worksheet
         Dim copy = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xls")

@@ -2,11 +2,6 @@ Imports Xunit
 
 ''' <summary>Records the jobs make read back by the next job: a nominal account with its cost centre and department, a product group's and a stock item's nominal accounts, a purchase order's stock line tax.</summary>
 Public Class NominalAccountAndTaxTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     Private Shared Function Rows(ws As Excel.Worksheet, seen As List(Of String), firstCol As Integer, cols As Integer) As List(Of String)
         Dim count = CInt(Text.RegularExpressions.Regex.Match(String.Join(" ", seen), "Read (\d+), written \1 records").Groups(1).Value)
         Return Enumerable.Range(5, count).Select(Function(r) String.Join("|", Enumerable.Range(firstCol, cols).Select(Function(c) MasterDataTests.Cell(ws, r, c)))).ToList()

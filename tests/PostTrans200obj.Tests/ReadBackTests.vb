@@ -2,11 +2,6 @@ Imports Xunit
 
 ''' <summary>What the jobs write comes back: sales document lines in the next session, a built item's bill and lines, an imported stock item in the products extract.</summary>
 Public Class ReadBackTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     ''' <summary>A sales quote or order posted, then the company read again from its file as the next session opens it: Extract with the edit tags writes its lines, and the order's edited quantity is saved to it.</summary>
     <Fact>
     Public Sub SalesDocumentLinesAreKeptForTheNextSession()

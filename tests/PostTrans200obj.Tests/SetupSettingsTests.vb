@@ -2,11 +2,6 @@ Imports Xunit
 
 ''' <summary>Setup's OK saves each setting where the jobs read it: the Import File tab in the A1 settings of the File import, the discount options on the settings sheet of the discount import.</summary>
 Public Class SetupSettingsTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     ''' <summary>Setup's Import File tab set to a column, a delimiter, a folder and the batch mode, then OK: the File button shows on the sheet and File imports the folder's file (its heading line skipped, as the tab's "Skip first line" stands) into that column.</summary>
     <Fact>
     Public Sub ImportFileTabSetInSetupDrivesTheFileButton()

@@ -15,35 +15,16 @@ Public Class StartupTests
     <Fact>
     Public Sub AStartWhoseWorkingFolderHasGoneUsesAndRecordsTheLocalOne()
         Dim unused = EngineHost.Addin
-        CloseWarmUpBox()
         Const key As String = "HKEY_CURRENT_USER\Software\PostTran200\Settings"
         Registry.SetValue(key, "WorkingDirectory", Path.Combine(Environment.GetEnvironmentVariable("HOME"), "moved"))
         Try
             Dim settings As New PostTrans200obj.zSettings
             settings.initialise()
-            CloseWarmUpBox()
+            EngineHost.CloseWarmUpBox()
             Assert.Equal(EngineHost.WorkingDirectory, settings.LocalWokingDirectory.Replace("\", "/"))
             Assert.Equal(EngineHost.WorkingDirectory, CStr(Registry.GetValue(key, "WorkingDirectory", "")).Replace("\", "/"))
         Finally
             Registry.SetValue(key, "WorkingDirectory", EngineHost.WorkingDirectory)
         End Try
-    End Sub
-
-    ''' <summary>
-    ''' A start's warm-up (another thread) tells with a message box that the registration server cannot be
-    ''' reached; two such boxes drawn at once can bring Mono's toolkit down, so each is closed on its own thread.
-    ''' </summary>
-    Private Shared Sub CloseWarmUpBox()
-        Dim until = Date.Now.AddSeconds(10)
-        While Date.Now < until
-            Application.DoEvents()
-            Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.InvokeRequired)
-            If box IsNot Nothing Then
-                box.BeginInvoke(New MethodInvoker(Sub() box.Close()))
-                Threading.Thread.Sleep(500)
-                Exit Sub
-            End If
-            Threading.Thread.Sleep(100)
-        End While
     End Sub
 End Class

@@ -3,11 +3,6 @@ Imports PostTrans200obj
 
 ''' <summary>Further master-data templates (stock items, …): imported behind the Import button's licence check and extracted back through the Extract button.</summary>
 Public Class StockAndDeliveryAddressTests
-    ''' <summary>The warm-up's message box closed first, as the master-data tests do.</summary>
-    Shared Sub New()
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(MasterDataTests).TypeHandle)
-    End Sub
-
     Private Shared Function StandardPrice(code As String) As Object
         Dim item = New Sage.Accounting.Stock.StockItems().Item(code)
         If item Is Nothing Then Return Nothing
